@@ -1,0 +1,3 @@
+' The address module; the screens create it and call none of its members.
+Public Class DAL_Address
+End Class

@@ -1,0 +1,65 @@
+Imports System.IO
+Imports System.Xml
+
+' Reloads the database once for the test run; the tests share it and run one after another.
+Public Class DatabaseFixture
+    Public Sub New()
+        Dim objProc = Process.Start(New ProcessStartInfo("bash", Path.Combine(Screen.Root, "db", "setup.sh")) With {.UseShellExecute = False})
+        objProc.WaitForExit()
+        If objProc.ExitCode <> 0 Then Throw New InvalidOperationException("db/setup.sh failed")
+    End Sub
+End Class
+
+<CollectionDefinition("db")>
+Public Class DatabaseCollection
+    Implements ICollectionFixture(Of DatabaseFixture)
+End Class
+
+' Runs a screen function as the runner does: the screen's request file, the user's edits, then
+' the call.
+Public Module Screen
+    Public ReadOnly Root As String = FnFindRoot()
+
+    Private Function FnFindRoot() As String
+        Dim strDir As String = AppContext.BaseDirectory
+        While Not File.Exists(Path.Combine(strDir, "WELNONOFAS.slnx"))
+            strDir = Path.GetDirectoryName(strDir)
+        End While
+        Return strDir
+    End Function
+
+    Public Function Request(ByVal strScreen As String, ByVal ParamArray arrSets() As String) As String
+        Dim strXml As String = File.ReadAllText(Path.Combine(Root, "runner", "requests", strScreen & ".xml"))
+        Return Edit(strXml, arrSets)
+    End Function
+
+    Public Function Edit(ByVal strXml As String, ByVal ParamArray arrSets() As String) As String
+        For Each strSet As String In arrSets
+            Dim intEq As Integer = strSet.IndexOf("="c)
+            strXml = ScreenRunner.ScreenRunner.FnApplySet(strXml, strSet.Substring(0, intEq), strSet.Substring(intEq + 1))
+        Next
+        Return strXml
+    End Function
+
+    Public Function Run(ByVal strClass As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As Object
+        Return ScreenRunner.ScreenRunner.FnCallScreen(strClass, strFunction, strXml, arrArgs)
+    End Function
+
+    ' Message codes of a screen XML, in order.
+    Public Function Codes(ByVal strXml As String) As String
+        Dim xmlDoc As New XmlDocument
+        xmlDoc.LoadXml(strXml)
+        Return String.Join(",", xmlDoc.SelectNodes("//Messages/Msg").Cast(Of XmlElement)().Select(Function(x) x.GetAttribute("Code")))
+    End Function
+
+    ' Rows of one query on the database.
+    Public Function Query(ByVal strSql As String, ByVal ParamArray arrValues() As Object) As DataTable
+        Dim objTxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
+        Try
+            objTxn.FuncCreateConnection("TEST", New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr)
+            Return TTDataAccess.FRW.TTDataAccess.DAComCon.FuncExecuteDataSet("TEST", strSql, arrValues).Tables(0)
+        Finally
+            objTxn.FuncCloseConnection("TEST")
+        End Try
+    End Function
+End Module
