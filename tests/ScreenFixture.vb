@@ -20,12 +20,9 @@ End Class
 Public Module Screen
     Public ReadOnly Root As String = FnFindRoot()
 
-    Private Function FnFindRoot() As String
-        Dim strDir As String = AppContext.BaseDirectory
-        While Not File.Exists(Path.Combine(strDir, "WELNONOFAS.slnx"))
-            strDir = Path.GetDirectoryName(strDir)
-        End While
-        Return strDir
+    ' The checkout this file was compiled from.
+    Private Function FnFindRoot(<Runtime.CompilerServices.CallerFilePath> Optional ByVal strPath As String = "") As String
+        Return Path.GetDirectoryName(Path.GetDirectoryName(strPath))
     End Function
 
     Public Function Request(ByVal strScreen As String, ByVal ParamArray arrSets() As String) As String
