@@ -7,4 +7,4 @@ INSERT INTO "GEN_tListItem" ("Purpose", "SlNo", "Code", "Description") VALUES
   ('TXNTYP', 1, 'D', 'Debit'), ('TXNTYP', 2, 'C', 'Credit'),
   ('HDCTG', 1, 'A', 'Assets'), ('HDCTG', 2, 'L', 'Liabilities'), ('HDCTG', 3, 'I', 'Income'), ('HDCTG', 4, 'E', 'Expenditure'),
   ('BSOPR', 1, 'LE', 'Less than or equal'), ('BSOPR', 2, 'GE', 'Greater than or equal'), ('BSOPR', 3, 'EQ', 'Equal'),
-  ('ACT', 1, 'Component', 'Component'), ('ACT', 2, 'StoredProcedure', 'Stored procedure');
+  ('ACT', 1, 'Component', 'Component'), ('ACT', 2, 'Stored Procedure', 'Stored procedure');
