@@ -24,7 +24,7 @@ Public Class DAL_ReadyForEOD
     ' Cashiers of the branch not closed for the business date.
     Public Function FunChkBrCashierStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""CSH_tCashier"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Closed"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "CSH_tCashier", """Closed"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -33,7 +33,7 @@ Public Class DAL_ReadyForEOD
     ' The branch vault not closed for the business date.
     Public Function FunChkBrVaultStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""CSH_tVault"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Closed"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "CSH_tVault", """Closed"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -42,7 +42,7 @@ Public Class DAL_ReadyForEOD
     ' Pay orders of the day not yet approved.
     Public Function Fn_SAM_sIDHEODValidation(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""SAM_tPayOrder"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Approve"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "SAM_tPayOrder", """Approve"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -51,7 +51,7 @@ Public Class DAL_ReadyForEOD
     ' Cheque book requests of the day not yet printed.
     Public Function Fn_SAM_sChlnPrntIDHEOD(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""SAM_tChqBkReq"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Printed"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "SAM_tChqBkReq", """Printed"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -60,7 +60,7 @@ Public Class DAL_ReadyForEOD
     ' Remittances of the day not yet approved.
     Public Function Fn_SAM_sDEPAcctEODValidn(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""SAM_tRemittance"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Approve"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "SAM_tRemittance", """Approve"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -69,7 +69,7 @@ Public Class DAL_ReadyForEOD
     ' Inward clearing instruments of the day not yet realised.
     Public Function Fn_SAM_sDEPDDCVRDValidn(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""SAM_tInwClg"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Realised"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "SAM_tInwClg", """Realised"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -78,7 +78,7 @@ Public Class DAL_ReadyForEOD
     ' Deposit transactions of the day not yet posted.
     Public Function Fn_DEP_sDDCPostEODValdtn(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""DEP_tTxn"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Posted"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "DEP_tTxn", """Posted"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -96,7 +96,7 @@ Public Class DAL_ReadyForEOD
     ' Inter-branch transactions of the day not yet approved.
     Public Function FunChkIBTTxnStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""IBT_tTxn"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Approve"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "IBT_tTxn", """Approve"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -105,7 +105,7 @@ Public Class DAL_ReadyForEOD
     ' Fixed asset depreciation of the day not yet posted.
     Public Function FunChkFAMDEPStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""FAM_tAssetDepr"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Posted"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "FAM_tAssetDepr", """Posted"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -114,7 +114,7 @@ Public Class DAL_ReadyForEOD
     ' Inward and outward clearing instruments of the day not yet cleared.
     Public Function FunChkIWOWCLRStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
         Try
-            Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM ""IWOW_tClgInst"" WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Cleared"" <> 'Y'", strBrId, strBusnsDt).Tables(0).Rows(0)(0))
+            Return FnCountOpen(strUnqID, "IWOW_tClgInst", """Cleared"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try
@@ -127,6 +127,11 @@ Public Class DAL_ReadyForEOD
         Catch ex As Exception
             Throw
         End Try
+    End Function
+
+    ' Rows of the table for the branch and business date that are still open by the condition.
+    Private Function FnCountOpen(ByVal strUnqID As String, ByVal strTable As String, ByVal strOpen As String, ByVal strBrId As String, ByVal strBusnsDt As String) As Integer
+        Return CInt(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT count(*) FROM """ & strTable & """ WHERE ""BrID"" = @p0 AND ""BusnsDt"" = @p1 AND " & strOpen, strBrId, strBusnsDt).Tables(0).Rows(0)(0))
     End Function
 
     ' Records the branch's EOD status for the business date and frequency.
