@@ -923,10 +923,7 @@ Public Class OM_BrTaskPrmLink
         Try
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            strScrMVal = dsOM.Tables(strTName).Rows(0).Item("BrID") & "|"
-            strScrMVal = strScrMVal & dsOM.Tables(strTName).Rows(0).Item("TaskID") & "|"
-            strScrMVal = strScrMVal & dsOM.Tables(strTName).Rows(0).Item("TskBrLnk_FK") & "|"
-            strScrMVal = strScrMVal & dsOM.Tables(strTName).Rows(0).Item("ExecTime")
+            strScrMVal = strTaskID & "|" & strBrchId & "|" & intTskBrLnkId & "|" & strExecTime
             strDetlsPrnt = dsOM.Tables("TBLCONTROL").Rows(0).Item(0)
             ds = dsOM.Copy
             ds.Tables.Remove("TBLCONTROL")

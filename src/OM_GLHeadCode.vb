@@ -541,7 +541,7 @@ Public Class OM_GLHeadCode
                 dsOM.Tables("FAS_tGLCatgMst").Rows(0)("CatgName") = dsGLHeadDetls.Tables(0).Rows(0)("CatgName")
                 dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCATGID") = dsGLHeadDetls.Tables(0).Rows(0)("BALCATGID")
                 dsOM.Tables("FAS_tGLCatgMst").Rows(0)("BALCatgName") = dsGLHeadDetls.Tables(0).Rows(0)("BALCatgName")
-                objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
             ElseIf strOPRTN = "M" And strTmpArr1(0) = "0" Then
                 strScrMVal = strGLHeadId
                 strTmpArr1 = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
@@ -864,7 +864,7 @@ Public Class OM_GLHeadCode
             strGlHeadName = dsOM.Tables("FAS_tGLHead").Rows(0)("HeadName")
             strGlHeadType = dsOM.Tables("FAS_tGLHead").Rows(0)("HeadType")
             strPostHead = dsOM.Tables("FAS_tGLHead").Rows(0)("PostedHead")
-            strHeadCatg = strUsrID
+            strHeadCatg = dsOM.Tables("FAS_tGLHead").Rows(0)("HeadCatg")
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrMVal = dsOM.Tables(strTName).Rows(0)("GLHeadId")
             dsTemp = dsOM.Copy

@@ -1,0 +1,67 @@
+Imports WELNONOFRW.FRW.TTXMLMessage
+Imports WELNONOFRW.FRW.TTDeveloper
+
+' Key and record validation of the miscellaneous-transaction vouchers (OM_MiscTrans,
+' OM_MiscTransTDS and the variants). On "0", element 1 is the screen XML with the messages.
+Public Class BL_MiscTrans
+    Private objXMLMsg As New clsXMLMessage
+    Private objTTDepr As New StrManip
+    Public Property ScrXmlCaption As String
+    Public Property ScrXmlSchema As String
+
+    ' The header's BusnDt, and for every tag but N its FASTxnID, must be filled in (V002 each).
+    Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
+        Try
+            Dim ColnEntVar() As Collection = Nothing
+            Dim dsOM As DataSet = Nothing
+            Dim StrErrMsg As String = ""
+            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
+            Dim lstFlds As New List(Of String) From {"BusnDt"}
+            If New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evOprtnTag") <> "N" Then lstFlds.Add("FASTxnID")
+            For Each strFld As String In lstFlds
+                If Trim(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)(strFld)) = "" Then StrErrMsg = FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(ScrXmlCaption, "INT_tMiscTxnHdr", strFld))
+            Next
+            Return FnRtnResult(XMLStr, ColnEntVar, dsOM, StrErrMsg)
+        Catch ex As Exception
+            Throw
+        End Try
+    End Function
+
+    ' The voucher needs lines; each line its product, GL head and an amount above zero on its side
+    ' (V002 each); and the debits must equal the credits (V600).
+    Public Function FnRecordValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
+        Try
+            Dim ColnEntVar() As Collection = Nothing
+            Dim dsOM As DataSet = Nothing
+            Dim StrErrMsg As String = ""
+            Dim decDr As Decimal = 0
+            Dim decCr As Decimal = 0
+            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
+            Dim dsGrd As DataSet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"))
+            If dsGrd.Tables.Count = 0 Then Return FnRtnResult(XMLStr, ColnEntVar, dsOM, FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(ScrXmlCaption, "TBLCONTROL", "TranDet_GrdXml")))
+            For intI As Integer = 0 To dsGrd.Tables(0).Rows.Count - 1
+                Dim drLine As DataRow = dsGrd.Tables(0).Rows(intI)
+                Dim strAmtFld As String = If(drLine("TxnType") = "Debit", "DrAmt", "CrAmt")
+                Dim decAmt As Decimal = CDec(Val(drLine(strAmtFld)))
+                For Each strFld As String In New String() {"PrdID", "GLHeadID", strAmtFld}
+                    If Trim(drLine(strFld)) = "" Or (strFld = strAmtFld And decAmt <= 0) Then StrErrMsg = FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(ScrXmlCaption, "ITEMDET", strFld) & " (line " & (intI + 1) & ")")
+                Next
+                If strAmtFld = "DrAmt" Then decDr += decAmt Else decCr += decAmt
+            Next
+            If decDr <> decCr Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V600", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(decDr & "|" & decCr, objTTDepr.FNReadResource("V600", "en-US", "MSG")), "")
+            Return FnRtnResult(XMLStr, ColnEntVar, dsOM, StrErrMsg)
+        Catch ex As Exception
+            Throw
+        End Try
+    End Function
+
+    Private Function FnAppendV002(ByVal StrErrMsg As String, ByVal strField As String) As String
+        Return objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(strField, objTTDepr.FNReadResource("V002", "en-US", "MSG")), "")
+    End Function
+
+    ' "-1" with the XML when no message was raised, else "0" with the screen XML and the messages.
+    Private Function FnRtnResult(ByVal XMLStr As String, ByVal ColnEntVar() As Collection, ByVal dsOM As DataSet, ByVal StrErrMsg As String) As String()
+        If StrErrMsg = "" Then Return New String() {"-1", XMLStr, ""}
+        Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), ""}
+    End Function
+End Class
