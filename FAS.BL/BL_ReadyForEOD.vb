@@ -1,10 +1,5 @@
-Imports WELNONOFRW.FRW.TTXMLMessage
-Imports WELNONOFRW.FRW.TTDeveloper
-
 ' Key validation of the Ready-for-EOD screen: the branch, frequency and business date it runs for.
 Public Class BL_ReadyForEOD
-    Private objXMLMsg As New clsXMLMessage
-    Private objTTDepr As New StrManip
     Public Property ScrXmlCaption As String
     Public Property ScrXmlSchema As String
 
@@ -12,18 +7,8 @@ Public Class BL_ReadyForEOD
     ' screen XML carrying one V002 per missing field.
     Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
         Try
-            Dim ColnEntVar() As Collection = Nothing
-            Dim dsOM As DataSet = Nothing
-            Dim StrErrMsg As String = ""
-            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
-            For Each strFld As String In New String() {"BrId", "Freq", "BusnsDt"}
-                If dsOM.Tables("TBLCONTROL").Rows(0)(strFld) = "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(ScrXmlCaption, "TBLCONTROL", strFld), objTTDepr.FNReadResource("V002", "en-US", "MSG")), "")
-                End If
-            Next
-            If StrErrMsg = "" Then Return New String() {"-1", XMLStr, ""}
-            Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), ""}
-        Catch ex As Exception
+            Return FnChkCompulsory(XMLStr, "TBLCONTROL", New String() {"BrId", "Freq", "BusnsDt"}, ScrXmlCaption, ScrXmlSchema)
+        Catch
             Throw
         End Try
     End Function
