@@ -2054,9 +2054,9 @@ Public Class OM_MiscTrans_BRV
         Try
             With objXMLMsg
                 Dim strstatus() As String
-                Dim stroprtn() As String
+                Dim strOprtnArr() As String
                 strstatus = New String(2) {}
-                stroprtn = New String(2) {}
+                strOprtnArr = New String(2) {}
                 Dim dsBh As New DataSet
                 Dim dsData As New DataSet
                 Dim thdr As New DataTable(strTNameHdr)

@@ -1534,6 +1534,7 @@ Public Class OM_MiscTrans_CPVSO
                 ' one detail row.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
+                intlen += 1
             Next
 
             Return strOutPutDsXml
@@ -1706,6 +1707,7 @@ Public Class OM_MiscTrans_CPVSO
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
+                intlen += 1
             Next
 
             Return strOutPutDsXml

@@ -18,12 +18,12 @@ Public Class clsInstLdgrPosting
                 Dim xmlHdr As XmlElement = xmlChunk.GetElementsByTagName("HeaderLdgr")(0)
                 Dim xmlDet As XmlElement = xmlChunk.GetElementsByTagName("DetailLdgr")(0)
                 xmlDet.SetAttribute("OprBrID", xmlHdr.GetAttribute("OprBrID"))
-                FnSaveRow(strUnqID, "INT_tInstLdgrHdr", xmlHdr, """OprBrID"", ""FASTxnID"", ""TxnID""")
-                FnSaveRow(strUnqID, "INT_tInstLdgrDet", xmlDet, """OprBrID"", ""FASTxnID"", ""TxnID"", ""TxnIDSubSlNo""")
+                FnSaveRow(strUnqID, "INT_tInstLdgrHdr", xmlHdr, """OprBrID"", ""FASTxnID"", ""Ldgr"", ""TxnID""")
+                FnSaveRow(strUnqID, "INT_tInstLdgrDet", xmlDet, """OprBrID"", ""FASTxnID"", ""Ldgr"", ""TxnID"", ""TxnIDSubSlNo""")
                 strFASTxnID = xmlHdr.GetAttribute("FASTxnID")
             Next
             For Each xmlHdr As XmlElement In FnRows(strDelXml, "HeaderLdgr")
-                FnDelRows(strUnqID, "h.""OprBrID"" = @p0 AND h.""FASTxnID"" = @p1 AND h.""TxnID"" = @p2", xmlHdr.GetAttribute("OprBrID"), xmlHdr.GetAttribute("FASTxnID"), xmlHdr.GetAttribute("TxnID"))
+                FnDelRows(strUnqID, "h.""OprBrID"" = @p0 AND h.""FASTxnID"" = @p1 AND h.""Ldgr"" = @p2 AND h.""TxnID"" = @p3", xmlHdr.GetAttribute("OprBrID"), xmlHdr.GetAttribute("FASTxnID"), xmlHdr.GetAttribute("Ldgr"), xmlHdr.GetAttribute("TxnID"))
             Next
             ' A voucher approved as it is created builds FASDet before its number is drawn, so
             ' FASDet then says "0" and the ledger rows' FASTxnID is stored.
@@ -78,6 +78,6 @@ Public Class clsInstLdgrPosting
 
     ' Deletes the ledger header rows (h) matching the condition, with their detail rows.
     Private Sub FnDelRows(ByVal strUnqID As String, ByVal strWhere As String, ByVal ParamArray objValues() As Object)
-        DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""INT_tInstLdgrDet"" d USING ""INT_tInstLdgrHdr"" h WHERE (d.""OprBrID"", d.""FASTxnID"", d.""TxnID"") = (h.""OprBrID"", h.""FASTxnID"", h.""TxnID"") AND d.""TxnID"" = h.""TxnID"" AND " & strWhere & "; DELETE FROM ""INT_tInstLdgrHdr"" h WHERE " & strWhere, objValues)
+        DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""INT_tInstLdgrDet"" d USING ""INT_tInstLdgrHdr"" h WHERE (d.""OprBrID"", d.""FASTxnID"", d.""Ldgr"", d.""TxnID"") = (h.""OprBrID"", h.""FASTxnID"", h.""Ldgr"", h.""TxnID"") AND " & strWhere & "; DELETE FROM ""INT_tInstLdgrHdr"" h WHERE " & strWhere, objValues)
     End Sub
 End Class

@@ -6,11 +6,11 @@ Public Class ReadyForEODTests
 
     <Fact>
     Public Sub BranchWithNothingOpenIsMarkedReady()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD"), "False")
+        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId=103"), "False")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P034", Codes(arrRes(1)))
-        Assert.Contains("Branch 101 is ready for end of day", arrRes(1))
-        Assert.Equal("Y", CStr(FnStatus("101").Rows(0)(0)))
+        Assert.Contains("Branch 103 is ready for end of day", arrRes(1))
+        Assert.Equal("Y", CStr(FnStatus("103").Rows(0)(0)))
     End Sub
 
     <Fact>

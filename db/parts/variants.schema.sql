@@ -1,0 +1,13 @@
+-- Voucher variants: their extra header columns (bank payment cheque and payee details), the bulk
+-- forms' EMI flag on a line, and the same cheque and instrument fields on the ledger rows.
+ALTER TABLE "INT_tMiscTxnHdr" ADD COLUMN IF NOT EXISTS "TXTtrBrID" text, ADD COLUMN IF NOT EXISTS "TXTTrnACNo" text,
+  ADD COLUMN IF NOT EXISTS "TXTCHQSlNo" text, ADD COLUMN IF NOT EXISTS "TXTCHQNo" text,
+  ADD COLUMN IF NOT EXISTS "TTDCHQDt" text, ADD COLUMN IF NOT EXISTS "TXTInFavour" text;
+ALTER TABLE "INT_tMiscTxnDet" ADD COLUMN IF NOT EXISTS "EMICHG" text;
+ALTER TABLE "INT_tInstLdgrHdr" ADD COLUMN IF NOT EXISTS "TXTtrBrID" text, ADD COLUMN IF NOT EXISTS "TXTTrnACNo" text,
+  ADD COLUMN IF NOT EXISTS "TXTCHQSlNo" text, ADD COLUMN IF NOT EXISTS "TXTCHQNo" text,
+  ADD COLUMN IF NOT EXISTS "TTDCHQDt" text, ADD COLUMN IF NOT EXISTS "TXTInFavour" text;
+ALTER TABLE "INT_tInstLdgrDet" ADD COLUMN IF NOT EXISTS "TXTtrBrID" text, ADD COLUMN IF NOT EXISTS "TXTTrnACNo" text,
+  ADD COLUMN IF NOT EXISTS "TXTCHQSlNo" text, ADD COLUMN IF NOT EXISTS "TXTCHQNo" text,
+  ADD COLUMN IF NOT EXISTS "TTDCHQDt" text, ADD COLUMN IF NOT EXISTS "TXTInFavour" text,
+  ADD COLUMN IF NOT EXISTS "InstrTyp" text, ADD COLUMN IF NOT EXISTS "TXTMICRNO" text;
