@@ -1,0 +1,166 @@
+Imports System.Text.RegularExpressions
+
+' Service-tax vouchers (OM_ServiceTaxTxn, _CPV, _SO): each job through the OM class on each
+' screen, every test on vouchers it creates itself; parties ACC001-ACC003 of servicetax.seed.sql.
+<Collection("db")>
+Public Class ServiceTaxTxnTests
+    Private Function FnRun(ByVal strScreen As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As String()
+        Return Run("OM_" & strScreen, strFunction, strXml, arrArgs)
+    End Function
+
+    ' A new voucher (NC) of the request's 5 lines with that narration; the screen XML it returns.
+    Private Function FnCreate(ByVal strScreen As String, ByVal strNarration As String) As String
+        Return FnRun(strScreen, "FnSetToDB", Request(strScreen, "evOprtnTag=NC", "INT_tMiscTxnHdr.Narration1=" & strNarration), "False")(1)
+    End Function
+
+    ' The same voucher approved (A by a second user); the screen XML A returns.
+    Private Function FnApprove(ByVal strScreen As String, ByVal strXml As String) As String
+        Return FnRun(strScreen, "FnSetToDB", Edit(strXml, "evOprtnTag=A", "evUsrId=U02"), "False")(1)
+    End Function
+
+    Private Function FnTxnID(ByVal strXml As String) As String
+        Return Regex.Match(strXml, "<FASTxnID>(\d+)</FASTxnID>").Groups(1).Value
+    End Function
+
+    Private Function FnHdr(ByVal strTxnID As String) As DataTable
+        Return Query("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0", strTxnID)
+    End Function
+
+    ' The grid's lines as "D<head>:<amount>" / "C<head>:<amount>", comma separated.
+    Private Function FnLines(ByVal strXml As String) As String
+        Dim strGrd As String = Net.WebUtility.HtmlDecode(Regex.Match(strXml, "<TranDet_GrdXml>(.*?)</TranDet_GrdXml>").Groups(1).Value)
+        Return String.Join(",", Regex.Matches(strGrd, "GLHeadID=""(\d+)"" TxnType=""(\w)\w+"" DrAmt=""(\d+)"" CrAmt=""(\d+)""").Select(Function(m) m.Groups(2).Value & m.Groups(1).Value & ":" & (CLng(m.Groups(3).Value) + CLng(m.Groups(4).Value))))
+    End Function
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub InitPageFillsTheDefaults(ByVal strScreen As String)
+        Dim arrRes() As String = FnRun(strScreen, "FnInitPage", Request(strScreen, "INT_tMiscTxnHdr.PrdID1=", "INT_tMiscTxnHdr.BrID1="))
+        Assert.Equal("-1", arrRes(0))
+        Assert.Contains("<BrID1>101</BrID1><PrdID1>1000</PrdID1>", arrRes(1))
+    End Sub
+
+    ' N: the party's tax figures and the lines they give. ACC001: ST 15% and TDS 2%; ACC002: TDS
+    ' only (SO through FnGetGLHead_BVP); ACC003: ST 12% on 40%, no TDS below its limit.
+    <Theory>
+    <InlineData("ServiceTaxTxn", "ACC001", "1000", "150", "20", "D501010:980,D101030:150,C101020:1130,D501010:20,C501030:20")>
+    <InlineData("ServiceTaxTxn", "ACC002", "10000", "0", "200", "D501010:9800,C101020:9800,D501010:200,C501030:200")>
+    <InlineData("ServiceTaxTxn_SO", "ACC002", "10000", "0", "200", "D501010:9800,C101020:9800,D501010:200,C501030:200")>
+    <InlineData("ServiceTaxTxnCPV", "ACC003", "10000", "480", "0", "D501010:10000,D101030:480,C101010:10480")>
+    Public Sub NewWorksOutTaxAndLines(ByVal strScreen As String, ByVal strAcct As String, ByVal strCash As String, ByVal strST As String, ByVal strTDS As String, ByVal strLines As String)
+        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "INT_tMiscTxnHdr.AcctID1=" & strAcct, "INT_tMiscTxnHdr.cashAmt=" & strCash, "TBLCONTROL.TranDet_GrdXml="))
+        Assert.Equal("-1", arrRes(0))
+        Assert.Contains("<STAmt>" & strST & "</STAmt>", arrRes(1))
+        Assert.Contains("<TDSAmt>" & strTDS & "</TDSAmt>", arrRes(1))
+        Assert.Equal(strLines, FnLines(arrRes(1)))
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub CreateStoresThePendingVoucher(ByVal strScreen As String)
+        Dim strXml As String = FnCreate(strScreen, "Created")
+        Assert.Equal("P023", Codes(strXml))
+        Dim drHdr As DataRow = FnHdr(FnTxnID(strXml)).Rows(0)
+        Assert.Equal("N|150|20|AAACV1234F", String.Join("|", drHdr("Approve"), drHdr("STAmt"), drHdr("TDSAmt"), drHdr("TDSPanNo")))
+        Assert.Equal(5, Query("SELECT 1 FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0", FnTxnID(strXml)).Rows.Count)
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub ViewShowsTheStoredLines(ByVal strScreen As String)
+        Dim strID As String = FnTxnID(FnCreate(strScreen, "Viewed"))
+        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strID, "TBLCONTROL.TranDet_GrdXml="))
+        Assert.Equal("-1", arrRes(0))
+        Assert.Equal(5, FnLines(arrRes(1)).Split(",").Length)
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub ModifyLoadsThenStoresTheChange(ByVal strScreen As String)
+        Dim strID As String = FnTxnID(FnCreate(strScreen, "Before"))
+        Dim arrLoad() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strID, "INT_tMiscTxnHdr.Narration1=Typed"))
+        Assert.Contains("<Narration1>Before</Narration1>", arrLoad(1))
+        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", Edit(arrLoad(1), "evOprtnTag=MC", "INT_tMiscTxnHdr.Narration1=After"), "False")
+        Assert.Equal("-1", arrRes(0))
+        Assert.Equal("After", CStr(FnHdr(strID).Rows(0)("Narration1")))
+    End Sub
+
+    ' A: posted as the screen's FAS voucher, its first three lines (payment) and last two (TDS).
+    <Theory>
+    <InlineData("ServiceTaxTxn", "BPV,BPV,BPV,JV,JV", "STTDS")>
+    <InlineData("ServiceTaxTxnCPV", "CPV,CPV,CPV,JV,JV", "STTDS")>
+    <InlineData("ServiceTaxTxn_SO", "BPVSO,BPVSO,BPVSO,JVSO,JVSO", "STSO")>
+    Public Sub ApprovePostsTheVoucher(ByVal strScreen As String, ByVal strTypes As String, ByVal strInitFrom As String)
+        Dim strXml As String = FnCreate(strScreen, "Approved")
+        Assert.Equal("P003", Codes(FnApprove(strScreen, strXml)))
+        Dim dtFas As DataTable = Query("SELECT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 ORDER BY ""SlNo""", FnTxnID(strXml))
+        Assert.Equal(strTypes, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r("VchType"))))
+        Assert.Equal(strInitFrom, CStr(dtFas.Rows(0)("InitFrom")))
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub RejectMarksTheVoucher(ByVal strScreen As String)
+        Dim strXml As String = FnCreate(strScreen, "Rejected")
+        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", Edit(strXml, "evOprtnTag=R", "evUsrId=U02"), "False")
+        Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("Y", CStr(FnHdr(FnTxnID(strXml)).Rows(0)("Reject")))
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub DraftSavedThenLoaded(ByVal strScreen As String)
+        Dim strNarr As String = "Draft " & strScreen
+        Assert.Equal("P005", Codes(FnRun(strScreen, "FnSetToDB", Request(strScreen, "evOprtnTag=NF", "INT_tMiscTxnHdr.Narration1=" & strNarr), "False")(1)))
+        Dim strID As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""XmlStr"" LIKE @p0", "%" & strNarr & "<%").Rows(0)(0)
+        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
+        Assert.Equal("-1", arrRes(0))
+        Assert.Contains("<Narration1>" & strNarr & "</Narration1>", arrRes(1))
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub PrintGivesTheApprovedVoucherListUrl(ByVal strScreen As String)
+        Dim strXml As String = FnApprove(strScreen, FnCreate(strScreen, "Printed"))
+        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", Edit(strXml, "evOprtnTag=P"), "False")
+        Assert.Equal("P010", Codes(arrRes(1)))
+        Assert.Contains("VchrType=JVP&amp;OptionType=ALL&amp;VchrDt=15-Dec-2026&amp;FromNo=" & FnTxnID(strXml) & "&amp;", arrRes(1))
+    End Sub
+
+    ' D removes a pending voucher; an approved one stays (V099).
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub DeleteRemovesOnlyAPendingVoucher(ByVal strScreen As String)
+        Dim strPending As String = FnCreate(strScreen, "Deleted")
+        Assert.Equal("P002", Codes(FnRun(strScreen, "FnDeleteFrmDB", Edit(strPending, "evOprtnTag=D"))(1)))
+        Assert.Equal(0, FnHdr(FnTxnID(strPending)).Rows.Count)
+        Dim strApproved As String = FnApprove(strScreen, FnCreate(strScreen, "Kept"))
+        Assert.Equal("V099", Codes(FnRun(strScreen, "FnDeleteFrmDB", Edit(strApproved, "evOprtnTag=D"))(1)))
+        Assert.Equal(1, FnHdr(FnTxnID(strApproved)).Rows.Count)
+    End Sub
+
+    <Theory>
+    <InlineData("ServiceTaxTxn")>
+    <InlineData("ServiceTaxTxnCPV")>
+    <InlineData("ServiceTaxTxn_SO")>
+    Public Sub ListItemsComeFromTheDatabase(ByVal strScreen As String)
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_" & strScreen, "FnRtnListItem", Request(strScreen), "CY")))
+        Assert.Equal("INR", CStr(ds.Tables(0).Rows(0)("Code")))
+    End Sub
+End Class
