@@ -18,6 +18,5 @@ psql_su "-tAc \"SELECT 1 FROM pg_database WHERE datname='$db'\"" | grep -q 1 ||
   psql_su "-c \"CREATE DATABASE $db OWNER welnono\""
 export PGPASSWORD=welnono
 psql -v ON_ERROR_STOP=1 -q -h localhost -U welnono -d "$db" -c 'DROP SCHEMA public CASCADE; CREATE SCHEMA public;' 2>/dev/null
-for f in "$here"/schema.sql "$here"/parts/*.schema.sql "$here"/seed.sql "$here"/parts/*.seed.sql; do
-  if [ -f "$f" ]; then psql -v ON_ERROR_STOP=1 -q -h localhost -U welnono -d "$db" -f "$f"; fi
-done
+psql -v ON_ERROR_STOP=1 -q -h localhost -U welnono -d "$db" -f "$here/schema.sql"
+psql -v ON_ERROR_STOP=1 -q -h localhost -U welnono -d "$db" -f "$here/seed.sql"

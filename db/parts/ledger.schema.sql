@@ -1,6 +1,0 @@
--- Ledger posting (clsInstLdgrPosting): the FAS voucher of an approved voucher, its FASDet row
--- and its TransactionDetails lines.
-CREATE TABLE "FAS_tDayTransHdr" ("BrID" text, "FASTxnID" text, "BusnDt" text NOT NULL DEFAULT '', "CrtdBy" text NOT NULL DEFAULT '', "CrtdDt" text NOT NULL DEFAULT '', PRIMARY KEY ("BrID", "FASTxnID"));
-CREATE TABLE "FAS_tDayTrans" ("OprtngBrID" text, "FASTxnID" text, "SlNo" integer, "VchType" text NOT NULL DEFAULT '', "VchNo" text NOT NULL DEFAULT '', "PrdID" text NOT NULL DEFAULT '', "GLHeadID" text NOT NULL DEFAULT '', "AcctID" text NOT NULL DEFAULT '', "AcctBrID" text NOT NULL DEFAULT '', "ValDt" text NOT NULL DEFAULT '', "AvalDt" text NOT NULL DEFAULT '', "TxnType" text NOT NULL DEFAULT '', "DrAmt" text NOT NULL DEFAULT '', "CrAmt" text NOT NULL DEFAULT '', "CyID" text NOT NULL DEFAULT '', "Narration" text NOT NULL DEFAULT '', "InitFrom" text NOT NULL DEFAULT '', "IsRvrsl" text NOT NULL DEFAULT '', PRIMARY KEY ("OprtngBrID", "FASTxnID", "SlNo"));
--- Report parameters (DAL_Report.FnGetParamByOrder), in order per report.
-CREATE TABLE "RPT_tReportParam" ("ReportName" text, "ParamOrder" integer, "ParameterName" text NOT NULL, "ParamTblName" text NOT NULL DEFAULT '', "ParameterField" text NOT NULL DEFAULT '', "ParamSection" text NOT NULL, "ParamValue" text NOT NULL DEFAULT '', PRIMARY KEY ("ReportName", "ParamOrder"));
