@@ -19,15 +19,7 @@ Public Class BOEntryTests
         Return SetToDB(Run(OM, "FnInitPage", Req())(1), {"evOprtnTag=NC", "evMnuId=" & strMnu}.Concat(arrSets).ToArray())
     End Function
 
-    Private Shared Function Cell(ByVal strXml As String, ByVal strPath As String) As String
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(strXml)
-        Return xmlDoc.SelectSingleNode("//" & strPath).InnerText
-    End Function
 
-    Private Shared Function Id(ByVal strXml As String) As String
-        Return Cell(strXml, "INT_tMiscTxnHdr/FASTxnID")
-    End Function
 
     Private Shared Function Col(ByVal strTable As String, ByVal strCol As String, ByVal strId As String) As String
         Dim dtRes As DataTable = Query("SELECT """ & strCol & """ FROM """ & strTable & """ WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId)

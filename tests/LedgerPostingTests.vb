@@ -8,11 +8,6 @@ Public Class LedgerPostingTests
         Return Run("OM_MiscTrans", "FnSetToDB", Request("MiscTrans", arrSets), "False")
     End Function
 
-    Private Shared Function Id(ByVal strXml As String) As String
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(strXml)
-        Return xmlDoc.SelectSingleNode("//INT_tMiscTxnHdr/FASTxnID").InnerText
-    End Function
 
     <Fact>
     Public Sub NewVoucherStoresItsOfficeNote()

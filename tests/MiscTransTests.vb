@@ -20,19 +20,8 @@ Public MustInherit Class MiscTransJobs
         Return SetToDB(Req(), "evOprtnTag=NC", "evMnuId=" & strMnu)
     End Function
 
-    Private Shared Function Cell(ByVal strXml As String, ByVal strPath As String) As String
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(strXml)
-        Return xmlDoc.SelectSingleNode("//" & strPath).InnerText
-    End Function
 
-    Protected Shared Function Id(ByVal strXml As String) As String
-        Return Cell(strXml, "INT_tMiscTxnHdr/FASTxnID")
-    End Function
 
-    Private Shared Function Hdr(ByVal strId As String) As DataRow
-        Return Query("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId).Rows(0)
-    End Function
 
     Private Shared Function Count(ByVal strTable As String, ByVal strIdCol As String, ByVal strId As String) As Integer
         Return CInt(Query("SELECT count(*) FROM """ & strTable & """ WHERE """ & strIdCol & """ = @p0", strId).Rows(0)(0))

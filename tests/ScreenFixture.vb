@@ -49,6 +49,23 @@ Public Module Screen
         Return String.Join(",", xmlDoc.SelectNodes("//Messages/Msg").Cast(Of XmlElement)().Select(Function(x) x.GetAttribute("Code")))
     End Function
 
+    ' Text of the first node at the path in a screen XML, e.g. "FAS_tTaskEntity/TaskID".
+    Public Function Cell(ByVal strXml As String, ByVal strPath As String) As String
+        Dim xmlDoc As New XmlDocument
+        xmlDoc.LoadXml(strXml)
+        Return xmlDoc.SelectSingleNode("//" & strPath).InnerText
+    End Function
+
+    ' The voucher number (FASTxnID) of a voucher screen XML.
+    Public Function Id(ByVal strXml As String) As String
+        Return Cell(strXml, "INT_tMiscTxnHdr/FASTxnID")
+    End Function
+
+    ' The stored header of a voucher of branch 101.
+    Public Function Hdr(ByVal strId As String) As DataRow
+        Return Query("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId).Rows(0)
+    End Function
+
     ' Rows of one query on the database.
     Public Function Query(ByVal strSql As String, ByVal ParamArray arrValues() As Object) As DataTable
         Dim objTxn As New TTDataAccess.FRW.TTDataAccess.DAComCon

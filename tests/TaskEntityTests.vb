@@ -4,12 +4,6 @@ Imports System.Xml
 Public Class TaskEntityTests
     Private Const OM As String = "OM_TaskEntity"
 
-    ' Text of the first node at the path in a screen XML, e.g. "FAS_tTaskEntity/TaskID".
-    Private Function Cell(ByVal strXml As String, ByVal strPath As String) As String
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(strXml)
-        Return xmlDoc.SelectSingleNode("//" & strPath).InnerText
-    End Function
 
     ' Opens a new task (N) and creates it (NC) under the menu as U01; returns the NC result.
     Private Function Create(ByVal strMnu As String, ByVal ParamArray arrSets() As String) As String()
