@@ -7,7 +7,6 @@ Imports WELNONOFRW.FRW.TTDeveloper
 Public Class DAL_BrTaskPrmLink
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
-    Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Private Const strKey As String = """TaskID"" = @p0 AND ""BrID"" = @p1 AND ""TskBrLnk_FK"" = @p2::integer AND ""ExecTime"" = @p3"
     ' Audit columns the screen may add to the link row.
     Private arrAudit() As String = {"CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
@@ -94,7 +93,7 @@ Public Class DAL_BrTaskPrmLink
         Dim dsLnk As DataSet = Nothing
         Dim StrErrMsg As String = ""
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsLnk, StrErrMsg, "")
-        strUnqID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+        strUnqID = FnUnqID(ColnEntVar)
         Dim drLnk As DataRow = dsLnk.Tables("FAS_tTaskPrmLink").Rows(0)
         lstVal.AddRange(New Object() {drLnk("TaskID"), drLnk("BrId"), If(drLnk("TskBrLnk_FK") = "", "1", drLnk("TskBrLnk_FK")), drLnk("ExecTime")})
         Return drLnk
@@ -124,10 +123,6 @@ Public Class DAL_BrTaskPrmLink
         Return New String() {"-1", "", ""}
     End Function
 
-    Private Function FnRtnRows(ByVal dsRes As DataSet) As String()
-        If dsRes.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
-        Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}
-    End Function
 
     ' "0" with the message of that code, as the screen's message list.
     Private Function FnFail(ByVal strCode As String) As String()

@@ -160,16 +160,6 @@ Public Class DAL_GLHeadCode
         End Try
     End Function
 
-    Private Function FnRtnRows(ByVal dsRes As DataSet) As String()
-        If dsRes.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
-        Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}
-    End Function
-
-    ' The screen's connection key, rebuilt from the XML's entity variables.
-    Private Function FnUnqID(ByVal ColnEntVar() As Collection) As String
-        Return objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-    End Function
-
     ' A column the screen left out (empty audit values add no cell) reads as "".
     Private Function FnVal(ByVal drHd As DataRow, ByVal strCol As String) As String
         Return If(drHd.Table.Columns.Contains(strCol), Convert.ToString(drHd(strCol)), "")

@@ -168,11 +168,6 @@ Public Class DAL_MiscTrans
         End Try
     End Function
 
-    ' "-1" with the rows as DataSet XML, "0" when there are none.
-    Private Function FnRtnRows(ByVal dsRes As DataSet) As String()
-        If dsRes.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
-        Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}
-    End Function
 
     Private Function FnRtnExists(ByVal strUnqID As String, ByVal strCond As String, ByVal strFASTxnID As String, ByVal strOprBrID As String, ByVal strBusnsDt As String) As String
         Dim dsRes As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT 1 FROM ""INT_tMiscTxnHdr"" h WHERE" & strHdrKey & strCond, strFASTxnID, strOprBrID, strBusnsDt)

@@ -1,14 +1,12 @@
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTXMLMessage
 Imports WELNONOFRW.FRW.TTDeveloper
-Imports WELNONO.WELNONOGEN
 
 ' Task-branch links (FAS_tTaskBrLink, key BrID and ExecTime) and their schedule rows
 ' (FAS_tTaskBrLinkDtl, one per grid row), on the connection the screen opened under strUnqID.
 Public Class DAL_TaskBrLink
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
-    Private objBSyGen As New clsWELNONOGEN
     Private arrAudit() As String = {"CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
 
     ' "-1" when the TaskID of every grid row is a defined task, else "0".
@@ -28,7 +26,7 @@ Public Class DAL_TaskBrLink
     ' The link's SendToEdit, LstModBy and LstModDt.
     Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strExecTime As String) As String()
         Try
-            Return FnRtnRow(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""SendToEdit"", ""LstModBy"", ""LstModDt"" FROM ""FAS_tTaskBrLink"" WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1", strBrID, strExecTime))
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""SendToEdit"", ""LstModBy"", ""LstModDt"" FROM ""FAS_tTaskBrLink"" WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1", strBrID, strExecTime))
         Catch ex As Exception
             Throw
         End Try
@@ -37,7 +35,7 @@ Public Class DAL_TaskBrLink
     ' The branch's BrName.
     Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String) As String()
         Try
-            Return FnRtnRow(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""BrName"" FROM ""GEN_tBranch"" WHERE ""BrID"" = @p0", strBrID))
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""BrName"" FROM ""GEN_tBranch"" WHERE ""BrID"" = @p0", strBrID))
         Catch ex As Exception
             Throw
         End Try
@@ -52,7 +50,7 @@ Public Class DAL_TaskBrLink
             If dsLnk.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
             Dim drLnk As DataRow = dsLnk.Tables(0).Rows(0)
             If strOprtn = "V" And drLnk("Approve") <> "Y" Then Return New String() {"6", "", ""}
-            Return FnRtnRow(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""BrID"", '' AS ""DBrID"", ""ExecTime"" FROM ""FAS_tTaskBrLink"" WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1; " &
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""BrID"", '' AS ""DBrID"", ""ExecTime"" FROM ""FAS_tTaskBrLink"" WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1; " &
                 "SELECT ""TaskID"", '' AS ""FreqDet"" FROM ""FAS_tTaskBrLinkDtl"" WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1 ORDER BY ""SlNo""; " &
                 "SELECT ""ExecWhen"", ""ExecEvery"", ""ExecOn"", ""SchdTime"" AS ""ExecTime"" FROM ""FAS_tTaskBrLinkDtl"" WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1 ORDER BY ""SlNo""", drLnk("BrID"), drLnk("ExecTime")))
         Catch ex As Exception
@@ -86,7 +84,7 @@ Public Class DAL_TaskBrLink
         Try
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, dsLnk, StrErrMsg, "")
             StrErrMsg = clsXMLMessage.GetTagValue(strXml, "Messages")
-            Dim strUnqID As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim drLnk As DataRow = dsLnk.Tables("FAS_tTaskBrLink").Rows(0)
             Dim lstVal As New List(Of Object) From {drLnk("BrID"), drLnk("ExecTime")}
             Dim strCols As String = "", strVals As String = "", strSet As String = """ExecTime"" = @p1"
@@ -116,9 +114,4 @@ Public Class DAL_TaskBrLink
         End Try
     End Function
 
-    ' "-1" with the rows as DataSet XML, "0" when there are none.
-    Private Function FnRtnRow(ByVal dsRes As DataSet) As String()
-        If dsRes.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
-        Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}
-    End Function
 End Class

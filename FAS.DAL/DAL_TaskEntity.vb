@@ -57,7 +57,7 @@ Public Class DAL_TaskEntity
             Dim dsTask As DataSet = Nothing
             Dim StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsTask, StrErrMsg, "")
-            Dim strUnqID As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim dtTask As DataTable = dsTask.Tables("FAS_tTaskEntity")
             If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then dtTask.Columns.Add("Reject") : dtTask.Rows(0)("Reject") = "Y"
             Dim strTaskID As String = dtTask.Rows(0)("TaskID")
