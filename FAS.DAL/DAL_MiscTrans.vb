@@ -32,11 +32,12 @@ Public Class DAL_MiscTrans
         End Try
     End Function
 
-    ' The voucher's lines as grid rows with its FASTxnID and BusnDt; "0" (and "" in (2)) when
+    ' The voucher's lines as grid rows (the bulk forms' EMI flag in CBOEMI) with its FASTxnID and
+    ' BusnDt; "0" (and "" in (2)) when
     ' there is no such voucher.
     Public Function FnMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strFASTxnID As String, ByVal strVchNo As String, ByVal strBusnDt As String, Optional ByVal strFlag As String = "0") As String()
         Try
-            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT d.""TxnInsGrpSlNo"", d.""TxnID"" AS ""TxnIDHdr"", " & strGrdCols & ", d.""ValueDt"", 'U' AS ""GrdRecStatus"", h.""FASTxnID"", h.""BusnDt"" FROM ""INT_tMiscTxnHdr"" h JOIN ""INT_tMiscTxnDet"" d USING (""OprBrID"", ""FASTxnID"") WHERE h.""FASTxnID"" = @p0 AND h.""BusnDt"" = @p1 ORDER BY d.""TxnInsGrpSlNo""::integer", strFASTxnID, strBusnDt))
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT d.""TxnInsGrpSlNo"", d.""TxnID"" AS ""TxnIDHdr"", " & strGrdCols & ", d.""ValueDt"", d.""EMICHG"" AS ""CBOEMI"", 'U' AS ""GrdRecStatus"", h.""FASTxnID"", h.""BusnDt"" FROM ""INT_tMiscTxnHdr"" h JOIN ""INT_tMiscTxnDet"" d USING (""OprBrID"", ""FASTxnID"") WHERE h.""FASTxnID"" = @p0 AND h.""BusnDt"" = @p1 ORDER BY d.""TxnInsGrpSlNo""::integer", strFASTxnID, strBusnDt))
         Catch ex As Exception
             Throw
         End Try
@@ -121,10 +122,12 @@ Public Class DAL_MiscTrans
         End Try
     End Function
 
-    ' Marks the voucher rejected (the header carries Reject Y) and reports P004.
+    ' Marks the voucher and its ledger rows rejected (the header carries Reject Y) and reports P004.
     Public Function FnRejectMiscTran(ByVal strUnqID As String, ByVal strHdrXml As String, ByVal strDetXml As String, Optional ByVal StrErrMsg As String = "", Optional ByVal strMnuID As String = "", Optional ByVal strOprtn As String = "", Optional ByVal strLang As String = "en-US", Optional ByVal XMLStr As String = "") As String()
         Try
-            FnUpsertHdr(strUnqID, objTTDepr.FnXMLToDS(strHdrXml).Tables(0).Rows(0), strMnuID)
+            Dim drHdr As DataRow = objTTDepr.FnXMLToDS(strHdrXml).Tables(0).Rows(0)
+            FnUpsertHdr(strUnqID, drHdr, strMnuID)
+            DAComCon.FuncExecuteNonQuery(strUnqID, "UPDATE ""INT_tInstLdgrHdr"" SET ""Reject"" = 'Y' WHERE ""OprBrID"" = @p0 AND ""FASTxnID"" = @p1", drHdr("OprBrID"), drHdr("FASTxnID"))
             Return New String() {"-1", objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objTTDepr.FNReadResource("P004", strLang, "MSG")), ""}
         Catch ex As Exception
             Throw

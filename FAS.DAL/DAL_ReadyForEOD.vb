@@ -12,10 +12,10 @@ Public Class DAL_ReadyForEOD
         End Try
     End Function
 
-    ' Instrument ledger groups of the day not yet approved, with who entered them.
+    ' Instrument ledger groups of the day neither approved nor rejected, with who entered them.
     Public Function FunChkTxnStatus(ByVal strUnqID As String, ByVal strBrId As String, ByVal strBusnsDt As String) As DataSet
         Try
-            Return DAComCon.FuncExecuteDataSet(strUnqID, "SELECT DISTINCT ""InsGrpID"" AS ""Inst.GroupID"", ""CrtdBy"" AS ""OprName"" FROM ""INT_tInstLdgrHdr"" WHERE ""OprBrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Approve"" <> 'Y'", strBrId, strBusnsDt)
+            Return DAComCon.FuncExecuteDataSet(strUnqID, "SELECT DISTINCT ""InsGrpID"" AS ""Inst.GroupID"", ""CrtdBy"" AS ""OprName"" FROM ""INT_tInstLdgrHdr"" WHERE ""OprBrID"" = @p0 AND ""BusnsDt"" = @p1 AND ""Approve"" <> 'Y' AND ""Reject"" <> 'Y'", strBrId, strBusnsDt)
         Catch ex As Exception
             Throw
         End Try

@@ -32,6 +32,9 @@ CREATE TABLE "FRW_tUnAuth" (
   "ApprvdBy" text NOT NULL DEFAULT ''
 );
 
+-- Framework: the entries taken out of the queue by their approval or rejection.
+CREATE TABLE "FRW_tUnAuthHist" (LIKE "FRW_tUnAuth");
+
 -- Framework: drafts.
 CREATE TABLE "FRW_tDraft" (
   "XmlStr" text NOT NULL,
@@ -44,12 +47,10 @@ CREATE TABLE "FRW_tDraft" (
   "CrtdDt" text NOT NULL DEFAULT ''
 );
 
--- Framework: sequences per purpose and branch.
+-- Framework: sequences per purpose, shared by all branches.
 CREATE TABLE "FRW_tSeq" (
-  "Purpose" text NOT NULL,
-  "BrID" text NOT NULL,
-  "LastValue" bigint NOT NULL,
-  PRIMARY KEY ("Purpose", "BrID")
+  "Purpose" text PRIMARY KEY,
+  "LastValue" bigint NOT NULL
 );
 
 -- Ready-for-EOD screen (OM_ReadyForEOD): what each EOD check reads, one table per module, and

@@ -122,7 +122,7 @@ INSERT INTO "FRW_tUnAuth" ("HDU_PK_ID", "MnuID", "ScrMVal", "OprBrID", "DispFld"
   ('TE1', 'TSKENT', '3', '101', 'Loan interest', 'U01', '14-Dec-2026', '<NewDataSet><FAS_tTaskEntity><TaskID>3</TaskID><TaskName>Loan interest</TaskName><TaskType>Stored Procedure</TaskType><Purpose>Loan interest demand</Purpose><TaskObject>FAS_pLoanInt</TaskObject></FAS_tTaskEntity><TBLCONTROL><PrmDet>&lt;NewDataSet&gt;&lt;ITEMDET PrmSlNo="1" PrmName="BusnsDt" PrmType="Date" /&gt;&lt;/NewDataSet&gt;</PrmDet><OprBrID>101</OprBrID></TBLCONTROL><FAS_tTaskPrmEntity><PrmSlNo /><PrmName /><PrmType /></FAS_tTaskPrmEntity><TBLCONTROLDEF><HDU_PK_ID /></TBLCONTROLDEF></NewDataSet>');
 INSERT INTO "FRW_tDraft" ("HDU_PK_ID", "MnuID", "ScrMVal", "OprBrID", "DispFld", "CrtdBy", "CrtdDt", "XmlStr") VALUES
   ('TE2', 'TSKENT', '4', '101', 'Deposit maturity', 'U01', '14-Dec-2026', '<NewDataSet><FAS_tTaskEntity><TaskID>4</TaskID><TaskName>Deposit maturity</TaskName><TaskType>Component</TaskType><Purpose>Mature term deposits</Purpose><TaskObject>FAS.DepMaturity</TaskObject></FAS_tTaskEntity><TBLCONTROL><PrmDet>&lt;NewDataSet&gt;&lt;ITEMDET PrmSlNo="1" PrmName="BrID" PrmType="Text" /&gt;&lt;/NewDataSet&gt;</PrmDet><OprBrID>101</OprBrID></TBLCONTROL><FAS_tTaskPrmEntity><PrmSlNo /><PrmName /><PrmType /></FAS_tTaskPrmEntity><TBLCONTROLDEF><HDU_PK_ID /></TBLCONTROLDEF></NewDataSet>');
-INSERT INTO "FRW_tSeq" ("Purpose", "BrID", "LastValue") VALUES ('TSK', '101', 3) ON CONFLICT DO NOTHING;
+INSERT INTO "FRW_tSeq" ("Purpose", "LastValue") VALUES ('TSK', 3);
 
 -- Voucher variants: one menu each (one approval) and its default first line. Payments default
 -- to a credit of the bank or cash head, receipts to a debit; BPVRO and BRVRO take their GL head

@@ -61,17 +61,18 @@ Public Class clsInstLdgrPosting
         Return xmlDoc.GetElementsByTagName(strTag)
     End Function
 
-    ' Updates the row with the element's key values to its attributes, or inserts it when there
-    ' is none. json_populate_record turns the text values into the columns' types.
+    ' Updates the row with the element's key values to its non-blank attributes, or inserts it
+    ' when there is none. json_populate_record turns the text values into the columns' types.
     Private Sub FnSaveRow(ByVal strUnqID As String, ByVal strTable As String, ByVal xmlRow As XmlElement, ByVal strKeys As String)
         Dim dicRow As New Dictionary(Of String, String)
         For Each xmlAttr As XmlAttribute In xmlRow.Attributes
             dicRow(xmlAttr.Name) = xmlAttr.Value
         Next
         Dim strCols As String = """" & String.Join(""", """, dicRow.Keys) & """"
+        Dim strSetCols As String = """" & String.Join(""", """, dicRow.Keys.Where(Function(s) dicRow(s) <> "")) & """"
         Dim strRec As String = " FROM json_populate_record(NULL::""" & strTable & """, @p0::json)"
         Dim strJson As String = JsonSerializer.Serialize(dicRow)
-        If DAComCon.FuncExecuteNonQuery(strUnqID, "UPDATE """ & strTable & """ SET (" & strCols & ") = (SELECT " & strCols & strRec & ") WHERE (" & strKeys & ") = (SELECT " & strKeys & strRec & ")", strJson) = 0 Then
+        If DAComCon.FuncExecuteNonQuery(strUnqID, "UPDATE """ & strTable & """ SET (" & strSetCols & ") = (SELECT " & strSetCols & strRec & ") WHERE (" & strKeys & ") = (SELECT " & strKeys & strRec & ")", strJson) = 0 Then
             DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO """ & strTable & """ (" & strCols & ") SELECT " & strCols & strRec, strJson)
         End If
     End Sub

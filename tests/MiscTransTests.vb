@@ -84,6 +84,15 @@ Public MustInherit Class MiscTransJobs
     End Sub
 
     <Fact>
+    Public Sub ApprovalKeepsTheIdDrawnForABRSLine()
+        Dim strQueued As String = SetToDB(Req(), "evOprtnTag=NC", "TBLCONTROL.TranDet_GrdXml=" & Cell(Req(), "TBLCONTROL/TranDet_GrdXml").Replace("PrdID=""GL01""", "PrdID=""BRS01"""))(1)
+        Dim strSql As String = "SELECT string_agg(""BRDID"", ',') FROM ""INT_tInstLdgrDet"" WHERE ""FASTxnID"" = @p0 AND ""BRDID"" <> ''"
+        Dim strBRDIDs As String = CStr(Query(strSql, Id(strQueued)).Rows(0)(0))
+        Assert.Equal("-1", SetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(0))
+        Assert.Equal(strBRDIDs, CStr(Query(strSql, Id(strQueued)).Rows(0)(0)))
+    End Sub
+
+    <Fact>
     Public Sub SecondLevelMenuRecordsOneApprovalPerUser()
         Dim strQueued As String = Create(Menu & "2")(1)
         Assert.Equal("P014", Codes(SetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))

@@ -103,6 +103,7 @@ Public Class MiscTransVariantsTests
         Dim arrRes() As String = RunV(strV, "FnFetchFrmDB", Req(strV, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strId))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(2, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Cell(arrRes(1), "TBLCONTROL/TranDet_GrdXml")).Tables(0).Rows.Count)
+        If strV.Contains("bulk") Then Assert.Contains("CBOEMI=""Y""", Cell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
         arrRes = SetToDB(strV, Req(strV, "INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
         Assert.Equal("P010", Codes(arrRes(1)))
         Assert.Contains("FromNo=" & strId, Cell(arrRes(1), "TBLCONTROLDEF/URL"))
@@ -160,9 +161,11 @@ Public Class MiscTransVariantsTests
     End Sub
 
     <Fact>
-    Public Sub CPVHistoryLoadsTheQueuedEntry()
-        Dim strId As String = Id(Create("CPV"))
+    Public Sub CPVHistoryLoadsTheEntryAfterItsApproval()
+        Dim strQueued As String = Create("CPV")
+        Dim strId As String = Id(strQueued)
         Dim strKey As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTCPV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
+        Assert.Equal("P003", Codes(Approve("CPV", strQueued)(1)))
         Dim arrRes() As String = RunV("CPV", "FnFetchFrmDB", Req("CPV", "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(strId, Id(arrRes(1)))

@@ -36,7 +36,16 @@ Public Class ReadyForEODTests
         Assert.Equal("P033,V148,V215,V234,V216,V219,V146,V147,V235,V244,V300,V403,V569,V574", Codes(arrRes(1)))
         Assert.Contains("1 unapproved ledger transaction(s) of the day\nTranscation ID is G901|U02", arrRes(1))
         Assert.Contains("\n501023 -- Pay orders", arrRes(1))
+        Assert.Contains("The branch vault is not closed", arrRes(1))
         Assert.Equal(0, FnStatus("901").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ARejectedAndDeletedVoucherLeavesTheBranchReady()
+        Dim strQueued As String = Run("OM_MiscTrans", "FnSetToDB", Request("MiscTrans", "evOprtnTag=NC", "evBrId=104", "evBrID=104"), "False")(1)
+        Assert.Equal("P004", Codes(Run("OM_MiscTrans", "FnSetToDB", Edit(strQueued, "evOprtnTag=R", "evUsrId=U02"), "False")(1)))
+        Assert.Equal("P002", Codes(Run("OM_MiscTrans", "FnDeleteFrmDB", Edit(strQueued, "evOprtnTag=D"))(1)))
+        Assert.Equal("P034", Codes(Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId=104"), "False")(1)))
     End Sub
 
     <Fact>

@@ -31,11 +31,11 @@ Public Class TaskEntityTests
     End Sub
 
     <Fact>
-    Public Sub NewProposesTheNextTaskID()
-        Dim lngLast As Long = Query("SELECT ""LastValue"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = 'TSK' AND ""BrID"" = '101'").Rows(0)(0)
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=N"))
+    Public Sub NewProposesTheNextTaskIDOfAllBranches()
+        Dim lngLast As Long = Query("SELECT ""LastValue"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = 'TSK'").Rows(0)(0)
+        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=N", "evBrId=102", "evBrID=102"))
         Assert.Equal(CStr(lngLast + 1), Cell(arrRes(1), "FAS_tTaskEntity/TaskID"))
-        Assert.Equal(lngLast, CLng(Query("SELECT ""LastValue"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = 'TSK' AND ""BrID"" = '101'").Rows(0)(0)))
+        Assert.Equal(lngLast, CLng(Query("SELECT ""LastValue"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = 'TSK'").Rows(0)(0)))
     End Sub
 
     <Fact>

@@ -1,5 +1,5 @@
 ' Replacement for the maker's sequence creator (TTSeqCreator), which can't be had.
-' One sequence per purpose and branch in FRW_tSeq; the answers are DataSet XML with one row.
+' One sequence per purpose in FRW_tSeq, shared by all branches; the answers are DataSet XML with one row.
 Imports TTDataAccess.FRW.TTDataAccess
 
 Namespace WELNONOFRW.FRW.TTSeqCreator
@@ -9,7 +9,7 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
         ' Proposes the next value (column Value) without advancing the sequence.
         Public Function GetNextValue(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strBrID As String) As String
             Try
-                Return objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT (COALESCE(MAX(""LastValue""), 0) + 1)::text AS ""Value"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = @p0 AND ""BrID"" = @p1", strPurpose, strBrID))
+                Return objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT (COALESCE(MAX(""LastValue""), 0) + 1)::text AS ""Value"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = @p0", strPurpose))
             Catch
                 Throw
             End Try
@@ -19,7 +19,7 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
         ' instead and Changed is "1".
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strExtra As String = "", Optional ByVal strBrID As String = "") As String
             Try
-                Return objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "INSERT INTO ""FRW_tSeq"" AS s (""Purpose"", ""BrID"", ""LastValue"") VALUES (@p0, @p1, GREATEST(@p2, 1)) ON CONFLICT (""Purpose"", ""BrID"") DO UPDATE SET ""LastValue"" = GREATEST(s.""LastValue"" + 1, @p2) RETURNING ""LastValue""::text AS ""Value"", CASE WHEN ""LastValue"" = @p2 THEN '0' ELSE '1' END AS ""Changed""", strPurpose, strBrID, CLng(Val(strCurVal))))
+                Return objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "INSERT INTO ""FRW_tSeq"" AS s (""Purpose"", ""LastValue"") VALUES (@p0, GREATEST(@p1, 1)) ON CONFLICT (""Purpose"") DO UPDATE SET ""LastValue"" = GREATEST(s.""LastValue"" + 1, @p1) RETURNING ""LastValue""::text AS ""Value"", CASE WHEN ""LastValue"" = @p1 THEN '0' ELSE '1' END AS ""Changed""", strPurpose, CLng(Val(strCurVal))))
             Catch
                 Throw
             End Try

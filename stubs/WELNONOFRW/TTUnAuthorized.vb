@@ -49,19 +49,20 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
             End Try
         End Function
 
-        ' The entry the user picked by its id; the history flag changes nothing, entries being
-        ' kept until they are approved, rejected or deleted.
+        ' The pending entry the user picked by its id; with the history flag "*" also one that was
+        ' approved or rejected since (its last stored XML).
         Public Function FnGETUnAuth(ByVal strUnqID As String, ByVal strKeyID As String, Optional ByVal strFlag As String = "") As String()
             Try
-                Return FnRtnEntry(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT * FROM ""FRW_tUnAuth"" WHERE ""HDU_PK_ID"" = @p0", strKeyID))
+                Return FnRtnEntry(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT * FROM ""FRW_tUnAuth"" WHERE ""HDU_PK_ID"" = @p0" & If(strFlag = "*", " UNION ALL SELECT * FROM ""FRW_tUnAuthHist"" WHERE ""HDU_PK_ID"" = @p0", ""), strKeyID))
             Catch
                 Throw
             End Try
         End Function
 
+        ' Takes the approved or rejected entry out of the queue into its history.
         Public Function FnDeleteUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strScrMVal As String, ByVal strOprBrID As String) As String()
             Try
-                Dim intRows As Integer = DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = @p0 AND ""ScrMVal"" = @p1 AND ""OprBrID"" = @p2", strMnuID, strScrMVal, strOprBrID)
+                Dim intRows As Integer = DAComCon.FuncExecuteNonQuery(strUnqID, "WITH d AS (DELETE FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = @p0 AND ""ScrMVal"" = @p1 AND ""OprBrID"" = @p2 RETURNING *) INSERT INTO ""FRW_tUnAuthHist"" SELECT * FROM d", strMnuID, strScrMVal, strOprBrID)
                 Return New String() {If(intRows > 0, "-1", "0"), "", ""}
             Catch
                 Throw
