@@ -55,10 +55,13 @@ CREATE TABLE "FRW_tSeq" (
 
 -- Ready-for-EOD screen (OM_ReadyForEOD): what each EOD check reads, one table per module, and
 -- the branch EOD status it writes.
-CREATE TABLE IF NOT EXISTS "GEN_tBranch" ("BrID" text PRIMARY KEY, "BrName" text NOT NULL DEFAULT '');
--- Instrument ledger that the voucher screens' ledger posting writes (header and detail rows).
-CREATE TABLE "INT_tInstLdgrHdr" ("BrID" text NOT NULL DEFAULT '', "PrdID" text NOT NULL DEFAULT '', "AcctID" text NOT NULL DEFAULT '', "OprBrID" text NOT NULL DEFAULT '', "TxnID" text NOT NULL DEFAULT '', "FASTxnID" text NOT NULL DEFAULT '', "GrdRecStatus" text NOT NULL DEFAULT '', "InsGrpID" text NOT NULL DEFAULT '', "JVNo" text NOT NULL DEFAULT '', "OprType" text NOT NULL DEFAULT '', "OprID" text NOT NULL DEFAULT '', "BusnsDt" text NOT NULL DEFAULT '', "CrtdDt" text NOT NULL DEFAULT '', "CrtdBy" text NOT NULL DEFAULT '', "CyFK" text NOT NULL DEFAULT '', "LstModDt" text NOT NULL DEFAULT '', "LstModBy" text NOT NULL DEFAULT '', "LstApprvdBy" text NOT NULL DEFAULT '', "LstApprvdDt" text NOT NULL DEFAULT '', "Approve" text NOT NULL DEFAULT '', "Reject" text NOT NULL DEFAULT '', "SendToEdit" text NOT NULL DEFAULT '', "HdrUnqID" text NOT NULL DEFAULT '', "MnLdgrInsGrpID" text NOT NULL DEFAULT '', "MnLdgrInsGrpSlNo" text NOT NULL DEFAULT '', "FrmIDH" text NOT NULL DEFAULT '', "Ldgr" text NOT NULL DEFAULT '', "TxnSrc" text NOT NULL DEFAULT '', "RVersion" text NOT NULL DEFAULT '', "SunRevBrId" text NOT NULL DEFAULT '', "SunRevBusnsDt" text NOT NULL DEFAULT '', "SunRevTxnId" text NOT NULL DEFAULT '', "SunReversed" text NOT NULL DEFAULT '', "IsRvrsl" text NOT NULL DEFAULT '', "TTNDAcctlsas" text NOT NULL DEFAULT '');
-CREATE TABLE "INT_tInstLdgrDet" ("TxnIDSubSlNo" text NOT NULL DEFAULT '', "OptnType" text NOT NULL DEFAULT '', "OptnTypeID" text NOT NULL DEFAULT '', "OptnName" text NOT NULL DEFAULT '', "OptnID" text NOT NULL DEFAULT '', "SetlmntID" text NOT NULL DEFAULT '', "SetlmntOptnName" text NOT NULL DEFAULT '', "Amount" numeric, "TxnID" text NOT NULL DEFAULT '', "FASTxnID" text NOT NULL DEFAULT '', "GrdRecStatus" text NOT NULL DEFAULT '', "TokenNo" integer, "ContraOprtnID" text NOT NULL DEFAULT '', "TxnBrID" text NOT NULL DEFAULT '', "TxnPrdID" text NOT NULL DEFAULT '', "TxnACNo" text NOT NULL DEFAULT '', "TxnJVNo" text NOT NULL DEFAULT '', "TxnChqNo" text NOT NULL DEFAULT '', "TxnChqDt" text NOT NULL DEFAULT '', "TxnDraweeBnk" text NOT NULL DEFAULT '', "TxnDraweeBrn" text NOT NULL DEFAULT '', "TxnInFavourof" text NOT NULL DEFAULT '', "ValueDt" text NOT NULL DEFAULT '', "AvailDt" text NOT NULL DEFAULT '', "Narration" text NOT NULL DEFAULT '', "Realised" text NOT NULL DEFAULT '', "RealisedDt" text NOT NULL DEFAULT '', "HdrUnqID" text NOT NULL DEFAULT '', "InsGrpSlNo" text NOT NULL DEFAULT '', "MnLdgrInsGrpID" text NOT NULL DEFAULT '', "MnLdgrInsGrpSlNo" text NOT NULL DEFAULT '', "Ldgr" text NOT NULL DEFAULT '', "TxnType" text NOT NULL DEFAULT '', "BRDID" text NOT NULL DEFAULT '');
+CREATE TABLE "GEN_tBranch" ("BrID" text PRIMARY KEY, "BrName" text NOT NULL DEFAULT '');
+-- Instrument ledger that the voucher screens' ledger posting writes (header and detail rows; the
+-- detail rows carry their header's branch), with the variants' cheque and instrument fields.
+CREATE TABLE "INT_tInstLdgrHdr" ("BrID" text NOT NULL DEFAULT '', "PrdID" text NOT NULL DEFAULT '', "AcctID" text NOT NULL DEFAULT '', "OprBrID" text NOT NULL DEFAULT '', "TxnID" text NOT NULL DEFAULT '', "FASTxnID" text NOT NULL DEFAULT '', "GrdRecStatus" text NOT NULL DEFAULT '', "InsGrpID" text NOT NULL DEFAULT '', "JVNo" text NOT NULL DEFAULT '', "OprType" text NOT NULL DEFAULT '', "OprID" text NOT NULL DEFAULT '', "BusnsDt" text NOT NULL DEFAULT '', "CrtdDt" text NOT NULL DEFAULT '', "CrtdBy" text NOT NULL DEFAULT '', "CyFK" text NOT NULL DEFAULT '', "LstModDt" text NOT NULL DEFAULT '', "LstModBy" text NOT NULL DEFAULT '', "LstApprvdBy" text NOT NULL DEFAULT '', "LstApprvdDt" text NOT NULL DEFAULT '', "Approve" text NOT NULL DEFAULT '', "Reject" text NOT NULL DEFAULT '', "SendToEdit" text NOT NULL DEFAULT '', "HdrUnqID" text NOT NULL DEFAULT '', "MnLdgrInsGrpID" text NOT NULL DEFAULT '', "MnLdgrInsGrpSlNo" text NOT NULL DEFAULT '', "FrmIDH" text NOT NULL DEFAULT '', "Ldgr" text NOT NULL DEFAULT '', "TxnSrc" text NOT NULL DEFAULT '', "RVersion" text NOT NULL DEFAULT '', "SunRevBrId" text NOT NULL DEFAULT '', "SunRevBusnsDt" text NOT NULL DEFAULT '', "SunRevTxnId" text NOT NULL DEFAULT '', "SunReversed" text NOT NULL DEFAULT '', "IsRvrsl" text NOT NULL DEFAULT '', "TTNDAcctlsas" text NOT NULL DEFAULT '',
+  "TXTtrBrID" text, "TXTTrnACNo" text, "TXTCHQSlNo" text, "TXTCHQNo" text, "TTDCHQDt" text, "TXTInFavour" text);
+CREATE TABLE "INT_tInstLdgrDet" ("TxnIDSubSlNo" text NOT NULL DEFAULT '', "OptnType" text NOT NULL DEFAULT '', "OptnTypeID" text NOT NULL DEFAULT '', "OptnName" text NOT NULL DEFAULT '', "OptnID" text NOT NULL DEFAULT '', "SetlmntID" text NOT NULL DEFAULT '', "SetlmntOptnName" text NOT NULL DEFAULT '', "Amount" numeric, "TxnID" text NOT NULL DEFAULT '', "FASTxnID" text NOT NULL DEFAULT '', "GrdRecStatus" text NOT NULL DEFAULT '', "TokenNo" integer, "ContraOprtnID" text NOT NULL DEFAULT '', "TxnBrID" text NOT NULL DEFAULT '', "TxnPrdID" text NOT NULL DEFAULT '', "TxnACNo" text NOT NULL DEFAULT '', "TxnJVNo" text NOT NULL DEFAULT '', "TxnChqNo" text NOT NULL DEFAULT '', "TxnChqDt" text NOT NULL DEFAULT '', "TxnDraweeBnk" text NOT NULL DEFAULT '', "TxnDraweeBrn" text NOT NULL DEFAULT '', "TxnInFavourof" text NOT NULL DEFAULT '', "ValueDt" text NOT NULL DEFAULT '', "AvailDt" text NOT NULL DEFAULT '', "Narration" text NOT NULL DEFAULT '', "Realised" text NOT NULL DEFAULT '', "RealisedDt" text NOT NULL DEFAULT '', "HdrUnqID" text NOT NULL DEFAULT '', "InsGrpSlNo" text NOT NULL DEFAULT '', "MnLdgrInsGrpID" text NOT NULL DEFAULT '', "MnLdgrInsGrpSlNo" text NOT NULL DEFAULT '', "Ldgr" text NOT NULL DEFAULT '', "TxnType" text NOT NULL DEFAULT '', "BRDID" text NOT NULL DEFAULT '', "OprBrID" text NOT NULL DEFAULT '',
+  "TXTtrBrID" text, "TXTTrnACNo" text, "TXTCHQSlNo" text, "TXTCHQNo" text, "TTDCHQDt" text, "TXTInFavour" text, "InstrTyp" text, "TXTMICRNO" text);
 CREATE TABLE "SAM_tAcctMst" ("BrID" text NOT NULL DEFAULT '', "AcctID" text PRIMARY KEY, "ClrBal" numeric NOT NULL DEFAULT 0);
 CREATE TABLE "CSH_tCashier" ("BrID" text NOT NULL DEFAULT '', "BusnsDt" text NOT NULL DEFAULT '', "CashierID" text NOT NULL DEFAULT '', "Closed" text NOT NULL DEFAULT '');
 CREATE TABLE "CSH_tVault" ("BrID" text NOT NULL DEFAULT '', "BusnsDt" text NOT NULL DEFAULT '', "Closed" text NOT NULL DEFAULT '');
@@ -130,7 +133,9 @@ CREATE TABLE "FAS_tTaskPrmLinkDtl" (
 );
 
 -- Voucher screens (OM_MiscTrans, OM_MiscTransTDS and the variants): the voucher header and its
--- lines, keyed by branch and FASTxnID (the branch's IGRP number), and the reference data they read.
+-- lines, keyed by branch and FASTxnID (the IGRP number), and the reference data they read. The
+-- header holds the bank variants' cheque and payee fields (TXT...) and the service-tax vouchers'
+-- party, tax and TDS fields; a line holds the bulk forms' EMI flag.
 CREATE TABLE "INT_tMiscTxnHdr" (
   "OprBrID" text NOT NULL, "FASTxnID" text NOT NULL, "InsGrpID" text NOT NULL DEFAULT '',
   "IBTNo" text NOT NULL DEFAULT '0', "BusnDt" text NOT NULL DEFAULT '', "IsRvrsl" text NOT NULL DEFAULT '',
@@ -139,6 +144,10 @@ CREATE TABLE "INT_tMiscTxnHdr" (
   "Approve" text NOT NULL DEFAULT 'N', "Reject" text NOT NULL DEFAULT 'N', "SendToEdit" text NOT NULL DEFAULT 'Y',
   "CrtdBy" text NOT NULL DEFAULT '', "CrtdDt" text NOT NULL DEFAULT '', "LstModBy" text NOT NULL DEFAULT '', "LstModDt" text NOT NULL DEFAULT '',
   "ApprvdBy" text NOT NULL DEFAULT '', "ApprvdDt" text NOT NULL DEFAULT '', "LstApprvdBy" text NOT NULL DEFAULT '', "LstApprvdDt" text NOT NULL DEFAULT '',
+  "TXTtrBrID" text, "TXTTrnACNo" text, "TXTCHQSlNo" text, "TXTCHQNo" text, "TTDCHQDt" text, "TXTInFavour" text,
+  "cashamt" text, "BrID1" text, "PrdID1" text, "AcctID1" text, "GLHeadID1" text, "DBrID1" text, "DPrdID1" text, "DAcctID1" text, "DGLHeadID1" text,
+  "STApp" text, "STRegNo" text, "STPercent" text, "STAmt" text, "STEligiblePercentage" text, "STGrossAmt" text,
+  "TDSApp" text, "TDSPanNo" text, "TDSPercent" text, "TDSAmt" text, "Narration1" text, "TLimit" text, "TCumAmt" text, "GST" text,
   PRIMARY KEY ("OprBrID", "FASTxnID")
 );
 CREATE TABLE "INT_tMiscTxnDet" (
@@ -148,7 +157,7 @@ CREATE TABLE "INT_tMiscTxnDet" (
   "OptnTypeID" text NOT NULL DEFAULT '', "OptnID" text NOT NULL DEFAULT '', "TxnType" text NOT NULL DEFAULT '',
   "TxnAmt" numeric NOT NULL, "TxnCyID" text NOT NULL DEFAULT '', "ValueDt" text NOT NULL DEFAULT '',
   "AvailDt" text NOT NULL DEFAULT '', "ProcessingDt" text NOT NULL DEFAULT '', "Narration" text NOT NULL DEFAULT '',
-  "Realised" text NOT NULL DEFAULT '', "RealisedDt" text NOT NULL DEFAULT '',
+  "Realised" text NOT NULL DEFAULT '', "RealisedDt" text NOT NULL DEFAULT '', "EMICHG" text,
   PRIMARY KEY ("OprBrID", "FASTxnID", "TxnInsGrpSlNo"),
   FOREIGN KEY ("OprBrID", "FASTxnID") REFERENCES "INT_tMiscTxnHdr" ON DELETE CASCADE
 );
@@ -158,7 +167,8 @@ CREATE TABLE "FAS_tMnuGLHead" (
   "AcctID" text NOT NULL DEFAULT '', "OptiontypeId" text NOT NULL DEFAULT ''
 );
 -- Products and their type (ledger, sequence prefix).
-CREATE TABLE "FAS_tProduct" ("PrdID" text PRIMARY KEY, "PrdType" text NOT NULL);
+CREATE TABLE "FAS_tProduct" ("PrdID" text PRIMARY KEY, "PrdType" text NOT NULL, "PrdName" text NOT NULL DEFAULT '', "GLHeadId" text NOT NULL DEFAULT '',
+  "HeadType" text NOT NULL DEFAULT '', "HeadCatg" text NOT NULL DEFAULT '', "PostedHead" text NOT NULL DEFAULT '');
 -- Operations by type: one per product, and the generic one (PrdID '') used as contra.
 CREATE TABLE "FAS_tOprtn" ("OprtnId" text PRIMARY KEY, "OprType" text NOT NULL, "PrdID" text NOT NULL DEFAULT '');
 -- Options and settlement of each business operation and side.
@@ -175,7 +185,7 @@ CREATE TABLE "IBT_tTxnDet" (
 );
 
 -- GL head master (OM_GLHeadCode): the tree of heads (a top-level head is its own
--- TopLvlHeadId), their categories and currencies. The product row each approved head gets
+-- TopLvlHeadId) and their categories. The product row each approved head gets
 -- goes into FAS_tProduct.
 CREATE TABLE "FAS_tGLHead" (
   "GLHeadId" text PRIMARY KEY,
@@ -189,9 +199,6 @@ CREATE TABLE "FAS_tGLHead" (
   "Approve" text NOT NULL DEFAULT '', "Reject" text NOT NULL DEFAULT '', "SendToEdit" text NOT NULL DEFAULT ''
 );
 CREATE TABLE "FAS_tGLCatgMst" ("CatgId" text PRIMARY KEY, "CatgName" text NOT NULL DEFAULT '', "BALCATGID" text NOT NULL DEFAULT '');
-CREATE TABLE "GEN_tCurrency" ("CyId" text PRIMARY KEY, "CyName" text NOT NULL DEFAULT '');
-ALTER TABLE "FAS_tProduct" ADD COLUMN IF NOT EXISTS "PrdName" text NOT NULL DEFAULT '', ADD COLUMN IF NOT EXISTS "GLHeadId" text NOT NULL DEFAULT '',
-  ADD COLUMN IF NOT EXISTS "HeadType" text NOT NULL DEFAULT '', ADD COLUMN IF NOT EXISTS "HeadCatg" text NOT NULL DEFAULT '', ADD COLUMN IF NOT EXISTS "PostedHead" text NOT NULL DEFAULT '';
 
 -- Ledger posting (clsInstLdgrPosting): the FAS voucher of an approved voucher, its FASDet row
 -- and its TransactionDetails lines.
@@ -199,44 +206,18 @@ CREATE TABLE "FAS_tDayTransHdr" ("BrID" text, "FASTxnID" text, "BusnDt" text NOT
 CREATE TABLE "FAS_tDayTrans" ("OprtngBrID" text, "FASTxnID" text, "SlNo" integer, "VchType" text NOT NULL DEFAULT '', "VchNo" text NOT NULL DEFAULT '', "PrdID" text NOT NULL DEFAULT '', "GLHeadID" text NOT NULL DEFAULT '', "AcctID" text NOT NULL DEFAULT '', "AcctBrID" text NOT NULL DEFAULT '', "ValDt" text NOT NULL DEFAULT '', "AvalDt" text NOT NULL DEFAULT '', "TxnType" text NOT NULL DEFAULT '', "DrAmt" text NOT NULL DEFAULT '', "CrAmt" text NOT NULL DEFAULT '', "CyID" text NOT NULL DEFAULT '', "Narration" text NOT NULL DEFAULT '', "InitFrom" text NOT NULL DEFAULT '', "IsRvrsl" text NOT NULL DEFAULT '', PRIMARY KEY ("OprtngBrID", "FASTxnID", "SlNo"));
 -- Report parameters (DAL_Report.FnGetParamByOrder), in order per report.
 CREATE TABLE "RPT_tReportParam" ("ReportName" text, "ParamOrder" integer, "ParameterName" text NOT NULL, "ParamTblName" text NOT NULL DEFAULT '', "ParameterField" text NOT NULL DEFAULT '', "ParamSection" text NOT NULL, "ParamValue" text NOT NULL DEFAULT '', PRIMARY KEY ("ReportName", "ParamOrder"));
--- The ledger detail rows carry their header's branch, so branches' numbers never mix.
-ALTER TABLE "INT_tInstLdgrDet" ADD COLUMN IF NOT EXISTS "OprBrID" text NOT NULL DEFAULT '';
 
 -- BO entry screen (OM_BOEntry): the BO entity of a voucher, its opposite branch and instrument
 -- date, stored with the voucher (INT_tMiscTxnHdr) under its branch and number.
 CREATE TABLE "SAM_tBOEntity" (
   "OprBrID" text NOT NULL, "FASTxnID" text NOT NULL, "InsGrpID" text NOT NULL DEFAULT '',
   "BusnDt" text NOT NULL DEFAULT '', "OppBrId" text NOT NULL DEFAULT '', "InstrDt" text NOT NULL DEFAULT '',
-  PRIMARY KEY ("OprBrID", "FASTxnID")
+  PRIMARY KEY ("OprBrID", "FASTxnID"),
+  FOREIGN KEY ("OprBrID", "FASTxnID") REFERENCES "INT_tMiscTxnHdr" ON DELETE CASCADE
 );
--- The BO entity goes with its voucher.
-ALTER TABLE "SAM_tBOEntity" ADD FOREIGN KEY ("OprBrID", "FASTxnID") REFERENCES "INT_tMiscTxnHdr" ON DELETE CASCADE;
 
--- Voucher variants: their extra header columns (bank payment cheque and payee details), the bulk
--- forms' EMI flag on a line, and the same cheque and instrument fields on the ledger rows.
-ALTER TABLE "INT_tMiscTxnHdr" ADD COLUMN IF NOT EXISTS "TXTtrBrID" text, ADD COLUMN IF NOT EXISTS "TXTTrnACNo" text,
-  ADD COLUMN IF NOT EXISTS "TXTCHQSlNo" text, ADD COLUMN IF NOT EXISTS "TXTCHQNo" text,
-  ADD COLUMN IF NOT EXISTS "TTDCHQDt" text, ADD COLUMN IF NOT EXISTS "TXTInFavour" text;
-ALTER TABLE "INT_tMiscTxnDet" ADD COLUMN IF NOT EXISTS "EMICHG" text;
-ALTER TABLE "INT_tInstLdgrHdr" ADD COLUMN IF NOT EXISTS "TXTtrBrID" text, ADD COLUMN IF NOT EXISTS "TXTTrnACNo" text,
-  ADD COLUMN IF NOT EXISTS "TXTCHQSlNo" text, ADD COLUMN IF NOT EXISTS "TXTCHQNo" text,
-  ADD COLUMN IF NOT EXISTS "TTDCHQDt" text, ADD COLUMN IF NOT EXISTS "TXTInFavour" text;
-ALTER TABLE "INT_tInstLdgrDet" ADD COLUMN IF NOT EXISTS "TXTtrBrID" text, ADD COLUMN IF NOT EXISTS "TXTTrnACNo" text,
-  ADD COLUMN IF NOT EXISTS "TXTCHQSlNo" text, ADD COLUMN IF NOT EXISTS "TXTCHQNo" text,
-  ADD COLUMN IF NOT EXISTS "TTDCHQDt" text, ADD COLUMN IF NOT EXISTS "TXTInFavour" text,
-  ADD COLUMN IF NOT EXISTS "InstrTyp" text, ADD COLUMN IF NOT EXISTS "TXTMICRNO" text;
-
--- Service-tax vouchers (OM_ServiceTaxTxn, _CPV, _SO): their extra header columns, the tax terms
--- of each GL head and party account, and each account's payments so far this year (TCumAmt).
--- (The cheque and transfer columns TXT... come with the variants above.)
-ALTER TABLE "INT_tMiscTxnHdr" ADD COLUMN IF NOT EXISTS "cashamt" text, ADD COLUMN IF NOT EXISTS "BrID1" text, ADD COLUMN IF NOT EXISTS "PrdID1" text,
-  ADD COLUMN IF NOT EXISTS "AcctID1" text, ADD COLUMN IF NOT EXISTS "GLHeadID1" text, ADD COLUMN IF NOT EXISTS "DBrID1" text,
-  ADD COLUMN IF NOT EXISTS "DPrdID1" text, ADD COLUMN IF NOT EXISTS "DAcctID1" text, ADD COLUMN IF NOT EXISTS "DGLHeadID1" text,
-  ADD COLUMN IF NOT EXISTS "STApp" text, ADD COLUMN IF NOT EXISTS "STRegNo" text, ADD COLUMN IF NOT EXISTS "STPercent" text,
-  ADD COLUMN IF NOT EXISTS "STAmt" text, ADD COLUMN IF NOT EXISTS "STEligiblePercentage" text, ADD COLUMN IF NOT EXISTS "STGrossAmt" text,
-  ADD COLUMN IF NOT EXISTS "TDSApp" text, ADD COLUMN IF NOT EXISTS "TDSPanNo" text, ADD COLUMN IF NOT EXISTS "TDSPercent" text,
-  ADD COLUMN IF NOT EXISTS "TDSAmt" text, ADD COLUMN IF NOT EXISTS "Narration1" text, ADD COLUMN IF NOT EXISTS "TLimit" text,
-  ADD COLUMN IF NOT EXISTS "TCumAmt" text, ADD COLUMN IF NOT EXISTS "GST" text;
+-- Service-tax vouchers (OM_ServiceTaxTxn, _CPV, _SO): the tax terms of each GL head and party
+-- account, and each account's payments so far this year (TCumAmt).
 -- Service tax (rate on the eligible share of the amount, booked to STGLHeadID) and TDS (rate,
 -- due once the year's payments pass TLimit, booked to TDSGLHeadID) of payments to a party
 -- account under a GL head; PrdID is the product of the party's, tax and TDS lines.

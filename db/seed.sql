@@ -10,13 +10,13 @@ INSERT INTO "GEN_tListItem" ("Purpose", "SlNo", "Code", "Description") VALUES
   ('ACT', 1, 'Component', 'Component'), ('ACT', 2, 'Stored Procedure', 'Stored procedure');
 
 -- BO entry screen: menu BOENTRY0 needs no approval, BOENTRY one; draft BO1 of a new voucher.
-INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('BOENTRY0', 0), ('BOENTRY', 1) ON CONFLICT DO NOTHING;
+INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('BOENTRY0', 0), ('BOENTRY', 1);
 INSERT INTO "FRW_tDraft" ("HDU_PK_ID", "MnuID", "ScrMVal", "OprBrID", "CrtdBy", "CrtdDt", "XmlStr") VALUES
   ('BO1', 'BOENTRY', '0|0|15-Dec-2026', '101', 'U01', '14-Dec-2026', '<NewDataSet><INT_tMiscTxnHdr><FASTxnID>0</FASTxnID><BusnDt>15-Dec-2026</BusnDt><IsRvrsl>N</IsRvrsl></INT_tMiscTxnHdr><SAM_tBOEntity><InsGrpID /><FASTxnID>0</FASTxnID><BusnDt>15-Dec-2026</BusnDt><OppBrId>103</OppBrId><InstrDt>15-Dec-2026</InstrDt></SAM_tBOEntity><INT_tMiscTxnDet><BrId /></INT_tMiscTxnDet><TBLCONTROL><IBTNo>0</IBTNo><TranDet_GrdXml>&lt;NewDataSet&gt;&lt;ITEMDET TxnInsGrpSlNo="" TxnIDHdr="" BrID="101" PrdID="GL01" AcctID="" GLHeadID="501010" TxnType="Debit" DrAmt="500" CrAmt="0" TxnCyID="INR" ValueDt="15-Dec-2026" Narration="BO entry" OptnTypeID="GL" BOID="" GrdRecStatus="NI" /&gt;&lt;ITEMDET TxnInsGrpSlNo="" TxnIDHdr="" BrID="101" PrdID="GL01" AcctID="" GLHeadID="501023" TxnType="Credit" DrAmt="0" CrAmt="500" TxnCyID="INR" ValueDt="15-Dec-2026" Narration="BO entry" OptnTypeID="GL" BOID="" GrdRecStatus="NI" /&gt;&lt;/NewDataSet&gt;</TranDet_GrdXml><TranDet_DelRows /></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID /><URL /></TBLCONTROLDEF><TBLOMTASK><TaskName /></TBLOMTASK></NewDataSet>');
 
 -- Branch task parameters: menu BRTSKPRM needs one approval, BRTSKPRM2 two. Task 1 at 21:00 in
 -- branch 101 is approved; task 2 there is pending (queue entry BTP1); draft BTP2 holds task 2 at 22:00 in branch 102.
-INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('BRTSKPRM', 1), ('BRTSKPRM2', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('BRTSKPRM', 1), ('BRTSKPRM2', 2);
 INSERT INTO "FAS_tTaskPrmLink" ("TaskID", "BrID", "TskBrLnk_FK", "ExecTime", "CrtdBy", "CrtdDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit") VALUES
   ('1', '101', 1, '21:00', 'U01', '01-Dec-2026', 'U02', '01-Dec-2026', 'Y', 'N', 'N'),
   ('2', '101', 1, '21:00', 'U01', '14-Dec-2026', '', '', 'N', '', 'Y');
@@ -26,12 +26,11 @@ INSERT INTO "FRW_tUnAuth" ("HDU_PK_ID", "MnuID", "ScrMVal", "OprBrID", "CrtdBy",
 INSERT INTO "FRW_tDraft" ("HDU_PK_ID", "MnuID", "ScrMVal", "OprBrID", "CrtdBy", "CrtdDt", "XmlStr") VALUES ('BTP2', 'BRTSKPRM', '102|2|1|22:00', '101', 'U01', '14-Dec-2026',
   '<DETAIL><FAS_tTaskPrmLink><TaskID>2</TaskID><BrId>102</BrId><TskBrLnk_FK>1</TskBrLnk_FK><ExecTime>22:00</ExecTime><DBrID /><DTaskID /></FAS_tTaskPrmLink><TBLCONTROL><PrmDet>&lt;ITEMDET PrmSlNo="1" PrmName="BusnsDt" PrmType="Date" PrmValue="#BUSNSDT#" /&gt;</PrmDet><Note /><OprBrID>101</OprBrID></TBLCONTROL><FAS_tTaskPrmEntity><PrmSlNo /></FAS_tTaskPrmEntity><TBLCONTROLDEF><HDU_PK_ID /></TBLCONTROLDEF></DETAIL>');
 
--- GL head master: menus with 0, 1 and 2 approval levels; categories, currencies; a small
+-- GL head master: menus with 0, 1 and 2 approval levels; categories; a small
 -- approved tree (100000 Assets > 101010; 500000 Liabilities > 501000 > 501010, 501023), each
 -- with its product row (PrdID = the head's id, PrdType GL).
-INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('GLHEAD0', 0), ('GLHEAD', 1), ('GLHEAD2', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('GLHEAD0', 0), ('GLHEAD', 1), ('GLHEAD2', 2);
 INSERT INTO "FAS_tGLCatgMst" VALUES ('A', 'Assets', 'A'), ('L', 'Liabilities', 'L'), ('I', 'Income', 'L'), ('E', 'Expenditure', 'A');
-INSERT INTO "GEN_tCurrency" VALUES ('INR', 'Indian Rupee'), ('USD', 'US Dollar');
 INSERT INTO "FAS_tGLHead" ("GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId", "PostedHead", "DirectPosting", "MultiCyId", "CyId", "CrtdBy", "CrtdDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit") VALUES
   ('100000', 'Assets', 'D', 'A', '100000', 'N', 'N', 'N', 'INR', 'U01', '01-Dec-2026', 'Auto', '01-Dec-2026', 'Y', 'N', 'N'),
   ('101010', 'Cash in hand', 'D', 'A', '100000', 'Y', 'Y', 'N', 'INR', 'U01', '01-Dec-2026', 'Auto', '01-Dec-2026', 'Y', 'N', 'N'),
@@ -63,7 +62,7 @@ INSERT INTO "RPT_tReportParam" VALUES
 -- Voucher screens: menus without approval (…0), with one and with two approvals; their default
 -- lines; products GL01 (type GL) and BRS01 (type BRS); operations; IBT 9001 of two lines.
 INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('MISCTRN0', 0), ('MISCTRN', 1), ('MISCTRN2', 2),
-  ('MISCTDS0', 0), ('MISCTDS', 1), ('MISCTDS2', 2) ON CONFLICT DO NOTHING;
+  ('MISCTDS0', 0), ('MISCTDS', 1), ('MISCTDS2', 2);
 INSERT INTO "FAS_tMnuGLHead" ("MnuID", "TxnType", "PrdID", "GlHeadID", "OptiontypeId") VALUES
   ('MISCTRN0', 'Debit', 'GL01', '501010', 'GL'), ('MISCTRN', 'Debit', 'GL01', '501010', 'GL'),
   ('MISCTRN2', 'Debit', 'GL01', '501010', 'GL'), ('MISCTDS0', 'Credit', 'GL01', '501023', 'GL'),
@@ -83,7 +82,7 @@ INSERT INTO "IBT_tTxnDet" ("IBTNo", "SlNo", "BrId", "PrdId", "GlHeadId", "TxnTyp
 
 -- Ready-for-EOD: branch 101 has nothing open on 15-Dec-2026; 102 has an open cashier and two
 -- accounts with a negative balance.
-INSERT INTO "GEN_tBranch" ("BrID", "BrName") VALUES ('101', 'Head office'), ('102', 'City branch') ON CONFLICT DO NOTHING;
+INSERT INTO "GEN_tBranch" ("BrID", "BrName") VALUES ('101', 'Head office'), ('102', 'City branch');
 INSERT INTO "SAM_tAcctMst" ("BrID", "AcctID", "ClrBal") VALUES ('101', '101SB001', 500), ('102', '102SB001', -20), ('102', '102SB002', -5);
 INSERT INTO "CSH_tCashier" ("BrID", "BusnsDt", "CashierID", "Closed") VALUES ('101', '15-Dec-2026', 'C1', 'Y'), ('102', '15-Dec-2026', 'C1', 'N');
 
@@ -91,11 +90,11 @@ INSERT INTO "CSH_tCashier" ("BrID", "BusnsDt", "CashierID", "Closed") VALUES ('1
 -- 101020) or, for CPV, cash (GL01, 101010); heads for service tax input and TDS payable; the
 -- terms of three parties under 501010 (ACC001: ST 15% and TDS 2%; ACC002: TDS only;
 -- ACC003: ST 12% on 40%, TDS 10% under its limit) and their payments so far.
-INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('STTXN', 1), ('STTXNCPV', 1), ('STTXNSO', 1) ON CONFLICT DO NOTHING;
+INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('STTXN', 1), ('STTXNCPV', 1), ('STTXNSO', 1);
 INSERT INTO "FAS_tGLHead" ("GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId", "PostedHead", "DirectPosting", "MultiCyId", "CyId", "Approve", "Reject", "SendToEdit") VALUES
   ('101020', 'Bank current account', 'D', 'A', '100000', 'Y', 'Y', 'N', 'INR', 'Y', 'N', 'N'),
   ('101030', 'Service tax input', 'D', 'A', '100000', 'Y', 'Y', 'N', 'INR', 'Y', 'N', 'N'),
-  ('501030', 'TDS payable', 'C', 'L', '501000', 'Y', 'Y', 'N', 'INR', 'Y', 'N', 'N') ON CONFLICT DO NOTHING;
+  ('501030', 'TDS payable', 'C', 'L', '501000', 'Y', 'Y', 'N', 'INR', 'Y', 'N', 'N');
 INSERT INTO "FAS_tMnuGLHead" ("MnuID", "TxnType", "PrdID", "GlHeadID", "AcctID", "OptiontypeId") VALUES
   ('STTXN', 'Credit', 'BRS01', '101020', '', 'GL'), ('STTXNCPV', 'Credit', 'GL01', '101010', '', 'GL'),
   ('STTXNSO', 'Credit', 'BRS01', '101020', '', 'GL');
@@ -105,13 +104,12 @@ INSERT INTO "FAS_tSTTerms" VALUES
   ('501010', 'ACC003', 'GL01', 'Y', 'AABCT9012MST001', 12, 40, '101030', 'Y', 'AABCT9012M', 10, 30000, '501030');
 INSERT INTO "FAS_tSTCumPmt" VALUES ('ACC001', 50000), ('ACC002', 40000), ('ACC003', 5000);
 
--- Task-branch link: menu TSKBRLNK needs one approval, TSKBRLNK0 none; branch 101 (also seeded by readyeod).
-INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('TSKBRLNK', 1), ('TSKBRLNK0', 0) ON CONFLICT DO NOTHING;
-INSERT INTO "GEN_tBranch" ("BrID", "BrName") VALUES ('101', 'Head office') ON CONFLICT DO NOTHING;
+-- Task-branch link: menu TSKBRLNK needs one approval, TSKBRLNK0 none.
+INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('TSKBRLNK', 1), ('TSKBRLNK0', 0);
 
 -- Task entity: menus with 0, 1 and 2 approval levels; tasks 1 and 2 approved, task 3 pending
 -- (queue entry TE1), a draft of a new task (TE2); the TSK sequence past them.
-INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('TSKENT0', 0), ('TSKENT', 1), ('TSKENT2', 2) ON CONFLICT DO NOTHING;
+INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('TSKENT0', 0), ('TSKENT', 1), ('TSKENT2', 2);
 INSERT INTO "FAS_tTaskEntity" ("TaskID", "TaskName", "TaskType", "Purpose", "TaskObject", "CrtdBy", "CrtdDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit") VALUES
   ('1', 'Interest accrual', 'Stored Procedure', 'Daily interest accrual', 'FAS_pIntAccrual', 'U01', '01-Dec-2026', 'U02', '01-Dec-2026', 'Y', 'N', 'N'),
   ('2', 'GL balancing', 'Component', 'GL balance check', 'FAS.GLBalance', 'U01', '01-Dec-2026', 'U02', '01-Dec-2026', 'Y', 'N', 'N'),
@@ -129,9 +127,7 @@ INSERT INTO "FRW_tSeq" ("Purpose", "LastValue") VALUES ('TSK', 3);
 -- from the screen (501023 and 501010, set by FnInitPage).
 INSERT INTO "FRW_tMenu" ("MnuID", "ApprvLvl") VALUES ('MTBPV', 1), ('MTBPVRO', 1), ('MTBPVSO', 1),
   ('MTBRV', 1), ('MTBRVRO', 1), ('MTBRVSO', 1), ('MTBRVBLK', 1), ('MTCPV', 1), ('MTCPVSO', 1),
-  ('MTCRV', 1), ('MTCRVSO', 1), ('MTCRVBLK', 1), ('MTSO', 1), ('MTBULK', 1) ON CONFLICT DO NOTHING;
-INSERT INTO "FAS_tGLHead" ("GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId", "PostedHead", "DirectPosting", "MultiCyId", "CyId", "Approve", "Reject", "SendToEdit")
-  VALUES ('101020', 'Bank current account', 'D', 'A', '100000', 'Y', 'Y', 'N', 'INR', 'Y', 'N', 'N') ON CONFLICT DO NOTHING;
+  ('MTCRV', 1), ('MTCRVSO', 1), ('MTCRVBLK', 1), ('MTSO', 1), ('MTBULK', 1);
 INSERT INTO "FAS_tMnuGLHead" ("MnuID", "TxnType", "PrdID", "GlHeadID", "AcctID", "OptiontypeId") VALUES
   ('MTBPV', 'Credit', 'GL01', '101020', '', 'GL'), ('MTBPVRO', 'Credit', 'GL01', '501023', '', 'GL'),
   ('MTBPVSO', 'Credit', 'GL01', '101020', '', 'GL'), ('MTBRV', 'Debit', 'GL01', '101020', '', 'GL'),

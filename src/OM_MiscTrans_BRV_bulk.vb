@@ -703,7 +703,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
                     End If
 
-                    If strResult(0) = "-1" Then
+                    If strOPRTN = "A" Then
                         strPreAdvPayAmt = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("preadvpay")
                         strResult = objDAL.FnPreAdvancePayement(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, strOPRTN, strPreAdvPayAmt) 'pre advance payment check
 

@@ -714,7 +714,7 @@ Public Class OM_MiscTrans_CRV_bulk
                         objILP.ScrXmlCaption = XMLCaption
                         StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXML, "", strCashHd, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
-                    If StrArr(0) = "-1" Then
+                    If strOPRTN = "A" Then
                         Dim Preadv As String
                         Preadv = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
                         StrArr = objDAL.FnPreAdvancePayement(strUnqID, strMiscHd, strMiscDet, strOPRTN, Preadv)

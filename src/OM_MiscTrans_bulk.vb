@@ -773,7 +773,7 @@ Partial Public Class OM_MiscTrans_bulk
                         StrErrMsg = arrRes(1)
                         objILP.ScrXmlCaption = Me.XMLCaption
                         arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, "", HeaderXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
-                        If arrRes(0) = "-1" Then
+                        If strOPRTN = "A" Then
                             ' The pre-advance step reads the flag from the header as sent on the
                             ' approval request.
                             Dim strPreadvtxn As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("preadvpay")

@@ -1,8 +1,7 @@
 Imports System.Xml
 
 ' The voucher variants' jobs through their OM classes, each on its request file
-' (MiscTrans_<variant>.xml) and menu (one approval), plus the slips mended in BRV, CPVSO and the
-' bulk forms.
+' (MiscTrans_<variant>.xml) and menu (one approval), plus the slips mended in BRV and CPVSO.
 <Collection("db")>
 Public Class MiscTransVariantsTests
     Private Shared Function Req(ByVal strV As String, ByVal ParamArray arrSets() As String) As String

@@ -21,18 +21,15 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         Private Shared ReadOnly objConns As New Dictionary(Of String, NpgsqlConnection)
         Private Shared ReadOnly objTrans As New Dictionary(Of String, NpgsqlTransaction)
-        Private Shared ReadOnly objLock As New Object
 
         ' Creating a key that is already open reuses its connection.
         Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
             Try
-                SyncLock objLock
-                    If Not objConns.ContainsKey(strUnqID) Then
-                        Dim objCon As New NpgsqlConnection(strConn)
-                        objCon.Open()
-                        objConns(strUnqID) = objCon
-                    End If
-                End SyncLock
+                If Not objConns.ContainsKey(strUnqID) Then
+                    Dim objCon As New NpgsqlConnection(strConn)
+                    objCon.Open()
+                    objConns(strUnqID) = objCon
+                End If
                 Return True
             Catch
                 Throw
@@ -41,11 +38,9 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         Public Function FuncBeginTransaction(ByVal strUnqID As String, Optional ByVal TxnLevel As UdtTransactionLevel = UdtTransactionLevel.ReadCommitted) As Boolean
             Try
-                SyncLock objLock
-                    If Not objTrans.ContainsKey(strUnqID) Then
-                        objTrans(strUnqID) = objConns(strUnqID).BeginTransaction(CType(TxnLevel, IsolationLevel))
-                    End If
-                End SyncLock
+                If Not objTrans.ContainsKey(strUnqID) Then
+                    objTrans(strUnqID) = objConns(strUnqID).BeginTransaction(CType(TxnLevel, IsolationLevel))
+                End If
                 Return True
             Catch
                 Throw
@@ -66,12 +61,10 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Try
                 strUnqID = If(strUnqID, "")
                 FnEndTransaction(strUnqID, False)
-                SyncLock objLock
-                    If objConns.ContainsKey(strUnqID) Then
-                        objConns(strUnqID).Dispose()
-                        objConns.Remove(strUnqID)
-                    End If
-                End SyncLock
+                If objConns.ContainsKey(strUnqID) Then
+                    objConns(strUnqID).Dispose()
+                    objConns.Remove(strUnqID)
+                End If
                 Return True
             Catch
                 Throw
@@ -81,11 +74,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
         Private Function FnEndTransaction(ByVal strUnqID As String, ByVal blnCommit As Boolean) As Boolean
             Try
                 Dim objTxn As NpgsqlTransaction = Nothing
-                SyncLock objLock
-                    strUnqID = If(strUnqID, "")
-                    If objTrans.TryGetValue(strUnqID, objTxn) Then objTrans.Remove(strUnqID)
-                End SyncLock
-                If objTxn Is Nothing Then Return True
+                If Not objTrans.Remove(strUnqID, objTxn) Then Return True
                 If blnCommit Then objTxn.Commit() Else objTxn.Rollback()
                 objTxn.Dispose()
                 Return True
@@ -103,15 +92,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
                 Using objAdp As New NpgsqlDataAdapter(FnCommand(strUnqID, strSql, objValues))
                     objAdp.Fill(dsRes)
                 End Using
-                For Each dtRes As DataTable In dsRes.Tables
-                    For Each drRes As DataRow In dtRes.Rows
-                        For Each dcRes As DataColumn In dtRes.Columns
-                            If dcRes.DataType Is GetType(String) AndAlso IsDBNull(drRes(dcRes)) Then drRes(dcRes) = ""
-                        Next
-                    Next
-                    dtRes.AcceptChanges()
-                Next
-                Return dsRes
+                Return WELNONOFRW.FRW.TTDeveloper.StrManip.FnNullToEmpty(dsRes)
             Catch
                 Throw
             End Try
@@ -129,13 +110,9 @@ Namespace TTDataAccess.FRW.TTDataAccess
         End Function
 
         Private Shared Function FnCommand(ByVal strUnqID As String, ByVal strSql As String, ByVal objValues() As Object) As NpgsqlCommand
-            Dim objCon As NpgsqlConnection = Nothing
             Dim objTxn As NpgsqlTransaction = Nothing
-            SyncLock objLock
-                If Not objConns.TryGetValue(strUnqID, objCon) Then Throw New InvalidOperationException("No connection is open for " & strUnqID)
-                objTrans.TryGetValue(strUnqID, objTxn)
-            End SyncLock
-            Dim objCmd As New NpgsqlCommand(strSql, objCon, objTxn)
+            objTrans.TryGetValue(strUnqID, objTxn)
+            Dim objCmd As New NpgsqlCommand(strSql, objConns(strUnqID), objTxn)
             For intI As Integer = 0 To objValues.Length - 1
                 objCmd.Parameters.AddWithValue("p" & intI, If(objValues(intI), DBNull.Value))
             Next

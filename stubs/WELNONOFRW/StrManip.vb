@@ -75,18 +75,23 @@ Namespace WELNONOFRW.FRW.TTDeveloper
                     strXml = "<NewDataSet>" & strXml & "</NewDataSet>"
                 End Try
                 ds.ReadXml(New StringReader(strXml))
-                For Each dtRows As DataTable In ds.Tables
-                    For Each drRow As DataRow In dtRows.Rows
-                        For Each dcCol As DataColumn In dtRows.Columns
-                            If dcCol.DataType Is GetType(String) AndAlso IsDBNull(drRow(dcCol)) Then drRow(dcCol) = ""
-                        Next
-                    Next
-                    dtRows.AcceptChanges()
-                Next
-                Return ds
+                Return FnNullToEmpty(ds)
             Catch
                 Throw
             End Try
+        End Function
+
+        ' The DataSet with "" in its text cells that are NULL.
+        Public Shared Function FnNullToEmpty(ByVal ds As DataSet) As DataSet
+            For Each dtRows As DataTable In ds.Tables
+                For Each drRow As DataRow In dtRows.Rows
+                    For Each dcCol As DataColumn In dtRows.Columns
+                        If dcCol.DataType Is GetType(String) AndAlso IsDBNull(drRow(dcCol)) Then drRow(dcCol) = ""
+                    Next
+                Next
+                dtRows.AcceptChanges()
+            Next
+            Return ds
         End Function
     End Class
 End Namespace
