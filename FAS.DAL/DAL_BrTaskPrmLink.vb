@@ -7,6 +7,7 @@ Imports WELNONOFRW.FRW.TTDeveloper
 Public Class DAL_BrTaskPrmLink
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
+    Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Private Const strKey As String = """TaskID"" = @p0 AND ""BrID"" = @p1 AND ""TskBrLnk_FK"" = @p2::integer AND ""ExecTime"" = @p3"
     ' Audit columns the screen may add to the link row.
     Private arrAudit() As String = {"CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
@@ -67,8 +68,8 @@ Public Class DAL_BrTaskPrmLink
         End Try
     End Function
 
-    ' Updates the audit columns sent on the link row and replaces its parameter values; "0" with
-    ' V017 when the link does not exist.
+    ' Updates the audit columns sent on the link row (a reject also marks it rejected) and replaces
+    ' its parameter values; "0" with V017 when the link does not exist.
     Public Function FnTaskPrmLink_UPD(ByVal XMLStr As String, ByVal strDetlsPrnt As String, ByVal AllowOverride As Boolean) As String()
         Try
             Dim strUnqID As String = ""
@@ -95,6 +96,7 @@ Public Class DAL_BrTaskPrmLink
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsLnk, StrErrMsg, "")
         strUnqID = FnUnqID(ColnEntVar)
         Dim drLnk As DataRow = dsLnk.Tables("FAS_tTaskPrmLink").Rows(0)
+        If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then drLnk.Table.Columns.Add("Reject") : drLnk("Reject") = "Y"
         lstVal.AddRange(New Object() {drLnk("TaskID"), drLnk("BrId"), If(drLnk("TskBrLnk_FK") = "", "1", drLnk("TskBrLnk_FK")), drLnk("ExecTime")})
         Return drLnk
     End Function

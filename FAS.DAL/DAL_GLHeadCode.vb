@@ -38,9 +38,10 @@ Public Class DAL_GLHeadCode
         End Try
     End Function
 
+    ' Deletes the head; "0" with V038 and nothing removed when it has child heads.
     Public Function FnDelGLHeadIdMst(ByVal strUnqID As String, ByVal strGLHeadId As String, ByVal strLang As String) As String()
         Try
-            DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""FAS_tGLHead"" WHERE ""GLHeadId"" = @p0", strGLHeadId)
+            If DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""FAS_tGLHead"" WHERE ""GLHeadId"" = @p0 AND NOT EXISTS (SELECT 1 FROM ""FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = @p0 AND c.""GLHeadId"" <> @p0)", strGLHeadId) = 0 Then Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V038", "VALIDATIONS", objTTDepr.FNReadResource("V038", strLang, "MSG"), ""), ""}
             Return New String() {"-1", "", ""}
         Catch
             Throw

@@ -7,6 +7,7 @@ Imports WELNONOFRW.FRW.TTDeveloper
 Public Class DAL_TaskBrLink
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
+    Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Private arrAudit() As String = {"CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
 
     ' "-1" when the TaskID of every grid row is a defined task, else "0".
@@ -67,7 +68,8 @@ Public Class DAL_TaskBrLink
         End Try
     End Function
 
-    ' Updates the link's audit columns present in strXml; "0" with V017 when there is no link.
+    ' Updates the link's audit columns present in strXml; a reject also marks the link rejected.
+    ' "0" with V017 when there is no link.
     Public Function FnTaskBrLink_UPD(ByVal strXml As String, ByVal strFreqMst As String, ByVal strFreqDet As String, ByVal AllowOverride As Boolean) As String()
         Try
             Return FnSaveLink(strXml, strFreqMst, strFreqDet, False, AllowOverride)
@@ -86,6 +88,7 @@ Public Class DAL_TaskBrLink
             StrErrMsg = clsXMLMessage.GetTagValue(strXml, "Messages")
             Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim drLnk As DataRow = dsLnk.Tables("FAS_tTaskBrLink").Rows(0)
+            If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then drLnk.Table.Columns.Add("Reject") : drLnk("Reject") = "Y"
             Dim lstVal As New List(Of Object) From {drLnk("BrID"), drLnk("ExecTime")}
             Dim strCols As String = "", strVals As String = "", strSet As String = """ExecTime"" = @p1"
             For Each strCol As String In arrAudit

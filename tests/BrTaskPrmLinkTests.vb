@@ -121,11 +121,12 @@ Public Class BrTaskPrmLinkTests
     End Sub
 
     <Fact>
-    Public Sub RejectFindsThePendingEntry()
+    Public Sub RejectMarksTheLinkAndTakesItOutOfTheQueue()
         FnSet(FnReq("04:00", "evOprtnTag=NC", strPrm))
         Dim arrRes() As String = FnSet(FnReq("04:00", "evOprtnTag=R", "evUsrId=U02", strPrm))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("Y", CStr(FnLink("04:00").Rows(0)("Reject")))
         Assert.Equal(0, FnPending("04:00").Rows.Count)
     End Sub
 

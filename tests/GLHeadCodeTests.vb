@@ -139,6 +139,17 @@ Public Class GLHeadCodeTests
     End Sub
 
     <Fact>
+    Public Sub DeleteKeepsAHeadThatHasChildHeads()
+        FnRun("FnSetToDB", FnReq("502013", "NC"))
+        FnRun("FnSetToDB", FnReq("502014", "NC", "FAS_tGLHead.TopLvlHeadId=502013"))
+        Dim arrRes() As String = FnRun("FnDeleteFrmDB", FnReq("502013", "D"))
+        Assert.Equal("0", arrRes(0))
+        Assert.Equal("V038", Codes(arrRes(1)))
+        Assert.Equal(1, FnHead("502013").Rows.Count)
+        Assert.Equal(1, Query("SELECT 1 FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '502013'").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub MultiCurrencyEnablesOrDisables()
         Assert.Contains("<evTASKNAME>Enable</evTASKNAME>", FnRun("FnCallFrmUIEvent", FnReq("501023", "V", "FAS_tGLHead.MultiCyId=Y"), "MultiCyId", "OnChange")(1))
         Assert.Contains("<evTASKNAME>Disable</evTASKNAME>", FnRun("FnCallFrmUIEvent", FnReq("501023", "V", "FAS_tGLHead.MultiCyId=N"), "MultiCyId", "OnChange")(1))

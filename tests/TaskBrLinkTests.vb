@@ -160,11 +160,12 @@ Public Class TaskBrLinkTests
     End Sub
 
     <Fact>
-    Public Sub RejectTakesTheLinkOutOfTheQueue()
+    Public Sub RejectMarksTheLinkAndTakesItOutOfTheQueue()
         Save("NC", Link("10:00"))
         Dim arrRes() As String = Save("R", Link("10:00", "evUsrId=U02"))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("Y", Value("SELECT ""Reject"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "10:00"))
         Assert.Equal("0", Value("SELECT count(*) FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "10:00"))
         Assert.Equal("E002", Codes(Save("R", Link("10:00", "evUsrId=U02"))(1)))
     End Sub
