@@ -7,10 +7,7 @@ Imports WELNONOFRW.FRW.TTDeveloper
 Public Class DAL_BrTaskPrmLink
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
-    Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
     Private Const strKey As String = """TaskID"" = @p0 AND ""BrID"" = @p1 AND ""TskBrLnk_FK"" = @p2::integer AND ""ExecTime"" = @p3"
-    ' Audit columns the screen may add to the link row.
-    Private arrAudit() As String = {"CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
 
     ' "-1" with SendToEdit, LstModBy and LstModDt of the link, "0" when there is none.
     Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strTaskID As String, ByVal strBrId As String, ByVal intTskBrLnkId As Integer, ByVal strExecTime As String) As String()
@@ -53,13 +50,9 @@ Public Class DAL_BrTaskPrmLink
         Try
             Dim strUnqID As String = ""
             Dim lstVal As New List(Of Object)
-            Dim strCols As String = "", strVals As String = ""
-            Dim drLnk As DataRow = FnReadLink(XMLStr, strUnqID, lstVal)
-            Dim lstCol As List(Of String) = FnAuditCols(drLnk, lstVal)
-            For intI As Integer = 0 To lstCol.Count - 1
-                strCols &= ", """ & lstCol(intI) & """"
-                strVals &= ", @p" & intI + 4
-            Next
+            Dim strCols As String = ""
+            Dim strVals As String = ""
+            FnReadLink(XMLStr, strUnqID, lstVal, strCols, strVals, "")
             If AllowOverride Then DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""FAS_tTaskPrmLink"" WHERE " & strKey, lstVal.ToArray())
             If DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO ""FAS_tTaskPrmLink"" (""TaskID"", ""BrID"", ""TskBrLnk_FK"", ""ExecTime""" & strCols & ") VALUES (@p0, @p1, @p2::integer, @p3" & strVals & ") ON CONFLICT DO NOTHING", lstVal.ToArray()) = 0 Then Return FnFail("V038")
             Return FnSetPrms(strUnqID, lstVal, strDetlsPrnt)
@@ -75,11 +68,7 @@ Public Class DAL_BrTaskPrmLink
             Dim strUnqID As String = ""
             Dim lstVal As New List(Of Object)
             Dim strSets As String = ""
-            Dim drLnk As DataRow = FnReadLink(XMLStr, strUnqID, lstVal)
-            Dim lstCol As List(Of String) = FnAuditCols(drLnk, lstVal)
-            For intI As Integer = 0 To lstCol.Count - 1
-                strSets &= ", """ & lstCol(intI) & """ = @p" & intI + 4
-            Next
+            FnReadLink(XMLStr, strUnqID, lstVal, "", "", strSets)
             If DAComCon.FuncExecuteNonQuery(strUnqID, "UPDATE ""FAS_tTaskPrmLink"" SET ""TaskID"" = @p0" & strSets & " WHERE " & strKey, lstVal.ToArray()) = 0 Then Return FnFail("V017")
             Return FnSetPrms(strUnqID, lstVal, strDetlsPrnt)
         Catch ex As Exception
@@ -87,31 +76,19 @@ Public Class DAL_BrTaskPrmLink
         End Try
     End Function
 
-    ' The connection key (evUsrId & evMnuId & evDateTime) and the link row of the screen XML; its
-    ' key values (a blank link id counting as 1, as R sends it) go into lstVal.
-    Private Function FnReadLink(ByVal XMLStr As String, ByRef strUnqID As String, ByVal lstVal As List(Of Object)) As DataRow
+    ' The connection key (evUsrId & evMnuId & evDateTime) and the link row of the screen XML: its
+    ' key values (a blank link id counting as 1, as R sends it), then its audit columns' values go
+    ' into lstVal, the columns into strCols, strVals and strSets (FnColList).
+    Private Sub FnReadLink(ByVal XMLStr As String, ByRef strUnqID As String, ByVal lstVal As List(Of Object), ByRef strCols As String, ByRef strVals As String, ByRef strSets As String)
         Dim ColnEntVar() As Collection = Nothing
         Dim dsLnk As DataSet = Nothing
         Dim StrErrMsg As String = ""
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsLnk, StrErrMsg, "")
         strUnqID = FnUnqID(ColnEntVar)
         Dim drLnk As DataRow = dsLnk.Tables("FAS_tTaskPrmLink").Rows(0)
-        If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then drLnk.Table.Columns.Add("Reject") : drLnk("Reject") = "Y"
         lstVal.AddRange(New Object() {drLnk("TaskID"), drLnk("BrId"), If(drLnk("TskBrLnk_FK") = "", "1", drLnk("TskBrLnk_FK")), drLnk("ExecTime")})
-        Return drLnk
-    End Function
-
-    ' The audit columns present in the row; their values are appended to lstVal.
-    Private Function FnAuditCols(ByVal drLnk As DataRow, ByVal lstVal As List(Of Object)) As List(Of String)
-        Dim lstCol As New List(Of String)
-        For Each strCol As String In arrAudit
-            If drLnk.Table.Columns.Contains(strCol) Then
-                lstCol.Add(strCol)
-                lstVal.Add(drLnk(strCol))
-            End If
-        Next
-        Return lstCol
-    End Function
+        FnColList(ColnEntVar, drLnk, arrAudit, lstVal, strCols, strVals, strSets)
+    End Sub
 
     ' Replaces the link's parameter values by the ITEMDET rows (PrmSlNo, PrmValue) of strDetlsPrnt.
     Private Function FnSetPrms(ByVal strUnqID As String, ByVal lstVal As List(Of Object), ByVal strDetlsPrnt As String) As String()

@@ -9,6 +9,8 @@ Public Class DAL_GLHeadCode
     Private objTTDepr As New StrManip
     Private objBSyGen As New clsWELNONOGEN
     Private Const strTreeSql As String = "SELECT h.""GLHeadId"" AS ""HeadCode"", h.""GLHeadId"" AS ""value"", h.""TopLvlHeadId"" AS ""TopLevel"", CASE WHEN EXISTS (SELECT 1 FROM ""FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = h.""GLHeadId"" AND c.""GLHeadId"" <> h.""GLHeadId"") THEN 'Y' ELSE 'N' END AS ""HasLowLevel"", h.""HeadType"", h.""HeadCatg"", h.""PostedHead"", h.""HeadName"" AS ""branchText"" FROM ""FAS_tGLHead"" h"
+    ' The head's own columns, set from @p1 to @p8 (GLHeadId is @p0).
+    Private Const strHeadSet As String = """HeadName"" = @p1, ""HeadType"" = @p2, ""HeadCatg"" = @p3, ""TopLvlHeadId"" = @p4, ""PostedHead"" = @p5, ""DirectPosting"" = @p6, ""MultiCyId"" = @p7, ""CyId"" = @p8"
     Private Const strDetlSql As String = "SELECT h.""GLHeadId"", h.""HeadName"", h.""HeadType"", h.""HeadCatg"", h.""TopLvlHeadId"", h.""PostedHead"", h.""DirectPosting"", h.""MultiCyId"", h.""CyId"", CASE WHEN EXISTS (SELECT 1 FROM ""FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = h.""GLHeadId"" AND c.""GLHeadId"" <> h.""GLHeadId"") THEN 'Y' ELSE 'N' END AS ""HasLwLvl"", COALESCE(g.""CatgId"", '') AS ""CatgId"", COALESCE(g.""CatgName"", '') AS ""CatgName"", COALESCE(g.""BALCATGID"", '') AS ""BALCATGID"", COALESCE(b.""CatgName"", '') AS ""BALCatgName"" FROM ""FAS_tGLHead"" h LEFT JOIN ""FAS_tGLCatgMst"" g ON g.""CatgId"" = h.""HeadCatg"" LEFT JOIN ""FAS_tGLCatgMst"" b ON b.""CatgId"" = g.""BALCATGID"" WHERE h.""GLHeadId"" = @p0"
 
     ' "-1" with the head's SendToEdit, LstModBy, LstModDt; "0" when there is no such head.
@@ -80,13 +82,10 @@ Public Class DAL_GLHeadCode
     Public Function FnInsGLHeadIdMst(ByVal XMLStr As String) As String()
         Try
             Dim ColnEntVar() As Collection = Nothing
-            Dim dsOM As DataSet = Nothing
             Dim StrErrMsg As String = ""
-            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, "")
-            Dim drHd As DataRow = dsOM.Tables("FAS_tGLHead").Rows(0)
-            DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "INSERT INTO ""FAS_tGLHead"" (""GLHeadId"", ""HeadName"", ""HeadType"", ""HeadCatg"", ""TopLvlHeadId"", ""PostedHead"", ""DirectPosting"", ""MultiCyId"", ""CyId"", ""CrtdBy"", ""CrtdDt"", ""LstApprvdBy"", ""LstApprvdDt"", ""Approve"", ""Reject"", ""SendToEdit"") VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15)",
-                drHd("GLHeadId"), drHd("HeadName"), drHd("HeadType"), drHd("HeadCatg"), drHd("TopLvlHeadId"), drHd("PostedHead"), drHd("DirectPosting"), drHd("MultiCyId"), drHd("CyId"),
-                FnVal(drHd, "CRTDBY"), FnVal(drHd, "CRTDDT"), FnVal(drHd, "LSTAPPRVDBY"), FnVal(drHd, "LSTAPPRVDDT"), FnVal(drHd, "APPROVE"), FnVal(drHd, "REJECT"), FnVal(drHd, "SENDTOEDIT"))
+            Dim arrVals() As Object = FnReadHead(XMLStr, ColnEntVar, StrErrMsg, "CRTDBY", "CRTDDT", "LSTAPPRVDBY", "LSTAPPRVDDT", "APPROVE", "REJECT", "SENDTOEDIT")
+            DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "INSERT INTO ""FAS_tGLHead"" (""GLHeadId"", ""HeadName"", ""HeadType"", ""HeadCatg"", ""TopLvlHeadId"", ""PostedHead"", ""DirectPosting"", ""MultiCyId"", ""CyId"", " &
+                """CrtdBy"", ""CrtdDt"", ""LstApprvdBy"", ""LstApprvdDt"", ""Approve"", ""Reject"", ""SendToEdit"") VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15)", arrVals)
             Return New String() {"-1", StrErrMsg, ""}
         Catch
             Throw
@@ -97,16 +96,13 @@ Public Class DAL_GLHeadCode
     Public Function FnMODGLHeadIdMst(ByVal XMLStr As String) As String()
         Try
             Dim ColnEntVar() As Collection = Nothing
-            Dim dsOM As DataSet = Nothing
             Dim StrErrMsg As String = ""
             Dim intRows As Integer
-            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, "")
-            Dim drHd As DataRow = dsOM.Tables("FAS_tGLHead").Rows(0)
+            Dim arrVals() As Object = FnReadHead(XMLStr, ColnEntVar, StrErrMsg, "LSTMODBY", "LSTMODDT")
             If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then
-                intRows = DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "UPDATE ""FAS_tGLHead"" SET ""Reject"" = CASE WHEN ""Approve"" = 'Y' THEN ""Reject"" ELSE 'Y' END WHERE ""GLHeadId"" = @p0", drHd("GLHeadId"))
+                intRows = DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "UPDATE ""FAS_tGLHead"" SET ""Reject"" = CASE WHEN ""Approve"" = 'Y' THEN ""Reject"" ELSE 'Y' END WHERE ""GLHeadId"" = @p0", arrVals(0))
             Else
-                intRows = DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "UPDATE ""FAS_tGLHead"" SET ""HeadName"" = @p1, ""HeadType"" = @p2, ""HeadCatg"" = @p3, ""TopLvlHeadId"" = @p4, ""PostedHead"" = @p5, ""DirectPosting"" = @p6, ""MultiCyId"" = @p7, ""CyId"" = @p8, ""LstModBy"" = @p9, ""LstModDt"" = @p10 WHERE ""GLHeadId"" = @p0",
-                    drHd("GLHeadId"), drHd("HeadName"), drHd("HeadType"), drHd("HeadCatg"), drHd("TopLvlHeadId"), drHd("PostedHead"), drHd("DirectPosting"), drHd("MultiCyId"), drHd("CyId"), FnVal(drHd, "LSTMODBY"), FnVal(drHd, "LSTMODDT"))
+                intRows = DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "UPDATE ""FAS_tGLHead"" SET " & strHeadSet & ", ""LstModBy"" = @p9, ""LstModDt"" = @p10 WHERE ""GLHeadId"" = @p0", arrVals)
             End If
             Return New String() {If(intRows > 0, "-1", "0"), StrErrMsg, ""}
         Catch
@@ -118,13 +114,10 @@ Public Class DAL_GLHeadCode
     Public Function FnAPPMODGLHeadIdMst(ByVal XMLStr As String) As String()
         Try
             Dim ColnEntVar() As Collection = Nothing
-            Dim dsOM As DataSet = Nothing
             Dim StrErrMsg As String = ""
-            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, "")
-            Dim drHd As DataRow = dsOM.Tables("FAS_tGLHead").Rows(0)
-            Dim intRows As Integer = DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "UPDATE ""FAS_tGLHead"" SET ""HeadName"" = @p1, ""HeadType"" = @p2, ""HeadCatg"" = @p3, ""TopLvlHeadId"" = @p4, ""PostedHead"" = @p5, ""DirectPosting"" = @p6, ""MultiCyId"" = @p7, ""CyId"" = @p8, ""Approve"" = @p9, ""Reject"" = @p10, ""SendToEdit"" = @p11, ""LstApprvdBy"" = @p12, ""LstApprvdDt"" = @p13 WHERE ""GLHeadId"" = @p0",
-                drHd("GLHeadId"), drHd("HeadName"), drHd("HeadType"), drHd("HeadCatg"), drHd("TopLvlHeadId"), drHd("PostedHead"), drHd("DirectPosting"), drHd("MultiCyId"), drHd("CyId"),
-                FnVal(drHd, "APPROVE"), FnVal(drHd, "REJECT"), FnVal(drHd, "SENDTOEDIT"), FnVal(drHd, "LSTAPPRVDBY"), FnVal(drHd, "LSTAPPRVDDT"))
+            Dim arrVals() As Object = FnReadHead(XMLStr, ColnEntVar, StrErrMsg, "APPROVE", "REJECT", "SENDTOEDIT", "LSTAPPRVDBY", "LSTAPPRVDDT")
+            Dim intRows As Integer = DAComCon.FuncExecuteNonQuery(FnUnqID(ColnEntVar), "UPDATE ""FAS_tGLHead"" SET " & strHeadSet & ", ""Approve"" = @p9, ""Reject"" = @p10, " &
+                """SendToEdit"" = @p11, ""LstApprvdBy"" = @p12, ""LstApprvdDt"" = @p13 WHERE ""GLHeadId"" = @p0", arrVals)
             Return New String() {If(intRows > 0, "-1", "0"), StrErrMsg, ""}
         Catch
             Throw
@@ -161,8 +154,17 @@ Public Class DAL_GLHeadCode
         End Try
     End Function
 
-    ' A column the screen left out (empty audit values add no cell) reads as "".
-    Private Function FnVal(ByVal drHd As DataRow, ByVal strCol As String) As String
-        Return If(drHd.Table.Columns.Contains(strCol), Convert.ToString(drHd(strCol)), "")
+    ' The entity variables and messages of the screen XML, and the values of its head row: @p0 to
+    ' @p8 as strHeadSet names them, then those of the audit columns named (a column the screen
+    ' left out, as empty audit values add no cell, reads as "").
+    Private Function FnReadHead(ByVal XMLStr As String, ByRef ColnEntVar() As Collection, ByRef StrErrMsg As String, ByVal ParamArray arrCols() As String) As Object()
+        Dim dsOM As DataSet = Nothing
+        objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, "")
+        Dim drHd As DataRow = dsOM.Tables("FAS_tGLHead").Rows(0)
+        Dim lstVals As New List(Of Object)
+        For Each strCol As String In New String() {"GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId", "PostedHead", "DirectPosting", "MultiCyId", "CyId"}.Concat(arrCols)
+            lstVals.Add(If(drHd.Table.Columns.Contains(strCol), Convert.ToString(drHd(strCol)), ""))
+        Next
+        Return lstVals.ToArray()
     End Function
 End Class

@@ -7,8 +7,6 @@ Imports WELNONOFRW.FRW.TTDeveloper
 Public Class DAL_TaskBrLink
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
-    Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
-    Private arrAudit() As String = {"CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
 
     ' "-1" when the TaskID of every grid row is a defined task, else "0".
     Public Function FnChkTasks(ByVal strUnqID As String, ByVal strFreqMst As String) As String
@@ -88,17 +86,11 @@ Public Class DAL_TaskBrLink
             StrErrMsg = clsXMLMessage.GetTagValue(strXml, "Messages")
             Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim drLnk As DataRow = dsLnk.Tables("FAS_tTaskBrLink").Rows(0)
-            If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then drLnk.Table.Columns.Add("Reject") : drLnk("Reject") = "Y"
             Dim lstVal As New List(Of Object) From {drLnk("BrID"), drLnk("ExecTime")}
-            Dim strCols As String = "", strVals As String = "", strSet As String = """ExecTime"" = @p1"
-            For Each strCol As String In arrAudit
-                If drLnk.Table.Columns.Contains(strCol) Then
-                    lstVal.Add(Convert.ToString(drLnk(strCol)))
-                    strCols &= ", """ & strCol & """"
-                    strVals &= ", @p" & (lstVal.Count - 1)
-                    strSet &= ", """ & strCol & """ = @p" & (lstVal.Count - 1)
-                End If
-            Next
+            Dim strCols As String = ""
+            Dim strVals As String = ""
+            Dim strSet As String = """ExecTime"" = @p1"
+            FnColList(ColnEntVar, drLnk, arrAudit, lstVal, strCols, strVals, strSet)
             Dim strSql As String = "UPDATE ""FAS_tTaskBrLink"" SET " & strSet & " WHERE ""BrID"" = @p0 AND ""ExecTime"" = @p1"
             If blnIns Then strSql = "INSERT INTO ""FAS_tTaskBrLink"" (""BrID"", ""ExecTime""" & strCols & ") VALUES (@p0, @p1" & strVals & ") ON CONFLICT (""BrID"", ""ExecTime"") DO " & If(AllowOverride, "UPDATE SET " & strSet, "NOTHING")
             If DAComCon.FuncExecuteNonQuery(strUnqID, strSql, lstVal.ToArray()) = 0 Then

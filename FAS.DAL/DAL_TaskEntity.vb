@@ -6,8 +6,7 @@ Imports WELNONOFRW.FRW
 Public Class DAL_TaskEntity
     Private objXMLMsg As New TTXMLMessage.clsXMLMessage
     Private objTTDepr As New TTDeveloper.StrManip
-    Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
-    Private arrCols() As String = {"TaskName", "TaskType", "Purpose", "TaskObject", "CrtdBy", "CrtdDt", "LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt", "Approve", "Reject", "SendToEdit"}
+    Private arrCols() As String = {"TaskName", "TaskType", "Purpose", "TaskObject"}.Concat(arrAudit).ToArray()
 
     ' "-1" with one row SendToEdit, LstModBy, LstModDt of the task; "0" when there is none.
     Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strTaskID As String) As String()
@@ -59,18 +58,12 @@ Public Class DAL_TaskEntity
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsTask, StrErrMsg, "")
             Dim strUnqID As String = FnUnqID(ColnEntVar)
             Dim dtTask As DataTable = dsTask.Tables("FAS_tTaskEntity")
-            If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R" Then dtTask.Columns.Add("Reject") : dtTask.Rows(0)("Reject") = "Y"
             Dim strTaskID As String = dtTask.Rows(0)("TaskID")
             Dim lstVals As New List(Of Object) From {strTaskID}
-            Dim strCols As String = "", strPrms As String = "", strSets As String = """TaskID"" = @p0"
-            For Each strCol As String In arrCols
-                If dtTask.Columns.Contains(strCol) Then
-                    lstVals.Add(Convert.ToString(dtTask.Rows(0)(strCol)))
-                    strCols &= ", """ & strCol & """"
-                    strPrms &= ", @p" & (lstVals.Count - 1)
-                    strSets &= ", """ & strCol & """ = @p" & (lstVals.Count - 1)
-                End If
-            Next
+            Dim strCols As String = ""
+            Dim strPrms As String = ""
+            Dim strSets As String = """TaskID"" = @p0"
+            FnColList(ColnEntVar, dtTask.Rows(0), arrCols, lstVals, strCols, strPrms, strSets)
             If blnNew Then
                 DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO ""FAS_tTaskEntity"" (""TaskID""" & strCols & ") VALUES (@p0" & strPrms & ")", lstVals.ToArray())
             Else
