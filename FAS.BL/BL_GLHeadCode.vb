@@ -44,19 +44,15 @@ Public Class BL_GLHeadCode
             Dim blnNew As Boolean = InStr("|N|NC|GC|", "|" & objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") & "|") > 0
             Dim drHd As DataRow = dsOM.Tables("FAS_tGLHead").Rows(0)
             Dim arrFlds() As String = If(blnRecord, New String() {"GLHeadId", "HeadName", "HeadType", "HeadCatg", "TopLvlHeadId"}, If(blnNew, New String() {"GLHeadId", "TopLvlHeadId"}, New String() {"GLHeadId"}))
-            For Each strFld As String In arrFlds
-                If drHd(strFld) = "" Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "Validations", clsXMLMessage.FnAssgnMsgParam(FnCaption(strFld), objTTDepr.FNReadResource("V002", strLang, "MSG")), "")
-            Next
-            If StrErrMsg = "" Then
-                Dim blnExists As Boolean = objDAL.FnGetDescFld(strUnqID, drHd("GLHeadId"))(0) = "-1"
-                If blnNew And blnExists Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V038", "Validations", objTTDepr.FNReadResource("V038", strLang, "MSG"), ": " & FnCaption("GLHeadId"))
-                If Not blnNew And Not blnExists Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Validations", objTTDepr.FNReadResource("V017", strLang, "MSG"), ": " & FnCaption("GLHeadId"))
-                If (blnNew Or blnRecord) AndAlso drHd("TopLvlHeadId") <> drHd("GLHeadId") AndAlso objDAL.FnGetDescFld(strUnqID, drHd("TopLvlHeadId"))(0) = "0" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Validations", objTTDepr.FNReadResource("V017", strLang, "MSG"), ": " & FnCaption("TopLvlHeadId"))
-                End If
+            Dim arrRes() As String = FnChkCompulsory(XMLStr, "FAS_tGLHead", arrFlds, ScrXmlCaption, ScrXmlSchema)
+            If arrRes(0) = "0" Then Return arrRes
+            Dim blnExists As Boolean = objDAL.FnGetDescFld(strUnqID, drHd("GLHeadId"))(0) = "-1"
+            If blnNew And blnExists Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V038", "Validations", objTTDepr.FNReadResource("V038", strLang, "MSG"), ": " & FnCaption("GLHeadId"))
+            If Not blnNew And Not blnExists Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Validations", objTTDepr.FNReadResource("V017", strLang, "MSG"), ": " & FnCaption("GLHeadId"))
+            If (blnNew Or blnRecord) AndAlso drHd("TopLvlHeadId") <> drHd("GLHeadId") AndAlso objDAL.FnGetDescFld(strUnqID, drHd("TopLvlHeadId"))(0) = "0" Then
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Validations", objTTDepr.FNReadResource("V017", strLang, "MSG"), ": " & FnCaption("TopLvlHeadId"))
             End If
-            If StrErrMsg = "" Then Return New String() {"-1", XMLStr, ""}
-            Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), ""}
+            Return FnRtnResult(XMLStr, ColnEntVar, dsOM, StrErrMsg)
         Catch
             Throw
         End Try

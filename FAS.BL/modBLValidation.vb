@@ -1,7 +1,7 @@
 Imports WELNONOFRW.FRW.TTXMLMessage
 Imports WELNONOFRW.FRW.TTDeveloper
 
-' The compulsory-field check the screens' key validations share.
+' The compulsory-field check and the answer the screens' validations share.
 Friend Module modBLValidation
     ' "-1" with the screen XML when every field of the table's first row is filled in; otherwise
     ' "0" with the screen XML carrying one V002 per empty field.
@@ -13,14 +13,22 @@ Friend Module modBLValidation
             Dim StrErrMsg As String = ""
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, strSchema)
             For Each strFld As String In arrFlds
-                If dsOM.Tables(strTable).Rows(0)(strFld) = "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(strCaption, strTable, strFld), New StrManip().FNReadResource("V002", "en-US", "MSG")), "")
-                End If
+                If Trim(dsOM.Tables(strTable).Rows(0)(strFld)) = "" Then StrErrMsg = FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(strCaption, strTable, strFld))
             Next
-            If StrErrMsg = "" Then Return New String() {"-1", XMLStr, ""}
-            Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), ""}
+            Return FnRtnResult(XMLStr, ColnEntVar, dsOM, StrErrMsg)
         Catch
             Throw
         End Try
+    End Function
+
+    ' The messages with V002 for the field (its caption) appended.
+    Friend Function FnAppendV002(ByVal StrErrMsg As String, ByVal strField As String) As String
+        Return New clsXMLMessage().FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(strField, New StrManip().FNReadResource("V002", "en-US", "MSG")), "")
+    End Function
+
+    ' "-1" with the XML when no message was raised, else "0" with the screen XML and the messages.
+    Friend Function FnRtnResult(ByVal XMLStr As String, ByVal ColnEntVar() As Collection, ByVal dsOM As DataSet, ByVal StrErrMsg As String) As String()
+        If StrErrMsg = "" Then Return New String() {"-1", XMLStr, ""}
+        Return New String() {"0", New clsXMLMessage().FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), ""}
     End Function
 End Module

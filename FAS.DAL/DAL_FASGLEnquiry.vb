@@ -5,7 +5,7 @@ Public Class clsDAL_FASGLEnquiry
     ' "-1" when the GL head exists, else "0".
     Public Function FnChkGLHead(ByVal strUnqID As String, ByVal strGLHeadId As String) As String()
         Try
-            Return New String() {If(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT 1 FROM ""FAS_tGLHead"" WHERE ""GLHeadId"" = @p0", strGLHeadId).Tables(0).Rows.Count > 0, "-1", "0"), "", ""}
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT 1 FROM ""FAS_tGLHead"" WHERE ""GLHeadId"" = @p0", strGLHeadId))
         Catch ex As Exception
             Throw
         End Try
@@ -14,7 +14,7 @@ Public Class clsDAL_FASGLEnquiry
     ' "-1" when the branch exists, else "0".
     Public Function FnChkBranch(ByVal strUnqID As String, ByVal strBrID As String) As String()
         Try
-            Return New String() {If(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT 1 FROM ""GEN_tBranch"" WHERE ""BrID"" = @p0", strBrID).Tables(0).Rows.Count > 0, "-1", "0"), "", ""}
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT 1 FROM ""GEN_tBranch"" WHERE ""BrID"" = @p0", strBrID))
         Catch ex As Exception
             Throw
         End Try
