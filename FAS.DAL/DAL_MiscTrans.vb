@@ -6,8 +6,8 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 ' OprBrID and FASTxnID) and the reference data their screens read, on the connection the screen
 ' opened under strUnqID. Shared by OM_MiscTrans, OM_MiscTransTDS and the voucher variants.
 Public Class DAL_MiscTrans
-    Private objTTDepr As New StrManip
-    Private objXMLMsg As New clsXMLMessage
+    Protected objTTDepr As New StrManip
+    Protected objXMLMsg As New clsXMLMessage
 
     ' Grid columns of a line (the screen's ITEMDET row) read from a table aliased d.
     Private Const strGrdCols As String = "d.""BrId"" AS ""BrID"", d.""PrdId"" AS ""PrdID"", d.""AcctId"" AS ""AcctID"", d.""GlHeadId"" AS ""GLHeadID"", CASE d.""TxnType"" WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS ""TxnType"", (CASE d.""TxnType"" WHEN 'D' THEN d.""TxnAmt"" ELSE 0 END)::text AS ""DrAmt"", (CASE d.""TxnType"" WHEN 'C' THEN d.""TxnAmt"" ELSE 0 END)::text AS ""CrAmt"", d.""TxnCyID"", d.""Narration"", d.""OptnTypeID"", '' AS ""BOID"", '' AS ""TTNDAcctlsas"""

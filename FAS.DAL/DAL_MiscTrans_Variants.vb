@@ -1,6 +1,3 @@
-Imports WELNONOFRW.FRW.TTDeveloper
-Imports WELNONOFRW.FRW.TTXMLMessage
-
 ' The voucher variants' data access: the base voucher's, whose tables keep the variants' extra
 ' header and line columns (cheque fields, EMICHG). The bulk forms add the pre-advance check.
 Public Class DAL_MiscTrans_BPV
@@ -50,8 +47,6 @@ End Class
 ' Bulk voucher: lines flagged for EMI (EMICHG) and the pre-advance payment check on approval.
 Public Class DAL_MiscTrans_bulk
     Inherits DAL_MiscTrans
-    Private objTTDepr As New StrManip
-    Private objXMLMsg As New clsXMLMessage
 
     ' With the header's flag "Y" the voucher's EMI lines (EMICHG "Y") are a pre-advance payment:
     ' "-1" with their count and total as the P042 text, or "0" with E001 when it has none.
