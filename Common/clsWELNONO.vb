@@ -28,7 +28,8 @@ Namespace DAL_WELNONO
         Public Sub FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strScrMVal As String, ByRef ColnEntVar() As Collection, ByVal strOprtn As String, ByVal strOprBrID As String, ByVal strFlag1 As String, ByVal strFlag2 As String)
             Try
                 Dim objBSyGen As New WELNONOGEN.clsWELNONOGEN
-                Dim dsEnt As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT CASE WHEN ""LstModBy"" = '' THEN ""CrtdBy"" ELSE ""LstModBy"" END AS ""ModBy"", CASE WHEN ""LstModBy"" = '' THEN ""CrtdDt"" ELSE ""LstModDt"" END AS ""ModDt"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = @p0 AND ""ScrMVal"" = @p1 AND ""OprBrID"" = @p2", strMnuID, strScrMVal, strOprBrID)
+                Dim dsEnt As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT CASE WHEN ""LstModBy"" = '' THEN ""CrtdBy"" ELSE ""LstModBy"" END AS ""ModBy"", CASE WHEN ""LstModBy"" = '' THEN ""CrtdDt"" ELSE ""LstModDt"" " & _
+                "END AS ""ModDt"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = @p0 AND ""ScrMVal"" = @p1 AND ""OprBrID"" = @p2", strMnuID, strScrMVal, strOprBrID)
                 Dim blnPend As Boolean = dsEnt.Tables(0).Rows.Count > 0
                 objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", If(blnPend, "Y", "N"))
                 objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", If(blnPend, dsEnt.Tables(0).Rows(0)("ModBy"), ""))

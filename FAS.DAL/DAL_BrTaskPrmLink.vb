@@ -34,11 +34,16 @@ Public Class DAL_BrTaskPrmLink
         Try
             If strOprtn = "H" Then
                 Dim arrKey() As String = strKeyID.Split("|"c)
-                strTaskID = arrKey(0) : strBrId = arrKey(1) : intTskBrLnkId = arrKey(2) : strExecTime = arrKey(3)
+                strTaskID = arrKey(0)
+                strBrId = arrKey(1)
+                intTskBrLnkId = arrKey(2)
+                strExecTime = arrKey(3)
             End If
             If DAComCon.FuncExecuteDataSet(strUnqID, "SELECT 1 FROM ""FAS_tTaskEntity"" WHERE ""TaskID"" = @p0", strTaskID).Tables(0).Rows.Count = 0 Then Return New String() {"6", "", ""}
             If strOprtn <> "N" AndAlso FnFetchRecStat(strUnqID, strTaskID, strBrId, intTskBrLnkId, strExecTime)(0) = "0" Then Return New String() {"0", "", ""}
-            Return New String() {"-1", objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT e.""PrmSlNo"", e.""PrmName"", e.""PrmType"", COALESCE(d.""PrmValue"", '') AS ""PrmValue"" FROM ""FAS_tTaskPrmEntity"" e LEFT JOIN ""FAS_tTaskPrmLinkDtl"" d ON d.""TaskID"" = e.""TaskID"" AND d.""BrID"" = @p1 AND d.""TskBrLnk_FK"" = @p2::integer AND d.""ExecTime"" = @p3 AND d.""PrmSlNo"" = e.""PrmSlNo"" WHERE e.""TaskID"" = @p0 ORDER BY 1", strTaskID, strBrId, CStr(intTskBrLnkId), strExecTime)), ""}
+            Return New String() {"-1", objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT e.""PrmSlNo"", e.""PrmName"", e.""PrmType"", COALESCE(d.""PrmValue"", '') AS ""PrmValue"" FROM ""FAS_tTaskPrmEntity"" e LEFT JOIN " & _
+            """FAS_tTaskPrmLinkDtl"" d ON d.""TaskID"" = e.""TaskID"" AND d.""BrID"" = @p1 AND d.""TskBrLnk_FK"" = @p2::integer AND d.""ExecTime"" = @p3 AND " & _
+            "d.""PrmSlNo"" = e.""PrmSlNo"" WHERE e.""TaskID"" = @p0 ORDER BY 1", strTaskID, strBrId, CStr(intTskBrLnkId), strExecTime)), ""}
         Catch ex As Exception
             Throw
         End Try

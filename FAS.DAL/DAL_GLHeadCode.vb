@@ -8,10 +8,16 @@ Public Class DAL_GLHeadCode
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
     Private objBSyGen As New clsWELNONOGEN
-    Private Const strTreeSql As String = "SELECT h.""GLHeadId"" AS ""HeadCode"", h.""GLHeadId"" AS ""value"", h.""TopLvlHeadId"" AS ""TopLevel"", CASE WHEN EXISTS (SELECT 1 FROM ""FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = h.""GLHeadId"" AND c.""GLHeadId"" <> h.""GLHeadId"") THEN 'Y' ELSE 'N' END AS ""HasLowLevel"", h.""HeadType"", h.""HeadCatg"", h.""PostedHead"", h.""HeadName"" AS ""branchText"" FROM ""FAS_tGLHead"" h"
+    Private Const strTreeSql As String = "SELECT h.""GLHeadId"" AS ""HeadCode"", h.""GLHeadId"" AS ""value"", h.""TopLvlHeadId"" AS ""TopLevel"", CASE WHEN EXISTS (SELECT 1 FROM " & _
+    """FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = h.""GLHeadId"" AND c.""GLHeadId"" <> h.""GLHeadId"") THEN 'Y' ELSE 'N' END AS ""HasLowLevel"", " & _
+    "h.""HeadType"", h.""HeadCatg"", h.""PostedHead"", h.""HeadName"" AS ""branchText"" FROM ""FAS_tGLHead"" h"
     ' The head's own columns, set from @p1 to @p8 (GLHeadId is @p0).
     Private Const strHeadSet As String = """HeadName"" = @p1, ""HeadType"" = @p2, ""HeadCatg"" = @p3, ""TopLvlHeadId"" = @p4, ""PostedHead"" = @p5, ""DirectPosting"" = @p6, ""MultiCyId"" = @p7, ""CyId"" = @p8"
-    Private Const strDetlSql As String = "SELECT h.""GLHeadId"", h.""HeadName"", h.""HeadType"", h.""HeadCatg"", h.""TopLvlHeadId"", h.""PostedHead"", h.""DirectPosting"", h.""MultiCyId"", h.""CyId"", CASE WHEN EXISTS (SELECT 1 FROM ""FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = h.""GLHeadId"" AND c.""GLHeadId"" <> h.""GLHeadId"") THEN 'Y' ELSE 'N' END AS ""HasLwLvl"", COALESCE(g.""CatgId"", '') AS ""CatgId"", COALESCE(g.""CatgName"", '') AS ""CatgName"", COALESCE(g.""BALCATGID"", '') AS ""BALCATGID"", COALESCE(b.""CatgName"", '') AS ""BALCatgName"" FROM ""FAS_tGLHead"" h LEFT JOIN ""FAS_tGLCatgMst"" g ON g.""CatgId"" = h.""HeadCatg"" LEFT JOIN ""FAS_tGLCatgMst"" b ON b.""CatgId"" = g.""BALCATGID"" WHERE h.""GLHeadId"" = @p0"
+    Private Const strDetlSql As String = "SELECT h.""GLHeadId"", h.""HeadName"", h.""HeadType"", h.""HeadCatg"", h.""TopLvlHeadId"", h.""PostedHead"", h.""DirectPosting"", h.""MultiCyId"", " & _
+    "h.""CyId"", CASE WHEN EXISTS (SELECT 1 FROM ""FAS_tGLHead"" c WHERE c.""TopLvlHeadId"" = h.""GLHeadId"" AND c.""GLHeadId"" <> h.""GLHeadId"") THEN " & _
+    "'Y' ELSE 'N' END AS ""HasLwLvl"", COALESCE(g.""CatgId"", '') AS ""CatgId"", COALESCE(g.""CatgName"", '') AS ""CatgName"", COALESCE(g.""BALCATGID"", " & _
+    "'') AS ""BALCATGID"", COALESCE(b.""CatgName"", '') AS ""BALCatgName"" FROM ""FAS_tGLHead"" h LEFT JOIN ""FAS_tGLCatgMst"" g ON g.""CatgId"" = " & _
+    "h.""HeadCatg"" LEFT JOIN ""FAS_tGLCatgMst"" b ON b.""CatgId"" = g.""BALCATGID"" WHERE h.""GLHeadId"" = @p0"
 
     ' "-1" with the head's SendToEdit, LstModBy, LstModDt; "0" when there is no such head.
     Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strGLHeadId As String) As String()
@@ -127,7 +133,8 @@ Public Class DAL_GLHeadCode
     ' Creates or refreshes the approved head's product row (PrdID = the head's id, PrdType GL).
     Public Function FnInsGLHeadCreateProductMN(ByVal strUnqID As String, ByVal strGLHeadId As String, ByVal strHeadName As String, ByVal strHeadType As String, ByVal strHeadCatg As String, ByVal strPostedHead As String) As String
         Try
-            DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO ""FAS_tProduct"" (""PrdID"", ""PrdName"", ""PrdType"", ""GLHeadId"", ""HeadType"", ""HeadCatg"", ""PostedHead"") VALUES (@p0, @p1, 'GL', @p0, @p2, @p3, @p4) ON CONFLICT (""PrdID"") DO UPDATE SET ""PrdName"" = @p1, ""HeadType"" = @p2, ""HeadCatg"" = @p3, ""PostedHead"" = @p4", strGLHeadId, strHeadName, strHeadType, strHeadCatg, strPostedHead)
+            DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO ""FAS_tProduct"" (""PrdID"", ""PrdName"", ""PrdType"", ""GLHeadId"", ""HeadType"", ""HeadCatg"", ""PostedHead"") VALUES (@p0, @p1, 'GL', " & _
+            "@p0, @p2, @p3, @p4) ON CONFLICT (""PrdID"") DO UPDATE SET ""PrdName"" = @p1, ""HeadType"" = @p2, ""HeadCatg"" = @p3, ""PostedHead"" = @p4", strGLHeadId, strHeadName, strHeadType, strHeadCatg, strPostedHead)
             Return "-1"
         Catch
             Throw

@@ -10,7 +10,9 @@ Public Class DAL_MiscTrans
     Protected objXMLMsg As New clsXMLMessage
 
     ' Grid columns of a line (the screen's ITEMDET row) read from a table aliased d.
-    Private Const strGrdCols As String = "d.""BrId"" AS ""BrID"", d.""PrdId"" AS ""PrdID"", d.""AcctId"" AS ""AcctID"", d.""GlHeadId"" AS ""GLHeadID"", CASE d.""TxnType"" WHEN 'D' THEN 'Debit' ELSE 'Credit' END AS ""TxnType"", (CASE d.""TxnType"" WHEN 'D' THEN d.""TxnAmt"" ELSE 0 END)::text AS ""DrAmt"", (CASE d.""TxnType"" WHEN 'C' THEN d.""TxnAmt"" ELSE 0 END)::text AS ""CrAmt"", d.""TxnCyID"", d.""Narration"", d.""OptnTypeID"", '' AS ""BOID"", '' AS ""TTNDAcctlsas"""
+    Private Const strGrdCols As String = "d.""BrId"" AS ""BrID"", d.""PrdId"" AS ""PrdID"", d.""AcctId"" AS ""AcctID"", d.""GlHeadId"" AS ""GLHeadID"", CASE d.""TxnType"" WHEN 'D' THEN " & _
+    "'Debit' ELSE 'Credit' END AS ""TxnType"", (CASE d.""TxnType"" WHEN 'D' THEN d.""TxnAmt"" ELSE 0 END)::text AS ""DrAmt"", (CASE d.""TxnType"" WHEN 'C' " & _
+    "THEN d.""TxnAmt"" ELSE 0 END)::text AS ""CrAmt"", d.""TxnCyID"", d.""Narration"", d.""OptnTypeID"", '' AS ""BOID"", '' AS ""TTNDAcctlsas"""
     ' The voucher of a branch, FASTxnID and business date, aliased h.
     Private Const strHdrKey As String = " h.""FASTxnID"" = @p0 AND h.""OprBrID"" = @p1 AND h.""BusnDt"" = @p2"
 
@@ -37,7 +39,8 @@ Public Class DAL_MiscTrans
     ' there is no such voucher.
     Public Function FnMiscTran_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strFASTxnID As String, ByVal strVchNo As String, ByVal strBusnDt As String, Optional ByVal strFlag As String = "0") As String()
         Try
-            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT d.""TxnInsGrpSlNo"", d.""TxnID"" AS ""TxnIDHdr"", " & strGrdCols & ", d.""ValueDt"", d.""EMICHG"" AS ""CBOEMI"", 'U' AS ""GrdRecStatus"", h.""FASTxnID"", h.""BusnDt"" FROM ""INT_tMiscTxnHdr"" h JOIN ""INT_tMiscTxnDet"" d USING (""OprBrID"", ""FASTxnID"") WHERE h.""FASTxnID"" = @p0 AND h.""BusnDt"" = @p1 ORDER BY d.""TxnInsGrpSlNo""::integer", strFASTxnID, strBusnDt))
+            Return FnRtnRows(DAComCon.FuncExecuteDataSet(strUnqID, "SELECT d.""TxnInsGrpSlNo"", d.""TxnID"" AS ""TxnIDHdr"", " & strGrdCols & ", d.""ValueDt"", d.""EMICHG"" AS ""CBOEMI"", 'U' AS ""GrdRecStatus"", h.""FASTxnID"", h.""BusnDt"" FROM ""INT_tMiscTxnHdr"" h JOIN " & _
+            """INT_tMiscTxnDet"" d USING (""OprBrID"", ""FASTxnID"") WHERE h.""FASTxnID"" = @p0 AND h.""BusnDt"" = @p1 ORDER BY d.""TxnInsGrpSlNo""::integer", strFASTxnID, strBusnDt))
         Catch ex As Exception
             Throw
         End Try
@@ -165,7 +168,8 @@ Public Class DAL_MiscTrans
     ' settlement (SetlmntId, SetlmntName) of the operation on that side ("D"/"C").
     Public Function FnFetchBusnsOprtnDet(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strGLHeadID As String, ByVal strDrCr As String, ByVal strOprID As String, ByVal strOptnTypeID As String) As DataSet
         Try
-            Return DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""OptnType"", @p2 AS ""OptnId"", ""OptnName"" FROM ""FAS_tBusnsOprtn"" WHERE ""OprtnId"" = @p0 AND ""DrCr"" = @p1; SELECT ""SetlmntId"", ""SetlmntName"" FROM ""FAS_tBusnsOprtn"" WHERE ""OprtnId"" = @p0 AND ""DrCr"" = @p1", strOprID, strDrCr, strGLHeadID)
+            Return DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""OptnType"", @p2 AS ""OptnId"", ""OptnName"" FROM ""FAS_tBusnsOprtn"" WHERE ""OprtnId"" = @p0 AND ""DrCr"" = @p1; SELECT ""SetlmntId"", " & _
+            """SetlmntName"" FROM ""FAS_tBusnsOprtn"" WHERE ""OprtnId"" = @p0 AND ""DrCr"" = @p1", strOprID, strDrCr, strGLHeadID)
         Catch ex As Exception
             Throw
         End Try

@@ -23,7 +23,8 @@ Public Class DAL_TaskEntity
     Public Function FnTaskEntity_Sel(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strTaskID As String, ByVal strKeyID As String) As String()
         Try
             If strOprtn = "H" Then strTaskID = strKeyID
-            Dim dsTask As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""TaskID"", ""TaskName"", ""TaskType"", ""Purpose"", ""TaskObject"" FROM ""FAS_tTaskEntity"" WHERE ""TaskID"" = @p0 AND (@p1 <> 'M' OR ""Approve"" = 'Y'); SELECT ""PrmSlNo"", ""PrmName"", ""PrmType"" FROM ""FAS_tTaskPrmEntity"" WHERE ""TaskID"" = @p0 ORDER BY ""PrmSlNo""", strTaskID, strOprtn)
+            Dim dsTask As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT ""TaskID"", ""TaskName"", ""TaskType"", ""Purpose"", ""TaskObject"" FROM ""FAS_tTaskEntity"" WHERE ""TaskID"" = @p0 AND (@p1 <> 'M' OR " & _
+            """Approve"" = 'Y'); SELECT ""PrmSlNo"", ""PrmName"", ""PrmType"" FROM ""FAS_tTaskPrmEntity"" WHERE ""TaskID"" = @p0 ORDER BY ""PrmSlNo""", strTaskID, strOprtn)
             Return New String() {If(dsTask.Tables(0).Rows.Count > 0, "-1", "0"), objTTDepr.FnDSToXML(dsTask), ""}
         Catch
             Throw

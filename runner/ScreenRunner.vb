@@ -14,11 +14,20 @@ Public Module ScreenRunner
             Dim intI As Integer = 0
             While intI < args.Length
                 Select Case args(intI)
-                    Case "--set" : intI += 1 : lstSets.Add(args(intI))
-                    Case "--out" : intI += 1 : strOut = args(intI)
-                    Case "--schema" : intI += 1 : strSchema = File.ReadAllText(args(intI))
-                    Case "--caption" : intI += 1 : strCaption = File.ReadAllText(args(intI))
-                    Case Else : lstArgs.Add(args(intI))
+                    Case "--set"
+                        intI += 1
+                        lstSets.Add(args(intI))
+                    Case "--out"
+                        intI += 1
+                        strOut = args(intI)
+                    Case "--schema"
+                        intI += 1
+                        strSchema = File.ReadAllText(args(intI))
+                    Case "--caption"
+                        intI += 1
+                        strCaption = File.ReadAllText(args(intI))
+                    Case Else
+                        lstArgs.Add(args(intI))
                 End Select
                 intI += 1
             End While
@@ -57,7 +66,8 @@ Public Module ScreenRunner
             If objParam.Name.ToLower().Contains("xml") Then
                 lstCall.Add(strXml)
             ElseIf intNext < arrArgs.Length Then
-                lstCall.Add(arrArgs(intNext)) : intNext += 1
+                lstCall.Add(arrArgs(intNext))
+                intNext += 1
             Else
                 Exit For
             End If

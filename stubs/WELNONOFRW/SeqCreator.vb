@@ -19,7 +19,8 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
         ' instead and Changed is "1".
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strExtra As String = "", Optional ByVal strBrID As String = "") As String
             Try
-                Return objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "INSERT INTO ""FRW_tSeq"" AS s (""Purpose"", ""LastValue"") VALUES (@p0, GREATEST(@p1, 1)) ON CONFLICT (""Purpose"") DO UPDATE SET ""LastValue"" = GREATEST(s.""LastValue"" + 1, @p1) RETURNING ""LastValue""::text AS ""Value"", CASE WHEN ""LastValue"" = @p1 THEN '0' ELSE '1' END AS ""Changed""", strPurpose, CLng(Val(strCurVal))))
+                Return objTTDepr.FnDSToXML(DAComCon.FuncExecuteDataSet(strUnqID, "INSERT INTO ""FRW_tSeq"" AS s (""Purpose"", ""LastValue"") VALUES (@p0, GREATEST(@p1, 1)) ON CONFLICT (""Purpose"") DO UPDATE SET ""LastValue"" = " & _
+                "GREATEST(s.""LastValue"" + 1, @p1) RETURNING ""LastValue""::text AS ""Value"", CASE WHEN ""LastValue"" = @p1 THEN '0' ELSE '1' END AS ""Changed""", strPurpose, CLng(Val(strCurVal))))
             Catch
                 Throw
             End Try

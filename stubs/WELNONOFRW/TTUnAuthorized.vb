@@ -84,7 +84,8 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
         ' entry's XmlStr and the approval fields as DataSet XML.
         Public Function FnApprove(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strScrMVal As String, ByVal strOprBrID As String, ByVal strUsrID As String, ByVal strLogDt As String) As String()
             Try
-                Dim dsEnt As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT u.""HDU_PK_ID"", u.""CrtdBy"", u.""LstModBy"", u.""ApprvdBy"", COALESCE(m.""ApprvLvl"", 1) AS ""ApprvLvl"" FROM ""FRW_tUnAuth"" u LEFT JOIN ""FRW_tMenu"" m ON m.""MnuID"" = u.""MnuID"" WHERE u.""MnuID"" = @p0 AND u.""ScrMVal"" = @p1 AND u.""OprBrID"" = @p2", strMnuID, strScrMVal, strOprBrID)
+                Dim dsEnt As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT u.""HDU_PK_ID"", u.""CrtdBy"", u.""LstModBy"", u.""ApprvdBy"", COALESCE(m.""ApprvLvl"", 1) AS ""ApprvLvl"" FROM ""FRW_tUnAuth"" u LEFT JOIN " & _
+                """FRW_tMenu"" m ON m.""MnuID"" = u.""MnuID"" WHERE u.""MnuID"" = @p0 AND u.""ScrMVal"" = @p1 AND u.""OprBrID"" = @p2", strMnuID, strScrMVal, strOprBrID)
                 If dsEnt.Tables(0).Rows.Count = 0 Then Return New String() {"5", "", ""}
                 Dim drEnt As DataRow = dsEnt.Tables(0).Rows(0)
                 If strUsrID = drEnt("CrtdBy") Or strUsrID = drEnt("LstModBy") Then Return New String() {"3", "", ""}
