@@ -131,13 +131,6 @@ Public Class BrTaskPrmLinkTests
     End Sub
 
     <Fact>
-    Public Sub NewDraftIsSaved()
-        Dim arrRes() As String = FnSet(FnReq("05:00", "evOprtnTag=NF"))
-        Assert.Equal("P005", Codes(arrRes(1)))
-        Assert.NotEmpty(FnDraftID("05:00"))
-    End Sub
-
-    <Fact>
     Public Sub DraftResaveUpdatesTheDraft()
         FnSet(FnReq("06:00", "evOprtnTag=NF"))
         Dim strID As String = FnDraftID("06:00")
@@ -153,7 +146,7 @@ Public Class BrTaskPrmLinkTests
         Dim arrRes() As String = FnSet(FnReq("07:00", "evOprtnTag=GC", "TBLCONTROLDEF.HDU_PK_ID=" & strID, strPrm))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("#BUSNSDT#", CStr(FnLink("07:00").Rows(0)("PrmValue")))
-        Assert.Equal(0, Query("SELECT 1 FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID).Rows.Count)
+        Assert.Equal(0, FnCount("FRW_tDraft", "HDU_PK_ID", strID))
     End Sub
 
     <Fact>

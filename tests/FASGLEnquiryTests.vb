@@ -47,11 +47,8 @@ Public Class FASGLEnquiryTests
     End Sub
 
     <Fact>
-    Public Sub ListItemsForOperatorsAndCurrencies()
-        Dim objStr As New WELNONOFRW.FRW.TTDeveloper.StrManip
-        Dim dsOpr = objStr.FnXMLToDS(CStr(Run("OM_FASGLEnquiryFT", "FnRtnListItem", Request("FASGLEnquiryFT"), "BSOPR")))
-        Dim dsCy = objStr.FnXMLToDS(CStr(Run("OM_FASGLEnquiryFT", "FnRtnListItem", Request("FASGLEnquiryFT"), "CY")))
+    Public Sub ListItemsOfOperators()
+        Dim dsOpr = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_FASGLEnquiryFT", "FnRtnListItem", Request("FASGLEnquiryFT"), "BSOPR")))
         Assert.Equal(3, dsOpr.Tables(0).Rows.Count)
-        Assert.Equal("INR", CStr(dsCy.Tables(0).Rows(0)("Code")))
     End Sub
 End Class

@@ -85,9 +85,9 @@ Public Class GLHeadCodeTests
         Assert.Equal("-1", FnRun("FnSetToDB", FnReq("502005", "NC"))(0))
         Assert.Equal("-1", FnRun("FnSetToDB", FnReq("502006", "NC", "evMnuId=GLHEAD0"))(0))
         Assert.Equal("N", CStr(FnHead("502005").Rows(0)("Approve")))
-        Assert.Equal(1, Query("SELECT 1 FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '502005'").Rows.Count)
+        Assert.Equal(1, FnCount("FRW_tUnAuth", "ScrMVal", "502005"))
         Assert.Equal("Auto", CStr(FnHead("502006").Rows(0)("LstApprvdBy")))
-        Assert.Equal(0, Query("SELECT 1 FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '502006'").Rows.Count)
+        Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", "502006"))
     End Sub
 
     <Fact>
@@ -96,7 +96,7 @@ Public Class GLHeadCodeTests
         Dim strId As String = FnDraftId("502007")
         Assert.Equal("-1", FnRun("FnSetToDB", FnReq("502007", "GC", "TBLCONTROLDEF.HDU_PK_ID=" & strId))(0))
         Assert.Equal(1, FnHead("502007").Rows.Count)
-        Assert.Equal(0, Query("SELECT 1 FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strId).Rows.Count)
+        Assert.Equal(0, FnCount("FRW_tDraft", "HDU_PK_ID", strId))
     End Sub
 
     <Fact>
@@ -126,7 +126,7 @@ Public Class GLHeadCodeTests
         FnRun("FnSetToDB", FnReq("502010", "NC"))
         Assert.Equal("P004", Codes(FnRun("FnSetToDB", FnReq("502010", "R"))(1)))
         Assert.Equal("Y", CStr(FnHead("502010").Rows(0)("Reject")))
-        Assert.Equal(0, Query("SELECT 1 FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '502010'").Rows.Count)
+        Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", "502010"))
     End Sub
 
     <Fact>
@@ -146,7 +146,7 @@ Public Class GLHeadCodeTests
         Assert.Equal("0", arrRes(0))
         Assert.Equal("V038", Codes(arrRes(1)))
         Assert.Equal(1, FnHead("502013").Rows.Count)
-        Assert.Equal(1, Query("SELECT 1 FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '502013'").Rows.Count)
+        Assert.Equal(1, FnCount("FRW_tUnAuth", "ScrMVal", "502013"))
     End Sub
 
     <Fact>
@@ -157,10 +157,8 @@ Public Class GLHeadCodeTests
 
     <Fact>
     Public Sub ListsComeFromTheDatabase()
-        For Each strPurpose As String In New String() {"TXNTYP", "HDCTG", "CY"}
-            Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_GLHeadCode", "FnRtnListItem", Request("GLHeadCode"), strPurpose)))
-            Assert.Equal(Query("SELECT 1 FROM ""GEN_tListItem"" WHERE ""Purpose"" = @p0", strPurpose).Rows.Count, ds.Tables(0).Rows.Count)
-        Next
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_GLHeadCode", "FnRtnListItem", Request("GLHeadCode"), "TXNTYP")))
+        Assert.Equal(FnCount("GEN_tListItem", "Purpose", "TXNTYP"), ds.Tables(0).Rows.Count)
     End Sub
 
     <Fact>

@@ -4,23 +4,22 @@ Imports System.Xml
 ' OM_MiscTrans (MISCTRN needs one approval, MISCTRN0 none).
 <Collection("db")>
 Public Class LedgerPostingTests
-    Private Shared Function Save(ByVal ParamArray arrSets() As String) As String()
+    Private Shared Function FnSave(ByVal ParamArray arrSets() As String) As String()
         Return Run("OM_MiscTrans", "FnSetToDB", Request("MiscTrans", arrSets), "False")
     End Function
 
-
     <Fact>
     Public Sub NewVoucherStoresItsOfficeNote()
-        Dim strId As String = Id(Save("evOprtnTag=NC", "evMnuId=MISCTRN0", "INT_tMiscTxnHdr.Attach=note.pdf")(1))
-        Assert.Equal("note.pdf", CStr(Query("SELECT ""Attach"" FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId).Rows(0)(0)))
+        Dim strId As String = FnId(FnSave("evOprtnTag=NC", "evMnuId=MISCTRN0", "INT_tMiscTxnHdr.Attach=note.pdf")(1))
+        Assert.Equal("note.pdf", CStr(FnHdr(strId)("Attach")))
     End Sub
 
     <Fact>
     Public Sub PrintRefusesAPendingOrMissingVoucher()
-        Dim strId As String = Id(Save("evOprtnTag=NC")(1))
-        Dim arrRes() As String = Save("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=" & strId)
+        Dim strId As String = FnId(FnSave("evOprtnTag=NC")(1))
+        Dim arrRes() As String = FnSave("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=" & strId)
         Assert.Equal("0", arrRes(0))
         Assert.Equal("V038", Codes(arrRes(1)))
-        Assert.Equal("V017", Codes(Save("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=999")(1)))
+        Assert.Equal("V017", Codes(FnSave("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=999")(1)))
     End Sub
 End Class

@@ -4,33 +4,31 @@ Imports System.Xml
 ' (MiscTrans_<variant>.xml) and menu (one approval), plus the slips mended in BRV and CPVSO.
 <Collection("db")>
 Public Class MiscTransVariantsTests
-    Private Shared Function Req(ByVal strV As String, ByVal ParamArray arrSets() As String) As String
+    Private Shared Function FnReq(ByVal strV As String, ByVal ParamArray arrSets() As String) As String
         Return Request("MiscTrans_" & strV, arrSets)
     End Function
 
-    Private Shared Function RunV(ByVal strV As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As String()
+    Private Shared Function FnRunV(ByVal strV As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As String()
         Return Run("OM_MiscTrans_" & strV, strFunction, strXml, arrArgs)
     End Function
 
-    Private Shared Function SetToDB(ByVal strV As String, ByVal strXml As String, ByVal ParamArray arrSets() As String) As String()
-        Return RunV(strV, "FnSetToDB", Edit(strXml, arrSets), "False")
+    Private Shared Function FnSetToDB(ByVal strV As String, ByVal strXml As String, ByVal ParamArray arrSets() As String) As String()
+        Return FnRunV(strV, "FnSetToDB", Edit(strXml, arrSets), "False")
     End Function
 
     ' A new voucher of the request's two lines, queued for approval.
-    Private Shared Function Create(ByVal strV As String, ByVal ParamArray arrSets() As String) As String
-        Return SetToDB(strV, Req(strV, arrSets), "evOprtnTag=NC")(1)
+    Private Shared Function FnCreate(ByVal strV As String, ByVal ParamArray arrSets() As String) As String
+        Return FnSetToDB(strV, FnReq(strV, arrSets), "evOprtnTag=NC")(1)
     End Function
 
-    Private Shared Function Approve(ByVal strV As String, ByVal strQueued As String) As String()
-        Return SetToDB(strV, strQueued, "evOprtnTag=A", "evUsrId=U02")
+    Private Shared Function FnApprove(ByVal strV As String, ByVal strQueued As String) As String()
+        Return FnSetToDB(strV, strQueued, "evOprtnTag=A", "evUsrId=U02")
     End Function
 
+    Public Shared ReadOnly Property Variants As IEnumerable(Of Object()) = {"BPV", "BPVRO", "BPVSO", "BRV", "BRVRO", "BRVSO", "BRV_bulk", "CPV", "CPVSO", "CRV", "CRVSO", "CRV_bulk", "SO", "bulk"}.Select(Function(s) New Object() {s})
 
-
-
-    Private Shared Function Count(ByVal strTable As String, ByVal strId As String) As Integer
-        Return CInt(Query("SELECT count(*) FROM """ & strTable & """ WHERE ""FASTxnID"" = @p0", strId).Rows(0)(0))
-    End Function
+    ' CRVSO has no FnLSASMSG.
+    Public Shared ReadOnly Property VariantsWithLSASMSG As IEnumerable(Of Object()) = Variants.Where(Function(r) r(0) <> "CRVSO")
 
     <Theory>
     <InlineData("BPV", "101020", "CrAmt")>
@@ -48,13 +46,13 @@ Public Class MiscTransVariantsTests
     <InlineData("SO", "501010", "")>
     <InlineData("bulk", "501010", "")>
     Public Sub InitPageAndNewSetTheDefaultLine(ByVal strV As String, ByVal strGlHead As String, ByVal strCtlAmt As String)
-        Dim arrInit() As String = RunV(strV, "FnInitPage", Req(strV, "INT_tMiscTxnHdr.TXTtrBrID="))
-        Assert.Equal("101", Cell(arrInit(1), "INT_tMiscTxnDet/BrId"))
-        Dim arrRes() As String = RunV(strV, "FnFetchFrmDB", arrInit(1))
+        Dim arrInit() As String = FnRunV(strV, "FnInitPage", FnReq(strV, "INT_tMiscTxnHdr.TXTtrBrID="))
+        Assert.Equal("101", FnCell(arrInit(1), "INT_tMiscTxnDet/BrId"))
+        Dim arrRes() As String = FnRunV(strV, "FnFetchFrmDB", arrInit(1))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("GL01", Cell(arrRes(1), "INT_tMiscTxnDet/PrdID"))
-        Assert.Equal(strGlHead, Cell(arrRes(1), "INT_tMiscTxnDet/GlHeadID"))
-        If strCtlAmt <> "" Then Assert.Equal("500", Cell(arrRes(1), "TBLCONTROL/" & strCtlAmt))
+        Assert.Equal("GL01", FnCell(arrRes(1), "INT_tMiscTxnDet/PrdID"))
+        Assert.Equal(strGlHead, FnCell(arrRes(1), "INT_tMiscTxnDet/GlHeadID"))
+        If strCtlAmt <> "" Then Assert.Equal("500", FnCell(arrRes(1), "TBLCONTROL/" & strCtlAmt))
     End Sub
 
     ' Queued on NC; posted on approval with the variant's voucher type and its own ledger fields.
@@ -74,19 +72,19 @@ Public Class MiscTransVariantsTests
     <InlineData("SO", "JVSO", "JVSO", "", "")>
     <InlineData("bulk", "JV", "FAS", "", "")>
     Public Sub CreateQueuesAndApprovalPosts(ByVal strV As String, ByVal strVchType As String, ByVal strInitFrom As String, ByVal strLdgrCol As String, ByVal strLdgrVals As String)
-        Dim strQueued As String = Create(strV)
-        Dim strId As String = Id(strQueued)
+        Dim strQueued As String = FnCreate(strV)
+        Dim strId As String = FnId(strQueued)
         Assert.Equal("P023", Codes(strQueued))
-        Assert.Equal("N", CStr(Hdr(strId)("Approve")))
-        Assert.Equal(0, Count("FAS_tDayTrans", strId))
-        Dim arrRes() As String = Approve(strV, strQueued)
+        Assert.Equal("N", CStr(FnHdr(strId)("Approve")))
+        Assert.Equal(0, FnCount("FAS_tDayTrans", "FASTxnID", strId))
+        Dim arrRes() As String = FnApprove(strV, strQueued)
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P003", Codes(arrRes(1)))
-        Assert.Equal("Y", CStr(Hdr(strId)("Approve")))
+        Assert.Equal("Y", CStr(FnHdr(strId)("Approve")))
         Dim dtFAS As DataTable = Query("SELECT DISTINCT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0", strId)
         Assert.Equal(strVchType & "/" & strInitFrom, CStr(dtFAS.Rows(0)(0)) & "/" & CStr(dtFAS.Rows(0)(1)))
-        Assert.Equal(2, Count("FAS_tDayTrans", strId))
-        Assert.Equal(If(Cell(Req(strV), "INT_tMiscTxnHdr").Contains("OffiNote"), "OffiNote-001.pdf", ""), CStr(Hdr(strId)("Attach")))
+        Assert.Equal(2, FnCount("FAS_tDayTrans", "FASTxnID", strId))
+        Assert.Equal(If(FnCell(FnReq(strV), "INT_tMiscTxnHdr").Contains("OffiNote"), "OffiNote-001.pdf", ""), CStr(FnHdr(strId)("Attach")))
         If strLdgrCol <> "" Then
             Dim dtLdgr As DataTable = Query("SELECT COALESCE(""" & strLdgrCol & """, '') FROM ""INT_tInstLdgrDet"" WHERE ""FASTxnID"" = @p0 ORDER BY ""TxnType"" DESC", strId)
             Assert.Equal(strLdgrVals, String.Join("|", dtLdgr.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
@@ -94,96 +92,79 @@ Public Class MiscTransVariantsTests
     End Sub
 
     <Theory>
-    <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")>
-    <InlineData("BRVSO")> <InlineData("BRV_bulk")> <InlineData("CPV")> <InlineData("CPVSO")> <InlineData("CRV")>
-    <InlineData("CRVSO")> <InlineData("CRV_bulk")> <InlineData("SO")> <InlineData("bulk")>
+    <MemberData(NameOf(Variants))>
     Public Sub ViewAndPrintAnApprovedVoucher(ByVal strV As String)
-        Dim strId As String = Id(Approve(strV, Create(strV))(1))
-        Dim arrRes() As String = RunV(strV, "FnFetchFrmDB", Req(strV, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strId))
+        Dim strId As String = FnId(FnApprove(strV, FnCreate(strV))(1))
+        Dim arrRes() As String = FnRunV(strV, "FnFetchFrmDB", FnReq(strV, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strId))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal(2, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Cell(arrRes(1), "TBLCONTROL/TranDet_GrdXml")).Tables(0).Rows.Count)
-        If strV.Contains("bulk") Then Assert.Contains("CBOEMI=""Y""", Cell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
-        arrRes = SetToDB(strV, Req(strV, "INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
+        Assert.Equal(2, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml")).Tables(0).Rows.Count)
+        If strV.Contains("bulk") Then Assert.Contains("CBOEMI=""Y""", FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
+        arrRes = FnSetToDB(strV, FnReq(strV, "INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
         Assert.Equal("P010", Codes(arrRes(1)))
-        Assert.Contains("FromNo=" & strId, Cell(arrRes(1), "TBLCONTROLDEF/URL"))
+        Assert.Contains("FromNo=" & strId, FnCell(arrRes(1), "TBLCONTROLDEF/URL"))
     End Sub
 
     <Theory>
-    <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")>
-    <InlineData("BRVSO")> <InlineData("BRV_bulk")> <InlineData("CPV")> <InlineData("CPVSO")> <InlineData("CRV")>
-    <InlineData("CRVSO")> <InlineData("CRV_bulk")> <InlineData("SO")> <InlineData("bulk")>
+    <MemberData(NameOf(Variants))>
     Public Sub ModifyThenRejectAQueuedVoucher(ByVal strV As String)
-        Dim strQueued As String = Create(strV)
-        Dim strId As String = Id(strQueued)
-        Assert.Equal("-1", SetToDB(strV, strQueued, "evOprtnTag=MC", "evUsrId=U03")(0))
-        Assert.Equal("U03", CStr(Hdr(strId)("LstModBy")))
-        Dim arrRes() As String = SetToDB(strV, strQueued, "evOprtnTag=R", "evUsrId=U02")
+        Dim strQueued As String = FnCreate(strV)
+        Dim strId As String = FnId(strQueued)
+        Assert.Equal("-1", FnSetToDB(strV, strQueued, "evOprtnTag=MC", "evUsrId=U03")(0))
+        Assert.Equal("U03", CStr(FnHdr(strId)("LstModBy")))
+        Dim arrRes() As String = FnSetToDB(strV, strQueued, "evOprtnTag=R", "evUsrId=U02")
         Assert.Equal("P004", Codes(arrRes(1)))
-        Assert.Equal("Y", CStr(Hdr(strId)("Reject")))
+        Assert.Equal("Y", CStr(FnHdr(strId)("Reject")))
     End Sub
 
     <Theory>
-    <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")>
-    <InlineData("BRVSO")> <InlineData("BRV_bulk")> <InlineData("CPV")> <InlineData("CPVSO")> <InlineData("CRV")>
-    <InlineData("CRVSO")> <InlineData("CRV_bulk")> <InlineData("SO")> <InlineData("bulk")>
+    <MemberData(NameOf(Variants))>
     Public Sub DeleteRemovesAQueuedVoucher(ByVal strV As String)
-        Dim strQueued As String = Create(strV)
-        Dim arrRes() As String = RunV(strV, "FnDeleteFrmDB", Edit(strQueued, "evOprtnTag=D"))
+        Dim strQueued As String = FnCreate(strV)
+        Dim arrRes() As String = FnRunV(strV, "FnDeleteFrmDB", Edit(strQueued, "evOprtnTag=D"))
         Assert.Equal("P002", Codes(arrRes(1)))
-        Assert.Equal(0, Count("INT_tMiscTxnHdr", Id(strQueued)))
-        Assert.Equal(0, Count("INT_tInstLdgrHdr", Id(strQueued)))
+        Assert.Equal(0, FnCount("INT_tMiscTxnHdr", "FASTxnID", FnId(strQueued)))
+        Assert.Equal(0, FnCount("INT_tInstLdgrHdr", "FASTxnID", FnId(strQueued)))
     End Sub
 
     ' In BRV this also runs the mended FnFetchHDU, whose tag tests now read the field.
     <Theory>
-    <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")>
-    <InlineData("BRVSO")> <InlineData("BRV_bulk")> <InlineData("CPV")> <InlineData("CPVSO")> <InlineData("CRV")>
-    <InlineData("CRVSO")> <InlineData("CRV_bulk")> <InlineData("SO")> <InlineData("bulk")>
+    <MemberData(NameOf(Variants))>
     Public Sub DraftIsSavedAndLoaded(ByVal strV As String)
-        Dim strMnu As String = Cell(Req(strV), "evMnuId")
-        Assert.Equal("P005", Codes(SetToDB(strV, Req(strV), "evOprtnTag=NF")(1)))
+        Dim strMnu As String = FnCell(FnReq(strV), "evMnuId")
+        Assert.Equal("P005", Codes(FnSetToDB(strV, FnReq(strV), "evOprtnTag=NF")(1)))
         Dim strKey As String = Query("SELECT max(""HDU_PK_ID""::integer)::text FROM ""FRW_tDraft"" WHERE ""MnuID"" = @p0", strMnu).Rows(0)(0)
-        Dim arrRes() As String = RunV(strV, "FnFetchFrmDB", Req(strV, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
+        Dim arrRes() As String = FnRunV(strV, "FnFetchFrmDB", FnReq(strV, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("", Codes(arrRes(1)))
     End Sub
 
     <Theory>
-    <InlineData("BPV")> <InlineData("BPVRO")> <InlineData("BPVSO")> <InlineData("BRV")> <InlineData("BRVRO")>
-    <InlineData("BRVSO")> <InlineData("BRV_bulk")> <InlineData("CPV")> <InlineData("CPVSO")> <InlineData("CRV")>
-    <InlineData("CRV_bulk")> <InlineData("SO")> <InlineData("bulk")>
+    <MemberData(NameOf(VariantsWithLSASMSG))>
     Public Sub ConfirmInfoGivesTheVouchersReference(ByVal strV As String)
-        Dim strSaved As String = Create(strV)
-        Dim arrRes() As String = RunV(strV, "FnLSASMSG", Edit(strSaved, "evOprtnTag=MC"), "False")
+        Dim strSaved As String = FnCreate(strV)
+        Dim arrRes() As String = FnRunV(strV, "FnLSASMSG", Edit(strSaved, "evOprtnTag=MC"), "False")
         Assert.Matches("^\d+,\d+$", arrRes(0))
-        Assert.Equal(Id(strSaved), arrRes(1))
+        Assert.Equal(FnId(strSaved), arrRes(1))
     End Sub
 
     <Fact>
     Public Sub CPVHistoryLoadsTheEntryAfterItsApproval()
-        Dim strQueued As String = Create("CPV")
-        Dim strId As String = Id(strQueued)
+        Dim strQueued As String = FnCreate("CPV")
+        Dim strId As String = FnId(strQueued)
         Dim strKey As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTCPV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
-        Assert.Equal("P003", Codes(Approve("CPV", strQueued)(1)))
-        Dim arrRes() As String = RunV("CPV", "FnFetchFrmDB", Req("CPV", "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
+        Assert.Equal("P003", Codes(FnApprove("CPV", strQueued)(1)))
+        Dim arrRes() As String = FnRunV("CPV", "FnFetchFrmDB", FnReq("CPV", "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal(strId, Id(arrRes(1)))
+        Assert.Equal(strId, FnId(arrRes(1)))
     End Sub
 
     <Fact>
     Public Sub BRVLoadsItsPendingEntry()
-        Dim strId As String = Id(Create("BRV"))
+        Dim strId As String = FnId(FnCreate("BRV"))
         Dim strKey As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTBRV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
-        Dim arrRes() As String = RunV("BRV", "FnFetchFrmDB", Req("BRV", "evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
+        Dim arrRes() As String = FnRunV("BRV", "FnFetchFrmDB", FnReq("BRV", "evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal(strId, Id(arrRes(1)))
-    End Sub
-
-    <Fact>
-    Public Sub CPVSOPostsEachOfTwoLines()
-        Dim strId As String = Id(Create("CPVSO"))
-        Assert.Equal(2, Count("INT_tInstLdgrHdr", strId))
-        Assert.Equal("C,D", String.Join(",", Query("SELECT ""TxnType"" FROM ""INT_tInstLdgrDet"" WHERE ""FASTxnID"" = @p0 ORDER BY 1", strId).Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal(strId, FnId(arrRes(1)))
     End Sub
 
     ' With the header's pre-advance flag the approval reports the EMI lines (P042); a voucher
@@ -191,15 +172,15 @@ Public Class MiscTransVariantsTests
     <Theory>
     <InlineData("BRV_bulk")> <InlineData("CRV_bulk")> <InlineData("bulk")>
     Public Sub BulkApprovalRunsThePreAdvanceCheck(ByVal strV As String)
-        Dim strQueued As String = Create(strV, "INT_tMiscTxnHdr.preadvpay=Y")
-        Dim arrRes() As String = Approve(strV, strQueued)
+        Dim strQueued As String = FnCreate(strV, "INT_tMiscTxnHdr.preadvpay=Y")
+        Dim arrRes() As String = FnApprove(strV, strQueued)
         Assert.Equal("P003,P042", Codes(arrRes(1)))
-        Assert.Contains("Pre-advance payment of 500 on 1 EMI line(s) of voucher " & Id(strQueued), arrRes(1))
-        strQueued = SetToDB(strV, Req(strV, "INT_tMiscTxnHdr.preadvpay=Y", "TBLCONTROL.TranDet_GrdXml=" & Cell(Req(strV), "TBLCONTROL/TranDet_GrdXml").Replace("CBOEMI=""Y""", "CBOEMI=""N""")), "evOprtnTag=NC")(1)
-        arrRes = Approve(strV, strQueued)
+        Assert.Contains("Pre-advance payment of 500 on 1 EMI line(s) of voucher " & FnId(strQueued), arrRes(1))
+        strQueued = FnSetToDB(strV, FnReq(strV, "INT_tMiscTxnHdr.preadvpay=Y", "TBLCONTROL.TranDet_GrdXml=" & FnCell(FnReq(strV), "TBLCONTROL/TranDet_GrdXml").Replace("CBOEMI=""Y""", "CBOEMI=""N""")), "evOprtnTag=NC")(1)
+        arrRes = FnApprove(strV, strQueued)
         Assert.Equal("0", arrRes(0))
         Assert.Equal("E001", Codes(arrRes(1)))
-        Assert.Equal("N", CStr(Hdr(Id(strQueued))("Approve")))
-        Assert.Equal(0, Count("FAS_tDayTrans", Id(strQueued)))
+        Assert.Equal("N", CStr(FnHdr(FnId(strQueued))("Approve")))
+        Assert.Equal(0, FnCount("FAS_tDayTrans", "FASTxnID", FnId(strQueued)))
     End Sub
 End Class

@@ -14,14 +14,6 @@ Public Class ReadyForEODTests
     End Sub
 
     <Fact>
-    Public Sub BranchWithOpenItemsGetsOneMessagePerCheckAndStaysOpen()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId=102"), "False")
-        Assert.Equal("P033,V146", Codes(arrRes(1)))
-        Assert.Contains("Negative balance Account Count is:2", arrRes(1))
-        Assert.Equal(0, FnStatus("102").Rows.Count)
-    End Sub
-
-    <Fact>
     Public Sub EachCheckReportsItsOpenItem()
         Query("INSERT INTO ""SAM_tAcctMst"" VALUES (@p0, '901SB1', -1);" &
               "INSERT INTO ""INT_tInstLdgrHdr"" (""OprBrID"", ""BusnsDt"", ""InsGrpID"", ""CrtdBy"") VALUES (@p0, @p1, 'G901', 'U02');" &

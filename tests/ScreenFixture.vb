@@ -50,20 +50,25 @@ Public Module Screen
     End Function
 
     ' Text of the first node at the path in a screen XML, e.g. "FAS_tTaskEntity/TaskID".
-    Public Function Cell(ByVal strXml As String, ByVal strPath As String) As String
+    Public Function FnCell(ByVal strXml As String, ByVal strPath As String) As String
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(strXml)
         Return xmlDoc.SelectSingleNode("//" & strPath).InnerText
     End Function
 
     ' The voucher number (FASTxnID) of a voucher screen XML.
-    Public Function Id(ByVal strXml As String) As String
-        Return Cell(strXml, "INT_tMiscTxnHdr/FASTxnID")
+    Public Function FnId(ByVal strXml As String) As String
+        Return FnCell(strXml, "INT_tMiscTxnHdr/FASTxnID")
     End Function
 
     ' The stored header of a voucher of branch 101.
-    Public Function Hdr(ByVal strId As String) As DataRow
+    Public Function FnHdr(ByVal strId As String) As DataRow
         Return Query("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId).Rows(0)
+    End Function
+
+    ' The number of rows of the table whose column holds the value.
+    Public Function FnCount(ByVal strTable As String, ByVal strCol As String, ByVal strValue As String) As Integer
+        Return Query("SELECT 1 FROM """ & strTable & """ WHERE """ & strCol & """ = @p0", strValue).Rows.Count
     End Function
 
     ' Rows of one query on the database.

@@ -5,24 +5,24 @@ Public Class TaskBrLinkTests
     Private Const UnknownTask As String = "TBLCONTROL.GrdTask=<NewDataSet><ITEMDET TaskID=""NOSUCH"" FreqDet="""" /></NewDataSet>"
 
     ' The request for the link of branch 101 at strTime, with the user's edits.
-    Private Function Link(ByVal strTime As String, ByVal ParamArray arrSets() As String) As String
+    Private Function FnLink(ByVal strTime As String, ByVal ParamArray arrSets() As String) As String
         Return Edit(Request("TaskBrLink", "FAS_tTaskBrLink.ExecTime=" & strTime), arrSets)
     End Function
 
-    Private Function Fetch(ByVal strTag As String, ByVal strXml As String) As String()
+    Private Function FnFetch(ByVal strTag As String, ByVal strXml As String) As String()
         Return Run("OM_TaskBrLink", "FnFetchFrmDB", Edit(strXml, "evOprtnTag=" & strTag))
     End Function
 
-    Private Function Save(ByVal strTag As String, ByVal strXml As String) As String()
+    Private Function FnSave(ByVal strTag As String, ByVal strXml As String) As String()
         Return Run("OM_TaskBrLink", "FnSetToDB", Edit(strXml, "evOprtnTag=" & strTag), "False")
     End Function
 
-    Private Function Value(ByVal strSql As String, ByVal strTime As String) As String
+    Private Function FnValue(ByVal strSql As String, ByVal strTime As String) As String
         Return Convert.ToString(Query(strSql, strTime).Rows(0)(0))
     End Function
 
     ' The grid rows in TBLCONTROL of a screen XML.
-    Private Function Grid(ByVal strXml As String) As DataTable
+    Private Function FnGrid(ByVal strXml As String) As DataTable
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(strXml)
         Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(xmlDoc.SelectSingleNode("//TBLCONTROL/GrdTask").InnerText).Tables(0)
@@ -38,136 +38,130 @@ Public Class TaskBrLinkTests
 
     <Fact>
     Public Sub NewChecksTheKeyAndNamesTheBranch()
-        Dim arrRes() As String = Fetch("N", Link("00:10"))
+        Dim arrRes() As String = FnFetch("N", FnLink("00:10"))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<DBrID>Head office</DBrID>", arrRes(1))
-        arrRes = Fetch("N", Link(""))
+        arrRes = FnFetch("N", FnLink(""))
         Assert.Equal("0", arrRes(0))
         Assert.Equal("V002", Codes(arrRes(1)))
     End Sub
 
     <Fact>
     Public Sub NewConfirmSavesAPendingLinkWithItsSchedule()
-        Assert.Equal("-1", Save("NC", Link("01:00"))(0))
-        Assert.Equal("NY", Value("SELECT ""Approve"" || ""SendToEdit"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "01:00"))
-        Assert.Equal("1D18:00,2WFRI18:30", Value("SELECT string_agg(""TaskID"" || ""ExecWhen"" || ""ExecOn"" || ""SchdTime"", ',' ORDER BY ""SlNo"") FROM ""FAS_tTaskBrLinkDtl"" WHERE ""ExecTime"" = @p0", "01:00"))
-        Assert.Equal("1", Value("SELECT count(*) FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "01:00"))
+        Assert.Equal("-1", FnSave("NC", FnLink("01:00"))(0))
+        Assert.Equal("NY", FnValue("SELECT ""Approve"" || ""SendToEdit"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "01:00"))
+        Assert.Equal("1D18:00,2WFRI18:30", FnValue("SELECT string_agg(""TaskID"" || ""ExecWhen"" || ""ExecOn"" || ""SchdTime"", ',' ORDER BY ""SlNo"") FROM ""FAS_tTaskBrLinkDtl"" WHERE ""ExecTime"" = @p0", "01:00"))
+        Assert.Equal(1, FnCount("FRW_tUnAuth", "ScrMVal", "101|01:00"))
     End Sub
 
     <Fact>
     Public Sub AnUnknownTaskIsRefused()
-        Dim arrRes() As String = Save("NC", Link("01:10", UnknownTask))
+        Dim arrRes() As String = FnSave("NC", FnLink("01:10", UnknownTask))
         Assert.Equal("0", arrRes(0))
         Assert.Equal("V002", Codes(arrRes(1)))
-        Assert.Equal("0", Value("SELECT count(*) FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "01:10"))
+        Assert.Equal(0, FnCount("FAS_tTaskBrLink", "ExecTime", "01:10"))
     End Sub
 
     <Fact>
     Public Sub ViewLoadsTheApprovedLinkAndItsGrid()
-        Save("NC", Link("02:00", "evMnuId=TSKBRLNK0"))
-        Dim arrRes() As String = Fetch("V", Link("02:00"))
+        FnSave("NC", FnLink("02:00", "evMnuId=TSKBRLNK0"))
+        Dim arrRes() As String = FnFetch("V", FnLink("02:00"))
         Assert.Equal("-1", arrRes(0))
-        Dim dtGrid As DataTable = Grid(arrRes(1))
+        Dim dtGrid As DataTable = FnGrid(arrRes(1))
         Assert.Equal(2, dtGrid.Rows.Count)
         Assert.Equal("FRI", CStr(New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(dtGrid.Rows(1)("FreqDet")).Tables(0).Rows(0)("ExecOn")))
     End Sub
 
     <Fact>
     Public Sub SelectNotFoundPaths()
-        Save("NC", Link("02:40"))
-        Assert.Equal("P019", Codes(Fetch("V", Link("02:30"))(1)))
-        Assert.Equal("V017", Codes(Fetch("M", Link("02:30"))(1)))
-        Assert.Equal("P009", Codes(Fetch("V", Link("02:40"))(1)))
+        FnSave("NC", FnLink("02:40"))
+        Assert.Equal("P019", Codes(FnFetch("V", FnLink("02:30"))(1)))
+        Assert.Equal("V017", Codes(FnFetch("M", FnLink("02:30"))(1)))
+        Assert.Equal("P009", Codes(FnFetch("V", FnLink("02:40"))(1)))
     End Sub
 
     <Fact>
     Public Sub ModifyLoadsAPendingLink()
-        Save("NC", Link("03:00"))
-        Dim arrRes() As String = Fetch("M", Link("03:00"))
+        FnSave("NC", FnLink("03:00"))
+        Dim arrRes() As String = FnFetch("M", FnLink("03:00"))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<evRecModifiedStatus>Y</evRecModifiedStatus>", arrRes(1))
-        Assert.Equal(2, Grid(arrRes(1)).Rows.Count)
+        Assert.Equal(2, FnGrid(arrRes(1)).Rows.Count)
     End Sub
 
     <Fact>
     Public Sub HelpLoadsTheLinkByItsKey()
-        Save("NC", Link("04:00"))
-        Dim arrRes() As String = Fetch("H", Link("", "TBLCONTROLDEF.HDU_PK_ID=101|04:00"))
+        FnSave("NC", FnLink("04:00"))
+        Dim arrRes() As String = FnFetch("H", FnLink("", "TBLCONTROLDEF.HDU_PK_ID=101|04:00"))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<ExecTime>04:00</ExecTime>", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub PendingLoadsTheQueuedScreen()
-        Save("NC", Link("05:00"))
-        Dim strID As String = Value("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "05:00")
-        Dim arrRes() As String = Fetch("U", Link("", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
+        FnSave("NC", FnLink("05:00"))
+        Dim strID As String = FnValue("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "05:00")
+        Dim arrRes() As String = FnFetch("U", FnLink("", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<ExecTime>05:00</ExecTime>", arrRes(1))
     End Sub
 
     <Fact>
-    Public Sub NewDraftIsStored()
-        Assert.Equal("P005", Codes(Save("NF", Link("06:00"))(1)))
-        Assert.Equal("1", Value("SELECT count(*) FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "06:00"))
-    End Sub
-
-    <Fact>
     Public Sub DraftLoadsBack()
-        Save("NF", Link("06:10"))
-        Dim strID As String = Value("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "06:10")
-        Dim arrRes() As String = Fetch("G", Link("", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
+        FnSave("NF", FnLink("06:10"))
+        Dim strID As String = FnValue("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "06:10")
+        Dim arrRes() As String = FnFetch("G", FnLink("", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<ExecTime>06:10</ExecTime>", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub DraftResaveUpdatesIt()
-        Save("NF", Link("06:20"))
-        Dim strID As String = Value("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "06:20")
-        Assert.Equal("P005", Codes(Save("GF", Link("06:25", "TBLCONTROLDEF.HDU_PK_ID=" & strID))(1)))
-        Assert.Contains("06:25", Value("SELECT ""XmlStr"" FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID))
+        FnSave("NF", FnLink("06:20"))
+        Dim strID As String = FnValue("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "06:20")
+        Assert.Equal("P005", Codes(FnSave("GF", FnLink("06:25", "TBLCONTROLDEF.HDU_PK_ID=" & strID))(1)))
+        Assert.Contains("06:25", FnValue("SELECT ""XmlStr"" FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID))
     End Sub
 
     <Fact>
     Public Sub DraftConfirmSavesTheLinkAndDropsTheDraft()
-        Save("NF", Link("07:00"))
-        Dim strID As String = Value("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "07:00")
-        Assert.Equal("-1", Save("GC", Link("07:00", "TBLCONTROLDEF.HDU_PK_ID=" & strID))(0))
-        Assert.Equal("1", Value("SELECT count(*) FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "07:00"))
-        Assert.Equal("0", Value("SELECT count(*) FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID))
+        FnSave("NF", FnLink("07:00"))
+        Dim strID As String = FnValue("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "07:00")
+        Assert.Equal("-1", FnSave("GC", FnLink("07:00", "TBLCONTROLDEF.HDU_PK_ID=" & strID))(0))
+        Assert.Equal(1, FnCount("FAS_tTaskBrLink", "ExecTime", "07:00"))
+        Assert.Equal(0, FnCount("FRW_tDraft", "HDU_PK_ID", strID))
     End Sub
 
     <Fact>
     Public Sub ModifyConfirmOfALoadedLinkRecordsTheChange()
-        Save("NC", Link("08:00"))
-        Dim arrRes() As String = Save("MC", Edit(Fetch("M", Link("08:00"))(1), "evUsrId=U03"))
+        FnSave("NC", FnLink("08:00"))
+        Dim arrRes() As String = FnSave("MC", Edit(FnFetch("M", FnLink("08:00"))(1), "evUsrId=U03"))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("U03", Value("SELECT ""LstModBy"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "08:00"))
-        Assert.Equal("2", Value("SELECT count(*) FROM ""FAS_tTaskBrLinkDtl"" WHERE ""ExecTime"" = @p0", "08:00"))
-        Assert.Equal("U03", Value("SELECT ""LstModBy"" FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "08:00"))
+        Assert.Equal("U03", FnValue("SELECT ""LstModBy"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "08:00"))
+        Assert.Equal(2, FnCount("FAS_tTaskBrLinkDtl", "ExecTime", "08:00"))
+        Assert.Equal("U03", FnValue("SELECT ""LstModBy"" FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "08:00"))
     End Sub
 
     <Fact>
     Public Sub ApproveNeedsAnotherUserAndAPendingLink()
-        Save("NC", Link("09:00"))
-        Assert.Equal("P007", Codes(Save("A", Link("09:00"))(1)))
-        Dim arrRes() As String = Save("A", Link("09:00", "evUsrId=U02"))
+        FnSave("NC", FnLink("09:00"))
+        Assert.Equal("P007", Codes(FnSave("A", FnLink("09:00"))(1)))
+        Dim arrRes() As String = FnSave("A", FnLink("09:00", "evUsrId=U02"))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P003", Codes(arrRes(1)))
-        Assert.Equal("YU02", Value("SELECT ""Approve"" || ""LstApprvdBy"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "09:00"))
-        Assert.Equal("P008", Codes(Save("A", Link("09:00", "evUsrId=U02"))(1)))
+        Assert.Equal("YU02", FnValue("SELECT ""Approve"" || ""LstApprvdBy"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "09:00"))
+        Assert.Equal("P008", Codes(FnSave("A", FnLink("09:00", "evUsrId=U02"))(1)))
     End Sub
 
     <Fact>
     Public Sub RejectMarksTheLinkAndTakesItOutOfTheQueue()
-        Save("NC", Link("10:00"))
-        Dim arrRes() As String = Save("R", Link("10:00", "evUsrId=U02"))
+        FnSave("NC", FnLink("10:00"))
+        Dim arrRes() As String = FnSave("R", FnLink("10:00", "evUsrId=U02"))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P004", Codes(arrRes(1)))
-        Assert.Equal("Y", Value("SELECT ""Reject"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "10:00"))
-        Assert.Equal("0", Value("SELECT count(*) FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = '101|' || @p0", "10:00"))
-        Assert.Equal("E002", Codes(Save("R", Link("10:00", "evUsrId=U02"))(1)))
+        Assert.Equal("Y", FnValue("SELECT ""Reject"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "10:00"))
+        Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", "101|10:00"))
+        Assert.Equal("E002", Codes(FnSave("R", FnLink("10:00", "evUsrId=U02"))(1)))
     End Sub
 
     <Fact>

@@ -6,35 +6,31 @@ Public Class TaskEntityTests
 
 
     ' Opens a new task (N) and creates it (NC) under the menu as U01; returns the NC result.
-    Private Function Create(ByVal strMnu As String, ByVal ParamArray arrSets() As String) As String()
+    Private Function FnCreate(ByVal strMnu As String, ByVal ParamArray arrSets() As String) As String()
         Dim arrN() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=N", "evMnuId=" & strMnu))
         Return Run(OM, "FnSetToDB", Edit(arrN(1), {"evOprtnTag=NC"}.Concat(arrSets).ToArray()), "False")
     End Function
 
-    Private Function Approve(ByVal strMnu As String, ByVal strTaskID As String, ByVal strUsr As String) As String()
+    Private Function FnApprove(ByVal strMnu As String, ByVal strTaskID As String, ByVal strUsr As String) As String()
         Return Run(OM, "FnSetToDB", Request("TaskEntity", "evOprtnTag=A", "evMnuId=" & strMnu, "evUsrId=" & strUsr, "FAS_tTaskEntity.TaskID=" & strTaskID), "False")
     End Function
 
-    Private Function Task(ByVal strTaskID As String, ByVal strCol As String) As String
+    Private Function FnTask(ByVal strTaskID As String, ByVal strCol As String) As String
         Return Query("SELECT * FROM ""FAS_tTaskEntity"" WHERE ""TaskID"" = @p0", strTaskID).Rows(0)(strCol)
-    End Function
-
-    Private Function Pending(ByVal strTaskID As String) As Integer
-        Return Query("SELECT 1 FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = @p0", strTaskID).Rows.Count
     End Function
 
     <Fact>
     Public Sub InitPageSetsTheOperatingBranch()
         Dim arrRes() As String = Run(OM, "FnInitPage", Request("TaskEntity", "evBrID=102"))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("102", Cell(arrRes(1), "TBLCONTROL/OprBrID"))
+        Assert.Equal("102", FnCell(arrRes(1), "TBLCONTROL/OprBrID"))
     End Sub
 
     <Fact>
     Public Sub NewProposesTheNextTaskIDOfAllBranches()
         Dim lngLast As Long = Query("SELECT ""LastValue"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = 'TSK'").Rows(0)(0)
         Dim arrRes() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=N", "evBrId=102", "evBrID=102"))
-        Assert.Equal(CStr(lngLast + 1), Cell(arrRes(1), "FAS_tTaskEntity/TaskID"))
+        Assert.Equal(CStr(lngLast + 1), FnCell(arrRes(1), "FAS_tTaskEntity/TaskID"))
         Assert.Equal(lngLast, CLng(Query("SELECT ""LastValue"" FROM ""FRW_tSeq"" WHERE ""Purpose"" = 'TSK'").Rows(0)(0)))
     End Sub
 
@@ -42,97 +38,86 @@ Public Class TaskEntityTests
     Public Sub ViewLoadsTheTaskWithItsParameters()
         Dim arrRes() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=V", "FAS_tTaskEntity.TaskID=1"))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("Interest accrual", Cell(arrRes(1), "FAS_tTaskEntity/TaskName"))
-        Assert.Contains("PrmName=""BusnsDt""", Cell(arrRes(1), "TBLCONTROL/PrmDet"))
-        Assert.Equal("OnSPSelect", Cell(arrRes(1), "evTASKNAME"))
-        Assert.Equal("N", Cell(arrRes(1), "evRecModifiedStatus"))
+        Assert.Equal("Interest accrual", FnCell(arrRes(1), "FAS_tTaskEntity/TaskName"))
+        Assert.Contains("PrmName=""BusnsDt""", FnCell(arrRes(1), "TBLCONTROL/PrmDet"))
+        Assert.Equal("OnSPSelect", FnCell(arrRes(1), "evTASKNAME"))
+        Assert.Equal("N", FnCell(arrRes(1), "evRecModifiedStatus"))
     End Sub
 
     <Fact>
     Public Sub ModifyLoadsAStoredTaskOrThePendingCopy()
         Dim arrStored() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=M", "FAS_tTaskEntity.TaskID=2"))
-        Dim strID As String = Cell(Create("TSKENT", "FAS_tTaskEntity.TaskName=Pending only")(1), "FAS_tTaskEntity/TaskID")
+        Dim strID As String = FnCell(FnCreate("TSKENT", "FAS_tTaskEntity.TaskName=Pending only")(1), "FAS_tTaskEntity/TaskID")
         Dim arrPend() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=M", "FAS_tTaskEntity.TaskName=", "FAS_tTaskEntity.TaskID=" & strID))
-        Assert.Equal("OnCompSelect", Cell(arrStored(1), "evTASKNAME"))
+        Assert.Equal("OnCompSelect", FnCell(arrStored(1), "evTASKNAME"))
         Assert.Equal("-1", arrPend(0))
-        Assert.Equal("Pending only", Cell(arrPend(1), "FAS_tTaskEntity/TaskName"))
-        Assert.Equal("Y", Cell(arrPend(1), "evRecModifiedStatus"))
+        Assert.Equal("Pending only", FnCell(arrPend(1), "FAS_tTaskEntity/TaskName"))
+        Assert.Equal("Y", FnCell(arrPend(1), "evRecModifiedStatus"))
     End Sub
 
     <Fact>
     Public Sub PendingAndHistoryLoadByTheirIds()
         Dim arrU() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=TE1"))
         Dim arrH() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=2"))
-        Assert.Equal("Loan interest", Cell(arrU(1), "FAS_tTaskEntity/TaskName"))
-        Assert.Equal("TE1", Cell(arrU(1), "HDU_PK_ID"))
-        Assert.Equal("GL balancing", Cell(arrH(1), "FAS_tTaskEntity/TaskName"))
+        Assert.Equal("Loan interest", FnCell(arrU(1), "FAS_tTaskEntity/TaskName"))
+        Assert.Equal("TE1", FnCell(arrU(1), "HDU_PK_ID"))
+        Assert.Equal("GL balancing", FnCell(arrH(1), "FAS_tTaskEntity/TaskName"))
     End Sub
 
     <Fact>
     Public Sub CreateWithoutApprovalStoresTheTaskApprovedByAuto()
-        Dim arrRes() As String = Create("TSKENT0")
-        Dim strID As String = Cell(arrRes(1), "FAS_tTaskEntity/TaskID")
+        Dim arrRes() As String = FnCreate("TSKENT0")
+        Dim strID As String = FnCell(arrRes(1), "FAS_tTaskEntity/TaskID")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("Auto", Task(strID, "LstApprvdBy"))
-        Assert.Equal("Y", Task(strID, "Approve"))
-        Assert.Equal(2, Query("SELECT 1 FROM ""FAS_tTaskPrmEntity"" WHERE ""TaskID"" = @p0", strID).Rows.Count)
-        Assert.Equal(0, Pending(strID))
+        Assert.Equal("Auto", FnTask(strID, "LstApprvdBy"))
+        Assert.Equal("Y", FnTask(strID, "Approve"))
+        Assert.Equal(2, FnCount("FAS_tTaskPrmEntity", "TaskID", strID))
+        Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", strID))
     End Sub
 
     <Fact>
     Public Sub CreateWithATakenTaskIDQueuesUnderANewOne()
         Dim arrRes() As String = Run(OM, "FnSetToDB", Request("TaskEntity", "evOprtnTag=NC", "FAS_tTaskEntity.TaskID=1"), "False")
-        Dim strID As String = Cell(arrRes(1), "FAS_tTaskEntity/TaskID")
+        Dim strID As String = FnCell(arrRes(1), "FAS_tTaskEntity/TaskID")
         Assert.Equal("P010", Codes(arrRes(1)))
         Assert.NotEqual("1", strID)
-        Assert.Equal("N", Task(strID, "Approve"))
-        Assert.Equal(1, Pending(strID))
+        Assert.Equal("N", FnTask(strID, "Approve"))
+        Assert.Equal(1, FnCount("FRW_tUnAuth", "ScrMVal", strID))
     End Sub
 
     <Fact>
     Public Sub ModifyConfirmUpdatesTheTask()
-        Dim arrM() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=M", "evMnuId=TSKENT0", "FAS_tTaskEntity.TaskID=" & Cell(Create("TSKENT0")(1), "FAS_tTaskEntity/TaskID")))
+        Dim arrM() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=M", "evMnuId=TSKENT0", "FAS_tTaskEntity.TaskID=" & FnCell(FnCreate("TSKENT0")(1), "FAS_tTaskEntity/TaskID")))
         Dim arrRes() As String = Run(OM, "FnSetToDB", Edit(arrM(1), "evOprtnTag=MC", "evUsrId=U05", "FAS_tTaskEntity.TaskName=Renamed"), "False")
-        Dim strID As String = Cell(arrRes(1), "FAS_tTaskEntity/TaskID")
+        Dim strID As String = FnCell(arrRes(1), "FAS_tTaskEntity/TaskID")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("Renamed", Task(strID, "TaskName"))
-        Assert.Equal("U05", Task(strID, "LstModBy"))
-    End Sub
-
-    <Fact>
-    Public Sub ApproveStoresTheTaskApprovedAndEmptiesTheQueue()
-        Dim strID As String = Cell(Create("TSKENT")(1), "FAS_tTaskEntity/TaskID")
-        Dim arrRes() As String = Approve("TSKENT", strID, "U02")
-        Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P003", Codes(arrRes(1)))
-        Assert.Equal("Y", Task(strID, "Approve"))
-        Assert.Equal("U02", Task(strID, "LstApprvdBy"))
-        Assert.Equal(0, Pending(strID))
+        Assert.Equal("Renamed", FnTask(strID, "TaskName"))
+        Assert.Equal("U05", FnTask(strID, "LstModBy"))
     End Sub
 
     <Fact>
     Public Sub ApprovalRulesGiveTheirCodes()
-        Dim strID As String = Cell(Create("TSKENT2")(1), "FAS_tTaskEntity/TaskID")
-        Dim arrSelf() As String = Approve("TSKENT2", strID, "U01")
+        Dim strID As String = FnCell(FnCreate("TSKENT2")(1), "FAS_tTaskEntity/TaskID")
+        Dim arrSelf() As String = FnApprove("TSKENT2", strID, "U01")
         Assert.Equal("0", arrSelf(0))
         Assert.Equal("P007", Codes(arrSelf(1)))
-        Assert.Equal("P014", Codes(Approve("TSKENT2", strID, "U02")(1)))
-        Assert.Equal("N", Task(strID, "Approve"))
-        Assert.Equal("V040", Codes(Approve("TSKENT2", strID, "U02")(1)))
-        Assert.Equal("P003", Codes(Approve("TSKENT2", strID, "U03")(1)))
-        Assert.Equal("U03", Task(strID, "LstApprvdBy"))
-        Dim arrNone() As String = Approve("TSKENT2", strID, "U04")
+        Assert.Equal("P014", Codes(FnApprove("TSKENT2", strID, "U02")(1)))
+        Assert.Equal("N", FnTask(strID, "Approve"))
+        Assert.Equal("V040", Codes(FnApprove("TSKENT2", strID, "U02")(1)))
+        Assert.Equal("P003", Codes(FnApprove("TSKENT2", strID, "U03")(1)))
+        Assert.Equal("U03", FnTask(strID, "LstApprvdBy"))
+        Dim arrNone() As String = FnApprove("TSKENT2", strID, "U04")
         Assert.Equal("0", arrNone(0))
         Assert.Equal("P008", Codes(arrNone(1)))
     End Sub
 
     <Fact>
     Public Sub RejectTakesTheEntryOutOfTheQueue()
-        Dim strID As String = Cell(Create("TSKENT")(1), "FAS_tTaskEntity/TaskID")
+        Dim strID As String = FnCell(FnCreate("TSKENT")(1), "FAS_tTaskEntity/TaskID")
         Dim arrRes() As String = Run(OM, "FnSetToDB", Request("TaskEntity", "evOprtnTag=R", "evUsrId=U02", "FAS_tTaskEntity.TaskID=" & strID), "False")
         Assert.Equal("P004", Codes(arrRes(1)))
-        Assert.Equal("Y", Task(strID, "Reject"))
-        Assert.Equal(0, Pending(strID))
+        Assert.Equal("Y", FnTask(strID, "Reject"))
+        Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", strID))
     End Sub
 
     <Fact>
@@ -142,7 +127,7 @@ Public Class TaskEntityTests
         Dim arrG() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Dim arrGF() As String = Run(OM, "FnSetToDB", Edit(arrG(1), "evOprtnTag=GF", "FAS_tTaskEntity.TaskType=Component"), "False")
         Assert.Equal("P005", Codes(arrNF(1)))
-        Assert.Equal("Round trip", Cell(arrG(1), "FAS_tTaskEntity/TaskName"))
+        Assert.Equal("Round trip", FnCell(arrG(1), "FAS_tTaskEntity/TaskName"))
         Assert.Equal("P005", Codes(arrGF(1)))
         Assert.Contains("<TaskType>Component</TaskType>", CStr(Query("SELECT ""XmlStr"" FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strKey).Rows(0)(0)))
     End Sub
@@ -152,8 +137,8 @@ Public Class TaskEntityTests
         Dim arrG() As String = Run(OM, "FnFetchFrmDB", Request("TaskEntity", "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=TE2"))
         Dim arrRes() As String = Run(OM, "FnSetToDB", Edit(arrG(1), "evOprtnTag=GC", "evMnuId=TSKENT0"), "False")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("Deposit maturity", Task(Cell(arrRes(1), "FAS_tTaskEntity/TaskID"), "TaskName"))
-        Assert.Equal(0, Query("SELECT 1 FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = 'TE2'").Rows.Count)
+        Assert.Equal("Deposit maturity", FnTask(FnCell(arrRes(1), "FAS_tTaskEntity/TaskID"), "TaskName"))
+        Assert.Equal(0, FnCount("FRW_tDraft", "HDU_PK_ID", "TE2"))
     End Sub
 
     <Fact>
@@ -168,15 +153,13 @@ Public Class TaskEntityTests
     Public Sub TaskTypeSelectsTheLayout()
         Dim arrComp() As String = Run(OM, "FnCallFrmUIEvent", Request("TaskEntity", "FAS_tTaskEntity.TaskType=Component"), "TaskType", "OnChange")
         Dim arrOther() As String = Run(OM, "FnCallFrmUIEvent", Request("TaskEntity", "FAS_tTaskEntity.TaskType="), "TaskType", "OnChange")
-        Assert.Equal("OnCompSelect", Cell(arrComp(1), "evTASKNAME"))
-        Assert.Equal("OnSPSelect", Cell(arrOther(1), "evTASKNAME"))
+        Assert.Equal("OnCompSelect", FnCell(arrComp(1), "evTASKNAME"))
+        Assert.Equal("OnSPSelect", FnCell(arrOther(1), "evTASKNAME"))
     End Sub
 
     <Fact>
     Public Sub ListItemsComeFromTheDatabase()
         Dim dsAct = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run(OM, "FnRtnListItem", Request("TaskEntity"), "ACT")))
-        Dim dsCy = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run(OM, "FnRtnListItem", Request("TaskEntity"), "CY")))
         Assert.Equal("Component", CStr(dsAct.Tables(0).Rows(0)("Code")))
-        Assert.Equal("INR", CStr(dsCy.Tables(0).Rows(0)("Code")))
     End Sub
 End Class

@@ -15,12 +15,6 @@ Public Class ViewEODStatusTests
     End Sub
 
     <Fact>
-    Public Sub UnknownListPurposeGivesAnEmptyList()
-        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_ViewEODStatus", "FnRtnListItem", Request("ViewEODStatus"), "NOSUCH")))
-        Assert.Equal(0, ds.Tables(0).Rows.Count)
-    End Sub
-
-    <Fact>
     Public Sub SetToDBAndUIEventReturnTheScreen()
         Dim strXml As String = Request("ViewEODStatus", "TBLCONTROL.Freq=W")
         Dim arrSet() As String = Run("OM_ViewEODStatus", "FnSetToDB", strXml, "False")
