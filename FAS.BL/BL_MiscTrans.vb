@@ -8,6 +8,8 @@ Public Class BL_MiscTrans
     Private objTTDepr As New StrManip
     Public Property ScrXmlCaption As String
     Public Property ScrXmlSchema As String
+    ' Whether a line of amount zero is taken (the service-tax vouchers' zero TDS pair).
+    Protected Overridable ReadOnly Property blnZeroAmt As Boolean = False
 
     ' The header's BusnDt, and for every tag but N its FASTxnID, must be filled in (V002 each).
     Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
@@ -27,8 +29,8 @@ Public Class BL_MiscTrans
         End Try
     End Function
 
-    ' The voucher needs lines; each line its product, GL head and an amount above zero on its side
-    ' (V002 each); and the debits must equal the credits (V600).
+    ' The voucher needs lines; each line its product, GL head and an amount above zero (or zero,
+    ' with blnZeroAmt) on its side (V002 each); and the debits must equal the credits (V600).
     Public Function FnRecordValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
         Try
             Dim ColnEntVar() As Collection = Nothing
@@ -44,7 +46,7 @@ Public Class BL_MiscTrans
                 Dim strAmtFld As String = If(drLine("TxnType") = "Debit", "DrAmt", "CrAmt")
                 Dim decAmt As Decimal = CDec(Val(drLine(strAmtFld)))
                 For Each strFld As String In New String() {"PrdID", "GLHeadID", strAmtFld}
-                    If Trim(drLine(strFld)) = "" Or (strFld = strAmtFld And decAmt <= 0) Then StrErrMsg = FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(ScrXmlCaption, "ITEMDET", strFld) & " (line " & (intI + 1) & ")")
+                    If Trim(drLine(strFld)) = "" Or (strFld = strAmtFld And (decAmt < 0 Or decAmt = 0 And Not blnZeroAmt)) Then StrErrMsg = FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(ScrXmlCaption, "ITEMDET", strFld) & " (line " & (intI + 1) & ")")
                 Next
                 If strAmtFld = "DrAmt" Then decDr += decAmt Else decCr += decAmt
             Next

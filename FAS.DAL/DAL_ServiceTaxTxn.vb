@@ -8,8 +8,9 @@ Public Class DAL_ServiceTaxTxn
     Private objTTDepr As New StrManip
 
     ' One row "Table" of the terms of the party (GL head, account) for a whole-number amount:
-    ' STAmt = amount x eligible % x ST %, TDSAmt = amount x TDS % once the year's payments
-    ' (TCumAmt) plus the amount pass TLimit; both rounded to whole numbers. GST is given back
+    ' STAmt = amount x eligible % x ST %, TDSAmt = amount x TDS % once the payments so far
+    ' (TCumAmt: the opening figure of FAS_tSTCumPmt plus the party's approved vouchers) plus the
+    ' amount pass TLimit; both rounded to whole numbers. GST is given back
     ' (no GST column when none is passed, as from OM_ServiceTaxTxn_SO).
     Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = Nothing) As String()
         Try
@@ -18,7 +19,8 @@ Public Class DAL_ServiceTaxTxn
                 "COALESCE(t.""TDSApp"", 'N') AS ""TDSApp"", COALESCE(t.""TDSPANNo"", '') AS ""TDSPANNo"", COALESCE(t.""TDSPercent"", 0)::text AS ""TDSPercent"", " &
                 "(CASE WHEN t.""TDSApp"" = 'Y' AND COALESCE(c.""CumAmt"", 0) + @p2::numeric > t.""TLimit"" THEN round(@p2::numeric * t.""TDSPercent"" / 100) ELSE 0 END)::bigint::text AS ""TDSAmt"", " &
                 "COALESCE(t.""TLimit"", 0)::text AS ""TLimit"", COALESCE(c.""CumAmt"", 0)::text AS ""TCumAmt""" & If(strGST Is Nothing, "", ", @p3 AS ""GST""") &
-                " FROM (SELECT @p0 AS ""GLHeadID"", @p1 AS ""AcctID"") k LEFT JOIN ""FAS_tSTTerms"" t USING (""GLHeadID"", ""AcctID"") LEFT JOIN ""FAS_tSTCumPmt"" c ON c.""AcctID"" = k.""AcctID""",
+                " FROM (SELECT @p0 AS ""GLHeadID"", @p1 AS ""AcctID"") k LEFT JOIN ""FAS_tSTTerms"" t USING (""GLHeadID"", ""AcctID""), LATERAL (SELECT COALESCE((SELECT ""CumAmt"" FROM ""FAS_tSTCumPmt"" WHERE ""AcctID"" = k.""AcctID""), 0) + " &
+                "COALESCE((SELECT SUM(""cashamt""::numeric) FROM ""INT_tMiscTxnHdr"" WHERE ""AcctID1"" = k.""AcctID"" AND ""Approve"" = 'Y'), 0) AS ""CumAmt"") c",
                 strGLHeadID, strAcctID, strAmt, strGST)
             Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}
         Catch ex As Exception
@@ -28,7 +30,8 @@ Public Class DAL_ServiceTaxTxn
 
     ' The voucher's lines: party debit strAmount1 (amount - TDS), service tax debit strSTAmt,
     ' bank or cash credit strAmount (amount + ST - TDS), then the TDS journal (party debit, TDS
-    ' payable credit strTDSAmt). Lines of no amount are left out.
+    ' payable credit strTDSAmt). With service tax all five lines are given, else lines of no
+    ' amount are left out.
     Public Function FnGetGLHead_BVP_ST(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strGLHeadID As String, ByVal strAmount As String, ByVal strTDSAmt As String, ByVal strBrID As String, ByVal strValueDt As String, ByVal strAcctID As String, ByVal strNarration As String, ByVal strSTAmt As String, ByVal strAmount1 As String, ByVal strTaxGL As String, ByVal strTaxGLAmt As String, Optional ByVal strGST As String = Nothing) As String()
         Try
             Return FnGetSTLines(strUnqID, strMnuID, strGLHeadID, strAcctID, strBrID, strValueDt, strNarration, strAmount1, strSTAmt, strAmount, strTDSAmt)
@@ -46,7 +49,7 @@ Public Class DAL_ServiceTaxTxn
             "FROM ""FAS_tMnuGLHead"" m JOIN ""FAS_tGLHead"" g ON g.""GLHeadId"" = m.""GlHeadID"" JOIN ""FAS_tSTTerms"" t ON t.""GLHeadID"" = @p1 AND t.""AcctID"" = @p2, " &
             "LATERAL (VALUES (1, t.""PrdID"", @p2, @p1, 'Debit', @p6), (2, t.""PrdID"", '', t.""STGLHeadID"", 'Debit', @p7), (3, m.""PrdID"", m.""AcctID"", m.""GlHeadID"", 'Credit', @p8), " &
             "(4, t.""PrdID"", @p2, @p1, 'Debit', @p9), (5, t.""PrdID"", '', t.""TDSGLHeadID"", 'Credit', @p9)) v(""SlNo"", ""PrdID"", ""AcctID"", ""GLHeadID"", ""TxnType"", ""Amt"") " &
-            "WHERE m.""MnuID"" = @p0 AND v.""Amt""::numeric > 0 ORDER BY v.""SlNo""",
+            "WHERE m.""MnuID"" = @p0 AND (v.""Amt""::numeric > 0 OR @p7::numeric > 0) ORDER BY v.""SlNo""",
             strMnuID, strGLHeadID, strAcctID, strBrID, strValueDt, strNarration, strPartyAmt, strSTAmt, strBankAmt, strTDSAmt)
         If dsRes.Tables(0).Rows.Count = 0 Then Return New String() {"0", "", ""}
         Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}

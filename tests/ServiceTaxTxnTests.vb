@@ -43,12 +43,12 @@ Public Class ServiceTaxTxnTests
     End Sub
 
     ' N: the party's tax figures and the lines they give. ACC001: ST 15% and TDS 2%; ACC002: TDS
-    ' only (SO through FnGetGLHead_BVP); ACC003: ST 12% on 40%, no TDS below its limit.
+    ' only (SO through FnGetGLHead_BVP); ACC003: ST 12% on 40%, a zero TDS pair below its limit.
     <Theory>
     <InlineData("ServiceTaxTxn", "ACC001", "1000", "150", "20", "D501010:980,D101030:150,C101020:1130,D501010:20,C501030:20")>
     <InlineData("ServiceTaxTxn", "ACC002", "10000", "0", "200", "D501010:9800,C101020:9800,D501010:200,C501030:200")>
     <InlineData("ServiceTaxTxn_SO", "ACC002", "10000", "0", "200", "D501010:9800,C101020:9800,D501010:200,C501030:200")>
-    <InlineData("ServiceTaxTxnCPV", "ACC003", "10000", "480", "0", "D501010:10000,D101030:480,C101010:10480")>
+    <InlineData("ServiceTaxTxnCPV", "ACC003", "10000", "480", "0", "D501010:10000,D101030:480,C101010:10480,D501010:0,C501030:0")>
     Public Sub NewWorksOutTaxAndLines(ByVal strScreen As String, ByVal strAcct As String, ByVal strCash As String, ByVal strST As String, ByVal strTDS As String, ByVal strLines As String)
         Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "INT_tMiscTxnHdr.AcctID1=" & strAcct, "INT_tMiscTxnHdr.cashAmt=" & strCash, "TBLCONTROL.TranDet_GrdXml="))
         Assert.Equal("-1", arrRes(0))
@@ -104,6 +104,29 @@ Public Class ServiceTaxTxnTests
         Dim dtFas As DataTable = Query("SELECT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 ORDER BY ""SlNo""", FnTxnID(strXml))
         Assert.Equal(strTypes, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r("VchType"))))
         Assert.Equal(strInitFrom, CStr(dtFas.Rows(0)("InitFrom")))
+    End Sub
+
+    ' N, NC and A under the TDS limit: the bank or cash line is posted with the payment, and each
+    ' voucher balances.
+    <Theory>
+    <InlineData("ServiceTaxTxn", "BPV:0,JV:0")>
+    <InlineData("ServiceTaxTxnCPV", "CPV:0,JV:0")>
+    <InlineData("ServiceTaxTxn_SO", "BPVSO:0,JVSO:0")>
+    Public Sub ApproveUnderTheTDSLimitPostsBalancedVouchers(ByVal strScreen As String, ByVal strBalances As String)
+        Dim strNew As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "INT_tMiscTxnHdr.AcctID1=ACC003", "TBLCONTROL.TranDet_GrdXml="))(1)
+        Dim strXml As String = FnRun(strScreen, "FnSetToDB", Edit(strNew, "evOprtnTag=NC"), "False")(1)
+        Assert.Equal("P003", Codes(FnApprove(strScreen, strXml)))
+        Dim dtFas As DataTable = Query("SELECT ""VchType"" || ':' || SUM(""DrAmt""::numeric - ""CrAmt""::numeric) FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 GROUP BY ""VchType"" ORDER BY 1", FnTxnID(strXml))
+        Assert.Equal(strBalances, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+    End Sub
+
+    ' The payments so far (TCumAmt) grow by an approved voucher's amount.
+    <Fact>
+    Public Sub ApprovedVoucherCountsInThePaymentsSoFar()
+        Dim strReq As String = Request("ServiceTaxTxn", "TBLCONTROL.TranDet_GrdXml=")
+        Dim lngBefore As Long = CLng(Cell(FnRun("ServiceTaxTxn", "FnFetchFrmDB", strReq)(1), "TCumAmt"))
+        FnApprove("ServiceTaxTxn", FnCreate("ServiceTaxTxn", "Paid"))
+        Assert.Equal(lngBefore + 1000, CLng(Cell(FnRun("ServiceTaxTxn", "FnFetchFrmDB", strReq)(1), "TCumAmt")))
     End Sub
 
     <Theory>
