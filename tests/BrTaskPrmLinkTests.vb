@@ -4,32 +4,32 @@ Public Class BrTaskPrmLinkTests
 
     ' The request for task 2 in branch 101 at its own execution time, with the user's edits.
     Private Function FnReq(ByVal strExecTime As String, ByVal ParamArray arrSets() As String) As String
-        Return Edit(Request("BrTaskPrmLink", "FAS_tTaskPrmLink.TaskID=2", "FAS_tTaskPrmLink.ExecTime=" & strExecTime), arrSets)
+        Return FnEdit(FnRequest("BrTaskPrmLink", "FAS_tTaskPrmLink.TaskID=2", "FAS_tTaskPrmLink.ExecTime=" & strExecTime), arrSets)
     End Function
 
     Private Function FnSet(ByVal strXml As String, ByVal ParamArray arrSets() As String) As String()
-        Return Run("OM_BrTaskPrmLink", "FnSetToDB", Edit(strXml, arrSets), "False")
+        Return FnRun("OM_BrTaskPrmLink", "FnSetToDB", FnEdit(strXml, arrSets), "False")
     End Function
 
     Private Function FnFetch(ByVal ParamArray arrSets() As String) As String()
-        Return Run("OM_BrTaskPrmLink", "FnFetchFrmDB", Request("BrTaskPrmLink", arrSets))
+        Return FnRun("OM_BrTaskPrmLink", "FnFetchFrmDB", FnRequest("BrTaskPrmLink", arrSets))
     End Function
 
     Private Function FnLink(ByVal strExecTime As String) As DataTable
-        Return Query("SELECT l.*, d.""PrmValue"" FROM ""FAS_tTaskPrmLink"" l LEFT JOIN ""FAS_tTaskPrmLinkDtl"" d USING (""TaskID"", ""BrID"", ""TskBrLnk_FK"", ""ExecTime"") WHERE l.""BrID"" = '101' AND l.""ExecTime"" = @p0", strExecTime)
+        Return FnQuery("SELECT l.*, d.""PrmValue"" FROM ""FAS_tTaskPrmLink"" l LEFT JOIN ""FAS_tTaskPrmLinkDtl"" d USING (""TaskID"", ""BrID"", ""TskBrLnk_FK"", ""ExecTime"") WHERE l.""BrID"" = '101' AND l.""ExecTime"" = @p0", strExecTime)
     End Function
 
     Private Function FnPending(ByVal strExecTime As String) As DataTable
-        Return Query("SELECT * FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = @p0", "2|101|1|" & strExecTime)
+        Return FnQuery("SELECT * FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = @p0", "2|101|1|" & strExecTime)
     End Function
 
     Private Function FnDraftID(ByVal strExecTime As String) As String
-        Return Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = @p0", "101|2||" & strExecTime).Rows(0)(0)
+        Return FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = @p0", "101|2||" & strExecTime).Rows(0)(0)
     End Function
 
     <Fact>
     Public Sub InitPageSetsBranchAndNote()
-        Dim arrRes() As String = Run("OM_BrTaskPrmLink", "FnInitPage", Request("BrTaskPrmLink", "evBrId=102", "FAS_tTaskPrmLink.BrId="))
+        Dim arrRes() As String = FnRun("OM_BrTaskPrmLink", "FnInitPage", FnRequest("BrTaskPrmLink", "evBrId=102", "FAS_tTaskPrmLink.BrId="))
         Assert.Contains("<BrId>102</BrId>", arrRes(1))
         Assert.Contains("Should type #BUSNSDT# in Parameter Value field", arrRes(1))
     End Sub
@@ -54,7 +54,7 @@ Public Class BrTaskPrmLinkTests
     Public Sub UnknownTaskOnViewIsNotFound()
         Dim arrRes() As String = FnFetch("FAS_tTaskPrmLink.TaskID=99")
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("P009", Codes(arrRes(1)))
+        Assert.Equal("P009", FnCodes(arrRes(1)))
     End Sub
 
     <Fact>
@@ -113,7 +113,7 @@ Public Class BrTaskPrmLinkTests
         FnSet(strXml, "evOprtnTag=NC", strPrm)
         Dim lstCodes As New List(Of String)
         For Each strUsr As String In New String() {"U01", "U02", "U02", "U03", "U03"}
-            lstCodes.Add(Codes(FnSet(strXml, "evOprtnTag=A", "evUsrId=" & strUsr)(1)))
+            lstCodes.Add(FnCodes(FnSet(strXml, "evOprtnTag=A", "evUsrId=" & strUsr)(1)))
         Next
         Assert.Equal("P007,P014,V040,P003,P008", String.Join(",", lstCodes))
         Dim drLnk As DataRow = FnLink("03:00").Rows(0)
@@ -125,7 +125,7 @@ Public Class BrTaskPrmLinkTests
         FnSet(FnReq("04:00", "evOprtnTag=NC", strPrm))
         Dim arrRes() As String = FnSet(FnReq("04:00", "evOprtnTag=R", "evUsrId=U02", strPrm))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("P004", FnCodes(arrRes(1)))
         Assert.Equal("Y", CStr(FnLink("04:00").Rows(0)("Reject")))
         Assert.Equal(0, FnPending("04:00").Rows.Count)
     End Sub
@@ -135,8 +135,8 @@ Public Class BrTaskPrmLinkTests
         FnSet(FnReq("06:00", "evOprtnTag=NF"))
         Dim strID As String = FnDraftID("06:00")
         Dim arrRes() As String = FnSet(FnReq("06:00", "evOprtnTag=GF", "TBLCONTROLDEF.HDU_PK_ID=" & strID, strPrm))
-        Assert.Equal("P005", Codes(arrRes(1)))
-        Assert.Contains("#BUSNSDT#", CStr(Query("SELECT ""XmlStr"" FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID).Rows(0)(0)))
+        Assert.Equal("P005", FnCodes(arrRes(1)))
+        Assert.Contains("#BUSNSDT#", CStr(FnQuery("SELECT ""XmlStr"" FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID).Rows(0)(0)))
     End Sub
 
     <Fact>
@@ -151,14 +151,14 @@ Public Class BrTaskPrmLinkTests
 
     <Fact>
     Public Sub UIEventEchoesTheScreen()
-        Dim arrRes() As String = Run("OM_BrTaskPrmLink", "FnCallFrmUIEvent", Request("BrTaskPrmLink"), "TaskID", "OnChange")
+        Dim arrRes() As String = FnRun("OM_BrTaskPrmLink", "FnCallFrmUIEvent", FnRequest("BrTaskPrmLink"), "TaskID", "OnChange")
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<ExecTime>21:00</ExecTime>", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub FrequencyListComesFromTheDatabase()
-        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_BrTaskPrmLink", "FnRtnListItem", Request("BrTaskPrmLink"), "FREQ")))
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(FnRun("OM_BrTaskPrmLink", "FnRtnListItem", FnRequest("BrTaskPrmLink"), "FREQ")))
         Assert.Equal(6, ds.Tables(0).Rows.Count)
     End Sub
 End Class

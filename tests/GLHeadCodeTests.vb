@@ -2,36 +2,36 @@
 <Collection("db")>
 Public Class GLHeadCodeTests
     Private Function FnRun(ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As String()
-        Return Run("OM_GLHeadCode", strFunction, strXml, arrArgs)
+        Return Screen.FnRun("OM_GLHeadCode", strFunction, strXml, arrArgs)
     End Function
 
     ' The screen request for a head under 501000, with the given tag and edits.
     Private Function FnReq(ByVal strHeadId As String, ByVal strTag As String, ByVal ParamArray arrSets() As String) As String
-        Return Edit(Request("GLHeadCode", "FAS_tGLHead.GLHeadId=" & strHeadId, "evOprtnTag=" & strTag), arrSets)
+        Return FnEdit(FnRequest("GLHeadCode", "FAS_tGLHead.GLHeadId=" & strHeadId, "evOprtnTag=" & strTag), arrSets)
     End Function
 
     Private Function FnHead(ByVal strHeadId As String) As DataTable
-        Return Query("SELECT * FROM ""FAS_tGLHead"" WHERE ""GLHeadId"" = @p0", strHeadId)
+        Return FnQuery("SELECT * FROM ""FAS_tGLHead"" WHERE ""GLHeadId"" = @p0", strHeadId)
     End Function
 
     Private Function FnPendingId(ByVal strHeadId As String) As String
-        Return Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = @p0", strHeadId).Rows(0)(0)
+        Return FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""ScrMVal"" = @p0", strHeadId).Rows(0)(0)
     End Function
 
     Private Function FnDraftId(ByVal strHeadId As String) As String
-        Return Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = @p0", strHeadId).Rows(0)(0)
+        Return FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = @p0", strHeadId).Rows(0)(0)
     End Function
 
     <Fact>
     Public Sub InitPageCarriesTheHeadsForTheTree()
-        Dim arrRes() As String = FnRun("FnInitPage", Request("GLHeadCode"))
+        Dim arrRes() As String = FnRun("FnInitPage", FnRequest("GLHeadCode"))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("&lt;HeadCode&gt;501023&lt;/HeadCode&gt;", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub NewFetchBuildsTheTree()
-        Dim strTree As String = Run("OM_GLHeadCode", "FnNewFetch", "", "U01", "GLHEAD", "15-Dec-2026")
+        Dim strTree As String = Screen.FnRun("OM_GLHeadCode", "FnNewFetch", "", "U01", "GLHEAD", "15-Dec-2026")
         Assert.Contains("<branch id='501000' value='501000' HasLowLevel='Y'", strTree)
         Assert.Contains("<leaf><leafText>Pay orders</leafText><HeadCode>501023</HeadCode>", strTree)
     End Sub
@@ -66,9 +66,9 @@ Public Class GLHeadCodeTests
 
     <Fact>
     Public Sub DraftSavedThenUpdatedThenLoaded()
-        Assert.Equal("P005", Codes(FnRun("FnSetToDB", FnReq("502003", "NF", "FAS_tGLHead.HeadName=First"))(1)))
+        Assert.Equal("P005", FnCodes(FnRun("FnSetToDB", FnReq("502003", "NF", "FAS_tGLHead.HeadName=First"))(1)))
         Dim strId As String = FnDraftId("502003")
-        Assert.Equal("P005", Codes(FnRun("FnSetToDB", FnReq("502003", "GF", "FAS_tGLHead.HeadName=Second", "TBLCONTROLDEF.HDU_PK_ID=" & strId))(1)))
+        Assert.Equal("P005", FnCodes(FnRun("FnSetToDB", FnReq("502003", "GF", "FAS_tGLHead.HeadName=Second", "TBLCONTROLDEF.HDU_PK_ID=" & strId))(1)))
         Dim arrRes() As String = FnRun("FnFetchFrmDB", FnReq("", "G", "TBLCONTROLDEF.HDU_PK_ID=" & strId))
         Assert.Contains("<HeadName>Second</HeadName>", arrRes(1))
     End Sub
@@ -111,20 +111,20 @@ Public Class GLHeadCodeTests
     Public Sub ApproveGivesItsCodesAndCreatesTheProduct()
         Dim strXml As String = FnReq("502009", "NC", "evMnuId=GLHEAD2")
         FnRun("FnSetToDB", strXml)
-        strXml = Edit(strXml, "evOprtnTag=A")
-        Assert.Equal("P007", Codes(FnRun("FnSetToDB", strXml)(1)))
-        Assert.Equal("P014", Codes(FnRun("FnSetToDB", Edit(strXml, "evUsrId=U02"))(1)))
-        Assert.Equal("V040", Codes(FnRun("FnSetToDB", Edit(strXml, "evUsrId=U02"))(1)))
-        Assert.Equal("P003", Codes(FnRun("FnSetToDB", Edit(strXml, "evUsrId=U03"))(1)))
-        Assert.Equal("P008", Codes(FnRun("FnSetToDB", Edit(strXml, "evUsrId=U03"))(1)))
+        strXml = FnEdit(strXml, "evOprtnTag=A")
+        Assert.Equal("P007", FnCodes(FnRun("FnSetToDB", strXml)(1)))
+        Assert.Equal("P014", FnCodes(FnRun("FnSetToDB", FnEdit(strXml, "evUsrId=U02"))(1)))
+        Assert.Equal("V040", FnCodes(FnRun("FnSetToDB", FnEdit(strXml, "evUsrId=U02"))(1)))
+        Assert.Equal("P003", FnCodes(FnRun("FnSetToDB", FnEdit(strXml, "evUsrId=U03"))(1)))
+        Assert.Equal("P008", FnCodes(FnRun("FnSetToDB", FnEdit(strXml, "evUsrId=U03"))(1)))
         Assert.Equal("Y", CStr(FnHead("502009").Rows(0)("Approve")))
-        Assert.Equal("L", CStr(Query("SELECT ""HeadCatg"" FROM ""FAS_tProduct"" WHERE ""PrdID"" = '502009'").Rows(0)(0)))
+        Assert.Equal("L", CStr(FnQuery("SELECT ""HeadCatg"" FROM ""FAS_tProduct"" WHERE ""PrdID"" = '502009'").Rows(0)(0)))
     End Sub
 
     <Fact>
     Public Sub RejectMarksThePendingHead()
         FnRun("FnSetToDB", FnReq("502010", "NC"))
-        Assert.Equal("P004", Codes(FnRun("FnSetToDB", FnReq("502010", "R"))(1)))
+        Assert.Equal("P004", FnCodes(FnRun("FnSetToDB", FnReq("502010", "R"))(1)))
         Assert.Equal("Y", CStr(FnHead("502010").Rows(0)("Reject")))
         Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", "502010"))
     End Sub
@@ -132,9 +132,9 @@ Public Class GLHeadCodeTests
     <Fact>
     Public Sub DeleteRemovesAPendingHeadButNotAnApprovedOne()
         FnRun("FnSetToDB", FnReq("502011", "NC"))
-        Assert.Equal("P002", Codes(FnRun("FnDeleteFrmDB", FnReq("502011", "D"))(1)))
+        Assert.Equal("P002", FnCodes(FnRun("FnDeleteFrmDB", FnReq("502011", "D"))(1)))
         Assert.Equal(0, FnHead("502011").Rows.Count)
-        Assert.Equal("V099", Codes(FnRun("FnDeleteFrmDB", FnReq("501010", "D"))(1)))
+        Assert.Equal("V099", FnCodes(FnRun("FnDeleteFrmDB", FnReq("501010", "D"))(1)))
         Assert.Equal(1, FnHead("501010").Rows.Count)
     End Sub
 
@@ -144,7 +144,7 @@ Public Class GLHeadCodeTests
         FnRun("FnSetToDB", FnReq("502014", "NC", "FAS_tGLHead.TopLvlHeadId=502013"))
         Dim arrRes() As String = FnRun("FnDeleteFrmDB", FnReq("502013", "D"))
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V038", Codes(arrRes(1)))
+        Assert.Equal("V038", FnCodes(arrRes(1)))
         Assert.Equal(1, FnHead("502013").Rows.Count)
         Assert.Equal(1, FnCount("FRW_tUnAuth", "ScrMVal", "502013"))
     End Sub
@@ -157,7 +157,7 @@ Public Class GLHeadCodeTests
 
     <Fact>
     Public Sub ListsComeFromTheDatabase()
-        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_GLHeadCode", "FnRtnListItem", Request("GLHeadCode"), "TXNTYP")))
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Screen.FnRun("OM_GLHeadCode", "FnRtnListItem", FnRequest("GLHeadCode"), "TXNTYP")))
         Assert.Equal(FnCount("GEN_tListItem", "Purpose", "TXNTYP"), ds.Tables(0).Rows.Count)
     End Sub
 

@@ -5,7 +5,7 @@ Imports System.Xml
 <Collection("db")>
 Public Class LedgerPostingTests
     Private Shared Function FnSave(ByVal ParamArray arrSets() As String) As String()
-        Return Run("OM_MiscTrans", "FnSetToDB", Request("MiscTrans", arrSets), "False")
+        Return FnRun("OM_MiscTrans", "FnSetToDB", FnRequest("MiscTrans", arrSets), "False")
     End Function
 
     <Fact>
@@ -19,7 +19,7 @@ Public Class LedgerPostingTests
         Dim strId As String = FnId(FnSave("evOprtnTag=NC")(1))
         Dim arrRes() As String = FnSave("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=" & strId)
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V038", Codes(arrRes(1)))
-        Assert.Equal("V017", Codes(FnSave("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=999")(1)))
+        Assert.Equal("V038", FnCodes(arrRes(1)))
+        Assert.Equal("V017", FnCodes(FnSave("evOprtnTag=P", "INT_tMiscTxnHdr.FASTxnID=999")(1)))
     End Sub
 End Class

@@ -8,8 +8,8 @@ Public Class MiscTransTDSTests
 
     <Fact>
     Public Sub CreditLinesTakeTheTDSOperation()
-        Dim arrRes() As String = Run(OM, "FnSetToDB", Request(ScreenName, "evOprtnTag=NC", "evMnuId=MISCTDS0"), "False")
+        Dim arrRes() As String = FnRun(OM, "FnSetToDB", FnRequest(ScreenName, "evOprtnTag=NC", "evMnuId=MISCTDS0"), "False")
         Dim strId As String = FnId(arrRes(1))
-        Assert.Equal("OP112", CStr(Query("SELECT ""OprID"" FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0 AND ""TxnType"" = 'C'", strId).Rows(0)(0)))
+        Assert.Equal("OP112", CStr(FnQuery("SELECT ""OprID"" FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0 AND ""TxnType"" = 'C'", strId).Rows(0)(0)))
     End Sub
 End Class

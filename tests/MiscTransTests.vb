@@ -8,11 +8,11 @@ Public MustInherit Class MiscTransJobs
     Protected MustOverride ReadOnly Property Menu As String
 
     Private Function FnReq(ByVal ParamArray arrSets() As String) As String
-        Return Request(ScreenName, arrSets)
+        Return FnRequest(ScreenName, arrSets)
     End Function
 
     Private Function FnSetToDB(ByVal strXml As String, ByVal ParamArray arrSets() As String) As String()
-        Return Run(OM, "FnSetToDB", Edit(strXml, arrSets), "False")
+        Return FnRun(OM, "FnSetToDB", FnEdit(strXml, arrSets), "False")
     End Function
 
     ' A new voucher of the request's two lines, saved on the menu.
@@ -22,7 +22,7 @@ Public MustInherit Class MiscTransJobs
 
     <Fact>
     Public Sub InitPageSetsTheDefaults()
-        Dim arrRes() As String = Run(OM, "FnInitPage", FnReq())
+        Dim arrRes() As String = FnRun(OM, "FnInitPage", FnReq())
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("101", FnCell(arrRes(1), "INT_tMiscTxnDet/BrId"))
         Assert.Equal("INR", FnCell(arrRes(1), "INT_tMiscTxnDet/TxnCyID"))
@@ -30,7 +30,7 @@ Public MustInherit Class MiscTransJobs
 
     <Fact>
     Public Sub NewPrefillsTheMenusDefaultLine()
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", FnReq())
+        Dim arrRes() As String = FnRun(OM, "FnFetchFrmDB", FnReq())
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("GL01", FnCell(arrRes(1), "INT_tMiscTxnDet/PrdID"))
         Assert.NotEqual("", FnCell(arrRes(1), "INT_tMiscTxnDet/GlHeadID"))
@@ -38,7 +38,7 @@ Public MustInherit Class MiscTransJobs
 
     <Fact>
     Public Sub NewWithAnIBTNumberLoadsItsLines()
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", FnReq("TBLCONTROL.IBTNo=9001"))
+        Dim arrRes() As String = FnRun(OM, "FnFetchFrmDB", FnReq("TBLCONTROL.IBTNo=9001"))
         Dim dtGrd As DataTable = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml")).Tables(0)
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(2, dtGrd.Rows.Count)
@@ -50,7 +50,7 @@ Public MustInherit Class MiscTransJobs
         Dim arrRes() As String = FnCreate(Menu & "0")
         Dim strId As String = FnId(arrRes(1))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P023", Codes(arrRes(1)))
+        Assert.Equal("P023", FnCodes(arrRes(1)))
         Assert.Contains("number " & strId, arrRes(1))
         Assert.Equal("Y", CStr(FnHdr(strId)("Approve")))
         Assert.Equal("Auto", CStr(FnHdr(strId)("LstApprvdBy")))
@@ -66,30 +66,30 @@ Public MustInherit Class MiscTransJobs
         Assert.Equal("N", CStr(FnHdr(strId)("Approve")))
         Assert.Equal(2, FnCount("INT_tInstLdgrHdr", "FASTxnID", strId))
         Assert.Equal(0, FnCount("FAS_tDayTrans", "FASTxnID", strId))
-        Assert.Equal("P007", Codes(FnSetToDB(strQueued, "evOprtnTag=A")(1)))
+        Assert.Equal("P007", FnCodes(FnSetToDB(strQueued, "evOprtnTag=A")(1)))
         Dim arrRes() As String = FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P003", Codes(arrRes(1)))
+        Assert.Equal("P003", FnCodes(arrRes(1)))
         Assert.Equal("U02", CStr(FnHdr(strId)("LstApprvdBy")))
-        Assert.Equal("Y", CStr(Query("SELECT DISTINCT ""Approve"" FROM ""INT_tInstLdgrHdr"" WHERE ""FASTxnID"" = @p0", strId).Rows(0)(0)))
+        Assert.Equal("Y", CStr(FnQuery("SELECT DISTINCT ""Approve"" FROM ""INT_tInstLdgrHdr"" WHERE ""FASTxnID"" = @p0", strId).Rows(0)(0)))
         Assert.Equal(2, FnCount("FAS_tDayTrans", "FASTxnID", strId))
-        Assert.Equal("P008", Codes(FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))
+        Assert.Equal("P008", FnCodes(FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))
     End Sub
 
     <Fact>
     Public Sub ApprovalKeepsTheIdDrawnForABRSLine()
         Dim strQueued As String = FnSetToDB(FnReq(), "evOprtnTag=NC", "TBLCONTROL.TranDet_GrdXml=" & FnCell(FnReq(), "TBLCONTROL/TranDet_GrdXml").Replace("PrdID=""GL01""", "PrdID=""BRS01"""))(1)
         Dim strSql As String = "SELECT string_agg(""BRDID"", ',') FROM ""INT_tInstLdgrDet"" WHERE ""FASTxnID"" = @p0 AND ""BRDID"" <> ''"
-        Dim strBRDIDs As String = CStr(Query(strSql, FnId(strQueued)).Rows(0)(0))
+        Dim strBRDIDs As String = CStr(FnQuery(strSql, FnId(strQueued)).Rows(0)(0))
         Assert.Equal("-1", FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(0))
-        Assert.Equal(strBRDIDs, CStr(Query(strSql, FnId(strQueued)).Rows(0)(0)))
+        Assert.Equal(strBRDIDs, CStr(FnQuery(strSql, FnId(strQueued)).Rows(0)(0)))
     End Sub
 
     <Fact>
     Public Sub SecondLevelMenuRecordsOneApprovalPerUser()
         Dim strQueued As String = FnCreate(Menu & "2")(1)
-        Assert.Equal("P014", Codes(FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))
-        Assert.Equal("V040", Codes(FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))
+        Assert.Equal("P014", FnCodes(FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))
+        Assert.Equal("V040", FnCodes(FnSetToDB(strQueued, "evOprtnTag=A", "evUsrId=U02")(1)))
         Assert.Equal("N", CStr(FnHdr(FnId(strQueued))("Approve")))
     End Sub
 
@@ -97,34 +97,34 @@ Public MustInherit Class MiscTransJobs
     Public Sub UnbalancedLinesAreRefused()
         Dim arrRes() As String = FnSetToDB(FnReq(), "evOprtnTag=NC", "TBLCONTROL.TranDet_GrdXml=<NewDataSet><ITEMDET PrdID=""GL01"" GLHeadID=""501010"" TxnType=""Debit"" DrAmt=""100"" CrAmt=""0""/><ITEMDET PrdID="""" GLHeadID=""501023"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""60""/></NewDataSet>")
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V002,V600", Codes(arrRes(1)))
+        Assert.Equal("V002,V600", FnCodes(arrRes(1)))
     End Sub
 
     <Fact>
     Public Sub ViewShowsTheSavedLines()
         Dim strId As String = FnId(FnCreate(Menu & "0")(1))
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strId))
+        Dim arrRes() As String = FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strId))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("GrdRecStatus=""U""", FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
         Assert.Equal("N", FnCell(arrRes(1), "evRecModifiedStatus"))
-        Assert.Equal("P019", Codes(Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=999"))(1)))
+        Assert.Equal("P019", FnCodes(FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=999"))(1)))
     End Sub
 
     <Fact>
     Public Sub ModifyLoadsTheQueuedScreenOnly()
         Dim strId As String = FnId(FnCreate(Menu)(1))
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strId))
+        Dim arrRes() As String = FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strId))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(strId, FnId(arrRes(1)))
         Dim strApproved As String = FnId(FnCreate(Menu & "0")(1))
-        Assert.Equal("V017", Codes(Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strApproved))(1)))
+        Assert.Equal("V017", FnCodes(FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strApproved))(1)))
     End Sub
 
     <Fact>
     Public Sub PendingEntryLoadsByItsId()
         Dim strId As String = FnId(FnCreate(Menu)(1))
-        Dim strKey As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = @p0 AND ""ScrMVal"" = @p1", Menu, "0|" & strId & "|15-Dec-2026").Rows(0)(0)
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
+        Dim strKey As String = FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = @p0 AND ""ScrMVal"" = @p1", Menu, "0|" & strId & "|15-Dec-2026").Rows(0)(0)
+        Dim arrRes() As String = FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(strId, FnId(arrRes(1)))
         Assert.Equal("Y", FnCell(arrRes(1), "evRecModifiedStatus"))
@@ -132,21 +132,21 @@ Public MustInherit Class MiscTransJobs
 
     <Fact>
     Public Sub HistoryIsNotImplemented()
-        Assert.Equal("Err013", Codes(Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=1"))(1)))
+        Assert.Equal("Err013", FnCodes(FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=1"))(1)))
     End Sub
 
     <Fact>
     Public Sub ModifyReplacesTheLinesAndDropsTheDeletedOne()
         Dim strQueued As String = FnCreate(Menu)(1)
         Dim strId As String = FnId(strQueued)
-        Dim dtLines As DataTable = Query("SELECT ""TxnInsGrpSlNo"", ""TxnID"" FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101' ORDER BY 1", strId)
+        Dim dtLines As DataTable = FnQuery("SELECT ""TxnInsGrpSlNo"", ""TxnID"" FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101' ORDER BY 1", strId)
         Dim strLine As String = " BrID=""101"" PrdID=""GL01"" AcctID="""" TxnCyID=""INR"" ValueDt=""15-Dec-2026"" OptnTypeID=""GL"" BOID="""" TTNDAcctlsas="""" "
         Dim strKept As String = "<ITEMDET TxnInsGrpSlNo=""1"" TxnIDHdr=""" & dtLines.Rows(0)(1) & """ GLHeadID=""501010"" TxnType=""Debit"" DrAmt=""100"" CrAmt=""0"" Narration=""Rent"" GrdRecStatus=""U""" & strLine & "/>"
         Dim strAdded As String = "<ITEMDET TxnInsGrpSlNo="""" TxnIDHdr="""" GLHeadID=""501023"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""100"" Narration=""Rent payable"" GrdRecStatus=""MI""" & strLine & "/>"
         Dim strDeleted As String = "<ITEMDET TxnInsGrpSlNo=""2"" TxnIDHdr=""" & dtLines.Rows(1)(1) & """ GLHeadID=""501023"" TxnType=""Credit"" DrAmt=""0"" CrAmt=""100"" Narration=""Rent"" GrdRecStatus=""U""" & strLine & "/>"
         Dim arrRes() As String = FnSetToDB(strQueued, "evOprtnTag=MC", "TBLCONTROL.TranDet_GrdXml=<NewDataSet>" & strKept & strAdded & "</NewDataSet>", "TBLCONTROL.TranDet_DelRows=" & strDeleted)
         Assert.Equal("-1", arrRes(0))
-        Dim dtNow As DataTable = Query("SELECT ""TxnInsGrpSlNo"", ""Narration"" FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101' ORDER BY 1", strId)
+        Dim dtNow As DataTable = FnQuery("SELECT ""TxnInsGrpSlNo"", ""Narration"" FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101' ORDER BY 1", strId)
         Assert.Equal("1,3", String.Join(",", dtNow.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
         Assert.Equal("Rent payable", CStr(dtNow.Rows(1)(1)))
         Assert.Equal(0, FnCount("INT_tInstLdgrHdr", "TxnID", dtLines.Rows(1)(1)))
@@ -158,33 +158,33 @@ Public MustInherit Class MiscTransJobs
         Dim strQueued As String = FnCreate(Menu)(1)
         Dim arrRes() As String = FnSetToDB(strQueued, "evOprtnTag=R", "evUsrId=U02")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("P004", FnCodes(arrRes(1)))
         Assert.Equal("Y", CStr(FnHdr(FnId(strQueued))("Reject")))
     End Sub
 
     <Fact>
     Public Sub DeleteRemovesAPendingVoucherButNotAnApprovedOne()
         Dim strQueued As String = FnCreate(Menu)(1)
-        Dim arrRes() As String = Run(OM, "FnDeleteFrmDB", Edit(strQueued, "evOprtnTag=D"))
-        Assert.Equal("P002", Codes(arrRes(1)))
+        Dim arrRes() As String = FnRun(OM, "FnDeleteFrmDB", FnEdit(strQueued, "evOprtnTag=D"))
+        Assert.Equal("P002", FnCodes(arrRes(1)))
         Assert.Equal(0, FnCount("INT_tMiscTxnHdr", "FASTxnID", FnId(strQueued)))
         Assert.Equal(0, FnCount("INT_tInstLdgrHdr", "FASTxnID", FnId(strQueued)))
         Dim strApproved As String = FnCreate(Menu & "0")(1)
-        arrRes = Run(OM, "FnDeleteFrmDB", Edit(strApproved, "evOprtnTag=D"))
+        arrRes = FnRun(OM, "FnDeleteFrmDB", FnEdit(strApproved, "evOprtnTag=D"))
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V099", Codes(arrRes(1)))
+        Assert.Equal("V099", FnCodes(arrRes(1)))
         Assert.Equal(1, FnCount("INT_tMiscTxnHdr", "FASTxnID", FnId(strApproved)))
     End Sub
 
     <Fact>
     Public Sub DraftIsSavedLoadedUpdatedAndConfirmed()
-        Assert.Equal("P005", Codes(FnSetToDB(FnReq(), "evOprtnTag=NF")(1)))
-        Dim strKey As String = Query("SELECT max(""HDU_PK_ID""::integer)::text FROM ""FRW_tDraft"" WHERE ""MnuID"" = @p0", Menu).Rows(0)(0)
-        Dim arrRes() As String = Run(OM, "FnFetchFrmDB", FnReq("evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
+        Assert.Equal("P005", FnCodes(FnSetToDB(FnReq(), "evOprtnTag=NF")(1)))
+        Dim strKey As String = FnQuery("SELECT max(""HDU_PK_ID""::integer)::text FROM ""FRW_tDraft"" WHERE ""MnuID"" = @p0", Menu).Rows(0)(0)
+        Dim arrRes() As String = FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P005", Codes(FnSetToDB(arrRes(1), "evOprtnTag=GF")(1)))
+        Assert.Equal("P005", FnCodes(FnSetToDB(arrRes(1), "evOprtnTag=GF")(1)))
         arrRes = FnSetToDB(arrRes(1), "evOprtnTag=GC")
-        Assert.Equal("P023", Codes(arrRes(1)))
+        Assert.Equal("P023", FnCodes(arrRes(1)))
         Assert.Equal(0, FnCount("FRW_tDraft", "HDU_PK_ID", strKey))
         Assert.Equal(2, FnCount("INT_tMiscTxnDet", "FASTxnID", FnId(arrRes(1))))
     End Sub
@@ -194,21 +194,21 @@ Public MustInherit Class MiscTransJobs
         Dim strId As String = FnId(FnCreate(Menu & "0")(1))
         Dim arrRes() As String = FnSetToDB(FnReq("INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P010", Codes(arrRes(1)))
+        Assert.Equal("P010", FnCodes(arrRes(1)))
         Assert.Contains("FromNo=" & strId, FnCell(arrRes(1), "TBLCONTROLDEF/URL"))
     End Sub
 
     <Fact>
     Public Sub ConfirmInfoGivesTheVouchersReference()
         Dim strSaved As String = FnCreate(Menu & "0")(1)
-        Dim arrRes() As String = Run(OM, "FnLSASMSG", Edit(strSaved, "evOprtnTag=MC"), "False")
+        Dim arrRes() As String = FnRun(OM, "FnLSASMSG", FnEdit(strSaved, "evOprtnTag=MC"), "False")
         Assert.Matches("^\d+,\d+$", arrRes(0))
         Assert.Equal(FnId(strSaved), arrRes(1))
     End Sub
 
     <Fact>
     Public Sub UIEventHidesTheKeyFieldsOfANewVoucher()
-        Dim arrRes() As String = Run(OM, "FnCallFrmUIEvent", FnReq(), "TxnType", "OnChange")
+        Dim arrRes() As String = FnRun(OM, "FnCallFrmUIEvent", FnReq(), "TxnType", "OnChange")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("HideKeyFlds", FnCell(arrRes(1), "evTASKNAME"))
     End Sub
@@ -216,7 +216,7 @@ Public MustInherit Class MiscTransJobs
     <Fact>
     Public Sub ListItemsOfTaskTypes()
         Dim objDepr As New WELNONOFRW.FRW.TTDeveloper.StrManip
-        Assert.Equal("FAS", CStr(objDepr.FnXMLToDS(CStr(Run(OM, "FnRtnListItem", FnReq(), "TSKTY"))).Tables(0).Rows(0)("Code")))
+        Assert.Equal("FAS", CStr(objDepr.FnXMLToDS(CStr(FnRun(OM, "FnRtnListItem", FnReq(), "TSKTY"))).Tables(0).Rows(0)("Code")))
     End Sub
 End Class
 

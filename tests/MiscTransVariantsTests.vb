@@ -5,15 +5,15 @@ Imports System.Xml
 <Collection("db")>
 Public Class MiscTransVariantsTests
     Private Shared Function FnReq(ByVal strV As String, ByVal ParamArray arrSets() As String) As String
-        Return Request("MiscTrans_" & strV, arrSets)
+        Return FnRequest("MiscTrans_" & strV, arrSets)
     End Function
 
     Private Shared Function FnRunV(ByVal strV As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As String()
-        Return Run("OM_MiscTrans_" & strV, strFunction, strXml, arrArgs)
+        Return FnRun("OM_MiscTrans_" & strV, strFunction, strXml, arrArgs)
     End Function
 
     Private Shared Function FnSetToDB(ByVal strV As String, ByVal strXml As String, ByVal ParamArray arrSets() As String) As String()
-        Return FnRunV(strV, "FnSetToDB", Edit(strXml, arrSets), "False")
+        Return FnRunV(strV, "FnSetToDB", FnEdit(strXml, arrSets), "False")
     End Function
 
     ' A new voucher of the request's two lines, queued for approval.
@@ -74,19 +74,19 @@ Public Class MiscTransVariantsTests
     Public Sub CreateQueuesAndApprovalPosts(ByVal strV As String, ByVal strVchType As String, ByVal strInitFrom As String, ByVal strLdgrCol As String, ByVal strLdgrVals As String)
         Dim strQueued As String = FnCreate(strV)
         Dim strId As String = FnId(strQueued)
-        Assert.Equal("P023", Codes(strQueued))
+        Assert.Equal("P023", FnCodes(strQueued))
         Assert.Equal("N", CStr(FnHdr(strId)("Approve")))
         Assert.Equal(0, FnCount("FAS_tDayTrans", "FASTxnID", strId))
         Dim arrRes() As String = FnApprove(strV, strQueued)
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P003", Codes(arrRes(1)))
+        Assert.Equal("P003", FnCodes(arrRes(1)))
         Assert.Equal("Y", CStr(FnHdr(strId)("Approve")))
-        Dim dtFAS As DataTable = Query("SELECT DISTINCT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0", strId)
+        Dim dtFAS As DataTable = FnQuery("SELECT DISTINCT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0", strId)
         Assert.Equal(strVchType & "/" & strInitFrom, CStr(dtFAS.Rows(0)(0)) & "/" & CStr(dtFAS.Rows(0)(1)))
         Assert.Equal(2, FnCount("FAS_tDayTrans", "FASTxnID", strId))
         Assert.Equal(If(FnCell(FnReq(strV), "INT_tMiscTxnHdr").Contains("OffiNote"), "OffiNote-001.pdf", ""), CStr(FnHdr(strId)("Attach")))
         If strLdgrCol <> "" Then
-            Dim dtLdgr As DataTable = Query("SELECT COALESCE(""" & strLdgrCol & """, '') FROM ""INT_tInstLdgrDet"" WHERE ""FASTxnID"" = @p0 ORDER BY ""TxnType"" DESC", strId)
+            Dim dtLdgr As DataTable = FnQuery("SELECT COALESCE(""" & strLdgrCol & """, '') FROM ""INT_tInstLdgrDet"" WHERE ""FASTxnID"" = @p0 ORDER BY ""TxnType"" DESC", strId)
             Assert.Equal(strLdgrVals, String.Join("|", dtLdgr.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
         End If
     End Sub
@@ -100,7 +100,7 @@ Public Class MiscTransVariantsTests
         Assert.Equal(2, New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml")).Tables(0).Rows.Count)
         If strV.Contains("bulk") Then Assert.Contains("CBOEMI=""Y""", FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
         arrRes = FnSetToDB(strV, FnReq(strV, "INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
-        Assert.Equal("P010", Codes(arrRes(1)))
+        Assert.Equal("P010", FnCodes(arrRes(1)))
         Assert.Contains("FromNo=" & strId, FnCell(arrRes(1), "TBLCONTROLDEF/URL"))
     End Sub
 
@@ -112,7 +112,7 @@ Public Class MiscTransVariantsTests
         Assert.Equal("-1", FnSetToDB(strV, strQueued, "evOprtnTag=MC", "evUsrId=U03")(0))
         Assert.Equal("U03", CStr(FnHdr(strId)("LstModBy")))
         Dim arrRes() As String = FnSetToDB(strV, strQueued, "evOprtnTag=R", "evUsrId=U02")
-        Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("P004", FnCodes(arrRes(1)))
         Assert.Equal("Y", CStr(FnHdr(strId)("Reject")))
     End Sub
 
@@ -120,8 +120,8 @@ Public Class MiscTransVariantsTests
     <MemberData(NameOf(Variants))>
     Public Sub DeleteRemovesAQueuedVoucher(ByVal strV As String)
         Dim strQueued As String = FnCreate(strV)
-        Dim arrRes() As String = FnRunV(strV, "FnDeleteFrmDB", Edit(strQueued, "evOprtnTag=D"))
-        Assert.Equal("P002", Codes(arrRes(1)))
+        Dim arrRes() As String = FnRunV(strV, "FnDeleteFrmDB", FnEdit(strQueued, "evOprtnTag=D"))
+        Assert.Equal("P002", FnCodes(arrRes(1)))
         Assert.Equal(0, FnCount("INT_tMiscTxnHdr", "FASTxnID", FnId(strQueued)))
         Assert.Equal(0, FnCount("INT_tInstLdgrHdr", "FASTxnID", FnId(strQueued)))
     End Sub
@@ -131,18 +131,18 @@ Public Class MiscTransVariantsTests
     <MemberData(NameOf(Variants))>
     Public Sub DraftIsSavedAndLoaded(ByVal strV As String)
         Dim strMnu As String = FnCell(FnReq(strV), "evMnuId")
-        Assert.Equal("P005", Codes(FnSetToDB(strV, FnReq(strV), "evOprtnTag=NF")(1)))
-        Dim strKey As String = Query("SELECT max(""HDU_PK_ID""::integer)::text FROM ""FRW_tDraft"" WHERE ""MnuID"" = @p0", strMnu).Rows(0)(0)
+        Assert.Equal("P005", FnCodes(FnSetToDB(strV, FnReq(strV), "evOprtnTag=NF")(1)))
+        Dim strKey As String = FnQuery("SELECT max(""HDU_PK_ID""::integer)::text FROM ""FRW_tDraft"" WHERE ""MnuID"" = @p0", strMnu).Rows(0)(0)
         Dim arrRes() As String = FnRunV(strV, "FnFetchFrmDB", FnReq(strV, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("", Codes(arrRes(1)))
+        Assert.Equal("", FnCodes(arrRes(1)))
     End Sub
 
     <Theory>
     <MemberData(NameOf(VariantsWithLSASMSG))>
     Public Sub ConfirmInfoGivesTheVouchersReference(ByVal strV As String)
         Dim strSaved As String = FnCreate(strV)
-        Dim arrRes() As String = FnRunV(strV, "FnLSASMSG", Edit(strSaved, "evOprtnTag=MC"), "False")
+        Dim arrRes() As String = FnRunV(strV, "FnLSASMSG", FnEdit(strSaved, "evOprtnTag=MC"), "False")
         Assert.Matches("^\d+,\d+$", arrRes(0))
         Assert.Equal(FnId(strSaved), arrRes(1))
     End Sub
@@ -151,8 +151,8 @@ Public Class MiscTransVariantsTests
     Public Sub CPVHistoryLoadsTheEntryAfterItsApproval()
         Dim strQueued As String = FnCreate("CPV")
         Dim strId As String = FnId(strQueued)
-        Dim strKey As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTCPV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
-        Assert.Equal("P003", Codes(FnApprove("CPV", strQueued)(1)))
+        Dim strKey As String = FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTCPV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
+        Assert.Equal("P003", FnCodes(FnApprove("CPV", strQueued)(1)))
         Dim arrRes() As String = FnRunV("CPV", "FnFetchFrmDB", FnReq("CPV", "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(strId, FnId(arrRes(1)))
@@ -161,7 +161,7 @@ Public Class MiscTransVariantsTests
     <Fact>
     Public Sub BRVLoadsItsPendingEntry()
         Dim strId As String = FnId(FnCreate("BRV"))
-        Dim strKey As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTBRV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
+        Dim strKey As String = FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tUnAuth"" WHERE ""MnuID"" = 'MTBRV' AND ""ScrMVal"" = @p0", "0|" & strId & "|15-Dec-2026").Rows(0)(0)
         Dim arrRes() As String = FnRunV("BRV", "FnFetchFrmDB", FnReq("BRV", "evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=" & strKey))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(strId, FnId(arrRes(1)))
@@ -174,12 +174,12 @@ Public Class MiscTransVariantsTests
     Public Sub BulkApprovalRunsThePreAdvanceCheck(ByVal strV As String)
         Dim strQueued As String = FnCreate(strV, "INT_tMiscTxnHdr.preadvpay=Y")
         Dim arrRes() As String = FnApprove(strV, strQueued)
-        Assert.Equal("P003,P042", Codes(arrRes(1)))
+        Assert.Equal("P003,P042", FnCodes(arrRes(1)))
         Assert.Contains("Pre-advance payment of 500 on 1 EMI line(s) of voucher " & FnId(strQueued), arrRes(1))
         strQueued = FnSetToDB(strV, FnReq(strV, "INT_tMiscTxnHdr.preadvpay=Y", "TBLCONTROL.TranDet_GrdXml=" & FnCell(FnReq(strV), "TBLCONTROL/TranDet_GrdXml").Replace("CBOEMI=""Y""", "CBOEMI=""N""")), "evOprtnTag=NC")(1)
         arrRes = FnApprove(strV, strQueued)
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("E001", Codes(arrRes(1)))
+        Assert.Equal("E001", FnCodes(arrRes(1)))
         Assert.Equal("N", CStr(FnHdr(FnId(strQueued))("Approve")))
         Assert.Equal(0, FnCount("FAS_tDayTrans", "FASTxnID", FnId(strQueued)))
     End Sub

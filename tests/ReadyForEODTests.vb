@@ -1,21 +1,21 @@
 <Collection("db")>
 Public Class ReadyForEODTests
     Private Function FnStatus(ByVal strBrId As String) As DataTable
-        Return Query("SELECT ""EODReady"" FROM ""FAS_tBrEODStatus"" WHERE ""BrID"" = @p0", strBrId)
+        Return FnQuery("SELECT ""EODReady"" FROM ""FAS_tBrEODStatus"" WHERE ""BrID"" = @p0", strBrId)
     End Function
 
     <Fact>
     Public Sub BranchWithNothingOpenIsMarkedReady()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId=103"), "False")
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnSetToDB", FnRequest("ReadyForEOD", "TBLCONTROL.BrId=103"), "False")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P034", Codes(arrRes(1)))
+        Assert.Equal("P034", FnCodes(arrRes(1)))
         Assert.Contains("Branch 103 is ready for end of day", arrRes(1))
         Assert.Equal("Y", CStr(FnStatus("103").Rows(0)(0)))
     End Sub
 
     <Fact>
     Public Sub EachCheckReportsItsOpenItem()
-        Query("INSERT INTO ""SAM_tAcctMst"" VALUES (@p0, '901SB1', -1);" &
+        FnQuery("INSERT INTO ""SAM_tAcctMst"" VALUES (@p0, '901SB1', -1);" &
               "INSERT INTO ""INT_tInstLdgrHdr"" (""OprBrID"", ""BusnsDt"", ""InsGrpID"", ""CrtdBy"") VALUES (@p0, @p1, 'G901', 'U02');" &
               "INSERT INTO ""CSH_tCashier"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1); INSERT INTO ""CSH_tVault"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1);" &
               "INSERT INTO ""SAM_tPayOrder"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1); INSERT INTO ""SAM_tChqBkReq"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1);" &
@@ -24,8 +24,8 @@ Public Class ReadyForEODTests
               "INSERT INTO ""IBT_tTxn"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1); INSERT INTO ""FAM_tAssetDepr"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1);" &
               "INSERT INTO ""IWOW_tClgInst"" (""BrID"", ""BusnsDt"") VALUES (@p0, @p1);" &
               "INSERT INTO ""REM_tGLBal"" VALUES (@p0, @p1, '501023', 'Pay orders', 10, 9); SELECT 1", "901", "15-Dec-2026")
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId=901"), "False")
-        Assert.Equal("P033,V148,V215,V234,V216,V219,V146,V147,V235,V244,V300,V403,V569,V574", Codes(arrRes(1)))
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnSetToDB", FnRequest("ReadyForEOD", "TBLCONTROL.BrId=901"), "False")
+        Assert.Equal("P033,V148,V215,V234,V216,V219,V146,V147,V235,V244,V300,V403,V569,V574", FnCodes(arrRes(1)))
         Assert.Contains("1 unapproved ledger transaction(s) of the day\nTranscation ID is G901|U02", arrRes(1))
         Assert.Contains("\n501023 -- Pay orders", arrRes(1))
         Assert.Contains("The branch vault is not closed", arrRes(1))
@@ -34,42 +34,42 @@ Public Class ReadyForEODTests
 
     <Fact>
     Public Sub ARejectedAndDeletedVoucherLeavesTheBranchReady()
-        Dim strQueued As String = Run("OM_MiscTrans", "FnSetToDB", Request("MiscTrans", "evOprtnTag=NC", "evBrId=104", "evBrID=104"), "False")(1)
-        Assert.Equal("P004", Codes(Run("OM_MiscTrans", "FnSetToDB", Edit(strQueued, "evOprtnTag=R", "evUsrId=U02"), "False")(1)))
-        Assert.Equal("P002", Codes(Run("OM_MiscTrans", "FnDeleteFrmDB", Edit(strQueued, "evOprtnTag=D"))(1)))
-        Assert.Equal("P034", Codes(Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId=104"), "False")(1)))
+        Dim strQueued As String = FnRun("OM_MiscTrans", "FnSetToDB", FnRequest("MiscTrans", "evOprtnTag=NC", "evBrId=104", "evBrID=104"), "False")(1)
+        Assert.Equal("P004", FnCodes(FnRun("OM_MiscTrans", "FnSetToDB", FnEdit(strQueued, "evOprtnTag=R", "evUsrId=U02"), "False")(1)))
+        Assert.Equal("P002", FnCodes(FnRun("OM_MiscTrans", "FnDeleteFrmDB", FnEdit(strQueued, "evOprtnTag=D"))(1)))
+        Assert.Equal("P034", FnCodes(FnRun("OM_ReadyForEOD", "FnSetToDB", FnRequest("ReadyForEOD", "TBLCONTROL.BrId=104"), "False")(1)))
     End Sub
 
     <Fact>
     Public Sub EmptyBranchIsRefusedByTheKeyValidation()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnSetToDB", Request("ReadyForEOD", "TBLCONTROL.BrId="), "False")
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnSetToDB", FnRequest("ReadyForEOD", "TBLCONTROL.BrId="), "False")
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V002", Codes(arrRes(1)))
+        Assert.Equal("V002", FnCodes(arrRes(1)))
     End Sub
 
     <Fact>
     Public Sub InitPageSeedsBranchAndBusinessDate()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnInitPage", Request("ReadyForEOD", "evBrId=102", "evBusnsDt=16-Dec-2026"))
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnInitPage", FnRequest("ReadyForEOD", "evBrId=102", "evBusnsDt=16-Dec-2026"))
         Assert.Contains("<BrId>102</BrId><OprBrID>102</OprBrID><Freq>D</Freq><BusnsDt>16-Dec-2026</BusnsDt>", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub FetchReturnsTheScreen()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnFetchFrmDB", Request("ReadyForEOD", "evOprtnTag=N"))
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnFetchFrmDB", FnRequest("ReadyForEOD", "evOprtnTag=N"))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<BrId>101</BrId>", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub UIEventReturnsTheScreen()
-        Dim arrRes() As String = Run("OM_ReadyForEOD", "FnCallFrmUIEvent", Request("ReadyForEOD", "TBLCONTROL.Freq=W"), "Freq", "OnChange")
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnCallFrmUIEvent", FnRequest("ReadyForEOD", "TBLCONTROL.Freq=W"), "Freq", "OnChange")
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<Freq>W</Freq>", arrRes(1))
     End Sub
 
     <Fact>
     Public Sub FrequencyListComesFromTheDatabase()
-        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_ReadyForEOD", "FnRtnListItem", Request("ReadyForEOD"), "FREQ")))
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(FnRun("OM_ReadyForEOD", "FnRtnListItem", FnRequest("ReadyForEOD"), "FREQ")))
         Assert.Equal(6, ds.Tables(0).Rows.Count)
     End Sub
 End Class

@@ -25,12 +25,12 @@ Public Module Screen
         Return Path.GetDirectoryName(Path.GetDirectoryName(strPath))
     End Function
 
-    Public Function Request(ByVal strScreen As String, ByVal ParamArray arrSets() As String) As String
+    Public Function FnRequest(ByVal strScreen As String, ByVal ParamArray arrSets() As String) As String
         Dim strXml As String = File.ReadAllText(Path.Combine(Root, "runner", "requests", strScreen & ".xml"))
-        Return Edit(strXml, arrSets)
+        Return FnEdit(strXml, arrSets)
     End Function
 
-    Public Function Edit(ByVal strXml As String, ByVal ParamArray arrSets() As String) As String
+    Public Function FnEdit(ByVal strXml As String, ByVal ParamArray arrSets() As String) As String
         For Each strSet As String In arrSets
             Dim intEq As Integer = strSet.IndexOf("="c)
             strXml = ScreenRunner.ScreenRunner.FnApplySet(strXml, strSet.Substring(0, intEq), strSet.Substring(intEq + 1))
@@ -38,12 +38,12 @@ Public Module Screen
         Return strXml
     End Function
 
-    Public Function Run(ByVal strClass As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As Object
+    Public Function FnRun(ByVal strClass As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As Object
         Return ScreenRunner.ScreenRunner.FnCallScreen(strClass, strFunction, strXml, arrArgs)
     End Function
 
     ' Message codes of a screen XML, in order.
-    Public Function Codes(ByVal strXml As String) As String
+    Public Function FnCodes(ByVal strXml As String) As String
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(strXml)
         Return String.Join(",", xmlDoc.SelectNodes("//Messages/Msg").Cast(Of XmlElement)().Select(Function(x) x.GetAttribute("Code")))
@@ -63,16 +63,16 @@ Public Module Screen
 
     ' The stored header of a voucher of branch 101.
     Public Function FnHdr(ByVal strId As String) As DataRow
-        Return Query("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId).Rows(0)
+        Return FnQuery("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0 AND ""OprBrID"" = '101'", strId).Rows(0)
     End Function
 
     ' The number of rows of the table whose column holds the value.
     Public Function FnCount(ByVal strTable As String, ByVal strCol As String, ByVal strValue As String) As Integer
-        Return Query("SELECT 1 FROM """ & strTable & """ WHERE """ & strCol & """ = @p0", strValue).Rows.Count
+        Return FnQuery("SELECT 1 FROM """ & strTable & """ WHERE """ & strCol & """ = @p0", strValue).Rows.Count
     End Function
 
     ' Rows of one query on the database.
-    Public Function Query(ByVal strSql As String, ByVal ParamArray arrValues() As Object) As DataTable
+    Public Function FnQuery(ByVal strSql As String, ByVal ParamArray arrValues() As Object) As DataTable
         Dim objTxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
         Try
             objTxn.FuncCreateConnection("TEST", New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr)

@@ -1,21 +1,21 @@
 Imports System.Text.RegularExpressions
 
 ' Service-tax vouchers (OM_ServiceTaxTxn, _CPV, _SO): each job through the OM class on each
-' screen, every test on vouchers it creates itself; parties ACC001-ACC003 of servicetax.seed.sql.
+' screen, every test on vouchers it creates itself; parties ACC001-ACC003 of db/seed.sql.
 <Collection("db")>
 Public Class ServiceTaxTxnTests
     Private Function FnRun(ByVal strScreen As String, ByVal strFunction As String, ByVal strXml As String, ByVal ParamArray arrArgs() As String) As String()
-        Return Run("OM_" & strScreen, strFunction, strXml, arrArgs)
+        Return Screen.FnRun("OM_" & strScreen, strFunction, strXml, arrArgs)
     End Function
 
     ' A new voucher (NC) of the request's 5 lines with that narration; the screen XML it returns.
     Private Function FnCreate(ByVal strScreen As String, ByVal strNarration As String) As String
-        Return FnRun(strScreen, "FnSetToDB", Request(strScreen, "evOprtnTag=NC", "INT_tMiscTxnHdr.Narration1=" & strNarration), "False")(1)
+        Return FnRun(strScreen, "FnSetToDB", FnRequest(strScreen, "evOprtnTag=NC", "INT_tMiscTxnHdr.Narration1=" & strNarration), "False")(1)
     End Function
 
     ' The same voucher approved (A by a second user); the screen XML A returns.
     Private Function FnApprove(ByVal strScreen As String, ByVal strXml As String) As String
-        Return FnRun(strScreen, "FnSetToDB", Edit(strXml, "evOprtnTag=A", "evUsrId=U02"), "False")(1)
+        Return FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=A", "evUsrId=U02"), "False")(1)
     End Function
 
     Private Function FnTxnID(ByVal strXml As String) As String
@@ -23,7 +23,7 @@ Public Class ServiceTaxTxnTests
     End Function
 
     Private Function FnHdr(ByVal strTxnID As String) As DataTable
-        Return Query("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0", strTxnID)
+        Return FnQuery("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0", strTxnID)
     End Function
 
     ' The grid's lines as "D<head>:<amount>" / "C<head>:<amount>", comma separated.
@@ -37,7 +37,7 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxnCPV")>
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub InitPageFillsTheDefaults(ByVal strScreen As String)
-        Dim arrRes() As String = FnRun(strScreen, "FnInitPage", Request(strScreen, "INT_tMiscTxnHdr.PrdID1=", "INT_tMiscTxnHdr.BrID1="))
+        Dim arrRes() As String = FnRun(strScreen, "FnInitPage", FnRequest(strScreen, "INT_tMiscTxnHdr.PrdID1=", "INT_tMiscTxnHdr.BrID1="))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<BrID1>101</BrID1><PrdID1>1000</PrdID1>", arrRes(1))
     End Sub
@@ -50,7 +50,7 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO", "ACC002", "10000", "0", "200", "D501010:9800,C101020:9800,D501010:200,C501030:200")>
     <InlineData("ServiceTaxTxnCPV", "ACC003", "10000", "480", "0", "D501010:10000,D101030:480,C101010:10480,D501010:0,C501030:0")>
     Public Sub NewWorksOutTaxAndLines(ByVal strScreen As String, ByVal strAcct As String, ByVal strCash As String, ByVal strST As String, ByVal strTDS As String, ByVal strLines As String)
-        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "INT_tMiscTxnHdr.AcctID1=" & strAcct, "INT_tMiscTxnHdr.cashAmt=" & strCash, "TBLCONTROL.TranDet_GrdXml="))
+        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "INT_tMiscTxnHdr.AcctID1=" & strAcct, "INT_tMiscTxnHdr.cashAmt=" & strCash, "TBLCONTROL.TranDet_GrdXml="))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<STAmt>" & strST & "</STAmt>", arrRes(1))
         Assert.Contains("<TDSAmt>" & strTDS & "</TDSAmt>", arrRes(1))
@@ -63,10 +63,10 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub CreateStoresThePendingVoucher(ByVal strScreen As String)
         Dim strXml As String = FnCreate(strScreen, "Created")
-        Assert.Equal("P023", Codes(strXml))
+        Assert.Equal("P023", FnCodes(strXml))
         Dim drHdr As DataRow = FnHdr(FnTxnID(strXml)).Rows(0)
         Assert.Equal("N|150|20|AAACV1234F", String.Join("|", drHdr("Approve"), drHdr("STAmt"), drHdr("TDSAmt"), drHdr("TDSPanNo")))
-        Assert.Equal(5, Query("SELECT 1 FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0", FnTxnID(strXml)).Rows.Count)
+        Assert.Equal(5, FnQuery("SELECT 1 FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0", FnTxnID(strXml)).Rows.Count)
     End Sub
 
     <Theory>
@@ -75,7 +75,7 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub ViewShowsTheStoredLines(ByVal strScreen As String)
         Dim strID As String = FnTxnID(FnCreate(strScreen, "Viewed"))
-        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strID, "TBLCONTROL.TranDet_GrdXml="))
+        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strID, "TBLCONTROL.TranDet_GrdXml="))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(5, FnLines(arrRes(1)).Split(",").Length)
     End Sub
@@ -86,9 +86,9 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub ModifyLoadsThenStoresTheChange(ByVal strScreen As String)
         Dim strID As String = FnTxnID(FnCreate(strScreen, "Before"))
-        Dim arrLoad() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strID, "INT_tMiscTxnHdr.Narration1=Typed"))
+        Dim arrLoad() As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strID, "INT_tMiscTxnHdr.Narration1=Typed"))
         Assert.Contains("<Narration1>Before</Narration1>", arrLoad(1))
-        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", Edit(arrLoad(1), "evOprtnTag=MC", "INT_tMiscTxnHdr.Narration1=After"), "False")
+        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(arrLoad(1), "evOprtnTag=MC", "INT_tMiscTxnHdr.Narration1=After"), "False")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("After", CStr(FnHdr(strID).Rows(0)("Narration1")))
     End Sub
@@ -100,8 +100,8 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO", "BPVSO,BPVSO,BPVSO,JVSO,JVSO", "STSO")>
     Public Sub ApprovePostsTheVoucher(ByVal strScreen As String, ByVal strTypes As String, ByVal strInitFrom As String)
         Dim strXml As String = FnCreate(strScreen, "Approved")
-        Assert.Equal("P003", Codes(FnApprove(strScreen, strXml)))
-        Dim dtFas As DataTable = Query("SELECT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 ORDER BY ""SlNo""", FnTxnID(strXml))
+        Assert.Equal("P003", FnCodes(FnApprove(strScreen, strXml)))
+        Dim dtFas As DataTable = FnQuery("SELECT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 ORDER BY ""SlNo""", FnTxnID(strXml))
         Assert.Equal(strTypes, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r("VchType"))))
         Assert.Equal(strInitFrom, CStr(dtFas.Rows(0)("InitFrom")))
     End Sub
@@ -113,20 +113,20 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxnCPV", "CPV:0,JV:0")>
     <InlineData("ServiceTaxTxn_SO", "BPVSO:0,JVSO:0")>
     Public Sub ApproveUnderTheTDSLimitPostsBalancedVouchers(ByVal strScreen As String, ByVal strBalances As String)
-        Dim strNew As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "INT_tMiscTxnHdr.AcctID1=ACC003", "TBLCONTROL.TranDet_GrdXml="))(1)
-        Dim strXml As String = FnRun(strScreen, "FnSetToDB", Edit(strNew, "evOprtnTag=NC"), "False")(1)
-        Assert.Equal("P003", Codes(FnApprove(strScreen, strXml)))
-        Dim dtFas As DataTable = Query("SELECT ""VchType"" || ':' || SUM(""DrAmt""::numeric - ""CrAmt""::numeric) FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 GROUP BY ""VchType"" ORDER BY 1", FnTxnID(strXml))
+        Dim strNew As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "INT_tMiscTxnHdr.AcctID1=ACC003", "TBLCONTROL.TranDet_GrdXml="))(1)
+        Dim strXml As String = FnRun(strScreen, "FnSetToDB", FnEdit(strNew, "evOprtnTag=NC"), "False")(1)
+        Assert.Equal("P003", FnCodes(FnApprove(strScreen, strXml)))
+        Dim dtFas As DataTable = FnQuery("SELECT ""VchType"" || ':' || SUM(""DrAmt""::numeric - ""CrAmt""::numeric) FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 GROUP BY ""VchType"" ORDER BY 1", FnTxnID(strXml))
         Assert.Equal(strBalances, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
     End Sub
 
     ' The payments so far (TCumAmt) grow by an approved voucher's amount.
     <Fact>
     Public Sub ApprovedVoucherCountsInThePaymentsSoFar()
-        Dim strReq As String = Request("ServiceTaxTxn", "TBLCONTROL.TranDet_GrdXml=")
-        Dim lngBefore As Long = CLng(Cell(FnRun("ServiceTaxTxn", "FnFetchFrmDB", strReq)(1), "TCumAmt"))
+        Dim strReq As String = FnRequest("ServiceTaxTxn", "TBLCONTROL.TranDet_GrdXml=")
+        Dim lngBefore As Long = CLng(FnCell(FnRun("ServiceTaxTxn", "FnFetchFrmDB", strReq)(1), "TCumAmt"))
         FnApprove("ServiceTaxTxn", FnCreate("ServiceTaxTxn", "Paid"))
-        Assert.Equal(lngBefore + 1000, CLng(Cell(FnRun("ServiceTaxTxn", "FnFetchFrmDB", strReq)(1), "TCumAmt")))
+        Assert.Equal(lngBefore + 1000, CLng(FnCell(FnRun("ServiceTaxTxn", "FnFetchFrmDB", strReq)(1), "TCumAmt")))
     End Sub
 
     <Theory>
@@ -135,8 +135,8 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub RejectMarksTheVoucher(ByVal strScreen As String)
         Dim strXml As String = FnCreate(strScreen, "Rejected")
-        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", Edit(strXml, "evOprtnTag=R", "evUsrId=U02"), "False")
-        Assert.Equal("P004", Codes(arrRes(1)))
+        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=R", "evUsrId=U02"), "False")
+        Assert.Equal("P004", FnCodes(arrRes(1)))
         Assert.Equal("Y", CStr(FnHdr(FnTxnID(strXml)).Rows(0)("Reject")))
     End Sub
 
@@ -146,9 +146,9 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub DraftSavedThenLoaded(ByVal strScreen As String)
         Dim strNarr As String = "Draft " & strScreen
-        Assert.Equal("P005", Codes(FnRun(strScreen, "FnSetToDB", Request(strScreen, "evOprtnTag=NF", "INT_tMiscTxnHdr.Narration1=" & strNarr), "False")(1)))
-        Dim strID As String = Query("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""XmlStr"" LIKE @p0", "%" & strNarr & "<%").Rows(0)(0)
-        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", Request(strScreen, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
+        Assert.Equal("P005", FnCodes(FnRun(strScreen, "FnSetToDB", FnRequest(strScreen, "evOprtnTag=NF", "INT_tMiscTxnHdr.Narration1=" & strNarr), "False")(1)))
+        Dim strID As String = FnQuery("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""XmlStr"" LIKE @p0", "%" & strNarr & "<%").Rows(0)(0)
+        Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & strID))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<Narration1>" & strNarr & "</Narration1>", arrRes(1))
     End Sub
@@ -159,8 +159,8 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub PrintGivesTheApprovedVoucherListUrl(ByVal strScreen As String)
         Dim strXml As String = FnApprove(strScreen, FnCreate(strScreen, "Printed"))
-        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", Edit(strXml, "evOprtnTag=P"), "False")
-        Assert.Equal("P010", Codes(arrRes(1)))
+        Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=P"), "False")
+        Assert.Equal("P010", FnCodes(arrRes(1)))
         Assert.Contains("VchrType=JVP&amp;OptionType=ALL&amp;VchrDt=15-Dec-2026&amp;FromNo=" & FnTxnID(strXml) & "&amp;", arrRes(1))
     End Sub
 
@@ -171,10 +171,10 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub DeleteRemovesOnlyAPendingVoucher(ByVal strScreen As String)
         Dim strPending As String = FnCreate(strScreen, "Deleted")
-        Assert.Equal("P002", Codes(FnRun(strScreen, "FnDeleteFrmDB", Edit(strPending, "evOprtnTag=D"))(1)))
+        Assert.Equal("P002", FnCodes(FnRun(strScreen, "FnDeleteFrmDB", FnEdit(strPending, "evOprtnTag=D"))(1)))
         Assert.Equal(0, FnHdr(FnTxnID(strPending)).Rows.Count)
         Dim strApproved As String = FnApprove(strScreen, FnCreate(strScreen, "Kept"))
-        Assert.Equal("V099", Codes(FnRun(strScreen, "FnDeleteFrmDB", Edit(strApproved, "evOprtnTag=D"))(1)))
+        Assert.Equal("V099", FnCodes(FnRun(strScreen, "FnDeleteFrmDB", FnEdit(strApproved, "evOprtnTag=D"))(1)))
         Assert.Equal(1, FnHdr(FnTxnID(strApproved)).Rows.Count)
     End Sub
 
@@ -183,7 +183,7 @@ Public Class ServiceTaxTxnTests
     <InlineData("ServiceTaxTxnCPV")>
     <InlineData("ServiceTaxTxn_SO")>
     Public Sub ListItemsComeFromTheDatabase(ByVal strScreen As String)
-        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_" & strScreen, "FnRtnListItem", Request(strScreen), "CY")))
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Screen.FnRun("OM_" & strScreen, "FnRtnListItem", FnRequest(strScreen), "CY")))
         Assert.Equal("INR", CStr(ds.Tables(0).Rows(0)("Code")))
     End Sub
 End Class

@@ -6,19 +6,19 @@ Public Class TaskBrLinkTests
 
     ' The request for the link of branch 101 at strTime, with the user's edits.
     Private Function FnLink(ByVal strTime As String, ByVal ParamArray arrSets() As String) As String
-        Return Edit(Request("TaskBrLink", "FAS_tTaskBrLink.ExecTime=" & strTime), arrSets)
+        Return FnEdit(FnRequest("TaskBrLink", "FAS_tTaskBrLink.ExecTime=" & strTime), arrSets)
     End Function
 
     Private Function FnFetch(ByVal strTag As String, ByVal strXml As String) As String()
-        Return Run("OM_TaskBrLink", "FnFetchFrmDB", Edit(strXml, "evOprtnTag=" & strTag))
+        Return FnRun("OM_TaskBrLink", "FnFetchFrmDB", FnEdit(strXml, "evOprtnTag=" & strTag))
     End Function
 
     Private Function FnSave(ByVal strTag As String, ByVal strXml As String) As String()
-        Return Run("OM_TaskBrLink", "FnSetToDB", Edit(strXml, "evOprtnTag=" & strTag), "False")
+        Return FnRun("OM_TaskBrLink", "FnSetToDB", FnEdit(strXml, "evOprtnTag=" & strTag), "False")
     End Function
 
     Private Function FnValue(ByVal strSql As String, ByVal strTime As String) As String
-        Return Convert.ToString(Query(strSql, strTime).Rows(0)(0))
+        Return Convert.ToString(FnQuery(strSql, strTime).Rows(0)(0))
     End Function
 
     ' The grid rows in TBLCONTROL of a screen XML.
@@ -30,7 +30,7 @@ Public Class TaskBrLinkTests
 
     <Fact>
     Public Sub InitPageSeedsTheBranches()
-        Dim arrRes() As String = Run("OM_TaskBrLink", "FnInitPage", Request("TaskBrLink", "evBrId=102"))
+        Dim arrRes() As String = FnRun("OM_TaskBrLink", "FnInitPage", FnRequest("TaskBrLink", "evBrId=102"))
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("<BrID>102</BrID>", arrRes(1))
         Assert.Contains("<OprBrID>101</OprBrID>", arrRes(1))
@@ -43,7 +43,7 @@ Public Class TaskBrLinkTests
         Assert.Contains("<DBrID>Head office</DBrID>", arrRes(1))
         arrRes = FnFetch("N", FnLink(""))
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V002", Codes(arrRes(1)))
+        Assert.Equal("V002", FnCodes(arrRes(1)))
     End Sub
 
     <Fact>
@@ -58,7 +58,7 @@ Public Class TaskBrLinkTests
     Public Sub AnUnknownTaskIsRefused()
         Dim arrRes() As String = FnSave("NC", FnLink("01:10", UnknownTask))
         Assert.Equal("0", arrRes(0))
-        Assert.Equal("V002", Codes(arrRes(1)))
+        Assert.Equal("V002", FnCodes(arrRes(1)))
         Assert.Equal(0, FnCount("FAS_tTaskBrLink", "ExecTime", "01:10"))
     End Sub
 
@@ -75,9 +75,9 @@ Public Class TaskBrLinkTests
     <Fact>
     Public Sub SelectNotFoundPaths()
         FnSave("NC", FnLink("02:40"))
-        Assert.Equal("P019", Codes(FnFetch("V", FnLink("02:30"))(1)))
-        Assert.Equal("V017", Codes(FnFetch("M", FnLink("02:30"))(1)))
-        Assert.Equal("P009", Codes(FnFetch("V", FnLink("02:40"))(1)))
+        Assert.Equal("P019", FnCodes(FnFetch("V", FnLink("02:30"))(1)))
+        Assert.Equal("V017", FnCodes(FnFetch("M", FnLink("02:30"))(1)))
+        Assert.Equal("P009", FnCodes(FnFetch("V", FnLink("02:40"))(1)))
     End Sub
 
     <Fact>
@@ -119,7 +119,7 @@ Public Class TaskBrLinkTests
     Public Sub DraftResaveUpdatesIt()
         FnSave("NF", FnLink("06:20"))
         Dim strID As String = FnValue("SELECT ""HDU_PK_ID"" FROM ""FRW_tDraft"" WHERE ""ScrMVal"" = '101|' || @p0", "06:20")
-        Assert.Equal("P005", Codes(FnSave("GF", FnLink("06:25", "TBLCONTROLDEF.HDU_PK_ID=" & strID))(1)))
+        Assert.Equal("P005", FnCodes(FnSave("GF", FnLink("06:25", "TBLCONTROLDEF.HDU_PK_ID=" & strID))(1)))
         Assert.Contains("06:25", FnValue("SELECT ""XmlStr"" FROM ""FRW_tDraft"" WHERE ""HDU_PK_ID"" = @p0", strID))
     End Sub
 
@@ -135,7 +135,7 @@ Public Class TaskBrLinkTests
     <Fact>
     Public Sub ModifyConfirmOfALoadedLinkRecordsTheChange()
         FnSave("NC", FnLink("08:00"))
-        Dim arrRes() As String = FnSave("MC", Edit(FnFetch("M", FnLink("08:00"))(1), "evUsrId=U03"))
+        Dim arrRes() As String = FnSave("MC", FnEdit(FnFetch("M", FnLink("08:00"))(1), "evUsrId=U03"))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("U03", FnValue("SELECT ""LstModBy"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "08:00"))
         Assert.Equal(2, FnCount("FAS_tTaskBrLinkDtl", "ExecTime", "08:00"))
@@ -145,12 +145,12 @@ Public Class TaskBrLinkTests
     <Fact>
     Public Sub ApproveNeedsAnotherUserAndAPendingLink()
         FnSave("NC", FnLink("09:00"))
-        Assert.Equal("P007", Codes(FnSave("A", FnLink("09:00"))(1)))
+        Assert.Equal("P007", FnCodes(FnSave("A", FnLink("09:00"))(1)))
         Dim arrRes() As String = FnSave("A", FnLink("09:00", "evUsrId=U02"))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P003", Codes(arrRes(1)))
+        Assert.Equal("P003", FnCodes(arrRes(1)))
         Assert.Equal("YU02", FnValue("SELECT ""Approve"" || ""LstApprvdBy"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "09:00"))
-        Assert.Equal("P008", Codes(FnSave("A", FnLink("09:00", "evUsrId=U02"))(1)))
+        Assert.Equal("P008", FnCodes(FnSave("A", FnLink("09:00", "evUsrId=U02"))(1)))
     End Sub
 
     <Fact>
@@ -158,15 +158,15 @@ Public Class TaskBrLinkTests
         FnSave("NC", FnLink("10:00"))
         Dim arrRes() As String = FnSave("R", FnLink("10:00", "evUsrId=U02"))
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("P004", Codes(arrRes(1)))
+        Assert.Equal("P004", FnCodes(arrRes(1)))
         Assert.Equal("Y", FnValue("SELECT ""Reject"" FROM ""FAS_tTaskBrLink"" WHERE ""ExecTime"" = @p0", "10:00"))
         Assert.Equal(0, FnCount("FRW_tUnAuth", "ScrMVal", "101|10:00"))
-        Assert.Equal("E002", Codes(FnSave("R", FnLink("10:00", "evUsrId=U02"))(1)))
+        Assert.Equal("E002", FnCodes(FnSave("R", FnLink("10:00", "evUsrId=U02"))(1)))
     End Sub
 
     <Fact>
     Public Sub FrequencyButtonSetsTheSchedulerScript()
-        Dim arrRes() As String = Run("OM_TaskBrLink", "FnCallFrmUIEvent", Request("TaskBrLink"), "BTNFrequency", "OnClick")
+        Dim arrRes() As String = FnRun("OM_TaskBrLink", "FnCallFrmUIEvent", FnRequest("TaskBrLink"), "BTNFrequency", "OnClick")
         Dim xmlDoc As New XmlDocument
         xmlDoc.LoadXml(arrRes(1))
         Dim strScript As String = xmlDoc.SelectSingleNode("//evOMSplValue").InnerText
@@ -177,7 +177,7 @@ Public Class TaskBrLinkTests
 
     <Fact>
     Public Sub FrequencyListComesFromTheDatabase()
-        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Run("OM_TaskBrLink", "FnRtnListItem", Request("TaskBrLink"), "FREQ")))
+        Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(FnRun("OM_TaskBrLink", "FnRtnListItem", FnRequest("TaskBrLink"), "FREQ")))
         Assert.Equal(6, ds.Tables(0).Rows.Count)
     End Sub
 End Class
