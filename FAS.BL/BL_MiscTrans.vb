@@ -14,16 +14,8 @@ Public Class BL_MiscTrans
     ' The header's BusnDt, and for every tag but N its FASTxnID, must be filled in (V002 each).
     Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
         Try
-            Dim ColnEntVar() As Collection = Nothing
-            Dim dsOM As DataSet = Nothing
-            Dim StrErrMsg As String = ""
-            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, ScrXmlSchema)
-            Dim lstFlds As New List(Of String) From {"BusnDt"}
-            If New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(ColnEntVar, "evOprtnTag") <> "N" Then lstFlds.Add("FASTxnID")
-            For Each strFld As String In lstFlds
-                If Trim(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)(strFld)) = "" Then StrErrMsg = FnAppendV002(StrErrMsg, clsXMLMessage.FnReadCaption(ScrXmlCaption, "INT_tMiscTxnHdr", strFld))
-            Next
-            Return FnRtnResult(XMLStr, ColnEntVar, dsOM, StrErrMsg)
+            Dim arrFlds() As String = If(clsXMLMessage.GetTagValue(XMLStr, "evOprtnTag") = "N", New String() {"BusnDt"}, New String() {"BusnDt", "FASTxnID"})
+            Return FnChkCompulsory(XMLStr, "INT_tMiscTxnHdr", arrFlds, ScrXmlCaption, ScrXmlSchema)
         Catch ex As Exception
             Throw
         End Try
@@ -55,15 +47,5 @@ Public Class BL_MiscTrans
         Catch ex As Exception
             Throw
         End Try
-    End Function
-
-    Private Function FnAppendV002(ByVal StrErrMsg As String, ByVal strField As String) As String
-        Return objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", clsXMLMessage.FnAssgnMsgParam(strField, objTTDepr.FNReadResource("V002", "en-US", "MSG")), "")
-    End Function
-
-    ' "-1" with the XML when no message was raised, else "0" with the screen XML and the messages.
-    Private Function FnRtnResult(ByVal XMLStr As String, ByVal ColnEntVar() As Collection, ByVal dsOM As DataSet, ByVal StrErrMsg As String) As String()
-        If StrErrMsg = "" Then Return New String() {"-1", XMLStr, ""}
-        Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg), ""}
     End Function
 End Class

@@ -1,11 +1,9 @@
 Imports TTDataAccess.FRW.TTDataAccess
-Imports WELNONOFRW.FRW.TTDeveloper
 
 ' The service-tax vouchers (OM_ServiceTaxTxn): the base voucher's tables, plus the party's service
 ' tax and TDS figures (FAS_tSTTerms, FAS_tSTCumPmt) and the voucher lines they give.
 Public Class DAL_ServiceTaxTxn
     Inherits DAL_MiscTrans
-    Private objTTDepr As New StrManip
 
     ' One row "Table" of the terms of the party (GL head, account) for a whole-number amount:
     ' STAmt = amount x eligible % x ST %, TDSAmt = amount x TDS % once the payments so far
@@ -15,11 +13,13 @@ Public Class DAL_ServiceTaxTxn
     Public Function FnGetSTDET(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGLHeadID As String, ByVal strAmt As String, Optional ByVal strGST As String = Nothing) As String()
         Try
             Dim dsRes As DataSet = DAComCon.FuncExecuteDataSet(strUnqID, "SELECT COALESCE(t.""STApp"", 'N') AS ""STApp"", COALESCE(t.""STRegNo"", '') AS ""STRegNo"", COALESCE(t.""STPercent"", 0)::text AS ""STPercent"", @p2 AS ""STGrossAmt"", " &
-                "COALESCE(t.""STEligiblePercentage"", 0)::text AS ""STEligiblePercentage"", (CASE WHEN t.""STApp"" = 'Y' THEN round(@p2::numeric * t.""STEligiblePercentage"" * t.""STPercent"" / 10000) ELSE 0 END)::bigint::text AS ""STAmt"", " &
+                "COALESCE(t.""STEligiblePercentage"", 0)::text AS ""STEligiblePercentage"", (CASE WHEN t.""STApp"" = 'Y' THEN round(@p2::numeric * " &
+                "t.""STEligiblePercentage"" * t.""STPercent"" / 10000) ELSE 0 END)::bigint::text AS ""STAmt"", " &
                 "COALESCE(t.""TDSApp"", 'N') AS ""TDSApp"", COALESCE(t.""TDSPANNo"", '') AS ""TDSPANNo"", COALESCE(t.""TDSPercent"", 0)::text AS ""TDSPercent"", " &
                 "(CASE WHEN t.""TDSApp"" = 'Y' AND COALESCE(c.""CumAmt"", 0) + @p2::numeric > t.""TLimit"" THEN round(@p2::numeric * t.""TDSPercent"" / 100) ELSE 0 END)::bigint::text AS ""TDSAmt"", " &
                 "COALESCE(t.""TLimit"", 0)::text AS ""TLimit"", COALESCE(c.""CumAmt"", 0)::text AS ""TCumAmt""" & If(strGST Is Nothing, "", ", @p3 AS ""GST""") &
-                " FROM (SELECT @p0 AS ""GLHeadID"", @p1 AS ""AcctID"") k LEFT JOIN ""FAS_tSTTerms"" t USING (""GLHeadID"", ""AcctID""), LATERAL (SELECT COALESCE((SELECT ""CumAmt"" FROM ""FAS_tSTCumPmt"" WHERE ""AcctID"" = k.""AcctID""), 0) + " &
+                " FROM (SELECT @p0 AS ""GLHeadID"", @p1 AS ""AcctID"") k LEFT JOIN ""FAS_tSTTerms"" t USING (""GLHeadID"", ""AcctID""), LATERAL (SELECT " &
+                "COALESCE((SELECT ""CumAmt"" FROM ""FAS_tSTCumPmt"" WHERE ""AcctID"" = k.""AcctID""), 0) + " &
                 "COALESCE((SELECT SUM(""cashamt""::numeric) FROM ""INT_tMiscTxnHdr"" WHERE ""AcctID1"" = k.""AcctID"" AND ""Approve"" = 'Y'), 0) AS ""CumAmt"") c",
                 strGLHeadID, strAcctID, strAmt, strGST)
             Return New String() {"-1", objTTDepr.FnDSToXML(dsRes), ""}
