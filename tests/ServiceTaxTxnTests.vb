@@ -18,13 +18,7 @@ Public Class ServiceTaxTxnTests
         Return FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=A", "evUsrId=U02"), "False")(1)
     End Function
 
-    Private Function FnTxnID(ByVal strXml As String) As String
-        Return Regex.Match(strXml, "<FASTxnID>(\d+)</FASTxnID>").Groups(1).Value
-    End Function
-
-    Private Function FnHdr(ByVal strTxnID As String) As DataTable
-        Return FnQuery("SELECT * FROM ""INT_tMiscTxnHdr"" WHERE ""FASTxnID"" = @p0", strTxnID)
-    End Function
+    Public Shared ReadOnly Property Screens As String()() = {New String() {"ServiceTaxTxn"}, New String() {"ServiceTaxTxnCPV"}, New String() {"ServiceTaxTxn_SO"}}
 
     ' The grid's lines as "D<head>:<amount>" / "C<head>:<amount>", comma separated.
     Private Function FnLines(ByVal strXml As String) As String
@@ -33,9 +27,7 @@ Public Class ServiceTaxTxnTests
     End Function
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub InitPageFillsTheDefaults(ByVal strScreen As String)
         Dim arrRes() As String = FnRun(strScreen, "FnInitPage", FnRequest(strScreen, "INT_tMiscTxnHdr.PrdID1=", "INT_tMiscTxnHdr.BrID1="))
         Assert.Equal("-1", arrRes(0))
@@ -58,39 +50,33 @@ Public Class ServiceTaxTxnTests
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub CreateStoresThePendingVoucher(ByVal strScreen As String)
         Dim strXml As String = FnCreate(strScreen, "Created")
         Assert.Equal("P023", FnCodes(strXml))
-        Dim drHdr As DataRow = FnHdr(FnTxnID(strXml)).Rows(0)
+        Dim drHdr As DataRow = FnHdr(FnId(strXml))
         Assert.Equal("N|150|20|AAACV1234F", String.Join("|", drHdr("Approve"), drHdr("STAmt"), drHdr("TDSAmt"), drHdr("TDSPanNo")))
-        Assert.Equal(5, FnQuery("SELECT 1 FROM ""INT_tMiscTxnDet"" WHERE ""FASTxnID"" = @p0", FnTxnID(strXml)).Rows.Count)
+        Assert.Equal(5, FnCount("INT_tMiscTxnDet", "FASTxnID", FnId(strXml)))
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub ViewShowsTheStoredLines(ByVal strScreen As String)
-        Dim strID As String = FnTxnID(FnCreate(strScreen, "Viewed"))
+        Dim strID As String = FnId(FnCreate(strScreen, "Viewed"))
         Dim arrRes() As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "evOprtnTag=V", "INT_tMiscTxnHdr.FASTxnID=" & strID, "TBLCONTROL.TranDet_GrdXml="))
         Assert.Equal("-1", arrRes(0))
         Assert.Equal(5, FnLines(arrRes(1)).Split(",").Length)
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub ModifyLoadsThenStoresTheChange(ByVal strScreen As String)
-        Dim strID As String = FnTxnID(FnCreate(strScreen, "Before"))
+        Dim strID As String = FnId(FnCreate(strScreen, "Before"))
         Dim arrLoad() As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "evOprtnTag=M", "INT_tMiscTxnHdr.FASTxnID=" & strID, "INT_tMiscTxnHdr.Narration1=Typed"))
         Assert.Contains("<Narration1>Before</Narration1>", arrLoad(1))
         Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(arrLoad(1), "evOprtnTag=MC", "INT_tMiscTxnHdr.Narration1=After"), "False")
         Assert.Equal("-1", arrRes(0))
-        Assert.Equal("After", CStr(FnHdr(strID).Rows(0)("Narration1")))
+        Assert.Equal("After", CStr(FnHdr(strID)("Narration1")))
     End Sub
 
     ' A: posted as the screen's FAS voucher, its first three lines (payment) and last two (TDS).
@@ -101,7 +87,7 @@ Public Class ServiceTaxTxnTests
     Public Sub ApprovePostsTheVoucher(ByVal strScreen As String, ByVal strTypes As String, ByVal strInitFrom As String)
         Dim strXml As String = FnCreate(strScreen, "Approved")
         Assert.Equal("P003", FnCodes(FnApprove(strScreen, strXml)))
-        Dim dtFas As DataTable = FnQuery("SELECT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 ORDER BY ""SlNo""", FnTxnID(strXml))
+        Dim dtFas As DataTable = FnQuery("SELECT ""VchType"", ""InitFrom"" FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 ORDER BY ""SlNo""", FnId(strXml))
         Assert.Equal(strTypes, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r("VchType"))))
         Assert.Equal(strInitFrom, CStr(dtFas.Rows(0)("InitFrom")))
     End Sub
@@ -116,7 +102,7 @@ Public Class ServiceTaxTxnTests
         Dim strNew As String = FnRun(strScreen, "FnFetchFrmDB", FnRequest(strScreen, "INT_tMiscTxnHdr.AcctID1=ACC003", "TBLCONTROL.TranDet_GrdXml="))(1)
         Dim strXml As String = FnRun(strScreen, "FnSetToDB", FnEdit(strNew, "evOprtnTag=NC"), "False")(1)
         Assert.Equal("P003", FnCodes(FnApprove(strScreen, strXml)))
-        Dim dtFas As DataTable = FnQuery("SELECT ""VchType"" || ':' || SUM(""DrAmt""::numeric - ""CrAmt""::numeric) FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 GROUP BY ""VchType"" ORDER BY 1", FnTxnID(strXml))
+        Dim dtFas As DataTable = FnQuery("SELECT ""VchType"" || ':' || SUM(""DrAmt""::numeric - ""CrAmt""::numeric) FROM ""FAS_tDayTrans"" WHERE ""FASTxnID"" = @p0 GROUP BY ""VchType"" ORDER BY 1", FnId(strXml))
         Assert.Equal(strBalances, String.Join(",", dtFas.Rows.Cast(Of DataRow).Select(Function(r) r(0))))
     End Sub
 
@@ -130,20 +116,16 @@ Public Class ServiceTaxTxnTests
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub RejectMarksTheVoucher(ByVal strScreen As String)
         Dim strXml As String = FnCreate(strScreen, "Rejected")
         Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=R", "evUsrId=U02"), "False")
         Assert.Equal("P004", FnCodes(arrRes(1)))
-        Assert.Equal("Y", CStr(FnHdr(FnTxnID(strXml)).Rows(0)("Reject")))
+        Assert.Equal("Y", CStr(FnHdr(FnId(strXml))("Reject")))
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub DraftSavedThenLoaded(ByVal strScreen As String)
         Dim strNarr As String = "Draft " & strScreen
         Assert.Equal("P005", FnCodes(FnRun(strScreen, "FnSetToDB", FnRequest(strScreen, "evOprtnTag=NF", "INT_tMiscTxnHdr.Narration1=" & strNarr), "False")(1)))
@@ -154,34 +136,28 @@ Public Class ServiceTaxTxnTests
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub PrintGivesTheApprovedVoucherListUrl(ByVal strScreen As String)
         Dim strXml As String = FnApprove(strScreen, FnCreate(strScreen, "Printed"))
         Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=P"), "False")
         Assert.Equal("P010", FnCodes(arrRes(1)))
-        Assert.Contains("VchrType=JVP&amp;OptionType=ALL&amp;VchrDt=15-Dec-2026&amp;FromNo=" & FnTxnID(strXml) & "&amp;", arrRes(1))
+        Assert.Contains("VchrType=JVP&amp;OptionType=ALL&amp;VchrDt=15-Dec-2026&amp;FromNo=" & FnId(strXml) & "&amp;", arrRes(1))
     End Sub
 
     ' D removes a pending voucher; an approved one stays (V099).
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub DeleteRemovesOnlyAPendingVoucher(ByVal strScreen As String)
         Dim strPending As String = FnCreate(strScreen, "Deleted")
         Assert.Equal("P002", FnCodes(FnRun(strScreen, "FnDeleteFrmDB", FnEdit(strPending, "evOprtnTag=D"))(1)))
-        Assert.Equal(0, FnHdr(FnTxnID(strPending)).Rows.Count)
+        Assert.Equal(0, FnCount("INT_tMiscTxnHdr", "FASTxnID", FnId(strPending)))
         Dim strApproved As String = FnApprove(strScreen, FnCreate(strScreen, "Kept"))
         Assert.Equal("V099", FnCodes(FnRun(strScreen, "FnDeleteFrmDB", FnEdit(strApproved, "evOprtnTag=D"))(1)))
-        Assert.Equal(1, FnHdr(FnTxnID(strApproved)).Rows.Count)
+        Assert.Equal(1, FnCount("INT_tMiscTxnHdr", "FASTxnID", FnId(strApproved)))
     End Sub
 
     <Theory>
-    <InlineData("ServiceTaxTxn")>
-    <InlineData("ServiceTaxTxnCPV")>
-    <InlineData("ServiceTaxTxn_SO")>
+    <MemberData(NameOf(Screens))>
     Public Sub ListItemsComeFromTheDatabase(ByVal strScreen As String)
         Dim ds = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(Screen.FnRun("OM_" & strScreen, "FnRtnListItem", FnRequest(strScreen), "CY")))
         Assert.Equal("INR", CStr(ds.Tables(0).Rows(0)("Code")))
