@@ -189,8 +189,12 @@ Public Class OM_BOEntry
                 strerr(0) = "-1"
                 strerr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            strerr(0) = "-1"
-            strerr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+            If Not (strOPRTN = "V" Or strOPRTN = "M" Or strOPRTN = "H" Or strOPRTN = "G" Or strOPRTN = "U") Then
+                strerr(0) = "-1"
+                strerr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+            ElseIf strerr(0) <> "-1" Then
+                strerr(0) = "0"
+            End If
             Return strerr
 
         Catch ex As Exception
@@ -1728,6 +1732,7 @@ Public Class OM_BOEntry
                     DsFetchDetls.Tables(0).Columns.Remove("BusnDt")
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DsFetchDetls)
+                    strScrMVal = strIBTNo & "|" & StrTxnId & "|" & strBusnsDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strErr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
