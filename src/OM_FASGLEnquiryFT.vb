@@ -105,7 +105,7 @@ Public Class OM_FASGLEnquiryFT
         strCrtdBy = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
         strCrtdDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evLogDt")
         strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-        strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
+        strBusnsDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
         ' This key is screen, user and log date, for example "S1" & "U01" & "D1" gives "S1U01D1".
         ' FnRtnListItem builds its key from different fields, so the two do not share a
         ' connection.
@@ -131,6 +131,9 @@ Public Class OM_FASGLEnquiryFT
                 Return StrLclRet
             End If
         End If
+        If CStr(strOprtnMode) <> "E" Then StrLclRet(0) = "-1"
+        StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+        Return StrLclRet
     End Function
     Public Function FnFetchFrmDB(ByVal strXml As String, ByVal allowoverride As String) As String()
         Try
@@ -167,6 +170,9 @@ Public Class OM_FASGLEnquiryFT
                     Return StrLclRet
                 End If
             End If
+            If CStr(strOprtnMode) <> "V" Then StrLclRet(0) = "-1"
+            StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+            Return StrLclRet
         Catch
             Throw
         End Try
