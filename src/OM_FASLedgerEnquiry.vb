@@ -193,7 +193,7 @@ Public Class OM_FASLedgerEnquiry
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
             strCrtdDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evLogDt")
             strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-            strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
+            strBusnsDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
 
             ' The key is screen id, user id and log date joined with no separator, e.g. "S1" &
             ' "U2" & "D" gives "S1U2D". The same key opens the connection below and is passed
@@ -227,6 +227,9 @@ Public Class OM_FASLedgerEnquiry
                 End If
 
             End If
+            If strDbVal <> "V" Then StrLclRet(0) = "-1"
+            StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+            Return StrLclRet
         Catch
             Throw
         End Try
