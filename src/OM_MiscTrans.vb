@@ -700,6 +700,7 @@ Partial Public Class OM_MiscTrans
                 End If
             ElseIf strOPRTN = "A" Then
                 strDelXML = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                     strTxnFlg = "Y"
@@ -758,11 +759,12 @@ Partial Public Class OM_MiscTrans
                 End If
             End If
             ' FnChkApprv is asked again. "-1" means approval is required, so the saved record is
-            ' queued for an approver. Any other answer is turned into success, because the record
-            ' was already saved as approved.
+            ' queued for an approver. A modify is always queued, because it was saved awaiting
+            ' edit. Any other answer is turned into success, because the record was already saved
+            ' as approved.
             If arrRes(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 arrRes = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If arrRes(0) = "-1" Then
+                If arrRes(0) = "-1" Or strOPRTN = "MC" Then
                     arrRes = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If arrRes(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))
@@ -1861,6 +1863,7 @@ Partial Public Class OM_MiscTrans
                     DS.Tables(0).Columns.Remove("FASTxnID")
                     DS.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DS)
+                    strScrMVal = strIBTNo + "|" + strFASTxnID + "|" + strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     ArrReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
@@ -2116,6 +2119,7 @@ Partial Public Class OM_MiscTrans
                             ' Record-status fields are refreshed only for the modify, unauthorised
                             ' and history tags.
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             Arr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
