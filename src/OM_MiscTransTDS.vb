@@ -2198,6 +2198,7 @@ Partial Public Class OM_MiscTransTDS
                         dsDetl.Tables(0).Columns.Remove("FASTxnID")
                         dsDetl.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDetl)
+                        strScrMVal = strIBTNo & "|" & strTxnID & "|" & strDateFrom
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And ArrRes(0) = "-1" Then
