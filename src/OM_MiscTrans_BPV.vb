@@ -1674,6 +1674,7 @@ Public Class OM_MiscTrans_BPV
                         dsIBT.Tables(0).Columns.Remove("FASTxnID")
                         dsIBT.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsIBT)
+                        strScrMVal = IBTNo & "|" & TxnId & "|" & strStDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         arrVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And arrVal(0) = "-1" Then
