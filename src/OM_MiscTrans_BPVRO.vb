@@ -1964,6 +1964,7 @@ Partial Public Class OM_MiscTrans_BPVRO
 
                 dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptName
 
+                strReturnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReturnId)
                 strOutput(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
@@ -2045,6 +2046,7 @@ Partial Public Class OM_MiscTrans_BPVRO
 
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DsMisTxn)
+                    strScrMVal = strDocID & "|" & strVfasID & "|" & strFromDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrFetch2(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
