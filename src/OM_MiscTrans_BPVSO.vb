@@ -1652,6 +1652,7 @@ Public Class OM_MiscTrans_BPVSO
                     strURL = objViewReport.ViewReport(strUnqID, strRptName, strUsrID, arrODFields, Nothing, Nothing)
                     arrRtnVal(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
+                    strDealNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strDealNo)
                     arrRtnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1723,6 +1724,7 @@ Public Class OM_MiscTrans_BPVSO
                         dsRes.Tables(0).Columns.Remove("FASTxnID")
                         dsRes.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt((dsRes))
+                        strScrMVal = strIBTNo & "|" & strTxnId & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         rarrRtnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And rarrRtnVal(0) = "-1" Then
