@@ -1930,6 +1930,7 @@ Public Class OM_MiscTrans_BRV
                     ValRet(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strsname
 
+                    varRef = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & varRef, "")
 
                     ValRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -1996,6 +1997,7 @@ Public Class OM_MiscTrans_BRV
                         dsViewData.Tables(0).Columns.Remove("FASTxnID")
                         dsViewData.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsViewData)
+                        strScrMVal = strIBTNO & "|" & strTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         OutputStr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And OutputStr(0) = "-1" Then
