@@ -817,6 +817,7 @@ Partial Public Class OM_MiscTrans_BRVRO
             ElseIf strOPRTN = "A" Then
 
                 strDelStr = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strTxnFlg = "Y"
@@ -2113,6 +2114,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                     dsHd.Tables(0).Columns.Remove("BusnDt")
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsHd)
+                    strScrMVal = strIBTNo & "|" & strTxnId & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And strResult(0) = "-1" Then
