@@ -1965,13 +1965,14 @@ Public Class OM_MiscTrans_BRVSO
                 strArr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strPrdId, strBusnDt, "0")
                 If strArr(0) = "-1" Then
                     ' For V, the grid is rebuilt from the master rows and the record status is
-                    ' attached using the current strScrMVal.
+                    ' attached using the key built from this record.
                     If strOPRTN = "V" Then
                         dsDet = objTTDepr.FnXMLToDS(strArr(1), "")
                         dsDet.Tables(0).TableName = "ITEMDET"
                         dsDet.Tables(0).Columns.Remove("FASTxnID")
                         dsDet.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDet)
+                        strScrMVal = strIBTNo & "|" & strTxnId & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strArr(0) = "-1" Then
