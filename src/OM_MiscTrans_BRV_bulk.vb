@@ -703,7 +703,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
                     End If
 
-                    If strOPRTN = "A" Then
+                    If strOPRTN = "A" AndAlso strResult(0) = "-1" Then
                         strPreAdvPayAmt = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("preadvpay")
                         strResult = objDAL.FnPreAdvancePayement(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, strOPRTN, strPreAdvPayAmt) 'pre advance payment check
 
@@ -1779,6 +1779,7 @@ Public Class OM_MiscTrans_BRV_bulk
                     strUrl = objViewReport.ViewReport(strUnqID, Paramstr, strUsrID, arrParamName, Nothing, Nothing)
                     objResult(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strUrl
+                    rcptno = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & rcptno)
                     objResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1843,6 +1844,7 @@ Public Class OM_MiscTrans_BRV_bulk
                     dsFASData.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsFASData)
 
+                    strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strFromDate
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     ArrResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And ArrResult(0) = "-1" Then
