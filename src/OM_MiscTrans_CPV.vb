@@ -2172,6 +2172,7 @@ Public Class OM_MiscTrans_CPV
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDtls)
 
                     'Update the Rec_Stat tables with record stautus
+                    strScrMVal = strIBTNo & "|" & strTxnNo & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     arrStrOP(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And arrStrOP(0) = "-1" Then
