@@ -923,6 +923,7 @@ Public Class OM_MiscTrans_CPVSO
 
             ElseIf strOPRTN = "A" Then
                 strDelVchDetXml = ""
+                strMsgs = ""
                 Dim objFrm As TTUnAuthorized = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.AsReadCommitted)
                 strTxnFlg = "Y"
