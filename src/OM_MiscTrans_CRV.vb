@@ -1820,6 +1820,7 @@ Public Class OM_MiscTrans_CRV
                     strLBRName = objViewReport.ViewReport(strUnqID, getEntryReceiptValue, strUsrID, ArrPrmName, Nothing, Nothing)
                     strArray(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strLBRName
+                    strRcptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRcptNo)
                     strArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1898,6 +1899,7 @@ Public Class OM_MiscTrans_CRV
                     strTranDs.Tables(0).Columns.Remove("FASTxnID")
                     strTranDs.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(strTranDs)
+                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strVchNo
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strQ(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And strQ(0) = "-1" Then
@@ -2173,6 +2175,9 @@ Public Class OM_MiscTrans_CRV
                             dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strKeyID
                             strArr(0) = "-1"
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Or strOPRTN = "H" Then
+                                    strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                                End If
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             strArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
