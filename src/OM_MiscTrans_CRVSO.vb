@@ -1889,6 +1889,7 @@ Public Class OM_MiscTrans_CRVSO
                 strArrTmp2(0) = "-1"
 
                 dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = URL
+                vs = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & vs, "")
                 strArrTmp2(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
@@ -1965,6 +1966,7 @@ Public Class OM_MiscTrans_CRVSO
 
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsMiscTxn)
 
+                        strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnsDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strArrTran(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
