@@ -714,7 +714,7 @@ Public Class OM_MiscTrans_CRV_bulk
                         objILP.ScrXmlCaption = XMLCaption
                         StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXML, "", strCashHd, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
-                    If strOPRTN = "A" Then
+                    If strOPRTN = "A" And StrArr(0) = "-1" Then
                         Dim Preadv As String
                         Preadv = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("preadvpay")
                         StrArr = objDAL.FnPreAdvancePayement(strUnqID, strMiscHd, strMiscDet, strOPRTN, Preadv)
@@ -1762,6 +1762,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     DS.Tables(0).Columns.Remove("FASTxnID")
                     DS.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DS)
+                    strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnsDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrArrchk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And StrArrchk(0) = "-1" Then
