@@ -1511,6 +1511,7 @@ UpdateXML:  '-------------------------------------------------------------------
                     strRprtUrl = objViewReport.ViewReport(strUnqID, strReportId, strUsrID, strParamNa, Nothing, Nothing)
                     ArrOfArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRprtUrl
+                    strReceiptNumber = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNumber, "")
                     ArrOfArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
