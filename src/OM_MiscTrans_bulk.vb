@@ -758,6 +758,7 @@ Partial Public Class OM_MiscTrans_bulk
 
 
                 DetailXML = ""
+                strMsgs = ""
                 Dim objInitPage As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized = objUnAuth
 
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -773,7 +774,7 @@ Partial Public Class OM_MiscTrans_bulk
                         StrErrMsg = arrRes(1)
                         objILP.ScrXmlCaption = Me.XMLCaption
                         arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, "", HeaderXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
-                        If strOPRTN = "A" Then
+                        If strOPRTN = "A" And arrRes(0) = "-1" Then
                             ' The pre-advance step reads the flag from the header as sent on the
                             ' approval request.
                             Dim strPreadvtxn As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("preadvpay")
@@ -1972,6 +1973,7 @@ Partial Public Class OM_MiscTrans_bulk
                     ds.Tables(0).Columns.Remove("FASTxnID")
                     ds.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds)
+                    strScrMVal = ibno & "|" & HDU & "|" & BusnsDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     arrMisc(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And arrMisc(0) = "-1" Then
@@ -2250,6 +2252,9 @@ Partial Public Class OM_MiscTrans_bulk
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = HDD
                             ArrDraft(0) = "-1"
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Or strOPRTN = "H" Then
+                                    strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                                End If
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             ArrDraft(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
