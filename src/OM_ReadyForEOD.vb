@@ -346,7 +346,7 @@ Public Class OM_ReadyForEOD
             End If
             ' The branch is marked ready only when every count tested here is zero. Otherwise
             ' no status is written and only the messages appended above go back.
-            If intChk = 0 And intClg = 0 And intTxnMst = 0 And intPO = 0 And intRem = 0 And intIWO = 0 And intDEP = 0 And intSAM = 0 And intChqBk = 0 And intIBT = 0 And intFAM = 0 And intIWOWClr = 0 And intloanAcctDet = 0 Then
+            If intChk = 0 And intClg = 0 And intTxnMst = 0 And intPO = 0 And intRem = 0 And intIWO = 0 And intDEP = 0 And intSAM = 0 And intChqBk = 0 And intIBT = 0 And intFAM = 0 And intIWOWClr = 0 And intloanAcctDet = 0 And intGLBal = 0 Then
                 If intQDRCnt > 0 Then
                     stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intQDRCnt.ToString, objTTDepr.FNReadResource("P033", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P033", "PROCESS", stNegaBalCHK, "")
