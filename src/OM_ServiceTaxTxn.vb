@@ -255,12 +255,16 @@ Public Class OM_ServiceTaxTxn
                         ds3.DataSetName = "NewDataSet"
                         dt.Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds3)
 
-                        ' The grid count is set to 5 whatever the number of rows returned.
+                        ' The grid count is the number of rows returned.
                         ' FnBuildFASRecs assigns voucher types by row position on the basis of
-                        ' this count.
-                        dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GridRecCnt") = 5
+                        ' the grid's row count.
+                        dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GridRecCnt") = ds3.Tables(0).Rows.Count
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = dt.Rows(0)("TranDet_GrdXml")
                         strReturn(0) = "-1"
+                        strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    Else
+                        StrErrMsg = strTempArr1(1)
+                        strReturn(0) = "0"
                         strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     End If
 
@@ -338,14 +342,16 @@ Public Class OM_ServiceTaxTxn
                 ' Confirm, modify, approve, draft-post and reject all go through FnConfirm and
                 ' then FnSetMiscTran; NF and GF save a draft, and P prints.
                 Case "NC", "MC", "A", "GC", "R"
-                    strReturn = FnConfirm(XMLStr, AllowOverride)
-                    If dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("GST") = "" Then
+                    If (strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "GC") And dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("GST") = "" Then
                         ErrMsg = "Enter the Debitamt"
 
                         StrErrMsgID = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(ErrMsg, objTTDepr.FNReadResource("V002", strLang, "MSG"))
 
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "ERROR", ErrMsg, "")
-                        strReturn(0) = "-1"
+                        strReturn(0) = "0"
+                        strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    Else
+                        strReturn = FnConfirm(XMLStr, AllowOverride)
                     End If
                 Case "NF", "GF"
                     strReturn = FnSetDraft(XMLStr)
@@ -2029,6 +2035,7 @@ Public Class OM_ServiceTaxTxn
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = StrReportUrl
 
                     Dim omstr1 As String
+                    strVchNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchNo)
 
 
@@ -2102,6 +2109,7 @@ Public Class OM_ServiceTaxTxn
                         dsStRatEqvBrLst.Tables(0).Columns.Remove("FASTxnID")
                         dsStRatEqvBrLst.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsStRatEqvBrLst)
+                        strScrMVal = strIBTNo & "|" & strFID & "|" & dtUsageDT
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strTempArr1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strTempArr1(0) = "-1" Then
