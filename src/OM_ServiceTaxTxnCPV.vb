@@ -195,9 +195,8 @@ Public Class OM_ServiceTaxTxnCPV
                     STAmt = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")
                     TDPCP = "" : TDPP = ""
 
-                    ' Both branches compute the same amounts, but here GST is re-read from the
-                    ' header after the tax lookup overwrote it. The STAmt <> 0 branch instead
-                    ' passes the GST read from the request before FnGetSTDET ran. Example: cashamt
+                    ' Both branches compute the same amounts, and both re-read GST from the
+                    ' header after the tax lookup overwrote it. Example: cashamt
                     ' 1000, STAmt 0, TDSAmt 20 gives TotAmt 980 and DBrID1 980.
                     If STAmt = 0 Then
                         TotAmt = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) + Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
@@ -213,6 +212,7 @@ Public Class OM_ServiceTaxTxnCPV
                     If STAmt <> 0 Then
                         TotAmt = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) + Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("STAmt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
                         DBrID1 = Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("cashamt")) - Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TDSAmt"))
+                        GST = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("GST")
                         RtnComp = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, GLHeadID1, TotAmt, TDSAmt, BrID1, TxnDt, AcctID1, Narration1, STAmt, DBrID1, TDPCP, TDPP, GST)
                     End If
 
@@ -2065,6 +2065,7 @@ Public Class OM_ServiceTaxTxnCPV
                         dsTmpHdr.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTmpHdr)
                         'Temp substitute for ReturnRecStatEnt function call
+                        strScrMVal = strIBT & "|" & _DemDmdId & "|" & _BusDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         RtnComp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And RtnComp(0) = "-1" Then
