@@ -446,6 +446,7 @@ Public Class OM_TaskBrLink
             ' The copy is taken before any flags are added, so dsOM stays the plain screen data
             ' for the unauthorised store and the reply.
             DSPrev = dsOM.Copy
+            strFreq = ""
             strFreqMst = dsOM.Tables("TBLCONTROL").Rows(0)(0)
             Dim DSFreq As New DataSet
             DSFreq = objTTDepr.FnXMLToDS(strFreqMst, "")
@@ -463,9 +464,8 @@ Public Class OM_TaskBrLink
                         ' strFreq is read before FnBuildFreqDetXML overwrites it, because Visual
                         ' Basic evaluates the left operand of & first. The result is the earlier
                         ' text followed by this row's fragment, and reversing the operands would
-                        ' drop every earlier row. strFreq is a class field and is not cleared in
-                        ' this method, so it starts with whatever an earlier call on this instance
-                        ' left in it.
+                        ' drop every earlier row. strFreq is a class field and is cleared before
+                        ' this loop, so it holds only the rows of this call.
                         strFreq = strFreq & FnBuildFreqDetXML(FreqDet)
                     Next
                 End If
@@ -623,6 +623,7 @@ Public Class OM_TaskBrLink
                 DS = objTTDepr.FnXMLToDS(UnAuthDS.Tables(0).Rows(0)(0), "")
 
                 JointDS = dsOM.Copy
+                strFreq = ""
                 strFreqMst = dsOM.Tables("TBLCONTROL").Rows(0)(0)
                 Dim DSFreq As New DataSet
                 DSFreq = objTTDepr.FnXMLToDS(strFreqMst, "")
@@ -731,6 +732,7 @@ Public Class OM_TaskBrLink
             ' rollback. Any other result goes on to rewrite the master from the page values.
             StrArrPrev = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
             DSPrev = dsOM.Copy
+            strFreq = ""
             strFreqMst = dsOM.Tables("TBLCONTROL").Rows(0)(0)
             Dim DSFreq As New DataSet
             DSFreq = objTTDepr.FnXMLToDS(strFreqMst, "")
