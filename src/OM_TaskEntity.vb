@@ -673,6 +673,7 @@ Public Class OM_TaskEntity
                 ' Trans Begin
                 strScrMVal = dsOM.Tables(strTName).Rows(0)("TaskId")
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
+                strTxnFlg = "Y"
 
                 TaskEntArr = objDAL.FnTaskEntity_UPD(objXMLMsg.FuncSetXMLString(ColnEntVar, UnAuthDs, StrErrMsg), ctrlStr, AllowOverride)
                 StrErrMsg = TaskEntArr(1)
