@@ -2026,6 +2026,7 @@ Public Class OM_BOEntry
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strPk
                             strerr(0) = "-1"
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("FASTxnID") & "|" & dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             strerr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

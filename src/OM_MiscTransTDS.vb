@@ -2355,6 +2355,7 @@ Partial Public Class OM_MiscTransTDS
                             ArrRtn(0) = "-1"
                             ' The field strOPRTN decides this, not the Oprtn argument.
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -2279,6 +2279,7 @@ Public Class OM_MiscTrans_BRV
 
                         ' Record status is loaded into the entity collection only for M, U and H.
                         If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                            If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                             objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                         End If
                         Retval(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -2455,6 +2455,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                             strReply(0) = "-1"
 
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then   'OPRTN IS CHECKED FOR THE OPERATION OF RECORD STATUS
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
 

@@ -2233,6 +2233,7 @@ Public Class OM_MiscTrans_BRVSO
                             ' The record status is loaded from the class field strOPRTN, not from
                             ' the Oprtn parameter.
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                                 Call objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             strArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

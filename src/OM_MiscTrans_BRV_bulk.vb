@@ -2117,6 +2117,7 @@ Public Class OM_MiscTrans_BRV_bulk
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strTmpNo
                             ArrChkRslt(0) = "-1"
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
 
                             End If

@@ -2256,6 +2256,7 @@ Public Class OM_MiscTrans_CPVSO
                         dsData.Tables(0).Columns.Remove("FASTxnID")
                         dsData.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsData)
+                        strScrMVal = strIBTref & "|" & strHdID & "|" & strTxnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         ArrData1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
@@ -2546,6 +2547,7 @@ Public Class OM_MiscTrans_CPVSO
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = KeyID
                             Rtn(0) = "-1"
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
 

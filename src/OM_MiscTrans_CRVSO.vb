@@ -2268,6 +2268,7 @@ Public Class OM_MiscTrans_CRVSO
 
                         'set the statin for the held items
                         If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
+                            If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                             objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                         End If
                         strArrTmp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

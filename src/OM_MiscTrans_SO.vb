@@ -1570,6 +1570,7 @@ UpdateXML:  '-------------------------------------------------------------------
                         dsTran.Tables(0).Columns.Remove("FASTxnID")
                         dsTran.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTran)
+                        strScrMVal = strIBTNo & "|" & strFasID & "|" & strBusinessDate
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         arrstrRetrieveFnReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And arrstrRetrieveFnReturn(0) = "-1" Then
@@ -1806,6 +1807,7 @@ UpdateXML:  '-------------------------------------------------------------------
                             dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strKeyID
                             ArrOfArr(0) = "-1"
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then ' Is Record Getting Edited
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             ArrOfArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -2419,6 +2419,7 @@ Public Class OM_ServiceTaxTxnCPV
                             RtnArray(0) = "-1"
                             If (strOPRTN = "M") Or (strOPRTN = "U") Or (strOPRTN = "H") Then
                                 'Temporary Substitute for ReturnRecStatEnt function call
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                             End If
                             RtnArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -2085,6 +2085,7 @@ Public Class OM_ServiceTaxTxn_SO
                         dsDtlFild.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDtlFild)
 
+                        strScrMVal = strChnlnt & "|" & strFASTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
 
                         strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -2384,7 +2385,7 @@ Public Class OM_ServiceTaxTxn_SO
                             ' Lock status is added only for modify, queue and H loads, using the
                             ' field tag, not the Oprtn argument.
                             If strOPRTN = "M" Or strOPRTN = "U" Or strOPRTN = "H" Then
-
+                                If strOPRTN = "U" Then strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                                 objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
 
                             End If
