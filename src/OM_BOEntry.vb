@@ -1650,6 +1650,7 @@ Public Class OM_BOEntry
                     strHderGrp = objViewReport.ViewReport(strUnqID, RptName, strUsrID, strparamname)
                     strErrs(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strHderGrp
+                    strRecNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", _
                           "Receipt Number " & strRecNo, "")
                     strErrs(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -1798,6 +1798,7 @@ Partial Public Class OM_MiscTrans
 
                     Arr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strUrl
+                    strReceiptNum = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " + strReceiptNum)
                     Arr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 

@@ -2113,6 +2113,7 @@ Partial Public Class OM_MiscTransTDS
                     URL = objViewReport.ViewReport(strUnqID, strViewID, strUsrID, arrRptParID, Nothing, Nothing)
                     ArrRes(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = URL
+                    strRVchNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRVchNo, "")
                     ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 

@@ -1618,6 +1618,7 @@ Public Class OM_MiscTrans_BPV
                     strURL = objViewReport.ViewReport(strUnqID, strQryString, strUsrID, arrParamName)
                     arrResult(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
+                    VchrNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & VchrNo, "")
                     arrResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

@@ -2020,6 +2020,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = URL
 
+                    strVchrNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchrNo)
                     strReply(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

@@ -1905,6 +1905,7 @@ Public Class OM_MiscTrans_BRVSO
                     TPath = objViewReport.ViewReport(strUnqID, strRepOrder, strUsrID, strArrFieldName, Nothing, Nothing)
                     strAry(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = TPath
+                    strRVNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRVNo, "")
                     strAry(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

@@ -2084,6 +2084,7 @@ Public Class OM_MiscTrans_CPV
                 strURL = objViewReport.ViewReport(strUnqID, strRepName1, strUsrID, arrFetchRepParam, Nothing, Nothing)
                 StrArrOP(0) = "-1"
                 dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
+                strVchNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", _
                                                         "Receipt Number " & strVchNo, "")
                 StrArrOP(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -2172,6 +2172,7 @@ Public Class OM_MiscTrans_CPVSO
                     modifiedStr = objViewReport.ViewReport(strUnqID, strDisp, strUsrID, aryJV, Nothing, Nothing)
                     objAuditValidation(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = modifiedStr
+                    intRecId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & intRecId, "")
                     objAuditValidation(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

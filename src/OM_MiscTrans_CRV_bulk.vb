@@ -1702,6 +1702,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     ReportUrl = objViewReport.ViewReport(strUnqID, strScrCode, strUsrID, strArrParam, Nothing, Nothing)
                     StrArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = ReportUrl
+                    VchId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & VchId, "")
                     StrArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

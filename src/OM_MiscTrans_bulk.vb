@@ -1894,6 +1894,7 @@ Partial Public Class OM_MiscTrans_bulk
                     arrStrBRValidateRes(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
 
+                    strErr = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strErr, "")
 
                     arrStrBRValidateRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

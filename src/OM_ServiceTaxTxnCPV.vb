@@ -1951,6 +1951,7 @@ Public Class OM_ServiceTaxTxnCPV
                     ReportURL = objViewReport.ViewReport(strUnqID, ReportName, strUsrID, ParameterNameArray)
                     RtnComGen(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = ReportURL
+                    strVchrNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchrNo)
                     RtnComGen(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

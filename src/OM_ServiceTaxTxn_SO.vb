@@ -2010,6 +2010,7 @@ Public Class OM_ServiceTaxTxn_SO
 
 
                 dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strOutXML
+                RvID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & RvID, "")
                 strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
