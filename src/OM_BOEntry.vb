@@ -633,6 +633,7 @@ Public Class OM_BOEntry
                 End If
             ElseIf strOPRTN = "A" Then
                 StrDelRowsXML = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.DBTransSerializable)
                     strTxnFlg = "Y"

@@ -759,6 +759,7 @@ Partial Public Class OM_MiscTransTDS
                 End If
             ElseIf strOPRTN = "A" Then 'case A Approve
                 strDelDtls = ""
+                strMsgs = ""
                 With objUnAuth
                     'Setting Transaction Begin To Avoid Deadlock
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)

@@ -636,6 +636,7 @@ Public Class OM_MiscTrans_BPV
             ElseIf strOPRTN = "A" Then
                 Dim strMsg1 As String
                 strHdlrDtlsXml = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID)
                     strTxnFlg = "Y"

@@ -742,6 +742,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                 End If
             ElseIf strOPRTN = "A" Then
                 strDelQry = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                     strTxnFlg = "Y"

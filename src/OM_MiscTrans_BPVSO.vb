@@ -644,6 +644,7 @@ Public Class OM_MiscTrans_BPVSO
                 '                Approve Process
                 '=============================================================================
                 strSrcDelXML = ""
+                strMsgs = ""
                   With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead) 'Begin Transaction
                     strTxnFlg = "Y"

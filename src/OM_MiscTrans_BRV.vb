@@ -716,6 +716,7 @@ Public Class OM_MiscTrans_BRV
 
                 Dim strGrdVal As String
                 strGrdVal = ""
+                strMsgs = ""
                 Dim objClsApprvl As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
                 objClsApprvl = objUnAuth
                 strVchType = "BRV"

@@ -736,6 +736,7 @@ Public Class OM_MiscTrans_BRVSO
                 End If
             ElseIf strOPRTN = "A" Then
                 strDelete = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
                     strTxnFlg = "Y"

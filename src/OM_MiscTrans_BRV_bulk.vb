@@ -682,6 +682,7 @@ Public Class OM_MiscTrans_BRV_bulk
             ElseIf strOPRTN = "A" Then
 
                 strSqlTxnDetDel = ""
+                strMsgs = ""
                 Dim strPreAdvPayAmt As String
                 Dim objUnAuth1 As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized = objUnAuth
                 Dim MsgID As String

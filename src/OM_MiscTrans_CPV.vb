@@ -819,6 +819,7 @@ Public Class OM_MiscTrans_CPV
 
             ElseIf strOPRTN = "A" Then
                 strEmptyXML = ""
+                strMsgs = ""
 
 
                 With objUnAuth

@@ -716,6 +716,7 @@ Public Class OM_MiscTrans_CRV
                         If strOPRTN = "A" Then
                             Dim strResult As String
                             strDelRows = ""
+                            strMsgs = ""
                             With objUnAuth
                                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                                 strTxnFlg = "Y"

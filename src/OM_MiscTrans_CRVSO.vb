@@ -725,6 +725,7 @@ Public Class OM_MiscTrans_CRVSO
                 End If
             ElseIf strOPRTN = "A" Then
                 strDelXML = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strTxnFlg = "Y"

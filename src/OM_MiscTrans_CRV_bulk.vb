@@ -702,6 +702,7 @@ Public Class OM_MiscTrans_CRV_bulk
             ElseIf strOPRTN = "A" Then
 
                 strArrErr = ""
+                strMsgs = ""
                 objTxn.FuncBeginTransaction(strUnqID, System.Data.IsolationLevel.ReadCommitted) ''Begining Transaction
                 strTxnFlg = "Y"
                 ' FnApprove answers "1" to go ahead. Codes "2" to "5" are mapped to messages

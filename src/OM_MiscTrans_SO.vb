@@ -588,6 +588,7 @@ UpdateXML:  '-------------------------------------------------------------------
                 End If
             ElseIf strOPRTN = "A" Then  '-- Approve the record
                 strOprtTyp = ""
+                strMsgs = ""
                 With objUnAuth
                     '-- InTransaction
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)

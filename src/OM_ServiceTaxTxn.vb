@@ -801,6 +801,7 @@ Public Class OM_ServiceTaxTxn
 
             ElseIf strOPRTN = "A" Then
                 partMsg = ""
+                strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.READ_COMMITTED)
                     strTxnFlg = "Y"

@@ -740,6 +740,7 @@ Public Class OM_ServiceTaxTxnCPV
             ElseIf strOPRTN = "A" Then
                 Dim _XmlOwnDet As String
                 _XmlOwnDet = ""
+                strMsgs = ""
 
                 '==========================
                 With objUnAuth

@@ -797,6 +797,7 @@ Public Class OM_ServiceTaxTxn_SO
 
             ElseIf strOPRTN = "A" Then
                 strDeletedRows = ""
+                strMsgs = ""
 
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
