@@ -682,7 +682,7 @@ Public Class OM_BOEntry
             If strErrs(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 'Add Confirm Data in UnAuthorized Table.
                 strErrs = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strErrs(0) = "-1" Then
+                If strErrs(0) = "-1" Or strOPRTN = "MC" Then
                     strErrs = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If strErrs(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", _

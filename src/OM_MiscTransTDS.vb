@@ -826,7 +826,7 @@ Partial Public Class OM_MiscTransTDS
                 ' no approval is required, FnChkApprv's result has replaced ArrDetls, so it is
                 ' reset to "-1" to let the commit go ahead.
                 ArrDetls = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If ArrDetls(0) = "-1" Then
+                If ArrDetls(0) = "-1" Or strOPRTN = "MC" Then
                     ArrDetls = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If ArrDetls(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")

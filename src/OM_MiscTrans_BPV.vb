@@ -683,7 +683,7 @@ Public Class OM_MiscTrans_BPV
 
             If arrMsg(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 arrMsg = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If arrMsg(0) = "-1" Then
+                If arrMsg(0) = "-1" Or strOPRTN = "MC" Then
                     arrMsg = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If arrMsg(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")

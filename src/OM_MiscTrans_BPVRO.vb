@@ -798,7 +798,7 @@ Partial Public Class OM_MiscTrans_BPVRO
 
             If UnAuth(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 UnAuth = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If UnAuth(0) = "-1" Then
+                If UnAuth(0) = "-1" Or strOPRTN = "MC" Then
                     UnAuth = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If UnAuth(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))

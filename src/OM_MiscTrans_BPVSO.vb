@@ -693,7 +693,7 @@ Public Class OM_MiscTrans_BPVSO
 
             If rarrRtnVal(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 rarrRtnVal = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If rarrRtnVal(0) = "-1" Then
+                If rarrRtnVal(0) = "-1" Or strOPRTN = "MC" Then
                     rarrRtnVal = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If rarrRtnVal(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))

@@ -775,10 +775,10 @@ Public Class OM_MiscTrans_BRV
             End If
             ' After a successful NC, GC or MC, the full dsOM XML is queued for approval. It
             ' includes the new FASTxnID and the updated grid. FnChkApprv returns -1 only when the
-            ' menu needs approval.
+            ' menu needs approval. A modify is always queued, because it was saved awaiting edit.
             If dsOut(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 dsOut = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If dsOut(0) = "-1" Then
+                If dsOut(0) = "-1" Or strOPRTN = "MC" Then
                     dsOut = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If dsOut(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")

@@ -882,12 +882,13 @@ Partial Public Class OM_MiscTrans_BRVRO
 
 
             ' After a save or modify, FnChkApprv "-1" sends the entry to the unauthorised
-            ' queue. Any other result is taken as nothing to queue and forced to success.
+            ' queue. A modify is always queued, because it was saved awaiting edit. Any other
+            ' result is taken as nothing to queue and forced to success.
             If strReply(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 strReply = objUnAuth.FnChkApprv(strUnqID, strMnuID)
 
 
-                If strReply(0) = "-1" Then
+                If strReply(0) = "-1" Or strOPRTN = "MC" Then
                     ' The whole of dsOM is stored with the queued record, and FnChkRtnDS later
                     ' reloads it from there.
                     strReply = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)

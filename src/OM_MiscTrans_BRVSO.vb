@@ -794,11 +794,12 @@ Public Class OM_MiscTrans_BRVSO
 
 
             ' After a create or a modify, the entry joins the approval queue inside the same
-            ' transaction, but only when FnChkApprv returns "-1". For any other result the save
-            ' counts as successful without queueing.
+            ' transaction, but only when FnChkApprv returns "-1". A modify is always queued,
+            ' because it was saved awaiting edit. For any other result the save counts as
+            ' successful without queueing.
             If strArr(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 strArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strArr(0) = "-1" Then
+                If strArr(0) = "-1" Or strOPRTN = "MC" Then
                     ' The queue stores the whole current dsOM as XML. The log time and the user
                     ' are passed as the modify date and modified-by.
                     strArr = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)

@@ -752,7 +752,7 @@ Public Class OM_MiscTrans_BRV_bulk
             If (strResult(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC")) Then
                 'Write Into Approval
                 strResult = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strResult(0) = "-1" Then
+                If strResult(0) = "-1" Or strOPRTN = "MC" Then
                     strResult = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If strResult(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))

@@ -925,11 +925,11 @@ Public Class OM_MiscTrans_CPV
 
             ' This check is the inverse of the auto-approval check above: "-1" from FnChkApprv
             ' means approval is needed, so the whole screen XML is stored in the unauthorised
-            ' store under strScrMVal. When no approval is needed, the status is forced to "-1"
-            ' so the save commits.
+            ' store under strScrMVal. A modify is always stored, because it was saved awaiting
+            ' edit. When no approval is needed, the status is forced to "-1" so the save commits.
             If StrArrTmpMT(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 StrArrTmpMT = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If StrArrTmpMT(0) = "-1" Then
+                If StrArrTmpMT(0) = "-1" Or strOPRTN = "MC" Then
                     StrArrTmpMT = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), _
                                                     strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     ' Any result other than "-1" rolls back the live insert or update together

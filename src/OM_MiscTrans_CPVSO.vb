@@ -982,11 +982,12 @@ Public Class OM_MiscTrans_CPVSO
             End If
 
             ' After a successful create or modify, FnChkApprv "-1" means authorization is needed
-            ' and the whole request is stored as a pending record. Any other answer counts as
-            ' success, so the commit below still happens.
+            ' and the whole request is stored as a pending record. A modify is always stored,
+            ' because it was saved awaiting edit. Any other answer counts as success, so the
+            ' commit below still happens.
             If Rtn(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 Rtn = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If Rtn(0) = "-1" Then
+                If Rtn(0) = "-1" Or strOPRTN = "MC" Then
                     ' strLogDtTime and strUsrID fill ModDt and ModBy, which are used only when an
                     ' existing pending record is updated.
                     Rtn = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)

@@ -778,11 +778,12 @@ Public Class OM_MiscTrans_CRV
                 End If
             End If
             ' Maker saves are queued for approval only when FnChkApprv returns "-1"; otherwise
-            ' "-1" is forced and the save commits without a queue entry. The queued XML is the
-            ' whole dsOM, including the FASTxnID set above.
+            ' "-1" is forced and the save commits without a queue entry. A modify is always
+            ' queued, because it was saved awaiting edit. The queued XML is the whole dsOM,
+            ' including the FASTxnID set above.
             If (strArr(0) = "-1") And ((strOPRTN = "NC") Or (strOPRTN = "GC") Or (strOPRTN = "MC")) Then
                 strArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strArr(0) = "-1" Then
+                If strArr(0) = "-1" Or strOPRTN = "MC" Then
                     strArr = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If strArr(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")

@@ -782,7 +782,7 @@ Public Class OM_MiscTrans_CRVSO
             If strArrMsg(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 strArrMsg = objUnAuth.FnChkApprv(strUnqID, strMnuID)
 
-                If strArrMsg(0) = "-1" Then
+                If strArrMsg(0) = "-1" Or strOPRTN = "MC" Then
 
                     strArrMsg = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If strArrMsg(0) = "0" Then

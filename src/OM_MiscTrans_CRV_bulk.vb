@@ -757,11 +757,11 @@ Public Class OM_MiscTrans_CRV_bulk
             End If
             ' After a successful create or modify, FnChkApprv returning "-1" means the record must
             ' wait for a checker. The current dsOM is then queued, and it already carries the new
-            ' FASTxnID. Any other answer, including the "0" that auto-approved the record above,
-            ' counts as success.
+            ' FASTxnID. A modify is always queued, because it was saved awaiting edit. Any other
+            ' answer, including the "0" that auto-approved the record above, counts as success.
             If StrArr(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 StrArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If StrArr(0) = "-1" Then
+                If StrArr(0) = "-1" Or strOPRTN = "MC" Then
                     StrArr = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     ' A failed queue write adds E002 and leaves "0", so the whole save is rolled
                     ' back.

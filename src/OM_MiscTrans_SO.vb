@@ -640,7 +640,7 @@ UpdateXML:  '-------------------------------------------------------------------
             'If Operation Is Confirm or Modify then check for any Unauthorised Operation required
             If ArrOfArr(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 ArrOfArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If ArrOfArr(0) = "-1" Then
+                If ArrOfArr(0) = "-1" Or strOPRTN = "MC" Then
                     ArrOfArr = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If ArrOfArr(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")

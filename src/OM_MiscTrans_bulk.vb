@@ -828,12 +828,13 @@ Partial Public Class OM_MiscTrans_bulk
             End If
 
             ' The same FnChkApprv check decides the queue. "-1" means approval is required, so the
-            ' saved entry is copied into the unauthorized store under strScrMVal. Any other answer
-            ' counts as success with nothing queued.
+            ' saved entry is copied into the unauthorized store under strScrMVal. A modify is
+            ' always queued, because it was saved awaiting edit. Any other answer counts as
+            ' success with nothing queued.
             If arrRes(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
 
                 arrRes = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If arrRes(0) = "-1" Then
+                If arrRes(0) = "-1" Or strOPRTN = "MC" Then
                     ' Arguments are positional: strLogDtTime goes to ModDt and strUsrID to ModBy.
                     ' They are only used when an MC save updates an existing unauthorized record.
                     arrRes = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)

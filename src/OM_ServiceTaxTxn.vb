@@ -864,13 +864,14 @@ Public Class OM_ServiceTaxTxn
             End If
 
 
-            ' After new, draft or modify posts, a pending-approval copy is written only when
-            ' FnChkApprv returns "-1". With "0", nothing is written and the result is forced to
-            ' "-1" so the commit below still runs.
+            ' After new, draft or modify posts, a pending-approval copy is written when
+            ' FnChkApprv returns "-1". A modify is always queued, because it was saved awaiting
+            ' edit. Otherwise nothing is written and the result is forced to "-1" so the commit
+            ' below still runs.
             If strTempArr(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 'updating the unauth table
                 strTempArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strTempArr(0) = "-1" Then
+                If strTempArr(0) = "-1" Or strOPRTN = "MC" Then
                     strTempArr = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
 
                     If strTempArr(0) = "0" Then

@@ -796,9 +796,10 @@ Public Class OM_ServiceTaxTxnCPV
             End If
 
             'set for unauthorize
+            ' A modify is always queued, because it was saved awaiting edit.
             If RtnComp(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 RtnComp = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If RtnComp(0) = "-1" Then
+                If RtnComp(0) = "-1" Or strOPRTN = "MC" Then
                     RtnComp = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If RtnComp(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))

@@ -860,10 +860,11 @@ Public Class OM_ServiceTaxTxn_SO
 
             ' After a successful new, draft or modify save, FnChkApprv runs again. "0" meant
             ' auto-approval in the earlier check, while "-1" here sends the whole screen XML to
-            ' the unauthorised queue. When no approval is needed, the result is forced to success.
+            ' the unauthorised queue. A modify is always queued, because it was saved awaiting
+            ' edit. Otherwise no approval is needed, and the result is forced to success.
             If strResult(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
                 strResult = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If strResult(0) = "-1" Then
+                If strResult(0) = "-1" Or strOPRTN = "MC" Then
                     strResult = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
                     If strResult(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")
