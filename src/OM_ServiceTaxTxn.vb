@@ -229,6 +229,7 @@ Public Class OM_ServiceTaxTxn
                         Dim strAmount1 As String
                         strAmount1 = System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")) - System.Convert.ToInt64(dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("TDSAmt"))
                         Dim strAmount2 As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")
+                        strGST = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("GST")
                         strTempArr1 = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGLHeadId, strAmount, strTDSAmt, strBrid, strValueDT, strAcctid, strNnarration, strSTAMt, strAmount1, strTaxGl, strTaxGlAmt, strGST)
 
                     End If

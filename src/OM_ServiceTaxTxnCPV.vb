@@ -216,7 +216,7 @@ Public Class OM_ServiceTaxTxnCPV
                         RtnComp = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, GLHeadID1, TotAmt, TDSAmt, BrID1, TxnDt, AcctID1, Narration1, STAmt, DBrID1, TDPCP, TDPP, GST)
                     End If
 
-                    ' When the posting lookup fails, ReturnStat keeps unset elements and the
+                    ' When the posting lookup fails, its message is returned with "0" and the
                     ' record-status block below is skipped.
                     If RtnComp(0) = "-1" Then
                         Dim ds As DataSet
@@ -235,12 +235,16 @@ Public Class OM_ServiceTaxTxnCPV
                         ds1.Tables(0).TableName = "ITEMDET"
                         ds1.DataSetName = "NewDataSet"
                         dt.Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds1)
-                        ' The grid count is set to 5 whatever number of rows FnGetGLHead_BVP_ST
-                        ' returned. FnBuildFASRecs later picks voucher types by row position
-                        ' according to whether the grid holds exactly 5 rows.
-                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GridRecCnt") = 5
+                        ' The grid count is the number of rows FnGetGLHead_BVP_ST returned.
+                        ' FnBuildFASRecs later picks voucher types by row position according to
+                        ' whether the grid holds exactly 5 rows.
+                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GridRecCnt") = ds1.Tables(0).Rows.Count
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = dt.Rows(0).Item("TranDet_GrdXml")
                         ReturnStat(0) = "-1"
+                        ReturnStat(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    Else
+                        StrErrMsg = RtnComp(1)
+                        ReturnStat(0) = "0"
                         ReturnStat(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     End If
 

@@ -219,8 +219,8 @@ Public Class OM_ServiceTaxTxn_SO
                         strStatus = objDAL.FnGetGLHead_BVP_ST(strUnqID, strMnuID, strGlHead, strAmt, strTDSamt, strBrId, strBrDt, strAcctId, strNarration, strEligibleAMount, strEligibleNetAmt, strGLAcctNo, strGLAcctNoAmt)
                     End If
 
-                    ' On a failed GL lookup, strDtl keeps empty elements and is returned as is,
-                    ' with no "-1" and no message XML.
+                    ' On a failed GL lookup, its message is returned with "0" and the screen
+                    ' XML.
                     If strStatus(0) = "-1" Then
                         'fill grid
                         Dim dsHoldMultiple As New DataSet
@@ -246,12 +246,16 @@ Public Class OM_ServiceTaxTxn_SO
                         ds12.DataSetName = "NewDataSet"
 
                         dt.Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds12)
-                        ' The record count is fixed at 5, not taken from the returned rows.
-                        ' FnBuildFASRecs also keys its voucher types on a count of 5.
-                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GridRecCnt") = 5
+                        ' The record count is the number of returned rows. FnBuildFASRecs keys
+                        ' its voucher types on whether the grid holds exactly 5 rows.
+                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GridRecCnt") = ds12.Tables(0).Rows.Count
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = dt.Rows(0).Item("TranDet_GrdXml")
 
                         strDtl(0) = "-1"
+                        strDtl(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    Else
+                        StrErrMsg = strStatus(1)
+                        strDtl(0) = "0"
                         strDtl(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     End If
 
