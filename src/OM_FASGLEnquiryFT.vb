@@ -150,7 +150,7 @@ Public Class OM_FASGLEnquiryFT
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
             strCrtdDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evLogDt")
             strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-            strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
+            strBusnsDt = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
             struniqueid = strScreen & strCrtdBy & strCrtdDt
 
             strconn = objBbkConfig.GetCnStr
