@@ -379,6 +379,7 @@ Public Class OM_GLHeadCode
 
     Private Function FnBuildXML(ByVal dsHdCd As DataSet) As String
         Try
+            strXML = ""
             Dim intCount, intCount1 As Integer
             dsHeadCode = dsHdCd
             If dsHeadCode.Tables.Count > 0 Then
