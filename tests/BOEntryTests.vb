@@ -54,6 +54,8 @@ Public Class BOEntryTests
         Assert.Equal("-1", arrRes(0))
         Assert.Contains("GrdRecStatus=""U""", FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
         Assert.Equal("N", FnCell(arrRes(1), "evRecModifiedStatus"))
+        arrRes = FnRun(OM, "FnFetchFrmDB", FnReq("evOprtnTag=V", "SAM_tBOEntity.FASTxnID=99999", "SAM_tBOEntity.BusnDt=15-Dec-2026"))
+        Assert.Equal("0", arrRes(0))
     End Sub
 
     <Fact>
@@ -103,6 +105,7 @@ Public Class BOEntryTests
         Dim strSaved As String = FnCreate("BOENTRY0")(1)
         Dim arrRes() As String = FnSetToDB(strSaved, "evOprtnTag=P")
         Assert.Equal("P010", FnCodes(arrRes(1)))
+        Assert.Equal("Receipt Number " & FnId(strSaved), FnCell(arrRes(1), "Messages/Msg"))
         Assert.Contains("FromNo=" & FnId(strSaved), FnCell(arrRes(1), "TBLCONTROLDEF/URL"))
     End Sub
 

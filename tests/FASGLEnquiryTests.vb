@@ -15,6 +15,10 @@ Public Class FASGLEnquiryTests
         Assert.Equal("", FnCodes(arrSet(1)))
         Assert.Equal("-1", arrFetch(0))
         Assert.Equal("", FnCodes(arrFetch(1)))
+        arrSet = FnRun("OM_FASGLEnquiryFT", "FnSetToDB", FnRequest("FASGLEnquiryFT", "evOprtnTag=V"), "False")
+        arrFetch = FnRun("OM_FASGLEnquiryFT", "FnFetchFrmDB", FnRequest("FASGLEnquiryFT", "evOprtnTag=E"), "False")
+        Assert.Equal("-1", arrSet(0))
+        Assert.Equal("-1", arrFetch(0))
     End Sub
 
     <Fact>

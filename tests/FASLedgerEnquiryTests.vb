@@ -12,6 +12,8 @@ Public Class FASLedgerEnquiryTests
         Dim arrRes() As String = FnRun("OM_FASLedgerEnquiry", "FnFetchFrmDB", FnRequest("FASLedgerEnquiry"), "False")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("", FnCodes(arrRes(1)))
+        arrRes = FnRun("OM_FASLedgerEnquiry", "FnFetchFrmDB", FnRequest("FASLedgerEnquiry", "evOprtnTag=E"), "False")
+        Assert.Equal("-1", arrRes(0))
     End Sub
 
     <Fact>

@@ -195,6 +195,7 @@ Public MustInherit Class MiscTransJobs
         Dim arrRes() As String = FnSetToDB(FnReq("INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
         Assert.Equal("-1", arrRes(0))
         Assert.Equal("P010", FnCodes(arrRes(1)))
+        Assert.Equal("Receipt Number " & strId, FnCell(arrRes(1), "Messages/Msg"))
         Assert.Contains("FromNo=" & strId, FnCell(arrRes(1), "TBLCONTROLDEF/URL"))
     End Sub
 

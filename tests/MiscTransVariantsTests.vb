@@ -101,6 +101,7 @@ Public Class MiscTransVariantsTests
         If strV.Contains("bulk") Then Assert.Contains("CBOEMI=""Y""", FnCell(arrRes(1), "TBLCONTROL/TranDet_GrdXml"))
         arrRes = FnSetToDB(strV, FnReq(strV, "INT_tMiscTxnHdr.FASTxnID=" & strId), "evOprtnTag=P")
         Assert.Equal("P010", FnCodes(arrRes(1)))
+        Assert.Equal("Receipt Number " & strId, FnCell(arrRes(1), "Messages/Msg"))
         Assert.Contains("FromNo=" & strId, FnCell(arrRes(1), "TBLCONTROLDEF/URL"))
     End Sub
 

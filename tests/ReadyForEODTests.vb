@@ -33,6 +33,15 @@ Public Class ReadyForEODTests
     End Sub
 
     <Fact>
+    Public Sub AGLBalanceMismatchAloneKeepsTheBranchFromReady()
+        FnQuery("INSERT INTO ""REM_tGLBal"" VALUES (@p0, @p1, '501023', 'Pay orders', 10, 9); SELECT 1", "902", "15-Dec-2026")
+        Dim arrRes() As String = FnRun("OM_ReadyForEOD", "FnSetToDB", FnRequest("ReadyForEOD", "TBLCONTROL.BrId=902"), "False")
+        Assert.DoesNotContain("P034", FnCodes(arrRes(1)))
+        Assert.Contains("V574", FnCodes(arrRes(1)))
+        Assert.Equal(0, FnStatus("902").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub ARejectedAndDeletedVoucherLeavesTheBranchReady()
         Dim strQueued As String = FnRun("OM_MiscTrans", "FnSetToDB", FnRequest("MiscTrans", "evOprtnTag=NC", "evBrId=104", "evBrID=104"), "False")(1)
         Assert.Equal("P004", FnCodes(FnRun("OM_MiscTrans", "FnSetToDB", FnEdit(strQueued, "evOprtnTag=R", "evUsrId=U02"), "False")(1)))

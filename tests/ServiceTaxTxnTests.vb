@@ -59,6 +59,14 @@ Public Class ServiceTaxTxnTests
         Assert.Equal(5, FnCount("INT_tMiscTxnDet", "FASTxnID", FnId(strXml)))
     End Sub
 
+    <Fact>
+    Public Sub CreateWithoutGSTIsRefused()
+        Dim arrRes() As String = FnRun("ServiceTaxTxn", "FnSetToDB", FnRequest("ServiceTaxTxn", "evOprtnTag=NC", "INT_tMiscTxnHdr.Narration1=No GST", "INT_tMiscTxnHdr.GST="), "False")
+        Assert.Equal("0", arrRes(0))
+        Assert.Equal("V002", FnCodes(arrRes(1)))
+        Assert.Equal(0, FnCount("INT_tMiscTxnHdr", "Narration1", "No GST"))
+    End Sub
+
     <Theory>
     <MemberData(NameOf(Screens))>
     Public Sub ViewShowsTheStoredLines(ByVal strScreen As String)
@@ -141,6 +149,7 @@ Public Class ServiceTaxTxnTests
         Dim strXml As String = FnApprove(strScreen, FnCreate(strScreen, "Printed"))
         Dim arrRes() As String = FnRun(strScreen, "FnSetToDB", FnEdit(strXml, "evOprtnTag=P"), "False")
         Assert.Equal("P010", FnCodes(arrRes(1)))
+        Assert.Equal("Receipt Number " & FnId(strXml), FnCell(arrRes(1), "Messages/Msg"))
         Assert.Contains("VchrType=JVP&amp;OptionType=ALL&amp;VchrDt=15-Dec-2026&amp;FromNo=" & FnId(strXml) & "&amp;", arrRes(1))
     End Sub
 
