@@ -142,7 +142,7 @@ Public Class OM_BOEntry
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
             Dim Ds As DataSet
-            Dim strErrMsg1(2), strErrMsg2(2), strerr(2) As String
+            Dim strErrMsg1(2), arrRecStat(2), strerr(2) As String
             Ds = New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -177,13 +177,13 @@ Public Class OM_BOEntry
             If strerr(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(strerr(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    Dim Ds2 As DataSet = New DataSet
-                    strErrMsg2 = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If strErrMsg2(0) = "-1" Then
-                        Ds2 = objTTDepr.FnXMLToDS(strErrMsg2(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", Ds2.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", Ds2.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", Ds2.Tables(0).Rows(0).Item("LstModDt"))
+                    Dim dsRecStat As DataSet = New DataSet
+                    arrRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If arrRecStat(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(arrRecStat(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
                 strerr(0) = "-1"
@@ -502,8 +502,8 @@ Public Class OM_BOEntry
         strErrs = New String(2) {}
         strUnAutErrs = New String(2) {}
         strXMLErrs = New String(2) {}
-        Dim strFasGen As String = ""
-        Dim strFASDetDS As String = ""
+        Dim strFASRecs As String = ""
+        Dim strFASDet As String = ""
         Dim StrErrCode As String
 
         Try
@@ -531,9 +531,9 @@ Public Class OM_BOEntry
                     FnAssignToDS(DsTran, "REJECT", "N")
                     FnAssignToDS(DsTran, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
-                    strFasGen = FnBuildFASRecs(DsTran, DsTxnDet)
+                    strFASRecs = FnBuildFASRecs(DsTran, DsTxnDet)
                     FnInitFASDS()
-                    strFASDetDS = FnBuildFASDet(DsTran, DsTxnDet)
+                    strFASDet = FnBuildFASDet(DsTran, DsTxnDet)
                 Else
                     FnAssignToDS(DsTran, "LSTAPPRVDBY", "")
                     FnAssignToDS(DsTran, "LSTAPPRVDDT", "")
@@ -559,9 +559,9 @@ Public Class OM_BOEntry
                 FnAssignToDS(DsTran, "LSTAPPRVDDT", strLogDtTime)
                 ' 2) populate the ds tables from the given xml
                 FnInitDSForFAS()
-                strFasGen = FnBuildFASRecs(DsTran, DsTxnDet)
+                strFASRecs = FnBuildFASRecs(DsTran, DsTxnDet)
                 FnInitFASDS()
-                strFASDetDS = FnBuildFASDet(DsTran, DsTxnDet)
+                strFASDet = FnBuildFASDet(DsTran, DsTxnDet)
             End If
             FnInitializesDS()
             strTxnHdr = FnBuildMiscTxnHdrDS(DsTran, DsTxnDet)
@@ -582,7 +582,7 @@ Public Class OM_BOEntry
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strErrs = objILP.FnInsertInstLdgrEntry(strUnqID, strHeader, "", strFasGen, strFASDetDS, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strErrs = objILP.FnInsertInstLdgrEntry(strUnqID, strHeader, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And strErrs(0) = "-1" Then
                         'Delete the draft record after successful Insert of Txn
                         strErrs = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
@@ -616,7 +616,7 @@ Public Class OM_BOEntry
                     StrErrMsg = strErrs(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(DsTxnDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strErrs = objILP.FnInsertInstLdgrEntry(strUnqID, strHeader, strDelLdgrXML, strFasGen, strFASDetDS, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strErrs = objILP.FnInsertInstLdgrEntry(strUnqID, strHeader, strDelLdgrXML, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strErrs(0) <> "-1" Then
                         StrErrMsg = strErrs(1)
                     End If
@@ -643,7 +643,7 @@ Public Class OM_BOEntry
                         If strErrs(0) = "-1" Then
                             StrErrMsg = strErrs(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strErrs = objILP.FnInsertInstLdgrEntry(strUnqID, strHeader, "", strFasGen, strFASDetDS, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strErrs = objILP.FnInsertInstLdgrEntry(strUnqID, strHeader, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strErrs(0) = "-1" Then
                             strMsgs = ""
@@ -927,7 +927,7 @@ Public Class OM_BOEntry
         Dim dsTxnCheckC, dsTxnCheckD, dsTxnCheckOprnC, dsTxnCheckOprnD, dsTxnCheckSht As DataSet
         Dim intTxnSLno, intLopCnt, intcnt As Integer
         Dim strPrdId, strTxnType, strGLHeadId, strOprID, strOprtnType As String
-        Dim strstrFASDet As String
+        Dim strLdgrXML As String
 
         Try
             intcnt = 0
@@ -1023,7 +1023,7 @@ Public Class OM_BOEntry
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strstrFASDet = strstrFASDet + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 dtrowd = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrowd)
@@ -1110,13 +1110,13 @@ Public Class OM_BOEntry
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strstrFASDet = strstrFASDet + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strstrFASDet = strstrFASDet + "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML + "</NewDataSet></Ledger>"
                 ' Remove rows ater iteration
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strstrFASDet
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1130,7 +1130,7 @@ Public Class OM_BOEntry
         Dim dsTxnCheckC, dsTxnCheckD, dsTxnCheckOprnC, dsTxnCheckOprnD, dsTxnCheckSht As DataSet
         Dim intLopCnt, intcnt As Integer
         Dim strPrdId, strTxnType, strGLHeadId, strOprID, strOprtnType As String
-        Dim strstrFASDet As String
+        Dim strLdgrXML As String
 
         Try
             dsTxnCheck = New DataSet
@@ -1189,7 +1189,7 @@ Public Class OM_BOEntry
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strstrFASDet = strstrFASDet + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML + "<Ledger><NewDataSet>" + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 dtrowd = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dtrowd)
                 strPrdId = dsTranDet.Tables(0).Rows(intLopCnt).Item("PrdID")
@@ -1253,14 +1253,14 @@ Public Class OM_BOEntry
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strstrFASDet = strstrFASDet + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                strstrFASDet = strstrFASDet + "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML + clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML + "</NewDataSet></Ledger>"
 
                 ' Remove rows ater iteration
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strstrFASDet
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1558,7 +1558,7 @@ Public Class OM_BOEntry
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim strErrs(2), strRecNo As String
         Dim StrRptErrs(3), strerr(2) As String
-        Dim strHderGrp As String
+        Dim strUrl As String
         Dim DsTxnDet, DsTxnMst As DataSet
         Dim RepXml As String
         Dim DsRepParams As DataSet
@@ -1567,7 +1567,7 @@ Public Class OM_BOEntry
         Dim strparamtblname() As String
         Dim strRptBrId As String
 
-        strHderGrp = ""
+        strUrl = ""
         DsRepParams = New DataSet
         DsTxnDet = New DataSet
         DsTxnMst = New DataSet
@@ -1648,9 +1648,9 @@ Public Class OM_BOEntry
                         End If
                     Next
                     objTxn.FuncCloseConnection(strUnqID)
-                    strHderGrp = objViewReport.ViewReport(strUnqID, RptName, strUsrID, strparamname)
+                    strUrl = objViewReport.ViewReport(strUnqID, RptName, strUsrID, strparamname)
                     strErrs(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strHderGrp
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strUrl
                     strRecNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", _
                           "Receipt Number " & strRecNo, "")
@@ -1714,7 +1714,6 @@ Public Class OM_BOEntry
             Dim strErrs(2), strErr(2) As String
             Dim StrTxnId, strBusnsDt, strIBTNo As String
             Dim DsFetchDetls As DataSet = New DataSet
-            Dim objtempBL As DAL.DAL_BOEntry = objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "" Then
@@ -1724,7 +1723,7 @@ Public Class OM_BOEntry
             StrTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
             strBusnsDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-            strErr = objtempBL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, StrTxnId, StrTxnDel, strBusnsDt, "0")
+            strErr = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, StrTxnId, StrTxnDel, strBusnsDt, "0")
             If strErr(0) = "-1" Then
                 If strOPRTN = "V" Then
                     DsFetchDetls = objTTDepr.FnXMLToDS(strErr(1))
@@ -2091,7 +2090,7 @@ Public Class OM_BOEntry
     ''' </history>
     Private Function FnBuildFASRecs(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim dtrow As DataRow
-        Dim strFASHdr As String
+        Dim strFASRecs As String
         Try
             For intCnt As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 dtrow = DsFas.Tables("TransactionDetails").NewRow
@@ -2116,8 +2115,8 @@ Public Class OM_BOEntry
                 End With
             Next
 
-            strFASHdr = objTTDepr.FnXMLInAttrFrmt(DsFas)
-            Return strFASHdr
+            strFASRecs = objTTDepr.FnXMLInAttrFrmt(DsFas)
+            Return strFASRecs
         Catch ex As Exception
             Throw
         End Try
