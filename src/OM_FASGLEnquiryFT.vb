@@ -113,25 +113,25 @@ Public Class OM_FASGLEnquiryFT
         strconn = objBbkConfig.GetCnStr
         tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
         'Validation
-        If CStr(strOprtnMode) = "E" Then
+        If strOprtnMode = "E" Then
             ObjBL.ScrXmlSchema = _ScrXmlSchema
             ObjBL.ScrXmlCaption = _ScrXmlCaption
             ' The business layer receives the XML rebuilt from the parsed data plus the connection
             ' key, so it works on the connection opened just above.
             StrLclRet = ObjBL.FnChkValidAuditBL(objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), struniqueid)
-            If CStr(StrLclRet(0)) = "0" Then
+            If StrLclRet(0) = "0" Then
                 ' The failure message is moved into strerrmsg before serializing, so
                 ' FuncSetXMLString receives it along with the screen data.
                 strerrmsg = StrLclRet(1)
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 Return StrLclRet
-            ElseIf CStr(StrLclRet(0)) = "-1" Then
+            ElseIf StrLclRet(0) = "-1" Then
                 StrLclRet(0) = "-1"
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 Return StrLclRet
             End If
         End If
-        If CStr(strOprtnMode) <> "E" Then StrLclRet(0) = "-1"
+        If strOprtnMode <> "E" Then StrLclRet(0) = "-1"
         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
         Return StrLclRet
     End Function
@@ -156,21 +156,21 @@ Public Class OM_FASGLEnquiryFT
             strconn = objBbkConfig.GetCnStr
             tranmode1 = objtxn.FuncCreateConnection(struniqueid, strconn)
             ' Fetch runs the audit check only in view mode "V".
-            If CStr(strOprtnMode) = "V" Then
+            If strOprtnMode = "V" Then
                 ObjBL.ScrXmlSchema = _ScrXmlSchema
                 ObjBL.ScrXmlCaption = _ScrXmlCaption
                 StrLclRet = ObjBL.FnChkValidAuditBL(objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), struniqueid)
-                If CStr(StrLclRet(0)) = "0" Then
+                If StrLclRet(0) = "0" Then
                     strerrmsg = StrLclRet(1)
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Return StrLclRet
-                ElseIf CStr(StrLclRet(0)) = "-1" Then
+                ElseIf StrLclRet(0) = "-1" Then
                     StrLclRet(0) = "-1"
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If
             End If
-            If CStr(strOprtnMode) <> "V" Then StrLclRet(0) = "-1"
+            If strOprtnMode <> "V" Then StrLclRet(0) = "-1"
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
             Return StrLclRet
         Catch
