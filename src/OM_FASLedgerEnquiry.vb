@@ -177,12 +177,12 @@ Public Class OM_FASLedgerEnquiry
         Try
             Dim clnBL As New Microsoft.VisualBasic.Collection           'BL class connection
 
-            Dim strDbVal As String     'Used to Compare Operational Tag with Corresponding action
+            Dim strOprtnMode As String     'Used to Compare Operational Tag with Corresponding action
             Dim dtt As DataTable
             dtt = New DataTable
             'Get the Column Collection having all values from UI and Din share of Value from DB For Validate Business Logic in BL
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
-            strDbVal = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
+            strOprtnMode = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
 
             ' Needs a TBLCONTROLDEF table with at least one row in the parsed XML. A missing
             ' table, an empty table or a DBNull key raises an exception, which the Catch
@@ -205,7 +205,7 @@ Public Class OM_FASLedgerEnquiry
 
             ' Only the "V" operation tag runs the audit check. Other tags open the connection
             ' and go no further.
-            If strDbVal = "V" Then
+            If strOprtnMode = "V" Then
                 ' The BL object keeps its own schema and caption, so they are copied in before
                 ' each check. A later change to this object's properties reaches the BL only
                 ' through this step.
@@ -227,7 +227,7 @@ Public Class OM_FASLedgerEnquiry
                 End If
 
             End If
-            If strDbVal <> "V" Then StrLclRet(0) = "-1"
+            If strOprtnMode <> "V" Then StrLclRet(0) = "-1"
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
             Return StrLclRet
         Catch
