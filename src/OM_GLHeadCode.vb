@@ -551,7 +551,6 @@ Public Class OM_GLHeadCode
                     dsOM = objTTDepr.FnXMLToDS(dsGLHeadDetls.Tables(0).Rows(0)("XmlStr"), "")
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "N", "N")
                 Else
-                    'Added on 15/01/2013 for Modify case
                     Dim blnHasLwLvl As Boolean = False
                     strTmpArr1 = objDAL.FuncFAS_ViewUpd(strUnqID, strGLHeadId, blnHasLwLvl)
                     ds = objTTDepr.FnXMLToDS(strTmpArr1(1), "")
@@ -723,7 +722,6 @@ Public Class OM_GLHeadCode
             StrErrMsg = strTmpArr(1)
             strSequenceNo = strTmpArr(2)
             If strTmpArr(0) = "-1" Then
-                'CC1,Code added on 03/07/2010 for UnAuthorized entry
                 strTmpArr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If strTmpArr(0) = "-1" Then
                     strTmpArr = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDt, strUsrID)
