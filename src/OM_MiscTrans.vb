@@ -875,7 +875,7 @@ Partial Public Class OM_MiscTrans
             Dim intValGrp As Integer
             Dim strGlId As String
             Dim strTxnTyp As String
-            Dim strTxnId As String
+            Dim strOprID As String
             Dim strPrdId As String
             Dim strShrtDesc As String
             Dim strOptnTyp As String
@@ -917,7 +917,7 @@ Partial Public Class OM_MiscTrans
 
                 If intcntr1 = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(intcntr1)("BOID")) <> "" Then
-                        strTxnId = dsTranDet.Tables(0).Rows(intcntr1)("BOID")
+                        strOprID = dsTranDet.Tables(0).Rows(intcntr1)("BOID")
 
                         ' The lookup still runs so that PrdType can be read from its second table.
                         ' MISCTRANCR is used here whatever the side of the row.
@@ -925,20 +925,20 @@ Partial Public Class OM_MiscTrans
                     Else
                         If dsTranDet.Tables(0).Rows(intcntr1)("TxnType") = "Credit" Then
                             dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                            strTxnId = dsOprBVT.Tables(0).Rows(0)("OprtnId")
+                            strOprID = dsOprBVT.Tables(0).Rows(0)("OprtnId")
                         Else
                             dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                            strTxnId = dsOprBVT.Tables(0).Rows(0)("OprtnId")
+                            strOprID = dsOprBVT.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
                 Else
                     If dsTranDet.Tables(0).Rows(intcntr1)("TxnType") = "Credit" Then
                         dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        strTxnId = dsOprBVT.Tables(0).Rows(0)("OprtnId")
+                        strOprID = dsOprBVT.Tables(0).Rows(0)("OprtnId")
                     Else
                         dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        strTxnId = dsOprBVT.Tables(0).Rows(0)("OprtnId")
+                        strOprID = dsOprBVT.Tables(0).Rows(0)("OprtnId")
                     End If
 
                 End If
@@ -946,7 +946,7 @@ Partial Public Class OM_MiscTrans
 
                 strShrtDesc = dsOprBVT.Tables(1).Rows(0)("PrdType")
 
-                dsFilteredDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlId, IIf(strTxnTyp = "Debit", "D", "C"), strTxnId, strOptnTypeID)
+                dsFilteredDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlId, IIf(strTxnTyp = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(intcntr1)
                     If Trim(dsTranDet.Tables(0).Rows(intcntr1)("TxnInsGrpSlNo")) = "" Then
@@ -981,7 +981,7 @@ Partial Public Class OM_MiscTrans
                         .Item("OprType") = "MISCTRANDR"
                     End If
 
-                    .Item("OprID") = strTxnId
+                    .Item("OprID") = strOprID
 
                     .Item("OptnType") = dsFilteredDS.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intcntr1)("OptnTypeID")
@@ -1773,20 +1773,20 @@ Partial Public Class OM_MiscTrans
 
                         strParamTblNm(iTempIndex) = CType(DsResult.Tables(0).Rows(iTempIndex)("ParamTblName"), String)
                         strParamFldNm(iTempIndex) = CType(DsResult.Tables(0).Rows(iTempIndex)("ParameterField"), String)
-                        strDSXML = CType(DsResult.Tables(0).Rows(iTempIndex)("ParamSection"), String)
+                        strSec = CType(DsResult.Tables(0).Rows(iTempIndex)("ParamSection"), String)
 
 
                         ' The parameter source depends on ParamSection. "D" reads from dsVchLst by
                         ' table and field, "H" reads from the environment values, "X" uses strPwd
                         ' and "V" uses the literal ParamValue. Each parameter is passed on as
                         ' "Name=value".
-                        If strDSXML = "D" Then
+                        If strSec = "D" Then
                             strParamNms(iTempIndex) = strParamNms(iTempIndex) + "=" + FnGetFldValues(dsVchLst, strParamTblNm(iTempIndex), strParamFldNm(iTempIndex))
-                        ElseIf strDSXML = "H" Then
+                        ElseIf strSec = "H" Then
                             strParamNms(iTempIndex) = strParamNms(iTempIndex) + "=" + objBSyGen.FnRtnEntColValue(ColnEntVar, strParamFldNm(iTempIndex))
-                        ElseIf strDSXML = "X" Then
+                        ElseIf strSec = "X" Then
                             strParamNms(iTempIndex) = strParamNms(iTempIndex) + "=" + strPwd
-                        ElseIf strDSXML = "V" Then
+                        ElseIf strSec = "V" Then
                             strParamNms(iTempIndex) = strParamNms(iTempIndex) + "=" + DsResult.Tables(0).Rows(iTempIndex)("ParamValue")
                         End If
                     Next
@@ -2298,7 +2298,7 @@ Partial Public Class OM_MiscTrans
             End If
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal
                 End If
             Next i
         Catch ex As Exception
