@@ -147,7 +147,7 @@ Partial Public Class OM_MiscTransTDS
         Try
 
 
-            Dim strDateFrom, strDateTo As String
+            Dim strBusnDt, strIBTNo As String
             Dim ArrStr(2), ArrDetl(2), ArrMstr(2), arrRes(2) As String
             Dim dsDetl1 As New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -205,10 +205,10 @@ Partial Public Class OM_MiscTransTDS
                     If dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") <> "0" Then
                         ArrStr = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If ArrStr(0) = "-1" Then
-                            strDateTo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            strDateFrom = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
-                                ArrMstr = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strDateTo, strDateFrom)
+                                ArrMstr = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
 
                                 If ArrMstr(0) = "-1" Then
                                     dsDetl1 = objTTDepr.FnXMLToDS(ArrMstr(1), "")
@@ -582,12 +582,12 @@ Partial Public Class OM_MiscTransTDS
         Dim ErrStr As String
 
         Try
-            Dim dsDetlT, dsDetl As New DataSet
+            Dim dsTranMst, dsTranDet As New DataSet
             Dim ArrDetls(2), ArrDetl(2), ArrTxnBasedLimitCheckAllow(2) As String
             Dim strHdrTblXML, strDetlTblXML, strHdrTblOwnReqXML As String
             Dim strDelSubXML, strDelDtls As String
             Dim strFASRecsXML As String = ""
-            Dim strDetlTblOwnXML As String = ""
+            Dim strFASDetXML As String = ""
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -596,16 +596,16 @@ Partial Public Class OM_MiscTransTDS
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
 
-            dsDetlT = dsOM.Copy
-            dsDetl = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
-            ' The builders below read dsDetlT.Tables(0) as the header row. Removing these four
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
+            ' The builders below read dsTranMst.Tables(0) as the header row. Removing these four
             ' tables is what leaves the header table in that first position, so adding a table
             ' to the screen schema ahead of the header would feed the wrong table to every
             ' builder.
-            dsDetlT.Tables.Remove("INT_tMiscTxnDet")
-            dsDetlT.Tables.Remove("TBLCONTROLDEF")
-            dsDetlT.Tables.Remove("TBLCONTROL")
-            dsDetlT.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
             'check User Role Approve Flag
             ' Fetch User Role Based Functional ID Assigned
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -616,47 +616,47 @@ Partial Public Class OM_MiscTransTDS
                 ' Any other result leaves the entry pending, with SendToEdit "Y".
                 If ArrTxnBasedLimitCheckAllow(0) = "0" Then
                     'Set Current Login Id Values In Approve Transaction(A)
-                    FnAssignToDS(dsDetlT, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsDetlT, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsDetlT, "APPROVE", "Y")
-                    FnAssignToDS(dsDetlT, "REJECT", "N")
-                    FnAssignToDS(dsDetlT, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     ' FnInitDSForFAS and FnInitFASDS reset the datasets that FnBuildFASRecs
                     ' and FnBuildFASDet fill by row index, so each reset must come just before
                     ' its builder. For MC, R and pending NC/GC the two FAS strings stay "" and
                     ' the posting call gets none.
                     FnInitDSForFAS()
                     'BUILD_FAS-FILL THE RECORDS IN THE FAS TABLE
-                    strFASRecsXML = FnBuildFASRecs(dsDetlT, dsDetl)
+                    strFASRecsXML = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strDetlTblOwnXML = FnBuildFASDet(dsDetlT, dsDetl)
+                    strFASDetXML = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(dsDetlT, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsDetlT, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsDetlT, "APPROVE", "N")
-                    FnAssignToDS(dsDetlT, "REJECT", "N")
-                    FnAssignToDS(dsDetlT, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsDetlT, "CRTDBY", strUsrID)
-                FnAssignToDS(dsDetlT, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(dsDetlT, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsDetlT, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsDetlT, "APPROVE", "N")
-                FnAssignToDS(dsDetlT, "REJECT", "N")
-                FnAssignToDS(dsDetlT, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
                 ' Set The Current Login Values And Set The Current DateTime
-                FnAssignToDS(dsDetlT, "APPROVE", "Y")
-                FnAssignToDS(dsDetlT, "REJECT", "N")
-                FnAssignToDS(dsDetlT, "SENDTOEDIT", "N")
-                FnAssignToDS(dsDetlT, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsDetlT, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
                 'BUILD_FAS-FILL THE RECORDS IN THE FAS TABLE
-                strFASRecsXML = FnBuildFASRecs(dsDetlT, dsDetl)
+                strFASRecsXML = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strDetlTblOwnXML = FnBuildFASDet(dsDetlT, dsDetl)
+                strFASDetXML = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
             ' The order of these steps matters. FnInitializesDS must run first, because it
@@ -664,9 +664,9 @@ Partial Public Class OM_MiscTransTDS
             ' which the other two use. FnBuildMiscTxnDetDS then assigns TxnIDs, serial numbers
             ' and intFinVal, and FnBuildHdrDS reads all of these back by row index.
             FnInitializesDS()
-            strHdrTblXML = FnBuildMiscTxnHdrDS(dsDetlT, dsDetl)
-            strDetlTblXML = FnBuildMiscTxnDetDS(dsDetlT, dsDetl)
-            strHdrTblOwnReqXML = FnBuildHdrDS(dsDetlT, dsDetl)
+            strHdrTblXML = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strDetlTblXML = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
+            strHdrTblOwnReqXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
@@ -687,14 +687,14 @@ Partial Public Class OM_MiscTransTDS
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
                     ' Marking every grid row "U" means a later save from the same screen
                     ' treats these rows as existing rather than new.
-                    FnAssignToDS(dsDetl, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDetl)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = ArrDetls(1)
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
 
-                    ArrDetls = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrTblOwnReqXML, "", strFASRecsXML, strDetlTblOwnXML,
+                    ArrDetls = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrTblOwnReqXML, "", strFASRecsXML, strFASDetXML,
                                                         "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     ' For GC the draft is removed only after the posting succeeds. If the
@@ -723,7 +723,7 @@ Partial Public Class OM_MiscTransTDS
                     ' NewDataSet makes them a document that can be parsed. Their ledger rows
                     ' are built with status "WH".
                     strDelDtls = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strDelSubXML = FnBuildDelXMl(dsDetlT, objTTDepr.FnXMLToDS(strDelDtls, ""))
+                    strDelSubXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelDtls, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
@@ -733,10 +733,10 @@ Partial Public Class OM_MiscTransTDS
                     If strOPRTN = "MC" Then
                         FnInsertOffiNoteAttch(strHdrTblXML, strMnuID, AllowOverride)
                     End If
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDetl)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
                     ArrDetls = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrTblOwnReqXML, strDelSubXML, strFASRecsXML,
-                                                        strDetlTblOwnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                                                        strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If ArrDetls(0) <> "-1" Then
                         StrErrMsg = ArrDetls(1)
                     End If
@@ -778,7 +778,7 @@ Partial Public Class OM_MiscTransTDS
                             StrErrMsg = ArrDetls(1)
                             objILP.ScrXmlCaption = XMLCaption
                             ArrDetls = objILP.FnInsertInstLdgrEntry(strUnqID, strHdrTblOwnReqXML, "", strFASRecsXML,
-                                                                strDetlTblOwnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                                                                strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If ArrDetls(0) = "-1" Then
                             strMsgs = ""
@@ -944,13 +944,13 @@ Partial Public Class OM_MiscTransTDS
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim dsRows As DataRow
-        Dim dsOprID, dsDeltd, ds As DataSet
-        Dim strDSXml, strTotalID, strPrdType, strGLHead As String
+        Dim dsBusnsOprtn, dsDeltd, dsOprID As DataSet
+        Dim strDSXml, strPrdType, strTxnType, strGLHead As String
         Dim i, k, intTxnGrp As Integer
         Dim strPrdID, strOprID As String
         Try
+            dsBusnsOprtn = New DataSet
             dsOprID = New DataSet
-            ds = New DataSet
             dsDeltd = New DataSet
             intTxnGrp = 0
             ' Finds the highest serial number already in use, across the current grid rows and
@@ -984,7 +984,7 @@ Partial Public Class OM_MiscTransTDS
 
                 strPrdID = dsTranDet.Tables(0).Rows(k).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(k).Item("GLHeadID")
-                strPrdType = dsTranDet.Tables(0).Rows(k).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(k).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(k).Item("OptnTypeID")
                 ' Only the first row may take its operation from BOID. Later rows always look
                 ' up the TDS Credit or MISCTRANDR operation by product, whatever BOID they
@@ -992,30 +992,30 @@ Partial Public Class OM_MiscTransTDS
                 If k = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(k).Item("BOID")) <> "" Then
                         strOprID = dsTranDet.Tables(0).Rows(k).Item("BOID")
-                        ds = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strPrdID)
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strPrdID)
                     Else
                         If dsTranDet.Tables(0).Rows(k).Item("TxnType") = "Credit" Then
-                            ds = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strPrdID)
-                            strOprID = ds.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strPrdID)
+                            strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                            strOprID = ds.Tables(0).Rows(0).Item("OprtnId")
+                            dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                            strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(k).Item("TxnType") = "Credit" Then
-                        ds = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strPrdID)
-                        strOprID = ds.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", strPrdID)
+                        strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        ds = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        strOprID = ds.Tables(0).Rows(0).Item("OprtnId")
+                        dsOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprID = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
 
                 ' The second table of the lookup gives the product type. The TxnID sequence
                 ' purpose is that type followed by "TXN", drawn per branch.
-                strTotalID = ds.Tables(1).Rows(0)("PrdType")
-                dsOprID = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, IIf(strPrdType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                strPrdType = dsOprID.Tables(1).Rows(0)("PrdType")
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 ' Row k of dsMiscDet matches row k of the grid only because the table was
                 ' freshly initialised with no rows. FnBuildHdrDS reads TxnID back through the
                 ' same index.
@@ -1033,7 +1033,7 @@ Partial Public Class OM_MiscTransTDS
                     End If
 
                     If Trim(dsTranDet.Tables(0).Rows(k).Item("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(k).Item("TxnIDHdr") = FnSetAutoNum(strTotalID + "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(k).Item("TxnIDHdr") = FnSetAutoNum(strPrdType + "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(k).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(k).Item("TxnIDHdr")
@@ -1049,9 +1049,9 @@ Partial Public Class OM_MiscTransTDS
                         .Item("OprType") = "MISCTRANDR"
                     End If
                     .Item("OprID") = strOprID
-                    .Item("OptnType") = dsOprID.Tables(0).Rows(0)("OptnType")
+                    .Item("OptnType") = dsBusnsOprtn.Tables(0).Rows(0)("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(k).Item("OptnTypeID")
-                    .Item("OptnID") = dsOprID.Tables(0).Rows(0)("OptnId")
+                    .Item("OptnID") = dsBusnsOprtn.Tables(0).Rows(0)("OptnId")
                     ' Any TxnType other than "Debit" becomes "C". The amount then comes from
                     ' CrAmt.
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(k).Item("TxnType") = "Debit", "D", "C")
@@ -1093,15 +1093,15 @@ Partial Public Class OM_MiscTransTDS
 
 
         Dim dsRows, dsOwnRows As DataRow
-        Dim dsOprID, dsOprn, dshdrDs, dsContraID, dsOprType As DataSet
+        Dim dsOprID, dsOprn, dsDrOprID, dsContraID, dsCrOprID As DataSet
         Dim i, intRowNo, intOwnGTIDSlNo As Integer
-        Dim strxmllnk, strGLHead, strPrdType, strOprnID, strPrd As String
-        Dim strVchtype As String
+        Dim strxmllnk, strGLHead, strTxnType, strOprnID, strPrd As String
+        Dim strPrdType As String
         Try
 
             intRowNo = 0
-            dshdrDs = New DataSet
-            dsOprType = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
             dsContraID = New DataSet
             dsOprID = New DataSet
             dsOprn = New DataSet
@@ -1123,13 +1123,13 @@ Partial Public Class OM_MiscTransTDS
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dsOwnRows)
 
                 ' Fetching OPERATION
-                dsOprType = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dshdrDs = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
 
                 dsContraID = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
                 dsOprID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 'Finding Ldgr Field Value
-                strVchtype = dsOprType.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intRowNo)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID") 'Branch Id
@@ -1145,7 +1145,7 @@ Partial Public Class OM_MiscTransTDS
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "TDS Credit"
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         End If
@@ -1153,7 +1153,7 @@ Partial Public Class OM_MiscTransTDS
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dshdrDs.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         End If
@@ -1208,7 +1208,7 @@ Partial Public Class OM_MiscTransTDS
                     .Item("MnLdgrInsGrpID") = "" 'MAIN LEDGER INSGRPID
                     .Item("MnLdgrInsGrpSlNo") = ""   'MAIN LEDGER INSGRP SR NO
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = strVchtype 'Voucher Type
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M" ' Transaction Source
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1226,10 +1226,10 @@ Partial Public Class OM_MiscTransTDS
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dsOwnRows)
                 strPrd = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strPrdType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                 strOprnID = dsOwnHdr.Tables(0).Rows(intRowNo).Item("OprID")
-                dsOprn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLHead, IIf(strPrdType = "Debit", "D", "C"), strOprnID, strOptnTypeID)
+                dsOprn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprnID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intRowNo)
                     .Item("TxnIDSubSlNo") = 1
@@ -1256,9 +1256,9 @@ Partial Public Class OM_MiscTransTDS
 
                     .Item("TokenNo") = 0
                     '' check for category and assign id
-                    If strVchtype = "BRS" Then
+                    If strPrdType = "BRS" Then
                         If dsTranDet.Tables(0).Rows(i).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(i).Item("GrdRecStatus") = "NI" Then
-                            .Item("BRDID") = FnSetAutoNum(strVchtype, strBrId)
+                            .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
                     ' When the first grid row carries a BOID, every later row takes that BOID
@@ -1269,14 +1269,14 @@ Partial Public Class OM_MiscTransTDS
                         If i <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strPrdType = "Credit" Then
+                            If strTxnType = "Credit" Then
                                 .Item("ContraOprtnID") = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsContraID.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strPrdType = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsContraID.Tables(0).Rows(0).Item("OprtnId")
@@ -1308,8 +1308,8 @@ Partial Public Class OM_MiscTransTDS
                     End If
                     .Item("MnLdgrInsGrpID") = "" 'MAIN LEDGER INSGRPID
                     .Item("MnLdgrInsGrpSlNo") = "" 'MAIN LEDGER INSGRP SR NO
-                    .Item("Ldgr") = strVchtype 'Voucher Type
-                    .Item("TxnType") = IIf(strPrdType = "Debit", "D", "C") ' Transaction Type
+                    .Item("Ldgr") = strPrdType
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C") ' Transaction Type
 
 
                 End With
@@ -1342,16 +1342,16 @@ Partial Public Class OM_MiscTransTDS
 
 
         Dim dsRows, dsOwnRows As DataRow
-        Dim dsTot, dsOprID, dsOprn, dshdrDs, dsContraID, dsOprType As DataSet
+        Dim dsTot, dsOprID, dsOprn, dsDrOprID, dsContraID, dsCrOprID As DataSet
         Dim i, intRowNo As Integer
-        Dim strxmllnk, strGLHead, strPrdType, strOprnID, strPrd As String
-        Dim strVchtype As String
+        Dim strxmllnk, strGLHead, strTxnType, strOprnID, strPrd As String
+        Dim strPrdType As String
         Try
 
             intRowNo = 0
             dsTot = New DataSet
-            dshdrDs = New DataSet
-            dsOprType = New DataSet
+            dsDrOprID = New DataSet
+            dsCrOprID = New DataSet
             dsContraID = New DataSet
             dsOprID = New DataSet
             dsOprn = New DataSet
@@ -1361,13 +1361,13 @@ Partial Public Class OM_MiscTransTDS
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dsOwnRows)
 
                 ' Fetching OPERATION
-                dsOprType = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dshdrDs = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsCrOprID = objDAL.FnFetchOprId(strUnqID, "TDS Credit", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsDrOprID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
 
                 dsContraID = objDAL.FnFetchOprnId(strUnqID, "TDS Credit")
                 dsOprID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 'Finding Ldgr Field Value
-                strVchtype = dsOprType.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsCrOprID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intRowNo)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID") 'Branch Id
@@ -1384,7 +1384,7 @@ Partial Public Class OM_MiscTransTDS
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "TDS Credit"
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprType.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsCrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         End If
@@ -1392,7 +1392,7 @@ Partial Public Class OM_MiscTransTDS
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dshdrDs.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDrOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         End If
@@ -1404,7 +1404,7 @@ Partial Public Class OM_MiscTransTDS
                     .Item("HdrUnqID") = ""  'Hdr Unique Id
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strVchtype 'Voucher Type
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M" ' Transaction Source
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1421,10 +1421,10 @@ Partial Public Class OM_MiscTransTDS
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dsOwnRows)
                 strPrd = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strPrdType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                 strOprnID = dsOwnHdr.Tables(0).Rows(intRowNo).Item("OprID")
-                dsOprn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLHead, IIf(strPrdType = "Debit", "D", "C"), strOprnID, strOptnTypeID)
+                dsOprn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprnID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intRowNo)
                     .Item("TxnIDSubSlNo") = 1
@@ -1444,7 +1444,7 @@ Partial Public Class OM_MiscTransTDS
                         If i <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strPrdType = "Credit" Then
+                            If strTxnType = "Credit" Then
                                 .Item("ContraOprtnID") = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsContraID.Tables(0).Rows(0).Item("OprtnId")
@@ -1452,7 +1452,7 @@ Partial Public Class OM_MiscTransTDS
                             End If
                         End If
                     Else
-                        If strPrdType = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsContraID.Tables(0).Rows(0).Item("OprtnId")
@@ -1478,7 +1478,7 @@ Partial Public Class OM_MiscTransTDS
 
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strVchtype 'Voucher Type
+                    .Item("Ldgr") = strPrdType
 
 
                 End With
@@ -1827,8 +1827,8 @@ Partial Public Class OM_MiscTransTDS
     Private Function FnSetUnAuthorize(ByVal Xmlstr As String, ByVal UnqID As String, ByVal Oprtn As String,
                            ByVal OprBrID As String, Optional ByVal ModDt As String = "", Optional ByVal ModBy As String = "") As String()
 
-        Dim ArrStr, arRes As String()
-        ReDim ArrStr(2), arRes(2)
+        Dim arRes As String()
+        ReDim arRes(2)
 
         Try
 
@@ -1900,8 +1900,7 @@ Partial Public Class OM_MiscTransTDS
                 End If
 
             End With
-            ArrStr = arRes
-            Return ArrStr
+            Return arRes
 
         Catch
             Throw
@@ -2020,6 +2019,7 @@ Partial Public Class OM_MiscTransTDS
         Dim arrRptParTblName() As String
         Dim arrRptParFldName() As String
         Dim StrSSRSPstVal As String
+        Dim strParamSec As String
         Dim strRVchNo As String
         Try
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -2034,34 +2034,34 @@ Partial Public Class OM_MiscTransTDS
             objTxn.FuncCreateConnection(strUnqID, strConn)
             strViewID = "VchrLst"
             StrSSRSPstVal = objTTDepr.FnDSToXML(dsOM)
-            Dim VchDt As New DataSet
+            Dim dsVchLst As New DataSet
             ' The second column of TBLCONTROL holds an XML table with at least two rows,
             ' because rows 0 and 1 are both written below. Both rows get the same voucher
             ' filter: type JVP, option ALL, and from-number equal to FASTxnID.
-            VchDt = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            VchDt.Tables(0).TableName = "TBLCONTROL"
-            VchDt.Tables(0).Columns.Add("VchrDt")
-            VchDt.Tables(0).Columns.Add("VchrType")
-            VchDt.Tables(0).Columns.Add("FromDate")
-            VchDt.Tables(0).Columns.Add("OptionType")
-            VchDt.Tables(0).Columns.Add("ToDate")
-            VchDt.Tables(0).Columns.Add("FromNo")
-            VchDt.Tables(0).Columns.Add("ToNo")
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
 
-            VchDt.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            VchDt.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            VchDt.Tables(0).Rows(0).Item("FromDate") = ""
-            VchDt.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            VchDt.Tables(0).Rows(0).Item("ToDate") = ""
-            VchDt.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            VchDt.Tables(0).Rows(0).Item("ToNo") = ""
-            VchDt.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            VchDt.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            VchDt.Tables(0).Rows(1).Item("FromDate") = ""
-            VchDt.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            VchDt.Tables(0).Rows(1).Item("ToDate") = ""
-            VchDt.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            VchDt.Tables(0).Rows(1).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(0).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(1).Item("ToNo") = ""
 
             'Checking Branch Validations
             If AllowOverride <> "True" Then
@@ -2087,23 +2087,21 @@ Partial Public Class OM_MiscTransTDS
                         arrRptParID(i) = dsRpt.Tables(0).Rows(i).Item("ParameterName")
                         arrRptParTblName(i) = dsRpt.Tables(0).Rows(i).Item("ParamTblName")
                         arrRptParFldName(i) = dsRpt.Tables(0).Rows(i).Item("ParameterField")
-                        ' StrSSRSPstVal is reused. After branch validation it holds each
-                        ' parameter's section code.
-                        StrSSRSPstVal = dsRpt.Tables(0).Rows(i).Item("ParamSection")
+                        strParamSec = dsRpt.Tables(0).Rows(i).Item("ParamSection")
 
                         ' Section codes: D reads a field of the voucher table, H reads a
                         ' session entity value, X uses StrDetls, and V uses the stored
                         ' literal. Each entry takes the form ParameterName=value. For example,
                         ' a D row pointing at FromNo gives the parameter name, "=", and then
                         ' the FASTxnID.
-                        If StrSSRSPstVal = "D" Then
-                            arrRptParID(i) = arrRptParID(i) + "=" + FnGetFldValues(VchDt, arrRptParTblName(i),
+                        If strParamSec = "D" Then
+                            arrRptParID(i) = arrRptParID(i) + "=" + FnGetFldValues(dsVchLst, arrRptParTblName(i),
                                                                               arrRptParFldName(i))
-                        ElseIf StrSSRSPstVal = "H" Then
+                        ElseIf strParamSec = "H" Then
                             arrRptParID(i) = arrRptParID(i) + "=" + objBSyGen.FnRtnEntColValue(ColnEntVar, arrRptParFldName(i))
-                        ElseIf StrSSRSPstVal = "X" Then
+                        ElseIf strParamSec = "X" Then
                             arrRptParID(i) = arrRptParID(i) + "=" + StrDetls
-                        ElseIf StrSSRSPstVal = "V" Then
+                        ElseIf strParamSec = "V" Then
                             arrRptParID(i) = arrRptParID(i) + "=" + dsRpt.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
@@ -2170,7 +2168,7 @@ Partial Public Class OM_MiscTransTDS
     ''' </summary>
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim ArrDetls(), ArrRes() As String
-        Dim strIBTNo, strTxnID, strDateFrom, strDateTo As String
+        Dim strIBTNo, strTxnID, strBusnDt, strVchNo As String
         Try
 
             ReDim ArrDetls(2), ArrRes(2)
@@ -2186,8 +2184,8 @@ Partial Public Class OM_MiscTransTDS
 
                 strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
                 strTxnID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                strDateFrom = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-                ArrRes = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnID, strDateTo, strDateFrom, "0")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                ArrRes = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnID, strVchNo, strBusnDt, "0")
 
                 If ArrRes(0) = "-1" Then
 
@@ -2200,14 +2198,14 @@ Partial Public Class OM_MiscTransTDS
                         dsDetl.Tables(0).Columns.Remove("FASTxnID")
                         dsDetl.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDetl)
-                        strScrMVal = strIBTNo & "|" & strTxnID & "|" & strDateFrom
+                        strScrMVal = strIBTNo & "|" & strTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         ArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And ArrRes(0) = "-1" Then
                         ' Pending records are keyed as IBTNo|FASTxnID|BusnDt. For example,
                         ' IBTNo "0" and FASTxnID "125" give "0|125|" followed by the business
                         ' date.
-                        strScrMVal = strIBTNo & "|" & strTxnID & "|" & strDateFrom
+                        strScrMVal = strIBTNo & "|" & strTxnID & "|" & strBusnDt
                         ArrRes = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                         If ArrRes(0) = "-1" Then
@@ -2220,7 +2218,7 @@ Partial Public Class OM_MiscTransTDS
                         ArrRes(2) = "0"
                     End If
                 ElseIf strOPRTN = "M" And ArrRes(0) = "0" Then
-                    strScrMVal = strIBTNo & "|" & strTxnID & "|" & strDateFrom
+                    strScrMVal = strIBTNo & "|" & strTxnID & "|" & strBusnDt
                     ArrRes = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                     If ArrRes(0) = "-1" Then
@@ -2570,7 +2568,7 @@ Partial Public Class OM_MiscTransTDS
                 ' as they are. The "" assignments in the pending branch therefore do not clear
                 ' values that came from the screen.
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(intCnt).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(intCnt).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
@@ -2635,18 +2633,18 @@ Partial Public Class OM_MiscTransTDS
         End Try
     End Function
     ''' <summary>
-    ''' The local strIGrp is never assigned, so the value written for N and NC is just
+    ''' The local strTaskGrp is never assigned, so the value written for N and NC is just
     ''' "HideKeyFlds".
     ''' </summary>
     Private Function FnSetTaskGrp(ByVal dsOM As DataSet) As DataSet
 
 
         Dim strTable As String
-        Dim strIGrp As String
+        Dim strTaskGrp As String
         Try
             strTable = "INT_tMiscTxnDet"
             If strOPRTN = "N" Or strOPRTN = "NC" Then
-                objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", strIGrp & "HideKeyFlds")
+                objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", strTaskGrp & "HideKeyFlds")
             End If
             Return (dsOM)
         Catch
