@@ -124,8 +124,8 @@ Public Class OM_MiscTrans_BPV
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Dim dsIBT As New DataSet
         Dim IBTNo As String
-        Dim strStDt As String
-        Dim arrVal(2), arrDep(2), arrResult(2) As String
+        Dim strBusnDt As String
+        Dim arrVal(2), arrRecStat(2), arrResult(2) As String
         Try
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -155,9 +155,9 @@ Public Class OM_MiscTrans_BPV
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = "0"
                     objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", "HideKeyFlds")
                     dsOM.Tables("TBLCONTROL").Rows(0)("CrAmt") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0)("cashamt")
-                    Dim post() As String = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
-                    If post(0) = "-1" Then
-                        dsIBT = objTTDepr.FnXMLToDS(post(1))
+                    Dim arrGLHead() As String = objDAL.FnGetGLHead_BVP(strUnqID, strMnuID)
+                    If arrGLHead(0) = "-1" Then
+                        dsIBT = objTTDepr.FnXMLToDS(arrGLHead(1))
                         dsIBT.Tables(0).TableName = "ITEMDET"
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsIBT.Tables("ITEMDET").Rows(0)("TxnType")
                         dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsIBT.Tables("ITEMDET").Rows(0)("PrdID")
@@ -174,9 +174,9 @@ Public Class OM_MiscTrans_BPV
                         arrResult = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If arrResult(0) = "-1" Then
                             IBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            strStDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                             With objDAL
-                                arrVal = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, IBTNo, strStDt)
+                                arrVal = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, IBTNo, strBusnDt)
                                 If arrVal(0) = "-1" Then
                                     dsIBT = objTTDepr.FnXMLToDS(arrVal(1))
                                     dsIBT.Tables(0).TableName = "ITEMDET"
@@ -201,13 +201,13 @@ Public Class OM_MiscTrans_BPV
             If arrResult(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(arrResult(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If Not strOPRTN = "N" Then
-                    Dim dsTranDet As New DataSet
-                    arrDep = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
-                    If arrDep(0) = "-1" Then
-                        dsTranDet = objTTDepr.FnXMLToDS(arrDep(1))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsTranDet.Tables(0).Rows(0)("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsTranDet.Tables(0).Rows(0)("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsTranDet.Tables(0).Rows(0)("LstModDt"))
+                    Dim dsRecStat As New DataSet
+                    arrRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
+                    If arrRecStat(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(arrRecStat(1))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0)("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0)("LstModDt"))
                     End If
                 End If
                 arrResult(0) = "-1"
@@ -423,7 +423,7 @@ Public Class OM_MiscTrans_BPV
 
     Public Function FnInitPage(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
 
-        Dim arrysrr(2) As String
+        Dim arrResult(2) As String
         Try
             dsOM = New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -434,9 +434,9 @@ Public Class OM_MiscTrans_BPV
             dsOM.Tables("INT_tMiscTxnDet").Rows(0)("ValueDt") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
             dsOM.Tables("TBLCONTROL").Rows(0)("OprBrID") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
 
-            arrysrr(0) = "-1"
-            arrysrr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-            FnInitPage = arrysrr
+            arrResult(0) = "-1"
+            arrResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+            FnInitPage = arrResult
         Catch
             Throw
         End Try
@@ -497,15 +497,15 @@ Public Class OM_MiscTrans_BPV
     End Function
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
-        Dim arrResult(2), arrDel(2), arrMsg(2) As String
-        Dim strHdlrDtsXml, strHdlrDtlsXml, strOwnHdrXml, strOwnDtlXML, strDelXmL As String
+        Dim arrResult(2), arrMngrAuthStat(2), arrMsg(2) As String
+        Dim strDelDetl, strDelXML, strMiscTxnDet, strMiscTxnHdr, strHdr As String
 
-        Dim dsOldTrnMst, dsOldTrnDet As DataSet
+        Dim dsTranMst, dsTranDet As DataSet
         Try
-            dsOldTrnMst = New DataSet
-            dsOldTrnDet = New DataSet
-            Dim strChrgXml As String = ""
-            Dim strChrgDtlsXml As String = ""
+            dsTranMst = New DataSet
+            dsTranDet = New DataSet
+            Dim strFASAttchDet As String = ""
+            Dim strSTDet As String = ""
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
@@ -516,79 +516,79 @@ Public Class OM_MiscTrans_BPV
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
 
-            dsOldTrnMst = dsOM.Copy
-            dsOldTrnDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"))
-            dsOldTrnMst.Tables.Remove("INT_tMiscTxnDet")
-            dsOldTrnMst.Tables.Remove("TBLCONTROLDEF")
-            dsOldTrnMst.Tables.Remove("TBLCONTROL")
-            dsOldTrnMst.Tables.Remove("TBLOMTASK")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"))
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
-                arrDel = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If arrDel(0) = "0" Then
-                    FnAssignToDS(dsOldTrnMst, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsOldTrnMst, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsOldTrnMst, "APPROVE", "Y")
-                    FnAssignToDS(dsOldTrnMst, "REJECT", "N")
-                    FnAssignToDS(dsOldTrnMst, "SENDTOEDIT", "N")
+                arrMngrAuthStat = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If arrMngrAuthStat(0) = "0" Then
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
-                    strChrgXml = FnBuildFASRecs(dsOldTrnMst, dsOldTrnDet)
+                    strFASAttchDet = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                     FnInitFASDS()
-                    strChrgDtlsXml = FnBuildFASDet(dsOldTrnMst, dsOldTrnDet)
+                    strSTDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
-                    FnAssignToDS(dsOldTrnMst, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsOldTrnMst, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsOldTrnMst, "APPROVE", "N")
-                    FnAssignToDS(dsOldTrnMst, "REJECT", "N")
-                    FnAssignToDS(dsOldTrnMst, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsOldTrnMst, "CRTDBY", strUsrID)
-                FnAssignToDS(dsOldTrnMst, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
-                FnAssignToDS(dsOldTrnMst, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsOldTrnMst, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsOldTrnMst, "APPROVE", "N")
-                FnAssignToDS(dsOldTrnMst, "REJECT", "N")
-                FnAssignToDS(dsOldTrnMst, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsOldTrnMst, "APPROVE", "Y")
-                FnAssignToDS(dsOldTrnMst, "REJECT", "N")
-                FnAssignToDS(dsOldTrnMst, "SENDTOEDIT", "N")
-                FnAssignToDS(dsOldTrnMst, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsOldTrnMst, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strChrgXml = FnBuildFASRecs(dsOldTrnMst, dsOldTrnDet)
+                strFASAttchDet = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                 FnInitFASDS()
-                strChrgDtlsXml = FnBuildFASDet(dsOldTrnMst, dsOldTrnDet)
+                strSTDet = FnBuildFASDet(dsTranMst, dsTranDet)
             End If
 
             FnInitializesDS()
 
-            strOwnDtlXML = FnBuildMiscTxnHdrDS(dsOldTrnMst, dsOldTrnDet)
-            strOwnHdrXml = FnBuildMiscTxnDetDS(dsOldTrnMst, dsOldTrnDet)
+            strMiscTxnHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscTxnDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
 
-            strDelXmL = FnBuildHdrDS(dsOldTrnMst, dsOldTrnDet)
+            strHdr = FnBuildHdrDS(dsTranMst, dsTranDet)
 
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID)
                 strTxnFlg = "Y"
-                arrMsg = objDAL.FnInsertMiscTran(strUnqID, strOwnDtlXML, strOwnHdrXml, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrMsg = objDAL.FnInsertMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If arrMsg(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") = strIGrp
-                    FnAssignToDS(dsOldTrnDet, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsOldTrnDet)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     StrErrMsg = arrMsg(1)
                     strMsgs = objXMLMsg.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    arrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXmL, "", strChrgXml, strChrgDtlsXml, "MT", strLang, StrErrMsg, AllowOverride)
+                    arrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strHdr, "", strFASAttchDet, strSTDet, "MT", strLang, StrErrMsg, AllowOverride)
                     If strOPRTN = "GC" And arrMsg(0) = "-1" Then
                         arrMsg = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If arrMsg(0) = "0" Then
@@ -604,21 +604,21 @@ Public Class OM_MiscTrans_BPV
                 End If
             ElseIf strOPRTN = "MC" Then
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    strHdlrDtlsXml = ""
-                    strHdlrDtsXml = ""
+                    strDelXML = ""
+                    strDelDetl = ""
                 Else
-                    strHdlrDtlsXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strHdlrDtsXml = FnBuildDelXMl(dsOldTrnMst, objTTDepr.FnXMLToDS(strHdlrDtlsXml))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strDelDetl = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID)
                 strTxnFlg = "Y"
-                arrMsg = objDAL.FnModifyMiscTran(strUnqID, strOwnDtlXML, strOwnHdrXml, strHdlrDtlsXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrMsg = objDAL.FnModifyMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If arrMsg(0) = "-1" Then
                     StrErrMsg = arrMsg(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsOldTrnDet)
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    arrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXmL, strHdlrDtsXml, strChrgXml, strChrgDtlsXml, "MT", strLang, StrErrMsg, AllowOverride)
+                    arrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strHdr, strDelDetl, strFASAttchDet, strSTDet, "MT", strLang, StrErrMsg, AllowOverride)
                     If Not arrMsg(0) = "-1" Then
                         StrErrMsg = arrMsg(1)
                     End If
@@ -630,23 +630,23 @@ Public Class OM_MiscTrans_BPV
                 strTxnFlg = "Y"
                 arrResult = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If arrResult(0) = "-1" Then
-                    arrMsg = objDAL.FnRejectMiscTran(strUnqID, strOwnDtlXML, strOwnHdrXml, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    arrMsg = objDAL.FnRejectMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = arrMsg(1)
                 End If
             ElseIf strOPRTN = "A" Then
                 Dim strMsg1 As String
-                strHdlrDtlsXml = ""
+                strDelXML = ""
                 strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID)
                     strTxnFlg = "Y"
                     arrMsg = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If arrMsg(0) = "1" Then
-                        arrMsg = objDAL.FnApproveMiscTran(strUnqID, strOwnDtlXML, strOwnHdrXml, strHdlrDtlsXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        arrMsg = objDAL.FnApproveMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If arrMsg(0) = "-1" Then
                             StrErrMsg = arrMsg(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            arrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXmL, "", strChrgXml, strChrgDtlsXml, "MT", strLang, StrErrMsg, AllowOverride)
+                            arrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strHdr, "", strFASAttchDet, strSTDet, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
                         If arrMsg(0) = "-1" Then
                             strMsgs = ""
@@ -714,22 +714,22 @@ Public Class OM_MiscTrans_BPV
 
     Private Function FnBuildMiscTxnHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
 
-        Dim drHeadChrgsLevel As DataRow
+        Dim drMiscHdr As DataRow
         Dim strMTDXML As String
-        Dim dsResult, dsTranHdrDet As DataSet
+        Dim dsResult, dsKeyDet As DataSet
 
         Try
             dsResult = New DataSet
-            dsTranHdrDet = New DataSet
+            dsKeyDet = New DataSet
 
-            drHeadChrgsLevel = dsMiscHdr.Tables("MiscTxnHdr").NewRow
-            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drHeadChrgsLevel)
+            drMiscHdr = dsMiscHdr.Tables("MiscTxnHdr").NewRow
+            dsMiscHdr.Tables("MiscTxnHdr").Rows.Add(drMiscHdr)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strTxnId = ""
                 strIGrp = FnSetAutoNum("IGRP", strBrId)
             ElseIf strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                dsTranHdrDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
+                dsKeyDet = objDAL.FnFetchKeyDet(strUnqID, dsTranMst.Tables(0).Rows(0)("FASTxnID"))
                 strTxnId = ""
                 strIGrp = dsTranMst.Tables(0).Rows(0)("FASTxnID")
             End If
@@ -786,13 +786,13 @@ Public Class OM_MiscTrans_BPV
 
     Private Function FnBuildMiscTxnDetDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Dim drTranDet As DataRow
-        Dim dsResult, dsTranHdrDet, dsTmp As DataSet
+        Dim dsResult, dsOprId, dsTmp As DataSet
         Try
             Dim intCount, intCt, intdtl As Integer
             Dim strGlhdId, strPrdId, strBoId As String
-            Dim strAcctBrId, strTxnType As String
+            Dim strPrdType, strTxnType As String
             dsResult = New DataSet
-            dsTranHdrDet = New DataSet
+            dsOprId = New DataSet
             dsTmp = New DataSet
             intCount = 0
             For intCt = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -825,25 +825,25 @@ Public Class OM_MiscTrans_BPV
                 If intdtl = 0 Then
                     If Not Trim(dsTranDet.Tables(0).Rows(intdtl)("BOID")) = "" Then
                         strBoId = dsTranDet.Tables(0).Rows(intdtl)("BOID")
-                        dsTranHdrDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                     ElseIf dsTranDet.Tables(0).Rows(intdtl)("TxnType") = "Credit" Then
-                        dsTranHdrDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        strBoId = dsTranHdrDet.Tables(0).Rows(0)("OprtnId")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strBoId = dsOprId.Tables(0).Rows(0)("OprtnId")
                     Else
-                        dsTranHdrDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        strBoId = dsTranHdrDet.Tables(0).Rows(0)("OprtnId")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        strBoId = dsOprId.Tables(0).Rows(0)("OprtnId")
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(intdtl)("TxnType") = "Credit" Then
-                        dsTranHdrDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                        strBoId = dsTranHdrDet.Tables(0).Rows(0)("OprtnId")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
+                        strBoId = dsOprId.Tables(0).Rows(0)("OprtnId")
                     Else
-                        dsTranHdrDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                        strBoId = dsTranHdrDet.Tables(0).Rows(0)("OprtnId")
+                        dsOprId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                        strBoId = dsOprId.Tables(0).Rows(0)("OprtnId")
                     End If
                 End If
 
-                strAcctBrId = dsTranHdrDet.Tables(1).Rows(0)("PrdType")
+                strPrdType = dsOprId.Tables(1).Rows(0)("PrdType")
                 dsResult = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlhdId, IIf(strTxnType = "Debit", "D", "C"), strBoId, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(intdtl)
@@ -855,7 +855,7 @@ Public Class OM_MiscTrans_BPV
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(intdtl)("TxnInsGrpSlNo")
                     End If
                     If Trim(dsTranDet.Tables(0).Rows(intdtl)("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(intdtl)("TxnIDHdr") = FnSetAutoNum(strAcctBrId & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(intdtl)("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(intdtl)("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(intdtl)("TxnIDHdr")
@@ -904,15 +904,15 @@ Public Class OM_MiscTrans_BPV
         Dim drTran As DataRow
         Dim drTranDtls As DataRow
         Dim strTranHdlrDtlsXml As String
-        Dim dsFrThChrgsLvl, dsHdrDet, dsBoIdFrPrd, dsDelt, dsOprtnDet As DataSet
+        Dim dsOprLVT, dsOprLVD, dsOprBVT, dsOprBVD, dsOprtnDet As DataSet
         Try
             Dim intCntr, intCount As Integer
-            Dim strGlhdId, strPrdId, strTxnType, strVchID, StrVchType As String
+            Dim strGlhdId, strPrdId, strPrdType, strOprID, strTxnType As String
             intCntr = 0
-            dsBoIdFrPrd = New DataSet
-            dsHdrDet = New DataSet
-            dsFrThChrgsLvl = New DataSet
-            dsDelt = New DataSet
+            dsOprBVT = New DataSet
+            dsOprLVD = New DataSet
+            dsOprLVT = New DataSet
+            dsOprBVD = New DataSet
             dsOprtnDet = New DataSet
             intCount = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
@@ -921,11 +921,11 @@ Public Class OM_MiscTrans_BPV
             For intdtl = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drTran = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drTran)
-                dsBoIdFrPrd = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
-                dsDelt = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
-                dsFrThChrgsLvl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsHdrDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strTxnType = dsBoIdFrPrd.Tables(1).Rows(0)("PrdType")
+                dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
+                dsOprBVD = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
+                dsOprLVT = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprLVD = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsOprBVT.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCntr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intdtl)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intdtl)("PrdID")
@@ -939,14 +939,14 @@ Public Class OM_MiscTrans_BPV
                     If dsTranDet.Tables(0).Rows(intdtl)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intdtl)("BOID")) = "" Then
-                            .Item("OprID") = dsBoIdFrPrd.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprBVT.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intdtl)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intdtl)("BOID")) = "" Then
-                            .Item("OprID") = dsDelt.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprBVD.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intdtl)("BOID")
                         End If
@@ -990,7 +990,7 @@ Public Class OM_MiscTrans_BPV
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = strTxnType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1004,10 +1004,10 @@ Public Class OM_MiscTrans_BPV
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drTranDtls)
                 strPrdId = dsTranDet.Tables(0).Rows(intdtl)("PrdID")
                 strGlhdId = dsTranDet.Tables(0).Rows(intdtl)("GLHeadID")
-                StrVchType = dsTranDet.Tables(0).Rows(intdtl)("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intdtl)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intdtl)("OptnTypeID")
-                strVchID = dsOwnHdr.Tables(0).Rows(intCntr)("OprID")
-                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlhdId, IIf(StrVchType = "Debit", "D", "C"), strVchID, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(intCntr)("OprID")
+                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlhdId, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCntr)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0)("OptnType")
@@ -1031,26 +1031,26 @@ Public Class OM_MiscTrans_BPV
                     End If
 
                     .Item("TokenNo") = 0
-                    If strTxnType = "BRS" Then
+                    If strPrdType = "BRS" Then
                         If dsTranDet.Tables(0).Rows(intdtl)("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intdtl)("GrdRecStatus") = "NI" Then
-                            .Item("BRDID") = FnSetAutoNum(strTxnType, strBrId)
+                            .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
                     If Not Trim(dsTranDet.Tables(0).Rows(0)("BOID")) = "" Then
                         If Not intdtl = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If StrVchType = "Credit" Then
-                                .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0)("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsFrThChrgsLvl.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If StrVchType = "Credit" Then
-                            .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0)("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsFrThChrgsLvl.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1082,8 +1082,8 @@ Public Class OM_MiscTrans_BPV
                     End If
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strTxnType
-                    .Item("TxnType") = IIf(StrVchType = "Debit", "D", "C")
+                    .Item("Ldgr") = strPrdType
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
                 strTranHdlrDtlsXml &= WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
@@ -1101,24 +1101,24 @@ Public Class OM_MiscTrans_BPV
         Dim drTran As DataRow
         Dim drTranDtls As DataRow
         Dim strTranHdlrDtlsXml As String
-        Dim dsFrThChrgsLvl, dsHdrDet, dsBoIdFrPrd, dsDelt, dsOprtnDet As DataSet
+        Dim dsOprLVT, dsOprLVD, dsOprBVT, dsOprBVD, dsOprtnDet As DataSet
         Try
             Dim intCntr As Integer
-            Dim strGlhdId, strPrdId, strTxnType, strVchID, StrVchType As String
+            Dim strGlhdId, strPrdId, strPrdType, strOprID, strTxnType As String
             intCntr = 0
-            dsBoIdFrPrd = New DataSet
-            dsHdrDet = New DataSet
-            dsFrThChrgsLvl = New DataSet
-            dsDelt = New DataSet
+            dsOprBVT = New DataSet
+            dsOprLVD = New DataSet
+            dsOprLVT = New DataSet
+            dsOprBVD = New DataSet
             dsOprtnDet = New DataSet
             For intdtl = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 drTran = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drTran)
-                dsBoIdFrPrd = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
-                dsDelt = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
-                dsFrThChrgsLvl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsHdrDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strTxnType = dsBoIdFrPrd.Tables(1).Rows(0)("PrdType")
+                dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
+                dsOprBVD = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intdtl)("PrdID"))
+                dsOprLVT = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprLVD = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsOprBVT.Tables(1).Rows(0)("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCntr)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intdtl)("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intdtl)("PrdID")
@@ -1131,14 +1131,14 @@ Public Class OM_MiscTrans_BPV
                     If dsTranDet.Tables(0).Rows(intdtl)("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intdtl)("BOID")) = "" Then
-                            .Item("OprID") = dsBoIdFrPrd.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprBVT.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intdtl)("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intdtl)("BOID")) = "" Then
-                            .Item("OprID") = dsDelt.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsOprBVD.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intdtl)("BOID")
                         End If
@@ -1149,7 +1149,7 @@ Public Class OM_MiscTrans_BPV
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strTxnType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1163,10 +1163,10 @@ Public Class OM_MiscTrans_BPV
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drTranDtls)
                 strPrdId = dsTranDet.Tables(0).Rows(intdtl)("PrdID")
                 strGlhdId = dsTranDet.Tables(0).Rows(intdtl)("GLHeadID")
-                StrVchType = dsTranDet.Tables(0).Rows(intdtl)("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intdtl)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intdtl)("OptnTypeID")
-                strVchID = dsOwnHdr.Tables(0).Rows(intCntr)("OprID")
-                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlhdId, IIf(StrVchType = "Debit", "D", "C"), strVchID, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(intCntr)("OprID")
+                dsOprtnDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGlhdId, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCntr)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsOprtnDet.Tables(0).Rows(0)("OptnType")
@@ -1184,17 +1184,17 @@ Public Class OM_MiscTrans_BPV
                         If Not intdtl = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If StrVchType = "Credit" Then
-                                .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0)("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsFrThChrgsLvl.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If StrVchType = "Credit" Then
-                            .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0)("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsFrThChrgsLvl.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1221,7 +1221,7 @@ Public Class OM_MiscTrans_BPV
                     .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intdtl)("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strTxnType
+                    .Item("Ldgr") = strPrdType
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
                 strTranHdlrDtlsXml &= WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
@@ -1542,8 +1542,8 @@ Public Class OM_MiscTrans_BPV
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
-            Dim strQryString As String
-            strQryString = "VchrLst"
+            Dim strReportName As String
+            strReportName = "VchrLst"
 
             Dim strChkrXml As String
             strChkrXml = objTTDepr.FnDSToXML(dsOM)
@@ -1588,7 +1588,7 @@ Public Class OM_MiscTrans_BPV
             Else
 
                 arrResult(0) = "-1"
-                arrResult = objReports.FnGetParamByOrder(strUnqID, strQryString)
+                arrResult = objReports.FnGetParamByOrder(strUnqID, strReportName)
 
                 Dim xmlVar As String
 
@@ -1616,7 +1616,7 @@ Public Class OM_MiscTrans_BPV
                     Next
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    strURL = objViewReport.ViewReport(strUnqID, strQryString, strUsrID, arrParamName)
+                    strURL = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, arrParamName)
                     arrResult(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
                     VchrNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -1655,8 +1655,8 @@ Public Class OM_MiscTrans_BPV
         Dim arrVal(2), arrResult(2) As String
         Dim dsIBT As New DataSet
         Dim IBTNo As String
-        Dim strStDt As String
-        Dim dtStTime As String
+        Dim strBusnDt As String
+        Dim strVchNo As String
         Dim TxnId As String
         Try
             With objDAL
@@ -1667,8 +1667,8 @@ Public Class OM_MiscTrans_BPV
                 End If
                 IBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
                 TxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                strStDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-                arrVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, TxnId, dtStTime, strStDt, "0")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                arrVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, TxnId, strVchNo, strBusnDt, "0")
                 If arrVal(0) = "-1" Then
                     If strOPRTN = "V" Then
                         dsIBT = objTTDepr.FnXMLToDS(arrVal(1))
@@ -1676,11 +1676,11 @@ Public Class OM_MiscTrans_BPV
                         dsIBT.Tables(0).Columns.Remove("FASTxnID")
                         dsIBT.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsIBT)
-                        strScrMVal = IBTNo & "|" & TxnId & "|" & strStDt
+                        strScrMVal = IBTNo & "|" & TxnId & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         arrVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And arrVal(0) = "-1" Then
-                        strScrMVal = IBTNo & "|" & TxnId & "|" & strStDt
+                        strScrMVal = IBTNo & "|" & TxnId & "|" & strBusnDt
                         arrVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If arrVal(0) = "-1" Then
                             arrVal = FnChkRtnDS(objTTDepr.FnXMLToDS(arrVal(1)), XMLstr)
@@ -1692,7 +1692,7 @@ Public Class OM_MiscTrans_BPV
                         arrVal(2) = "0"
                     End If
                 ElseIf strOPRTN = "M" And arrVal(0) = "0" Then
-                    strScrMVal = IBTNo & "|" & TxnId & "|" & strStDt
+                    strScrMVal = IBTNo & "|" & TxnId & "|" & strBusnDt
                     arrVal = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If arrVal(0) = "-1" Then
                         arrVal = FnChkRtnDS(objTTDepr.FnXMLToDS(arrVal(1)), XMLstr)
@@ -2065,7 +2065,7 @@ Public Class OM_MiscTrans_BPV
 
             For intCnt = 0 To DSet.Tables(0).Rows.Count - 1
                 If Not ItmVal = "" Then
-                    DSet.Tables(0).Rows(intCnt)(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(intCnt)(ItmName) = ItmVal
                 End If
             Next
         Catch ex As Exception
@@ -2133,12 +2133,12 @@ Public Class OM_MiscTrans_BPV
 
 
     Private Function FnSetTaskGrp(ByVal dsOM As DataSet) As DataSet
-        Dim TxnId As String
+        Dim TaskGrp As String
         Try
             Dim TxnDetTbl As String
             TxnDetTbl = "INT_tMiscTxnDet"
             If strOPRTN = "N" Or strOPRTN = "NC" Then
-                objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", TxnId & "HideKeyFlds")
+                objBSyGen.FnChngEntColValues(ColnEntVar, "evTASKNAME", TaskGrp & "HideKeyFlds")
             End If
             Return dsOM
         Catch
