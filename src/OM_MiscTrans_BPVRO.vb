@@ -510,7 +510,7 @@ Partial Public Class OM_MiscTrans_BPVRO
         End Try
     End Function
 
-#Region "Function For LSdfjsd"
+#Region "FnLSASMSG"
     Public Function FnLSASMSG(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
 
         Dim RtnArr(2) As String
@@ -572,19 +572,19 @@ Partial Public Class OM_MiscTrans_BPVRO
             Dim DsMiscTran As New DataSet
             Dim dsFil As New DataSet
             Dim RtnArr(2) As String
-            Dim UnAuth(2) As String
+            Dim arrRes(2) As String
             Dim strChkApprv(2) As String
             Dim strHdrDs As String
             Dim strDetlDs As String
-            Dim strFASDs As String
-            Dim strDelQry As String
+            Dim strHdr As String
             Dim strDelXml As String
+            Dim strDelDetl As String
             Dim strUnAuthStatus As String
             Dim strTypOfDel As String
-            Dim strAppNo As String
-            Dim StrFasFlg As String = ""
+            Dim strMsgCode As String
+            Dim strFASAttchDet As String = ""
 
-            Dim strFASID As String = ""
+            Dim strSTDet As String = ""
 
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -617,11 +617,11 @@ Partial Public Class OM_MiscTrans_BPVRO
                         FnAssignToDS(DsMiscTran, "SENDTOEDIT", "N")
 
                         FnInitDSForFAS()
-                        StrFasFlg = FnBuildFASRecs(DsMiscTran, dsFil)
+                        strFASAttchDet = FnBuildFASRecs(DsMiscTran, dsFil)
 
 
                         FnInitFASDS()
-                        strFASID = FnBuildFASDet(DsMiscTran, dsFil)
+                        strSTDet = FnBuildFASDet(DsMiscTran, dsFil)
 
                     Else
                         FnAssignToDS(DsMiscTran, "LSTAPPRVDBY", "")
@@ -650,18 +650,18 @@ Partial Public Class OM_MiscTrans_BPVRO
                     FnAssignToDS(DsMiscTran, "LSTAPPRVDDT", strLogDtTime)
 
                     FnInitDSForFAS()
-                    StrFasFlg = FnBuildFASRecs(DsMiscTran, dsFil)
+                    strFASAttchDet = FnBuildFASRecs(DsMiscTran, dsFil)
 
 
                     FnInitFASDS()
-                    strFASID = FnBuildFASDet(DsMiscTran, dsFil)
+                    strSTDet = FnBuildFASDet(DsMiscTran, dsFil)
 
             End Select
 
             FnInitializesDS()
             strHdrDs = FnBuildMiscTxnHdrDS(DsMiscTran, dsFil)
             strDetlDs = FnBuildMiscTxnDetDS(DsMiscTran, dsFil)
-            strFASDs = FnBuildHdrDS(DsMiscTran, dsFil)
+            strHdr = FnBuildHdrDS(DsMiscTran, dsFil)
 
 
 
@@ -669,9 +669,9 @@ Partial Public Class OM_MiscTrans_BPVRO
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                 strTxnFlg = "Y"
-                UnAuth = objDAL.FnInsertMiscTran(strUnqID, strHdrDs, strDetlDs, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrRes = objDAL.FnInsertMiscTran(strUnqID, strHdrDs, strDetlDs, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
-                If UnAuth(0) = "-1" Then
+                If arrRes(0) = "-1" Then
 
                     If strOPRTN = "NC" Then
                         FnInsertOffiNoteAttch(strHdrDs, strMnuID, AllowOverride)
@@ -683,40 +683,40 @@ Partial Public Class OM_MiscTrans_BPVRO
                     FnAssignToDS(dsFil, "GrdRecStatus", "U")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsFil)
 
-                    StrErrMsg = UnAuth(1)
+                    StrErrMsg = arrRes(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    UnAuth = objILP.FnInsertInstLdgrEntry(strUnqID, strFASDs, "", StrFasFlg, strFASID, "MT", strLang, StrErrMsg, AllowOverride)
-                    If strOPRTN = "GC" And UnAuth(0) = "-1" Then
-                        UnAuth = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
-                        If UnAuth(0) = "0" Then
+                    arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, strHdr, "", strFASAttchDet, strSTDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    If strOPRTN = "GC" And arrRes(0) = "-1" Then
+                        arrRes = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
+                        If arrRes(0) = "0" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P027", "Error", objTTDepr.FNReadResource("P027", strLang, "MSG"))
                         Else
-                            UnAuth(1) = StrErrMsg
+                            arrRes(1) = StrErrMsg
                         End If
-                    ElseIf UnAuth(0) <> "-1" Then
-                        StrErrMsg = UnAuth(1)
+                    ElseIf arrRes(0) <> "-1" Then
+                        StrErrMsg = arrRes(1)
                     End If
                 Else
-                    StrErrMsg = UnAuth(1)
+                    StrErrMsg = arrRes(1)
                 End If
             ElseIf strOPRTN = "MC" Then
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strDelQry = ""
                     strDelXml = ""
+                    strDelDetl = ""
                 Else
-                    strDelQry = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strDelXml = FnBuildDelXMl(DsMiscTran, objTTDepr.FnXMLToDS(strDelQry, ""))
+                    strDelXml = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strDelDetl = FnBuildDelXMl(DsMiscTran, objTTDepr.FnXMLToDS(strDelXml, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                 strTxnFlg = "Y"
-                UnAuth = objDAL.FnModifyMiscTran(strUnqID, strHdrDs, strDetlDs, strDelQry, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrRes = objDAL.FnModifyMiscTran(strUnqID, strHdrDs, strDetlDs, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
 
-                If UnAuth(0) = "-1" Then
-                    StrErrMsg = UnAuth(1)
+                If arrRes(0) = "-1" Then
+                    StrErrMsg = arrRes(1)
                     If strOPRTN = "MC" Then
 
                         FnInsertOffiNoteAttch(strHdrDs, strMnuID, AllowOverride)
@@ -724,12 +724,12 @@ Partial Public Class OM_MiscTrans_BPVRO
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsFil)
                     objILP.ScrXmlCaption = XMLCaption
-                    UnAuth = objILP.FnInsertInstLdgrEntry(strUnqID, strFASDs, strDelXml, StrFasFlg, strFASID, "MT", strLang, StrErrMsg, AllowOverride)
-                    If UnAuth(0) <> "-1" Then
-                        StrErrMsg = UnAuth(1)
+                    arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, strHdr, strDelDetl, strFASAttchDet, strSTDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    If arrRes(0) <> "-1" Then
+                        StrErrMsg = arrRes(1)
                     End If
                 Else
-                    StrErrMsg = UnAuth(1)
+                    StrErrMsg = arrRes(1)
                 End If
 
             ElseIf strOPRTN = "R" Then
@@ -737,58 +737,58 @@ Partial Public Class OM_MiscTrans_BPVRO
                 strTxnFlg = "Y"
                 RtnArr = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If RtnArr(0) = "-1" Then
-                    UnAuth = objDAL.FnRejectMiscTran(strUnqID, strHdrDs, strDetlDs, "", strMnuID, strOPRTN, strLang, Xmlstr)
-                    StrErrMsg = UnAuth(1)
+                    arrRes = objDAL.FnRejectMiscTran(strUnqID, strHdrDs, strDetlDs, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    StrErrMsg = arrRes(1)
                 End If
             ElseIf strOPRTN = "A" Then
-                strDelQry = ""
+                strDelXml = ""
                 strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
                     strTxnFlg = "Y"
-                    UnAuth = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
-                    If UnAuth(0) = "1" Then
+                    arrRes = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
+                    If arrRes(0) = "1" Then
                         If strOPRTN = "A" Then
 
                             FnInsertOffiNoteAttch(strHdrDs, strMnuID, AllowOverride)
 
                         End If
 
-                        UnAuth = objDAL.FnApproveMiscTran(strUnqID, strHdrDs, strDetlDs, strDelQry, strMnuID, strOPRTN, strLang, Xmlstr)
-                        If UnAuth(0) = "-1" Then
-                            StrErrMsg = UnAuth(1)
+                        arrRes = objDAL.FnApproveMiscTran(strUnqID, strHdrDs, strDetlDs, strDelXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                        If arrRes(0) = "-1" Then
+                            StrErrMsg = arrRes(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            UnAuth = objILP.FnInsertInstLdgrEntry(strUnqID, strFASDs, "", StrFasFlg, strFASID, "MT", strLang, StrErrMsg, AllowOverride)
+                            arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, strHdr, "", strFASAttchDet, strSTDet, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
-                        If UnAuth(0) = "-1" Then
+                        If arrRes(0) = "-1" Then
                             strMsgs = ""
-                            If UnAuth(2) <> "0" Then
-                                strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(UnAuth(2).ToString, objTTDepr.FNReadResource("P042", strLang, "MSG"))
+                            If arrRes(2) <> "0" Then
+                                strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(arrRes(2).ToString, objTTDepr.FNReadResource("P042", strLang, "MSG"))
                             End If
-                            UnAuth = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                            If UnAuth(0) = "-1" Then
-                                strAppNo = "P003"
+                            arrRes = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                            If arrRes(0) = "-1" Then
+                                strMsgCode = "P003"
                             Else
-                                strAppNo = "E002"
+                                strMsgCode = "E002"
                             End If
 
                         Else
-                            StrErrMsg = UnAuth(1)
+                            StrErrMsg = arrRes(1)
                         End If
-                    ElseIf UnAuth(0) = "2" Then
-                        strAppNo = "P014"
-                        UnAuth(0) = "-1"
-                    ElseIf UnAuth(0) = "3" Then
-                        strAppNo = "P007"
-                    ElseIf UnAuth(0) = "4" Then
-                        strAppNo = "V040"
-                    ElseIf UnAuth(0) = "5" Then
-                        strAppNo = "P008"
+                    ElseIf arrRes(0) = "2" Then
+                        strMsgCode = "P014"
+                        arrRes(0) = "-1"
+                    ElseIf arrRes(0) = "3" Then
+                        strMsgCode = "P007"
+                    ElseIf arrRes(0) = "4" Then
+                        strMsgCode = "V040"
+                    ElseIf arrRes(0) = "5" Then
+                        strMsgCode = "P008"
                     End If
                 End With
 
-                If strAppNo <> "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strAppNo, "PROCESS", objTTDepr.FNReadResource(strAppNo, strLang, "MSG"))
+                If strMsgCode <> "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"))
                     If strMsgs <> "" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", strMsgs)
                     End If
@@ -796,19 +796,19 @@ Partial Public Class OM_MiscTrans_BPVRO
 
             End If
 
-            If UnAuth(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
-                UnAuth = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If UnAuth(0) = "-1" Or strOPRTN = "MC" Then
-                    UnAuth = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
-                    If UnAuth(0) = "0" Then
+            If arrRes(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
+                arrRes = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If arrRes(0) = "-1" Or strOPRTN = "MC" Then
+                    arrRes = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
+                    If arrRes(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))
                     End If
 
                 Else
-                    UnAuth(0) = "-1"
+                    arrRes(0) = "-1"
                 End If
             End If
-            If UnAuth(0) = "-1" Then
+            If arrRes(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
                 RtnArr(0) = "-1"
                 RtnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -1066,8 +1066,8 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim dsOprtnName As New DataSet
         Dim dsBackOprtnId As New DataSet
         Dim dsBackOprtnName As New DataSet
-        Dim intDelno As Integer
-        Dim intAlreadyDelCount As Integer
+        Dim intValGrp As Integer
+        Dim intRowNo As Integer
         Dim strLdgr As String
         Dim strOprtrID1 As String
         Dim strTempOprtrID As String
@@ -1077,16 +1077,16 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strTxnType As String
         Try
 
-            Dim DsMTHdr As New DataSet
-            Dim DsMTDet As New DataSet
-            Dim DsBakHdr As New DataSet
-            Dim DsBakDet As New DataSet
+            Dim dsOprBVT As New DataSet
+            Dim dsOprLVT As New DataSet
+            Dim dsOprBVD As New DataSet
+            Dim dsOprLVD As New DataSet
             Dim StrOwnHdr As String
 
-            intAlreadyDelCount = 0
+            intRowNo = 0
 
 
-            intDelno = intFinVal
+            intValGrp = intFinVal
 
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
             For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1095,14 +1095,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                 DrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrOwnHdr)
 
-                DsMTHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
-                DsBakHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                dsOprBVD = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
 
-                DsMTDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                DsBakDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsOprLVT = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprLVD = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strLdgr = CStr(DsMTHdr.Tables(1).Rows(0).Item("PrdType"))
-                With dsOwnHdr.Tables(0).Rows(intAlreadyDelCount)
+                strLdgr = CStr(dsOprBVT.Tables(1).Rows(0).Item("PrdType"))
+                With dsOwnHdr.Tables(0).Rows(intRowNo)
 
 
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr).Item("BrID")
@@ -1119,14 +1119,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then
-                            .Item("OprID") = DsMTHdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprBVT.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then
-                            .Item("OprID") = DsBakHdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprBVD.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
@@ -1196,14 +1196,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                 DrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(DrOwnDet)
 
-                With dsOwnDet.Tables(0).Rows(intAlreadyDelCount)
+                With dsOwnDet.Tables(0).Rows(intRowNo)
 
                     strPrdID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
                     strGLHeadId = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
                     strTxnType = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("TxnType"))
                     strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("OptnTypeID"))
 
-                    strOprtrID1 = CStr(dsOwnHdr.Tables(0).Rows(intAlreadyDelCount).Item("OprID"))
+                    strOprtrID1 = CStr(dsOwnHdr.Tables(0).Rows(intRowNo).Item("OprID"))
 
                     dsMrg = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprtrID1, strOptnTypeID)
 
@@ -1247,16 +1247,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = DsBakDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = DsMTDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = DsBakDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = DsMTDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1285,8 +1285,8 @@ Partial Public Class OM_MiscTrans_BPVRO
                     .Item("HdrUnqID") = intCtr + 1
 
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = intDelno + 1
-                        intDelno = intDelno + 1
+                        .Item("InsGrpSlNo") = intValGrp + 1
+                        intValGrp = intValGrp + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intCtr).Item("TxnInsGrpSlNo")
                     End If
@@ -1328,8 +1328,8 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim dsOprtnName As New DataSet
         Dim dsBackOprtnId As New DataSet
         Dim dsBackOprtnName As New DataSet
-        Dim intDelno As Integer
-        Dim intAlreadyDelCount As Integer
+        Dim intValGrp As Integer
+        Dim intRowNo As Integer
         Dim strLdgr As String
         Dim strOprtrID As String
         Dim strTempOprtrID As String
@@ -1339,13 +1339,13 @@ Partial Public Class OM_MiscTrans_BPVRO
         Dim strTxnType As String
         Try
 
-            Dim DsMTHdr As New DataSet
-            Dim DsMTDet As New DataSet
-            Dim DsBakHdr As New DataSet
-            Dim DsBakDet As New DataSet
+            Dim dsOprBVT As New DataSet
+            Dim dsOprLVT As New DataSet
+            Dim dsOprBVD As New DataSet
+            Dim dsOprLVD As New DataSet
             Dim StrOwnHdr As String
 
-            intAlreadyDelCount = 0
+            intRowNo = 0
 
 
             For intCtr = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1354,14 +1354,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                 DrOwnHdr = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(DrOwnHdr)
 
-                DsMTHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
-                DsBakHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                dsOprBVT = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
+                dsOprBVD = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
 
-                DsMTDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                DsBakDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsOprLVT = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprLVD = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strLdgr = CStr(DsMTHdr.Tables(1).Rows(0).Item("PrdType"))
-                With dsOwnHdr.Tables(0).Rows(intAlreadyDelCount)
+                strLdgr = CStr(dsOprBVT.Tables(1).Rows(0).Item("PrdType"))
+                With dsOwnHdr.Tables(0).Rows(intRowNo)
 
 
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intCtr).Item("BrID")
@@ -1377,14 +1377,14 @@ Partial Public Class OM_MiscTrans_BPVRO
                     If dsTranDet.Tables(0).Rows(intCtr).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then
-                            .Item("OprID") = DsMTHdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprBVT.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intCtr).Item("BOID")) = "" Then
-                            .Item("OprID") = DsBakHdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprBVD.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intCtr).Item("BOID")
                         End If
@@ -1414,7 +1414,7 @@ Partial Public Class OM_MiscTrans_BPVRO
                 DrOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(DrOwnDet)
 
-                With dsOwnDet.Tables(0).Rows(intAlreadyDelCount)
+                With dsOwnDet.Tables(0).Rows(intRowNo)
 
                     strPrdID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("PrdID"))
                     strGLHeadId = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("GLHeadID"))
@@ -1422,7 +1422,7 @@ Partial Public Class OM_MiscTrans_BPVRO
 
                     strOptnTypeID = CStr(dsTranDet.Tables(0).Rows(intCtr).Item("OptnTypeID"))
 
-                    strOprtrID = CStr(dsOwnHdr.Tables(0).Rows(intAlreadyDelCount).Item("OprID"))
+                    strOprtrID = CStr(dsOwnHdr.Tables(0).Rows(intRowNo).Item("OprID"))
                     dsMrg = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadId, IIf(strTxnType = "Debit", "D", "C"), strOprtrID, strOptnTypeID)
 
 
@@ -1446,16 +1446,16 @@ Partial Public Class OM_MiscTrans_BPVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = DsBakDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = DsMTDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = DsBakDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprLVD.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = DsMTDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprLVT.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1859,7 +1859,7 @@ Partial Public Class OM_MiscTrans_BPVRO
             Dim ChequeDate() As String
             Dim valueDate() As String
 
-            Dim strRptName As String
+            Dim strURL As String
             Dim strFormatedInput() As String
             Dim strParameterName() As String
             Dim strTableName() As String
@@ -1945,25 +1945,25 @@ Partial Public Class OM_MiscTrans_BPVRO
                     strTableName(i) = dsMIS.Tables(0).Rows(i).Item("ParamTblName")
 
                     strFieldName(i) = dsMIS.Tables(0).Rows(i).Item("ParameterField")
-                    xmlstrnew = dsMIS.Tables(0).Rows(i).Item("ParamSection")
+                    strParamSection = dsMIS.Tables(0).Rows(i).Item("ParamSection")
 
-                    If xmlstrnew = "D" Then
+                    If strParamSection = "D" Then
                         strFormatedInput(i) = strFormatedInput(i) & "=" & FnGetFldValues(dsNew, strTableName(i), strFieldName(i))
-                    ElseIf xmlstrnew = "H" Then
+                    ElseIf strParamSection = "H" Then
                         strFormatedInput(i) = strFormatedInput(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strFieldName(i))
-                    ElseIf xmlstrnew = "X" Then
+                    ElseIf strParamSection = "X" Then
                         strFormatedInput(i) = strFormatedInput(i) & "=" & strParaValue
-                    ElseIf xmlstrnew = "V" Then
+                    ElseIf strParamSection = "V" Then
                         strFormatedInput(i) = strFormatedInput(i) + "=" + dsMIS.Tables(0).Rows(i).Item("ParamValue")
 
                     End If
                 Next
 
                 objTxn.FuncCloseConnection(strUnqID)
-                strRptName = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strFormatedInput)
+                strURL = objViewReport.ViewReport(strUnqID, strRptId, strUsrID, strFormatedInput)
                 strOutput(0) = "-1"
 
-                dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strRptName
+                dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
 
                 strReturnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReturnId)
@@ -2247,10 +2247,10 @@ Partial Public Class OM_MiscTrans_BPVRO
             Dim strKyValOth As String
             Dim strDrafDel As String
             Dim strRetArr(2) As String
-            Dim CrntDtTime As String
+            Dim strCurDtXML As String
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            CrntDtTime = objTTDepr.FnDSToXML(dsOM)
+            strCurDtXML = objTTDepr.FnDSToXML(dsOM)
 
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
@@ -2258,13 +2258,12 @@ Partial Public Class OM_MiscTrans_BPVRO
 
             objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.Serializable)
             strTxnFlg = "Y"
-            '## importing the draft and  unauth will be changed
             strKyValOth = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             With objDrafts
                 If strKyValOth = "" Then
-                    strRetArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, CrntDtTime, strUsrID, strLogDtTime)
+                    strRetArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strCurDtXML, strUsrID, strLogDtTime)
                 Else
-                    strRetArr = .FnUpdateDraft(strUnqID, strKyValOth, strDispFld, CrntDtTime, strUsrID, strLogDtTime)
+                    strRetArr = .FnUpdateDraft(strUnqID, strKyValOth, strDispFld, strCurDtXML, strUsrID, strLogDtTime)
                 End If
 
             End With
@@ -2494,7 +2493,7 @@ Partial Public Class OM_MiscTrans_BPVRO
             End If
             For IntCnt As Integer = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(IntCnt).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(IntCnt).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
