@@ -484,16 +484,16 @@ Public Class OM_MiscTrans_BPVSO
     End Function
 
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
-        Dim rstrMstrXML As String = ""
-        Dim rstrDetXML As String = ""
+        Dim rstrFASRecsXML As String = ""
+        Dim rstrFASDetXML As String = ""
         Dim rarrRtnVal(2) As String
         Dim rarrRtnVl(2) As String
         Dim rarrIsApprvd(2) As String
-        Dim strTxnDetXML As String
-        Dim strTxnMstXML As String
+        Dim strMiscTxnHdr As String
+        Dim strMiscTxnDet As String
         Dim strSrcDelXML As String
-        Dim rdsAllTran As New DataSet
-        Dim rdsDBRec As New DataSet
+        Dim rdsTranMst As New DataSet
+        Dim rdsTranDet As New DataSet
         Dim strOwnHdrGrdData As String
         Dim rstrResIdent As String  'Holds Resource Identifier
 
@@ -509,84 +509,84 @@ Public Class OM_MiscTrans_BPVSO
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
             strDispFld = ""
 
-            rdsAllTran = dsOM.Copy
-            rdsDBRec = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"))
+            rdsTranMst = dsOM.Copy
+            rdsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"))
 
-            rdsAllTran.Tables.Remove("INT_tMiscTxnDet")
-            rdsAllTran.Tables.Remove("TBLCONTROLDEF")
-            rdsAllTran.Tables.Remove("TBLCONTROL")
-            rdsAllTran.Tables.Remove("TBLOMTASK")
+            rdsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            rdsTranMst.Tables.Remove("TBLCONTROLDEF")
+            rdsTranMst.Tables.Remove("TBLCONTROL")
+            rdsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 'code to find whether it is approved or unapproved
                 rarrIsApprvd = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If rarrIsApprvd(0) = "0" Then
-                    FnAssignToDS(rdsAllTran, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(rdsAllTran, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(rdsAllTran, "APPROVE", "Y")
-                    FnAssignToDS(rdsAllTran, "REJECT", "N")
-                    FnAssignToDS(rdsAllTran, "SENDTOEDIT", "N")
+                    FnAssignToDS(rdsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(rdsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(rdsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(rdsTranMst, "REJECT", "N")
+                    FnAssignToDS(rdsTranMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
 
-                    rstrMstrXML = FnBuildFASRecs(rdsAllTran, rdsDBRec)
+                    rstrFASRecsXML = FnBuildFASRecs(rdsTranMst, rdsTranDet)
 
                     FnInitFASDS()
 
-                    rstrDetXML = FnBuildFASDet(rdsAllTran, rdsDBRec)
+                    rstrFASDetXML = FnBuildFASDet(rdsTranMst, rdsTranDet)
 
                 Else
-                    FnAssignToDS(rdsAllTran, "LSTAPPRVDBY", "")
-                    FnAssignToDS(rdsAllTran, "LSTAPPRVDDT", "")
-                    FnAssignToDS(rdsAllTran, "APPROVE", "N")
-                    FnAssignToDS(rdsAllTran, "REJECT", "N")
-                    FnAssignToDS(rdsAllTran, "SENDTOEDIT", "Y")
+                    FnAssignToDS(rdsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(rdsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(rdsTranMst, "APPROVE", "N")
+                    FnAssignToDS(rdsTranMst, "REJECT", "N")
+                    FnAssignToDS(rdsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(rdsAllTran, "CRTDBY", strUsrID)
-                FnAssignToDS(rdsAllTran, "CRTDDT", strLogDtTime)
+                FnAssignToDS(rdsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(rdsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                    FnAssignToDS(rdsAllTran, "LSTMODBY", strUsrID)
-                    FnAssignToDS(rdsAllTran, "LSTMODDT", strLogDtTime)
-                    FnAssignToDS(rdsAllTran, "APPROVE", "N")
-                    FnAssignToDS(rdsAllTran, "REJECT", "N")
-                    FnAssignToDS(rdsAllTran, "SENDTOEDIT", "Y")
+                    FnAssignToDS(rdsTranMst, "LSTMODBY", strUsrID)
+                    FnAssignToDS(rdsTranMst, "LSTMODDT", strLogDtTime)
+                    FnAssignToDS(rdsTranMst, "APPROVE", "N")
+                    FnAssignToDS(rdsTranMst, "REJECT", "N")
+                    FnAssignToDS(rdsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                    FnAssignToDS(rdsAllTran, "APPROVE", "Y")
-                    FnAssignToDS(rdsAllTran, "REJECT", "N")
-                    FnAssignToDS(rdsAllTran, "SENDTOEDIT", "N")
-                    FnAssignToDS(rdsAllTran, "LSTAPPRVDBY", strUsrID)
-                    FnAssignToDS(rdsAllTran, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(rdsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(rdsTranMst, "REJECT", "N")
+                    FnAssignToDS(rdsTranMst, "SENDTOEDIT", "N")
+                    FnAssignToDS(rdsTranMst, "LSTAPPRVDBY", strUsrID)
+                    FnAssignToDS(rdsTranMst, "LSTAPPRVDDT", strLogDtTime)
                     FnInitDSForFAS()
 
-                    rstrMstrXML = FnBuildFASRecs(rdsAllTran, rdsDBRec)
+                    rstrFASRecsXML = FnBuildFASRecs(rdsTranMst, rdsTranDet)
 
                     FnInitFASDS()
 
-                    rstrDetXML = FnBuildFASDet(rdsAllTran, rdsDBRec)
+                    rstrFASDetXML = FnBuildFASDet(rdsTranMst, rdsTranDet)
             End If
 
             FnInitializesDS() 'Initialization of DS
 
 
-            strTxnDetXML = FnBuildMiscTxnHdrDS(rdsAllTran, rdsDBRec)
-            strTxnMstXML = FnBuildMiscTxnDetDS(rdsAllTran, rdsDBRec)
-            strOwnHdrGrdData = FnBuildHdrDS(rdsAllTran, rdsDBRec)
+            strMiscTxnHdr = FnBuildMiscTxnHdrDS(rdsTranMst, rdsTranDet)
+            strMiscTxnDet = FnBuildMiscTxnDetDS(rdsTranMst, rdsTranDet)
+            strOwnHdrGrdData = FnBuildHdrDS(rdsTranMst, rdsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead) 'Begin Transaction
                 strTxnFlg = "Y"
-                rarrRtnVal = objDAL.FnInsertMiscTran(strUnqID, strTxnDetXML, strTxnMstXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                rarrRtnVal = objDAL.FnInsertMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If rarrRtnVal(0) = "-1" Then
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|"
                     strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
-                    FnAssignToDS(rdsDBRec, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(rdsDBRec)
+                    FnAssignToDS(rdsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(rdsTranDet)
                     StrErrMsg = rarrRtnVal(1)
                     strMsgs = objXMLMsg.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs)
                     objILP.ScrXmlCaption = XMLCaption
-                    rarrRtnVal = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrGrdData, "", rstrMstrXML, rstrDetXML, "MT", strLang, StrErrMsg, AllowOverride)
+                    rarrRtnVal = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrGrdData, "", rstrFASRecsXML, rstrFASDetXML, "MT", strLang, StrErrMsg, AllowOverride)
                     If strOPRTN = "GC" And rarrRtnVal(0) = "-1" Then
                         rarrRtnVal = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If rarrRtnVal(0) = "0" Then
@@ -608,18 +608,18 @@ Public Class OM_MiscTrans_BPVSO
                     rstrDelSelectXML = ""
                 Else
                     rstrDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    rstrDelSelectXML = FnBuildDelXMl(rdsAllTran, objTTDepr.FnXMLToDS(rstrDelXML))
+                    rstrDelSelectXML = FnBuildDelXMl(rdsTranMst, objTTDepr.FnXMLToDS(rstrDelXML))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead) 'Begin Transaction
                 strTxnFlg = "Y"
 
-                rarrRtnVal = objDAL.FnModifyMiscTran(strUnqID, strTxnDetXML, strTxnMstXML, rstrDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                rarrRtnVal = objDAL.FnModifyMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, rstrDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If rarrRtnVal(0) = "-1" Then
                     StrErrMsg = rarrRtnVal(1)
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(rdsDBRec)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(rdsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    rarrRtnVal = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrGrdData, rstrDelSelectXML, rstrMstrXML, rstrDetXML, "MT", strLang, StrErrMsg, AllowOverride)
+                    rarrRtnVal = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrGrdData, rstrDelSelectXML, rstrFASRecsXML, rstrFASDetXML, "MT", strLang, StrErrMsg, AllowOverride)
 
                     If rarrRtnVal(0) <> "-1" Then
                         StrErrMsg = rarrRtnVal(1)
@@ -636,7 +636,7 @@ Public Class OM_MiscTrans_BPVSO
 
                 rarrRtnVl = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If rarrRtnVl(0) = "-1" Then
-                    rarrRtnVal = objDAL.FnRejectMiscTran(strUnqID, strTxnDetXML, strTxnMstXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    rarrRtnVal = objDAL.FnRejectMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = rarrRtnVal(1)
                 End If
             ElseIf strOPRTN = "A" Then 'Approve mode
@@ -650,11 +650,11 @@ Public Class OM_MiscTrans_BPVSO
                     strTxnFlg = "Y"
                     rarrRtnVal = .FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                     If rarrRtnVal(0) = "1" Then
-                        rarrRtnVal = objDAL.FnApproveMiscTran(strUnqID, strTxnDetXML, strTxnMstXML, strSrcDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                        rarrRtnVal = objDAL.FnApproveMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strSrcDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If rarrRtnVal(0) = "-1" Then
                             StrErrMsg = rarrRtnVal(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            rarrRtnVal = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrGrdData, "", rstrMstrXML, rstrDetXML, "MT", strLang, StrErrMsg, AllowOverride)
+                            rarrRtnVal = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrGrdData, "", rstrFASRecsXML, rstrFASDetXML, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
 
                         If rarrRtnVal(0) = "-1" Then
@@ -798,8 +798,8 @@ Public Class OM_MiscTrans_BPVSO
         Dim dsDet As DataSet
         Dim dsOprId As DataSet
         Dim strPrdId As String
-        Dim strDbbyCbby As String
-        Dim strIGrNo As String
+        Dim strTxnType As String
+        Dim strGLHeadID As String
         Try
             dsPrdDets = New DataSet
             dsOprId = New DataSet
@@ -836,8 +836,8 @@ Public Class OM_MiscTrans_BPVSO
                 'PrdId
                 strPrdId = dsTranDet.Tables(0).Rows(z).Item("PrdID")
                 'GetGlHead
-                strIGrNo = dsTranDet.Tables(0).Rows(z).Item("GLHeadID")
-                strDbbyCbby = dsTranDet.Tables(0).Rows(z).Item("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(z).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(z).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(z).Item("OptnTypeID")
                 Dim strTxnId As String
                 'txnId
@@ -863,7 +863,7 @@ Public Class OM_MiscTrans_BPVSO
                 End If
                 Dim strPrdType As String
                 strPrdType = dsOprId.Tables(1).Rows(0).Item("PrdType")
-                dsPrdDets = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strIGrNo, IIf(strDbbyCbby = "Debit", "D", "C"), strTxnId, strOptnTypeID)
+                dsPrdDets = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strTxnId, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(z)
                     If Trim(dsTranDet.Tables(0).Rows(z).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intMaxNo + 1
@@ -924,19 +924,19 @@ Public Class OM_MiscTrans_BPVSO
         Dim strPrdId As String
         Dim dsPrdDets As DataSet
         Dim intSlNo As Integer
-        Dim strDbbyCbby As String
-        Dim strIGrNo As String
+        Dim strTxnType As String
+        Dim strGLHeadID As String
         Dim stroprId As String
         Dim strPrdType As String
         Try
             rintCount = 0
-            Dim dsOprFetch As DataSet
-            Dim dsOprnFetch As DataSet
-            Dim dsOprnLstGet As New DataSet
-            Dim dsOprLstGet As New DataSet
+            Dim dsOprCrdt As DataSet
+            Dim dsOprnCrdt As DataSet
+            Dim dsOprnDbt As New DataSet
+            Dim dsOprDbt As New DataSet
 
-            dsOprFetch = New DataSet
-            dsOprnFetch = New DataSet
+            dsOprCrdt = New DataSet
+            dsOprnCrdt = New DataSet
             dsPrdDets = New DataSet
 
             intSlNo = intFinVal
@@ -945,11 +945,11 @@ Public Class OM_MiscTrans_BPVSO
             For intHIGSlNo As Integer = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 r = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(r)
-                dsOprFetch = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
-                dsOprLstGet = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
-                dsOprnFetch = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsOprnLstGet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPrdType = dsOprFetch.Tables(1).Rows(0).Item("PrdType")
+                dsOprCrdt = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
+                dsOprDbt = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
+                dsOprnCrdt = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprnDbt = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strPrdType = dsOprCrdt.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(rintCount)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID")
@@ -963,14 +963,14 @@ Public Class OM_MiscTrans_BPVSO
                     If dsTranDet.Tables(0).Rows(intHIGSlNo).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprFetch.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprCrdt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprLstGet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprDbt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")
                         End If
@@ -1028,11 +1028,11 @@ Public Class OM_MiscTrans_BPVSO
                 k = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(k)
                 strPrdId = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID")
-                strIGrNo = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("GLHeadID")
-                strDbbyCbby = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("OptnTypeID")
                 stroprId = dsOwnHdr.Tables(0).Rows(rintCount).Item("OprID")
-                dsPrdDets = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strIGrNo, IIf(strDbbyCbby = "Debit", "D", "C"), stroprId, strOptnTypeID)
+                dsPrdDets = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), stroprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(rintCount)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsPrdDets.Tables(0).Rows(0).Item("OptnType")
@@ -1063,17 +1063,17 @@ Public Class OM_MiscTrans_BPVSO
                         If intHIGSlNo <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strDbbyCbby = "Credit" Then
-                                .Item("ContraOprtnID") = dsOprnLstGet.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsOprnDbt.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsOprnFetch.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnCrdt.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strDbbyCbby = "Credit" Then
-                            .Item("ContraOprtnID") = dsOprnLstGet.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsOprnDbt.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprnFetch.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnCrdt.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1106,7 +1106,7 @@ Public Class OM_MiscTrans_BPVSO
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(strDbbyCbby = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
                 FnBuildHdrDS = FnBuildHdrDS & objXMLMsg.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
@@ -1131,16 +1131,16 @@ Public Class OM_MiscTrans_BPVSO
         Dim dsOprnDbt As New DataSet
         Dim strPrdId As String
         Dim dsPrdDets As DataSet
-        Dim strDbbyCbby As String
-        Dim strIGrNo As String
+        Dim strTxnType As String
+        Dim strGLHeadID As String
         Dim stroprId As String
         Dim strPRdType As String
         Try
             rintCount = 0
-            Dim dsOprFetch As DataSet
-            Dim dsOprLstGet As New DataSet
+            Dim dsOprCrdt As DataSet
+            Dim dsOprDbt As New DataSet
 
-            dsOprFetch = New DataSet
+            dsOprCrdt = New DataSet
             dsPrdDets = New DataSet
 
             dsDetSeqID = New DataSet
@@ -1151,11 +1151,11 @@ Public Class OM_MiscTrans_BPVSO
                 'code for getting Oprnid No
                 r = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(r)
-                dsOprFetch = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
-                dsOprLstGet = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
+                dsOprCrdt = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
+                dsOprDbt = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID"))
                 dsOprnCrdt = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsOprnDbt = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strPRdType = dsOprFetch.Tables(1).Rows(0).Item("PrdType")
+                strPRdType = dsOprCrdt.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(rintCount)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID")
@@ -1168,14 +1168,14 @@ Public Class OM_MiscTrans_BPVSO
                     If dsTranDet.Tables(0).Rows(intHIGSlNo).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprFetch.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprCrdt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")
                         End If
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprLstGet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprDbt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("BOID")
                         End If
@@ -1200,11 +1200,11 @@ Public Class OM_MiscTrans_BPVSO
                 k = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(k)
                 strPrdId = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("PrdID")
-                strIGrNo = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("GLHeadID")
-                strDbbyCbby = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intHIGSlNo).Item("OptnTypeID")
                 stroprId = dsOwnHdr.Tables(0).Rows(rintCount).Item("OprID")
-                dsPrdDets = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strIGrNo, IIf(strDbbyCbby = "Debit", "D", "C"), stroprId, strOptnTypeID)
+                dsPrdDets = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), stroprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(rintCount)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsPrdDets.Tables(0).Rows(0).Item("OptnType")
@@ -1222,14 +1222,14 @@ Public Class OM_MiscTrans_BPVSO
                         If intHIGSlNo <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strDbbyCbby = "Credit" Then
+                            If strTxnType = "Credit" Then
                                 .Item("ContraOprtnID") = dsOprnDbt.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsOprnCrdt.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strDbbyCbby = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDbt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnCrdt.Tables(0).Rows(0).Item("OprtnId")
@@ -1555,13 +1555,14 @@ Public Class OM_MiscTrans_BPVSO
         Dim dsDtls As DataSet
         Dim dsMstrData As DataSet
         Dim dsVchrOrd As DataSet
-        Dim strDealNo As String
+        Dim strReceiptNum As String
         Dim strURL As String = ""
         Dim arrRtnVal(2) As String
         Dim strValue As String
-        Dim arrODFields() As String
-        Dim arrODTable() As String
-        Dim strRepName() As String
+        Dim arrParamNms() As String
+        Dim arrParamFldNm() As String
+        Dim arrParamTblNm() As String
+        Dim strParamSec As String
 
         Try
             dsDtls = New DataSet
@@ -1629,32 +1630,32 @@ Public Class OM_MiscTrans_BPVSO
                 If arrRtnVal(0) = "-1" Then
                     dsDtls = objTTDepr.FnXMLToDS(arrRtnVal(1))
 
-                    ReDim arrODFields(dsDtls.Tables(0).Rows.Count - 1)
-                    ReDim arrODTable(dsDtls.Tables(0).Rows.Count - 1)
-                    ReDim strRepName(dsDtls.Tables(0).Rows.Count - 1)
-                    For strVariable As Integer = 0 To dsDtls.Tables(0).Rows.Count - 1
-                        arrODFields(strVariable) = dsDtls.Tables(0).Rows(strVariable).Item("ParameterName")
-                        strRepName(strVariable) = dsDtls.Tables(0).Rows(strVariable).Item("ParamTblName")
-                        arrODTable(strVariable) = dsDtls.Tables(0).Rows(strVariable).Item("ParameterField")
-                        strXML = dsDtls.Tables(0).Rows(strVariable).Item("ParamSection")
+                    ReDim arrParamNms(dsDtls.Tables(0).Rows.Count - 1)
+                    ReDim arrParamFldNm(dsDtls.Tables(0).Rows.Count - 1)
+                    ReDim arrParamTblNm(dsDtls.Tables(0).Rows.Count - 1)
+                    For intParam As Integer = 0 To dsDtls.Tables(0).Rows.Count - 1
+                        arrParamNms(intParam) = dsDtls.Tables(0).Rows(intParam).Item("ParameterName")
+                        arrParamTblNm(intParam) = dsDtls.Tables(0).Rows(intParam).Item("ParamTblName")
+                        arrParamFldNm(intParam) = dsDtls.Tables(0).Rows(intParam).Item("ParameterField")
+                        strParamSec = dsDtls.Tables(0).Rows(intParam).Item("ParamSection")
 
-                        If strXML = "D" Then
-                            arrODFields(strVariable) = arrODFields(strVariable) & "=" & FnGetFldValues(dsPrvData, strRepName(strVariable), arrODTable(strVariable))
-                        ElseIf strXML = "H" Then
-                            arrODFields(strVariable) = arrODFields(strVariable) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrODTable(strVariable))
-                        ElseIf strXML = "X" Then
-                            arrODFields(strVariable) = arrODFields(strVariable) & "=" & strValue
-                        ElseIf strXML = "V" Then
-                            arrODFields(strVariable) = arrODFields(strVariable) + "=" + dsDtls.Tables(0).Rows(strVariable).Item("ParamValue")
+                        If strParamSec = "D" Then
+                            arrParamNms(intParam) = arrParamNms(intParam) & "=" & FnGetFldValues(dsPrvData, arrParamTblNm(intParam), arrParamFldNm(intParam))
+                        ElseIf strParamSec = "H" Then
+                            arrParamNms(intParam) = arrParamNms(intParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParamFldNm(intParam))
+                        ElseIf strParamSec = "X" Then
+                            arrParamNms(intParam) = arrParamNms(intParam) & "=" & strValue
+                        ElseIf strParamSec = "V" Then
+                            arrParamNms(intParam) = arrParamNms(intParam) + "=" + dsDtls.Tables(0).Rows(intParam).Item("ParamValue")
                         End If
                     Next
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    strURL = objViewReport.ViewReport(strUnqID, strRptName, strUsrID, arrODFields, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, strRptName, strUsrID, arrParamNms, Nothing, Nothing)
                     arrRtnVal(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
-                    strDealNo = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strDealNo)
+                    strReceiptNum = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNum)
                     arrRtnVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     arrRtnVal(0) = "0"
@@ -1699,7 +1700,7 @@ Public Class OM_MiscTrans_BPVSO
         Dim dsRes As DataSet
         Dim strIBTNo As String
         Dim arrChkDS() As String
-        Dim strprdid As String
+        Dim strVchNo As String
 
         Try
             rarrRtnVal = New String(2) {}
@@ -1717,7 +1718,7 @@ Public Class OM_MiscTrans_BPVSO
                 Dim strTxnId As String = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
 
                 Dim strBusnDt As String = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                rarrRtnVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strprdid, strBusnDt, "0")
+                rarrRtnVal = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strVchNo, strBusnDt, "0")
                 If rarrRtnVal(0) = "-1" Then
                     If strOPRTN = "V" Then
                         dsRes = objTTDepr.FnXMLToDS(rarrRtnVal(1))
@@ -1945,9 +1946,9 @@ Public Class OM_MiscTrans_BPVSO
             rstrKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
-                    Dim rstrStrManip As String = DS.Tables(0).Rows(0).Item(0)
+                    Dim rstrXML As String = DS.Tables(0).Rows(0).Item(0)
                     DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(rstrStrManip)
+                    DS = objTTDepr.FnXMLToDS(rstrXML)
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
@@ -2113,7 +2114,7 @@ Public Class OM_MiscTrans_BPVSO
             End If
             For intCount = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(intCount).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(intCount).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
