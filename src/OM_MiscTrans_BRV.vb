@@ -64,7 +64,7 @@ Public Class OM_MiscTrans_BRV
     Dim XMLCaption As String
     Dim xmlDoc As New Xml.XmlDocument
     Dim strTxnId As String
-    Dim StrVchId As String
+    Dim strFASDetXML As String
     Dim strIGrp As String
     Dim strBusnsDt As String
     Dim dsOwnHdr As DataSet
@@ -140,11 +140,11 @@ Public Class OM_MiscTrans_BRV
 
             Dim dsFAS As DataSet
             Dim dsData As DataSet
-            Dim dsIBT As DataSet
-            Dim IBTNoRow() As String
+            Dim dsRecStat As DataSet
+            Dim strRecStat() As String
             Dim strFASTxnID As String
             Dim strBusnDt As String
-            Dim strTxnID As String
+            Dim strIBTNo As String
             Dim RtnVal As String()
             Dim RtnFASVal() As String
             Dim TblValRtn() As String
@@ -210,9 +210,9 @@ Public Class OM_MiscTrans_BRV
                     If dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") <> "0" Then
                         OutputStr = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If OutputStr(0) = "-1" Then
-                            strTxnID = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                            TblValRtn = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnID, strBusnDt)
+                            TblValRtn = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                             If TblValRtn(0) = "-1" Then
                                 dsData = objTTDepr.FnXMLToDS(TblValRtn(1), "")
                                 dsData.Tables(0).TableName = "ITEMDET"
@@ -243,15 +243,15 @@ Public Class OM_MiscTrans_BRV
                 ' fetched data, not the request.
                 objXMLMsg.FuncGetXMLString(OutputStr(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    dsIBT = New DataSet
+                    dsRecStat = New DataSet
                     ' For existing records, SendToEdit and the last modifier are passed to the
                     ' screen through the entity collection.
-                    IBTNoRow = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If IBTNoRow(0) = "-1" Then
-                        dsIBT = objTTDepr.FnXMLToDS(IBTNoRow(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsIBT.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsIBT.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsIBT.Tables(0).Rows(0).Item("LstModDt"))
+                    strRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If strRecStat(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(strRecStat(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
                 OutputStr(0) = "-1"
@@ -270,8 +270,8 @@ Public Class OM_MiscTrans_BRV
     Public Function FnLSASMSG(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Try
 
-            Dim CoreAcctNo As String()
-            CoreAcctNo = New String(2) {}
+            Dim OutputStr As String()
+            OutputStr = New String(2) {}
             Dim DBOutput() As String
 
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -300,15 +300,15 @@ Public Class OM_MiscTrans_BRV
                 Case "NC", "MC", "A", "GC", "R"
                     ' Here slot 0 carries the reference number from FnFetchASLSRefNo and slot 1
                     ' the FASTxnID. This differs from the flag and XML pair used elsewhere.
-                    CoreAcctNo(0) = objDAL.FnFetchASLSRefNo(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString, strOprBrID, strBusnsDt)
-                    CoreAcctNo(1) = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
+                    OutputStr(0) = objDAL.FnFetchASLSRefNo(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString, strOprBrID, strBusnsDt)
+                    OutputStr(1) = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                 Case "NF", "GF"
                     ' Draft and print tags are handled exactly as in FnSetToDB, so they do write.
-                    CoreAcctNo = FnSetDraft(XMLStr)
+                    OutputStr = FnSetDraft(XMLStr)
                 Case "P"
-                    CoreAcctNo = Fnprint(XMLStr, AllowOverride)
+                    OutputStr = Fnprint(XMLStr, AllowOverride)
             End Select
-            Return CoreAcctNo
+            Return OutputStr
         Catch
             Throw
         Finally
@@ -324,11 +324,11 @@ Public Class OM_MiscTrans_BRV
     public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Try
 
-            Dim CoreAcctNo As String()
+            Dim OutputStr As String()
             Dim DBOutPut As String()
             Dim DSERR As DataSet
             Dim DSERRDET As DataSet
-            CoreAcctNo = New String(2) {}
+            OutputStr = New String(2) {}
             DBOutPut = New String(2) {}
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
@@ -355,17 +355,17 @@ Public Class OM_MiscTrans_BRV
             Select Case strOPRTN
 
                 Case "NC", "MC", "A", "GC", "R"
-                    CoreAcctNo = FnConfirm(XMLStr, AllowOverride)
+                    OutputStr = FnConfirm(XMLStr, AllowOverride)
 
                 Case "NF", "GF"
-                    CoreAcctNo = FnSetDraft(XMLStr)
+                    OutputStr = FnSetDraft(XMLStr)
 
                 Case "P"
-                    CoreAcctNo = Fnprint(XMLStr, AllowOverride)
+                    OutputStr = Fnprint(XMLStr, AllowOverride)
             End Select
             ' An operation tag not listed above returns the new three-slot array with every slot
             ' Nothing.
-            Return CoreAcctNo
+            Return OutputStr
         Catch
             Throw
         Finally
@@ -466,20 +466,20 @@ Public Class OM_MiscTrans_BRV
 
     Private Function FnConfirm(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Try
-            Dim CoreAcctNo As String()
-            CoreAcctNo = New String(2) {}
+            Dim OutputStr As String()
+            OutputStr = New String(2) {}
             ' Preset to -1 so that A and R, which skip record validation, pass the check below.
-            CoreAcctNo(0) = "-1"
+            OutputStr(0) = "-1"
             If strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "GC" Then
-                CoreAcctNo = objBL.FnRecordValdtion(strUnqID, XMLStr)
+                OutputStr = objBL.FnRecordValdtion(strUnqID, XMLStr)
             End If
             ' Any validation result other than 0 lets the save go ahead.
-            If CoreAcctNo(0) <> "0" Then
+            If OutputStr(0) <> "0" Then
                 If strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "GC" Or strOPRTN = "A" Or strOPRTN = "R" Then
-                    CoreAcctNo = FnSetMiscTran(XMLStr, AllowOverride)
+                    OutputStr = FnSetMiscTran(XMLStr, AllowOverride)
                 End If
             End If
-            Return CoreAcctNo
+            Return OutputStr
 
         Catch
             Throw
@@ -489,25 +489,23 @@ Public Class OM_MiscTrans_BRV
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)   ''''' Save (NC , GC , MC) Reject(R) Approval(A)
         Try
             Dim dsCrGls As DataSet
-            Dim dsDrGls As DataSet
-            Dim dsOut() As String
-            ' VB names ignore case, so this local hides the class field DsFas. Here dsFas is the
-            ' header copy, while FnInitDSForFAS and FnBuildFASRecs fill the field DsFas.
-            Dim dsFas As DataSet
+            Dim dsTranDet As DataSet
+            Dim DBOutPut() As String
+            Dim dsTranMst As DataSet
             Dim strGLHead2DeleteXML As String
             Dim strGLHEAD2AddXML As String
             Dim StrMiscTxnHdrXML As String
             Dim StrMiscTxnDetXML As String
-            dsFas = New DataSet
-            dsDrGls = New DataSet
-            dsOut = New String(2) {}
+            dsTranMst = New DataSet
+            dsTranDet = New DataSet
+            DBOutPut = New String(2) {}
             Dim objRetVal() As String
             objRetVal = New String(2) {}
             Dim strApprvChk() As String
             strApprvChk = New String(2) {}
             Dim strOutFAS() As String
             Dim strVchType As String = ""
-            Dim strVchNo As String = ""
+            Dim strMsgCode As String = ""
             Dim strFasXML As String = ""
             Dim strTmp As String
             Dim StrCrGrdDet As String
@@ -518,23 +516,23 @@ Public Class OM_MiscTrans_BRV
             ' HDU_PK_ID is the draft key. GC uses it to delete the draft after a successful save.
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            StrVchId = ""
+            strFASDetXML = ""
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
             strDispFld = ""
 
-            dsFas = dsOM.Copy()
+            dsTranMst = dsOM.Copy()
             ' The grid rows travel in TBLCONTROL as XML. Every builder below iterates this data
             ' set.
-            dsDrGls = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
 
-            ' FnAssignToDS and every builder read Tables(0) of dsFas. After these four removals
+            ' FnAssignToDS and every builder read Tables(0) of dsTranMst. After these four removals
             ' the first remaining table must be the header table, so this depends on the table
             ' order in the screen XML.
-            dsFas.Tables.Remove("INT_tMiscTxnDet")
-            dsFas.Tables.Remove("TBLCONTROLDEF")
-            dsFas.Tables.Remove("TBLCONTROL")
-            dsFas.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             ' NC and GC both create a new record. GC differs only by deleting the draft it came
             ' from after the posting.
@@ -546,57 +544,57 @@ Public Class OM_MiscTrans_BRV
                 '' Checking Menu is in Approval cycle
                 If strApprvChk(0) = "0" Then
 
-                    FnAssignToDS(dsFas, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsFas, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
-                    FnAssignToDS(dsFas, "APPROVE", "Y")
-                    FnAssignToDS(dsFas, "REJECT", "N")
-                    FnAssignToDS(dsFas, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
-                    ' FnBuildFASDet below takes FASTxnID from dsFas. That still holds the incoming
+                    ' FnBuildFASDet below takes FASTxnID from dsTranMst. That still holds the incoming
                     ' value, because strIGrp is only generated later by FnBuildMiscTxnHdrDS.
                     FnInitDSForFAS()
-                    strFasXML = FnBuildFASRecs(dsFas, dsDrGls)
+                    strFasXML = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                     FnInitFASDS()
-                    StrVchId = FnBuildFASDet(dsFas, dsDrGls)
+                    strFASDetXML = FnBuildFASDet(dsTranMst, dsTranDet)
 
                 Else
 
                     ' FnAssignToDS skips empty values. These two lines only make sure the columns
                     ' exist, and any approver values already in the header row are kept.
-                    FnAssignToDS(dsFas, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsFas, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
 
-                    FnAssignToDS(dsFas, "APPROVE", "N")
-                    FnAssignToDS(dsFas, "REJECT", "N")
-                    FnAssignToDS(dsFas, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
                 End If
-                FnAssignToDS(dsFas, "CRTDBY", strUsrID)
-                FnAssignToDS(dsFas, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
 
             ElseIf strOPRTN = "MC" Then
 
-                FnAssignToDS(dsFas, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsFas, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsFas, "APPROVE", "N")
-                FnAssignToDS(dsFas, "REJECT", "N")
-                FnAssignToDS(dsFas, "SENDTOEDIT", "Y")
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
 
             ElseIf strOPRTN = "A" Then
 
-                FnAssignToDS(dsFas, "APPROVE", "Y")
-                FnAssignToDS(dsFas, "REJECT", "N")
-                FnAssignToDS(dsFas, "SENDTOEDIT", "N")
-                FnAssignToDS(dsFas, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsFas, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
 
                 FnInitDSForFAS()
-                strFasXML = FnBuildFASRecs(dsFas, dsDrGls)
+                strFasXML = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                 FnInitFASDS()
-                StrVchId = FnBuildFASDet(dsFas, dsDrGls)
+                strFASDetXML = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
 
@@ -604,11 +602,11 @@ Public Class OM_MiscTrans_BRV
             ' The order matters. The header builder sets strIGrp, the detail builder fills
             ' dsMiscDet TxnIDs and intFinVal, and FnBuildHdrDS reads all three.
             FnInitializesDS()
-            StrMiscTxnHdrXML = FnBuildMiscTxnHdrDS(dsFas, dsDrGls)
+            StrMiscTxnHdrXML = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
 
-            StrMiscTxnDetXML = FnBuildMiscTxnDetDS(dsFas, dsDrGls)
+            StrMiscTxnDetXML = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
 
-            strGLHEAD2AddXML = FnBuildHdrDS(dsFas, dsDrGls)
+            strGLHEAD2AddXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then   ''For Saving
 
@@ -618,9 +616,9 @@ Public Class OM_MiscTrans_BRV
                 strTxnFlg = "Y"
 
                 Dim strDraftNo As String = ""
-                dsOut = objDAL.FnInsertMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                DBOutPut = objDAL.FnInsertMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
-                If dsOut(0) = "-1" Then
+                If DBOutPut(0) = "-1" Then
                     ' The queue key must use the new group ID from here on. FnSetUnAuthorize below
                     ' reads strScrMVal, so this has to be rebuilt before that call.
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
@@ -630,71 +628,71 @@ Public Class OM_MiscTrans_BRV
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
                     ' Grid rows now exist in the tables. Marking them U keeps a resubmitted grid
                     ' from being inserted again.
-                    FnAssignToDS(dsDrGls, "GrdRecStatus", "U")
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
 
-                    ' dsDrGls now holds the TxnInsGrpSlNo and TxnIDHdr values written by
+                    ' dsTranDet now holds the TxnInsGrpSlNo and TxnIDHdr values written by
                     ' FnBuildMiscTxnDetDS. Those values go back to the screen.
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDrGls)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
-                    StrErrMsg = dsOut(1)
+                    StrErrMsg = DBOutPut(1)
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
 
-                    dsOut = objILP.FnInsertInstLdgrEntry(strUnqID, strGLHEAD2AddXML, "", strFasXML, StrVchId, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    DBOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, strGLHEAD2AddXML, "", strFasXML, strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     ' The draft is deleted only for GC and only after the ledger posting returned
-                    ' -1. A 0 from the delete leaves dsOut(0) at 0, so the whole save rolls back.
-                    If strOPRTN = "GC" And dsOut(0) = "-1" Then
-                        dsOut = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
-                        If dsOut(0) = "0" Then
+                    ' -1. A 0 from the delete leaves DBOutPut(0) at 0, so the whole save rolls back.
+                    If strOPRTN = "GC" And DBOutPut(0) = "-1" Then
+                        DBOutPut = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
+                        If DBOutPut(0) = "0" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P027", "Error", objTTDepr.FNReadResource("P027", strLang, "MSG"), "")
                         Else
-                            dsOut(1) = StrErrMsg
+                            DBOutPut(1) = StrErrMsg
                         End If
-                    ElseIf dsOut(0) <> "-1" Then
-                        StrErrMsg = dsOut(1)
+                    ElseIf DBOutPut(0) <> "-1" Then
+                        StrErrMsg = DBOutPut(1)
                     End If
                 Else
-                    StrErrMsg = dsOut(1)
+                    StrErrMsg = DBOutPut(1)
                 End If
 
 
             ElseIf strOPRTN = "MC" Then   ''''' For Modify and Update Records 
 
                 Dim strGrdVal As String
-                Dim StrPos As String
+                Dim strDelLdgrXML As String
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
                     strGrdVal = ""
-                    StrPos = ""
+                    strDelLdgrXML = ""
                 Else
                     ' TranDet_DelRows holds row fragments without a root element. They are wrapped
                     ' in NewDataSet so they parse as one data set.
                     strGrdVal = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
                     ' This runs after FnBuildHdrDS. It reuses dsOwnHdr and dsOwnDet, which by then
                     ' are empty and already carry the BRDID column.
-                    StrPos = FnBuildDelXMl(dsFas, objTTDepr.FnXMLToDS(strGrdVal, ""))
+                    strDelLdgrXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strGrdVal, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.REPEATABLEREAD)
                 strTxnFlg = "Y"
 
-                dsOut = objDAL.FnModifyMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, strGrdVal, strMnuID, strOPRTN, strLang, Xmlstr)
-                If dsOut(0) = "-1" Then
-                    StrErrMsg = dsOut(1)
+                DBOutPut = objDAL.FnModifyMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, strGrdVal, strMnuID, strOPRTN, strLang, Xmlstr)
+                If DBOutPut(0) = "-1" Then
+                    StrErrMsg = DBOutPut(1)
 
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsDrGls)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    ' StrPos carries the WH entries for grid rows deleted during the modify. It is
+                    ' strDelLdgrXML carries the WH entries for grid rows deleted during the modify. It is
                     ' empty when no rows were deleted.
-                    dsOut = objILP.FnInsertInstLdgrEntry(strUnqID, strGLHEAD2AddXML, StrPos, strFasXML, StrVchId, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
-                    If dsOut(0) <> "-1" Then
-                        StrErrMsg = dsOut(1)
+                    DBOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, strGLHEAD2AddXML, strDelLdgrXML, strFasXML, strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    If DBOutPut(0) <> "-1" Then
+                        StrErrMsg = DBOutPut(1)
                     End If
 
                 Else
-                    StrErrMsg = dsOut(1)
+                    StrErrMsg = DBOutPut(1)
                 End If
 
             ElseIf strOPRTN = "R" Then  ''''' For Reject Records Through UnAuthorized
@@ -703,12 +701,12 @@ Public Class OM_MiscTrans_BRV
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.REPEATABLEREAD)
                 strTxnFlg = "Y"
                 objRetVal = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                ' When FnReject does not return -1, dsOut still holds its initial empty slots. The
+                ' When FnReject does not return -1, DBOutPut still holds its initial empty slots. The
                 ' commit check below then sees no -1 and rolls back.
                 If objRetVal(0) = "-1" Then
 
-                    dsOut = objDAL.FnRejectMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
-                    StrErrMsg = dsOut(1)
+                    DBOutPut = objDAL.FnRejectMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    StrErrMsg = DBOutPut(1)
 
                 End If
 
@@ -723,51 +721,51 @@ Public Class OM_MiscTrans_BRV
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.REPEATABLEREAD)
                 strTxnFlg = "Y"
 
-                dsOut = objClsApprvl.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
+                DBOutPut = objClsApprvl.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
 
                 ' Only code 1 posts the approval. Code 2 is turned into -1 so it commits with
-                ' message P014. Codes 3, 4 and 5 leave dsOut(0) unchanged, so they roll back with
+                ' message P014. Codes 3, 4 and 5 leave DBOutPut(0) unchanged, so they roll back with
                 ' their messages.
-                If dsOut(0) = "1" Then
+                If DBOutPut(0) = "1" Then
 
-                    dsOut = objDAL.FnApproveMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, strGrdVal, strMnuID, strOPRTN, strLang, Xmlstr)
-                    If dsOut(0) = "-1" Then
-                        StrErrMsg = dsOut(1)
+                    DBOutPut = objDAL.FnApproveMiscTran(strUnqID, StrMiscTxnHdrXML, StrMiscTxnDetXML, strGrdVal, strMnuID, strOPRTN, strLang, Xmlstr)
+                    If DBOutPut(0) = "-1" Then
+                        StrErrMsg = DBOutPut(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        dsOut = objILP.FnInsertInstLdgrEntry(strUnqID, strGLHEAD2AddXML, "", strFasXML, StrVchId, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)  ''InstLdgrPosting
+                        DBOutPut = objILP.FnInsertInstLdgrEntry(strUnqID, strGLHEAD2AddXML, "", strFasXML, strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)  ''InstLdgrPosting
                     End If
-                    If dsOut(0) = "-1" Then
+                    If DBOutPut(0) = "-1" Then
                         strMsgs = ""
                         ' Slot 2 of the ledger posting result is put into message P042 whenever it
                         ' is not 0.
-                        If dsOut(2) <> "0" Then
-                            strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(dsOut(2).ToString, objTTDepr.FNReadResource("P042", strLang, "MSG"))
+                        If DBOutPut(2) <> "0" Then
+                            strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(DBOutPut(2).ToString, objTTDepr.FNReadResource("P042", strLang, "MSG"))
                         End If
                         ' The queue entry is removed only after the posting succeeded. The result
                         ' of this delete decides both the message (P003 or E002) and the commit.
-                        dsOut = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                        DBOutPut = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
-                        If dsOut(0) = "-1" Then
-                            strVchNo = "P003"
+                        If DBOutPut(0) = "-1" Then
+                            strMsgCode = "P003"
                         Else
-                            strVchNo = "E002"
+                            strMsgCode = "E002"
                         End If
 
                     Else
-                        StrErrMsg = dsOut(1)
+                        StrErrMsg = DBOutPut(1)
                     End If
-                ElseIf dsOut(0) = "2" Then
-                    strVchNo = "P014"
-                    dsOut(0) = "-1"
-                ElseIf dsOut(0) = "3" Then
-                    strVchNo = "P007"
-                ElseIf dsOut(0) = "4" Then
-                    strVchNo = "V040"
-                ElseIf dsOut(0) = "5" Then
-                    strVchNo = "P008"
+                ElseIf DBOutPut(0) = "2" Then
+                    strMsgCode = "P014"
+                    DBOutPut(0) = "-1"
+                ElseIf DBOutPut(0) = "3" Then
+                    strMsgCode = "P007"
+                ElseIf DBOutPut(0) = "4" Then
+                    strMsgCode = "V040"
+                ElseIf DBOutPut(0) = "5" Then
+                    strMsgCode = "P008"
                 End If
-                If Not strVchNo = "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strVchNo, "PROCESS", objTTDepr.FNReadResource(strVchNo, strLang, "MSG"), "")
+                If Not strMsgCode = "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"), "")
                     If strMsgs <> "" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", strMsgs, "")
                     End If
@@ -776,22 +774,22 @@ Public Class OM_MiscTrans_BRV
             ' After a successful NC, GC or MC, the full dsOM XML is queued for approval. It
             ' includes the new FASTxnID and the updated grid. FnChkApprv returns -1 only when the
             ' menu needs approval. A modify is always queued, because it was saved awaiting edit.
-            If dsOut(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
-                dsOut = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If dsOut(0) = "-1" Or strOPRTN = "MC" Then
-                    dsOut = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
-                    If dsOut(0) = "0" Then
+            If DBOutPut(0) = "-1" And (strOPRTN = "NC" Or strOPRTN = "GC" Or strOPRTN = "MC") Then
+                DBOutPut = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If DBOutPut(0) = "-1" Or strOPRTN = "MC" Then
+                    DBOutPut = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDtTime, strUsrID)
+                    If DBOutPut(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"), "")
                     End If
                 Else
                     ' Menus without an approval cycle need no queue entry. Any other result of
                     ' FnChkApprv is turned into -1 so the save still commits.
-                    dsOut(0) = "-1"
+                    DBOutPut(0) = "-1"
                 End If
             End If
             ' This is the single commit point for every operation in this method. Any earlier
-            ' failure only sets dsOut(0) and falls through to the rollback.
-            If dsOut(0) = "-1" Then
+            ' failure only sets DBOutPut(0) and falls through to the rollback.
+            If DBOutPut(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
                 objRetVal(0) = "-1"
                 objRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -898,9 +896,9 @@ Public Class OM_MiscTrans_BRV
             Dim n As Integer
             Dim p As Integer
             Dim intIGSlNo As Integer
-            Dim strName As String
-            Dim struserid As String
-            Dim stroprtype As String
+            Dim strGLHeadID As String
+            Dim strOprID As String
+            Dim strTxnType As String
             Dim strClntID As String
             Dim strPrdID As String
             Dim dsKeyDet As DataSet
@@ -940,37 +938,37 @@ Public Class OM_MiscTrans_BRV
                 dRow = dsMiscDet.Tables("MiscTxnDet").NewRow
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(dRow)
                 strPrdID = dsTranDet.Tables(0).Rows(i).Item("PrdID")
-                strName = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                stroprtype = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                 ' Only the first row may carry a BOID, which is then used as its OprID. The
                 ' MISCTRANCR lookup still runs because PrdType is read from its second table.
                 If i = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) <> "" Then
-                        struserid = dsTranDet.Tables(0).Rows(i).Item("BOID")
+                        strOprID = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     Else
                         If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                             dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                            struserid = dsoprid.Tables(0).Rows(0).Item("OprtnId")
+                            strOprID = dsoprid.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                            struserid = dsoprid.Tables(0).Rows(0).Item("OprtnId")
+                            strOprID = dsoprid.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                        struserid = dsoprid.Tables(0).Rows(0).Item("OprtnId")
+                        strOprID = dsoprid.Tables(0).Rows(0).Item("OprtnId")
                     Else
                         dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        struserid = dsoprid.Tables(0).Rows(0).Item("OprtnId")
+                        strOprID = dsoprid.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
                 strPrdType = dsoprid.Tables(1).Rows(0).Item("PrdType")
                 ' The lookup is keyed by product, GL head, D or C, operation ID and option type.
                 ' Only its first row is read.
-                dsBusnfl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strName, IIf(stroprtype = "Debit", "D", "C"), struserid, strOptnTypeID)
+                dsBusnfl = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(i)
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intInsGrpSlNo + 1
@@ -1002,7 +1000,7 @@ Public Class OM_MiscTrans_BRV
                         .Item("OprType") = "MISCTRANDR"
                     End If
 
-                    .Item("OprID") = struserid
+                    .Item("OprID") = strOprID
                     .Item("OptnType") = dsBusnfl.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                     .Item("OptnID") = dsBusnfl.Tables(0).Rows(0).Item("OptnId")
@@ -1049,8 +1047,8 @@ Public Class OM_MiscTrans_BRV
         Dim dsoprid As DataSet
         Dim dsOprnId As DataSet
         Dim dsacctfl As DataSet
-        Dim dsCroprid As DataSet
-        Dim dsCroprnId As DataSet
+        Dim dsDroprid As DataSet
+        Dim dsDroprnId As DataSet
         Dim dsBusnfl As DataSet
         Dim dsacctType As DataSet
         Dim dsKeyDet As DataSet
@@ -1064,10 +1062,10 @@ Public Class OM_MiscTrans_BRV
         Dim strName As String
         Dim strPrdID As String
         Dim struserid As String
-        Dim stroprtype As String
+        Dim strTxnType As String
         Dim m As Integer
-        Dim cDrcr As String
-        Dim DrDescr As String
+        Dim strGLHeadID As String
+        Dim strOprID As String
         Dim j As Integer
         Dim PrdID As String
         Dim j1 As Integer
@@ -1081,8 +1079,8 @@ Public Class OM_MiscTrans_BRV
             dsoprid = New DataSet
             dsOprnId = New DataSet
             dsacctfl = New DataSet
-            dsCroprid = New DataSet
-            dsCroprnId = New DataSet
+            dsDroprid = New DataSet
+            dsDroprnId = New DataSet
             dsBusnfl = New DataSet
             dsacctType = New DataSet
             CrtdRecord = New DataSet
@@ -1100,11 +1098,9 @@ Public Class OM_MiscTrans_BRV
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dRow)
                 strPrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                ' Despite the names, dsCroprid holds the MISCTRANDR operation and dsCroprnId the
-                ' MISCTRANDR operation ID. dsoprid and dsOprnId hold the MISCTRANCR ones.
-                dsCroprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                dsDroprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
                 dsOprnId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsCroprnId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsDroprnId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsoprid.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(i)
@@ -1131,7 +1127,7 @@ Public Class OM_MiscTrans_BRV
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsCroprid.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDroprid.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
@@ -1199,11 +1195,11 @@ Public Class OM_MiscTrans_BRV
                 drow1 = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drow1)
                 PrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
-                cDrcr = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                stroprtype = dsTranDet.Tables(0).Rows(j).Item("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(j).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                DrDescr = dsownHdr.Tables(0).Rows(i).Item("OprID")
-                dsBusnfl = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdID, cDrcr, IIf(stroprtype = "Debit", "D", "C"), DrDescr, strOptnTypeID)
+                strOprID = dsownHdr.Tables(0).Rows(i).Item("OprID")
+                dsBusnfl = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(i)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsBusnfl.Tables(0).Rows(0).Item("OptnType")
@@ -1241,16 +1237,16 @@ Public Class OM_MiscTrans_BRV
                         If j <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If stroprtype = "Credit" Then
-                                .Item("ContraOprtnID") = dsCroprnId.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDroprnId.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                             End If
 
                         End If
                     Else
-                        If stroprtype = "Credit" Then
-                            .Item("ContraOprtnID") = dsCroprnId.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDroprnId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                         End If
@@ -1262,12 +1258,12 @@ Public Class OM_MiscTrans_BRV
                     .Item("TxnJVNo") = ""
                     ' Instrument details from the header go only onto debit rows. Credit rows get
                     ' empty strings.
-                    .Item("InstrTyp") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
@@ -1288,7 +1284,7 @@ Public Class OM_MiscTrans_BRV
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(stroprtype = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
                 strXml = strXml & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
@@ -1318,8 +1314,8 @@ Public Class OM_MiscTrans_BRV
             Dim dsacctfl As DataSet
             Dim dsDeldet As DataSet
             Dim dsEmpIDdet As DataSet
-            Dim dsCroprid As DataSet
-            Dim dsCroprnId As DataSet
+            Dim dsDroprid As DataSet
+            Dim dsDroprnId As DataSet
             Dim dsBusnfl As DataSet
             Dim dsKeyDet As DataSet
             Dim i As Integer
@@ -1329,11 +1325,11 @@ Public Class OM_MiscTrans_BRV
             Dim strName As String
             Dim strPrdID As String
             Dim struserid As String
-            Dim stroprtype As String
+            Dim strTxnType As String
             Dim j As Integer
             Dim PrdID As String
-            Dim cDrcr As String
-            Dim DrDescr As String
+            Dim strGLHeadID As String
+            Dim strOprID As String
             Dim intbrdid As String
             Dim strXml As String
             i = 0
@@ -1341,8 +1337,8 @@ Public Class OM_MiscTrans_BRV
             dsOprnId = New DataSet
             dsacctfl = New DataSet
             dsEmpIDdet = New DataSet
-            dsCroprid = New DataSet
-            dsCroprnId = New DataSet
+            dsDroprid = New DataSet
+            dsDroprnId = New DataSet
             dsBusnfl = New DataSet
             dsKeyDet = New DataSet
             dsDeldet = New DataSet
@@ -1353,9 +1349,9 @@ Public Class OM_MiscTrans_BRV
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(dRow)
                 strPrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
                 dsoprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                dsCroprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                dsDroprid = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
                 dsOprnId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsCroprnId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsDroprnId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsoprid.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(i)
@@ -1381,7 +1377,7 @@ Public Class OM_MiscTrans_BRV
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(j).Item("BOID")) = "" Then
-                            .Item("OprID") = dsCroprid.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsDroprid.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(j).Item("BOID")
                         End If
@@ -1411,12 +1407,12 @@ Public Class OM_MiscTrans_BRV
                 drow1 = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drow1)
                 PrdID = dsTranDet.Tables(0).Rows(j).Item("PrdID")
-                cDrcr = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                stroprtype = dsTranDet.Tables(0).Rows(j).Item("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(j).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                DrDescr = dsOwnHdr.Tables(0).Rows(i).Item("OprID")
+                strOprID = dsOwnHdr.Tables(0).Rows(i).Item("OprID")
 
-                dsBusnfl = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdID, cDrcr, IIf(stroprtype = "Debit", "D", "C"), DrDescr, strOptnTypeID)
+                dsBusnfl = objDAL.FnFetchBusnsOprtnDet(strUnqID, PrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(i)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsBusnfl.Tables(0).Rows(0).Item("OptnType")
@@ -1438,16 +1434,16 @@ Public Class OM_MiscTrans_BRV
                         If j <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If stroprtype = "Credit" Then
-                                .Item("ContraOprtnID") = dsCroprnId.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsDroprnId.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                             End If
 
                         End If
                     Else
-                        If stroprtype = "Credit" Then
-                            .Item("ContraOprtnID") = dsCroprnId.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsDroprnId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                         End If
@@ -1456,12 +1452,12 @@ Public Class OM_MiscTrans_BRV
                     .Item("TxnPrdID") = ""
                     .Item("TxnACNo") = ""
                     .Item("TxnJVNo") = ""
-                    .Item("InstrTyp") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(stroprtype = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
@@ -1801,7 +1797,7 @@ Public Class OM_MiscTrans_BRV
     End Function
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim dsBrValPrm As DataSet
+        Dim dsRptParam As DataSet
         Dim dsGLParam As DataSet
         Dim dsDBase As DataSet
         Dim strQry As String
@@ -1810,7 +1806,7 @@ Public Class OM_MiscTrans_BRV
         Dim strTblName As String
         Dim tmpSplit() As String
         Dim CoreAcctNo() As String
-        Dim strsname As String
+        Dim strURL As String
         Dim ValRet() As String
         ValRet = New String(2) {}
         CoreAcctNo = New String(2) {}
@@ -1818,7 +1814,7 @@ Public Class OM_MiscTrans_BRV
         Dim SecValType As String
         Dim DBOutput() As String
         tmpSplit = New String(3) {}
-        Dim strAsName() As String
+        Dim strParamTblNm() As String
         Dim VRef As String
         Dim TblValRtn() As String
         Dim ReportId As String
@@ -1882,7 +1878,7 @@ Public Class OM_MiscTrans_BRV
 
             ' A true AllowOverride skips the business-rule validation and goes straight to the
             ' report.
-            If AllowOverride <> CBool("True") Then
+            If AllowOverride <> True Then
                 ValRet = objbr.FnBrValidation(strMnuID, strOMXml, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 ValRet(0) = "-1"
@@ -1897,39 +1893,39 @@ Public Class OM_MiscTrans_BRV
                 ValRet = objReports.FnGetParamByOrder(strUnqID, ReportId)
 
                 If ValRet(0) = "-1" Then
-                    dsBrValPrm = objTTDepr.FnXMLToDS(ValRet(1), "")
-                    Dim pcount() As String
-                    ReDim pcount(dsBrValPrm.Tables(0).Rows.Count - 1)
+                    dsRptParam = objTTDepr.FnXMLToDS(ValRet(1), "")
+                    Dim strParamNms() As String
+                    ReDim strParamNms(dsRptParam.Tables(0).Rows.Count - 1)
                     Dim strfldLoc() As String
-                    ReDim strfldLoc(dsBrValPrm.Tables(0).Rows.Count - 1)
-                    ReDim strAsName(dsBrValPrm.Tables(0).Rows.Count - 1)
+                    ReDim strfldLoc(dsRptParam.Tables(0).Rows.Count - 1)
+                    ReDim strParamTblNm(dsRptParam.Tables(0).Rows.Count - 1)
                     Dim i As Integer
-                    For i = 0 To dsBrValPrm.Tables(0).Rows.Count - 1
-                        pcount(i) = dsBrValPrm.Tables(0).Rows(i).Item("ParameterName")
-                        strAsName(i) = dsBrValPrm.Tables(0).Rows(i).Item("ParamTblName")
-                        strfldLoc(i) = dsBrValPrm.Tables(0).Rows(i).Item("ParameterField")
-                        strSecName = dsBrValPrm.Tables(0).Rows(i).Item("ParamSection")
+                    For i = 0 To dsRptParam.Tables(0).Rows.Count - 1
+                        strParamNms(i) = dsRptParam.Tables(0).Rows(i).Item("ParameterName")
+                        strParamTblNm(i) = dsRptParam.Tables(0).Rows(i).Item("ParamTblName")
+                        strfldLoc(i) = dsRptParam.Tables(0).Rows(i).Item("ParameterField")
+                        strSecName = dsRptParam.Tables(0).Rows(i).Item("ParamSection")
 
                         If strSecName = "D" Then
 
                             ' D parameters come from dsR, H from the entity collection, X from
                             ' VRef, which is empty here, and V from the stored parameter value.
-                            pcount(i) = pcount(i) & "=" & FnGetFldValues(dsR, strAsName(i), strfldLoc(i))
+                            strParamNms(i) = strParamNms(i) & "=" & FnGetFldValues(dsR, strParamTblNm(i), strfldLoc(i))
                         ElseIf strSecName = "H" Then
-                            pcount(i) = pcount(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strfldLoc(i))
+                            strParamNms(i) = strParamNms(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strfldLoc(i))
                         ElseIf strSecName = "X" Then
-                            pcount(i) = pcount(i) & "=" & VRef
+                            strParamNms(i) = strParamNms(i) & "=" & VRef
                         ElseIf strSecName = "V" Then
-                            pcount(i) = pcount(i) + "=" + dsBrValPrm.Tables(0).Rows(i).Item("ParamValue")
+                            strParamNms(i) = strParamNms(i) + "=" + dsRptParam.Tables(0).Rows(i).Item("ParamValue")
                         End If
                     Next
 
                     ' The connection is closed before the report runs and again in Finally.
                     objTxn.FuncCloseConnection(strUnqID)
-                    strsname = objViewReport.ViewReport(strUnqID, ReportId, strUsrID, pcount, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, ReportId, strUsrID, strParamNms, Nothing, Nothing)
 
                     ValRet(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strsname
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
 
                     varRef = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID").ToString
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & varRef, "")
@@ -1972,7 +1968,7 @@ Public Class OM_MiscTrans_BRV
         Try
             Dim OutputStr() As String
             Dim dsViewData As DataSet
-            Dim GLTxnIBT As String
+            Dim strVchNo As String
             Dim strIBTNO As String
             Dim strTxnID As String
             Dim strBusnDt As String
@@ -1989,7 +1985,7 @@ Public Class OM_MiscTrans_BRV
                 strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                 ' For M, the queued version is fetched whether this DB fetch returned -1 or 0. A
                 ' pending modify therefore shows its latest unapproved data.
-                OutputStr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnID, GLTxnIBT, strBusnDt, "0")
+                OutputStr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnID, strVchNo, strBusnDt, "0")
 
                 If OutputStr(0) = "-1" Then
                     If strOPRTN = "V" Then
@@ -2454,7 +2450,7 @@ Public Class OM_MiscTrans_BRV
             Dim i As Integer
             For i = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
