@@ -623,8 +623,8 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim strStatus As String '1 | 0 | 6 | 2
         Dim strUnqKey As String
         Dim dsOwn As DataSet
-        Dim strFASMsg As String = ""
-        Dim strASLSMsg As String = ""
+        Dim strFASRecs As String = ""
+        Dim strFASDet As String = ""
         Dim strMSgCode As String
 
 
@@ -674,9 +674,9 @@ Partial Public Class OM_MiscTrans_BRVRO
                     ' first. Without it, rows from an earlier call on this instance would
                     ' remain.
                     FnInitDSForFAS()
-                    strFASMsg = FnBuildFASRecs(dsTran, dsTranDet)
+                    strFASRecs = FnBuildFASRecs(dsTran, dsTranDet)
                     FnInitFASDS()
-                    strASLSMsg = FnBuildFASDet(dsTran, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTran, dsTranDet)
                 Else
                     ' FnAssignToDS ignores empty values, so these two calls only make sure the
                     ' columns exist. Any value already in them is kept.
@@ -705,9 +705,9 @@ Partial Public Class OM_MiscTrans_BRVRO
                 FnAssignToDS(dsTran, "LSTAPPRVDBY", strUsrID)
                 FnAssignToDS(dsTran, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strFASMsg = FnBuildFASRecs(dsTran, dsTranDet)
+                strFASRecs = FnBuildFASRecs(dsTran, dsTranDet)
                 FnInitFASDS()
-                strASLSMsg = FnBuildFASDet(dsTran, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTran, dsTranDet)
 
             End If
 
@@ -746,7 +746,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs)
                     objILP.ScrXmlCaption = XMLCaption
 
-                    strReply = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrDS, , strFASMsg, strASLSMsg, "MT", strLang, StrErrMsg, AllowOverride)
+                    strReply = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrDS, , strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
 
 
                     ' A confirmed draft is deleted only after the ledger insert succeeds. If
@@ -794,7 +794,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strReply = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrDS, strDelXml, strFASMsg, strASLSMsg, "MT", strLang, StrErrMsg, AllowOverride)
+                    strReply = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrDS, strDelXml, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                     If strReply(0) <> "-1" Then
                         StrErrMsg = strReply(1)
                     End If
@@ -835,7 +835,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                         If strReply(0) = "-1" Then
                             StrErrMsg = strReply(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strReply = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrDS, , strFASMsg, strASLSMsg, "MT", strLang, StrErrMsg, AllowOverride)
+                            strReply = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdrDS, , strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
 
                         If strReply(0) = "-1" Then
@@ -1012,9 +1012,9 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim drNew As DataRow
         Try
 
-            Dim dsBusnsDt As New DataSet
+            Dim dsBusnsOprtn As New DataSet
             Dim dsOprId As DataSet
-            Dim strMaxSlNo As Integer
+            Dim intMaxSlNo As Integer
             Dim introwCnt As Integer
             Dim strGLHeadID As String
             Dim strOprID As String
@@ -1026,13 +1026,13 @@ Partial Public Class OM_MiscTrans_BRVRO
             dsDel = New DataSet
 
             introwCnt = 0
-            strMaxSlNo = 0
+            intMaxSlNo = 0
             ' The next serial number starts from the highest TxnInsGrpSlNo among the grid
             ' rows. Blank serials are skipped here and numbered below.
             For introwCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
                 If Trim(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")) = "" Then
-                ElseIf CInt(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")) > strMaxSlNo Then
-                    strMaxSlNo = CInt(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo"))
+                ElseIf CInt(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")) > intMaxSlNo Then
+                    intMaxSlNo = CInt(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo"))
                 End If
             Next
 
@@ -1043,15 +1043,15 @@ Partial Public Class OM_MiscTrans_BRVRO
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows")) <> "" Then
                 dsDel = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows"))
                 For introwCnt = 0 To dsDel.Tables(0).Rows.Count - 1
-                    If CInt(dsDel.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")) > strMaxSlNo Then
-                        strMaxSlNo = CInt(dsDel.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo"))
+                    If CInt(dsDel.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")) > intMaxSlNo Then
+                        intMaxSlNo = CInt(dsDel.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo"))
                     End If
                 Next
 
             End If
             ' intFinVal keeps the maximum before any new numbers are assigned (5 in the
             ' example above). FnBuildHdrDS starts its own count from it.
-            intFinVal = strMaxSlNo
+            intFinVal = intMaxSlNo
             For introwCnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
 
                 drNew = dsMiscDet.Tables("MiscTxnDet").NewRow
@@ -1088,15 +1088,15 @@ Partial Public Class OM_MiscTrans_BRVRO
                 ' PrdType comes from the second table of the lookup and names the TxnID
                 ' sequence. PrdType "BRS" draws from the "BRSTXN" sequence.
                 strPrdType = dsOprId.Tables(1).Rows(0).Item("PrdType")
-                dsBusnsDt = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(introwCnt)
                     If Trim(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")) = "" Then
-                        .Item("TxnInsGrpSlNo") = strMaxSlNo + 1
+                        .Item("TxnInsGrpSlNo") = intMaxSlNo + 1
                         ' The new serial is written back into dsTranDet so FnBuildHdrDS and
                         ' the grid XML returned to the screen see the same number.
-                        dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo") = strMaxSlNo + 1
-                        strMaxSlNo = strMaxSlNo + 1
+                        dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo") = intMaxSlNo + 1
+                        intMaxSlNo = intMaxSlNo + 1
                     Else
                         .Item("TxnInsGrpSlNo") = dsTranDet.Tables(0).Rows(introwCnt).Item("TxnInsGrpSlNo")
                     End If
@@ -1127,9 +1127,9 @@ Partial Public Class OM_MiscTrans_BRVRO
 
                     ' OptnType and OptnID come from the first row of the business operation
                     ' lookup. An empty lookup result throws here.
-                    .Item("OptnType") = dsBusnsDt.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(introwCnt).Item("OptnTypeID")
-                    .Item("OptnID") = dsBusnsDt.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnId")
                     ' Any TxnType other than "Debit" is treated as a credit. The amount is
                     ' then taken from CrAmt.
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(introwCnt).Item("TxnType") = "Debit", "D", "C")
@@ -1170,14 +1170,14 @@ Partial Public Class OM_MiscTrans_BRVRO
             Dim strOprID As String
             Dim strOprTyp As String
             Dim strLdgr As String
-            Dim dsTxnDet As DataSet
+            Dim dsOprnIdDR As DataSet
             Dim oprcnt As Integer
             Dim introwCnt As Integer
             Dim intFinSlNo As Integer
-            Dim dsHDR As DataSet
-            Dim dsOprIddeltDR As DataSet
-            Dim dsOprIddeltCR As DataSet
-            Dim dsOprObjTbl As DataSet
+            Dim dsBusnsOprtn As DataSet
+            Dim dsOprIdCR As DataSet
+            Dim dsOprIdDR As DataSet
+            Dim dsOprnIdCR As DataSet
             Dim strGLHeadID As String
             Dim strPrdID As String
             Dim strTxnType As String
@@ -1185,11 +1185,11 @@ Partial Public Class OM_MiscTrans_BRVRO
 
 
             introwCnt = 0
-            dsOprIddeltCR = New DataSet
-            dsOprIddeltDR = New DataSet
-            dsOprObjTbl = New DataSet
-            dsTxnDet = New DataSet
-            dsHDR = New DataSet
+            dsOprIdDR = New DataSet
+            dsOprIdCR = New DataSet
+            dsOprnIdCR = New DataSet
+            dsOprnIdDR = New DataSet
+            dsBusnsOprtn = New DataSet
 
 
             ' intFinSlNo starts from intFinVal, which FnBuildMiscTxnDetDS sets, so this method
@@ -1205,11 +1205,11 @@ Partial Public Class OM_MiscTrans_BRVRO
                 drNew = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNew)
 
-                dsOprIddeltDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
-                dsOprIddeltCR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
-                dsOprObjTbl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsTxnDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsOprIddeltDR.Tables(1).Rows(0).Item("PrdType")
+                dsOprIdCR = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
+                dsOprIdDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
+                dsOprnIdCR = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprnIdDR = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsOprIdCR.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(introwCnt)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(oprcnt).Item("BrID")
@@ -1223,13 +1223,11 @@ Partial Public Class OM_MiscTrans_BRVRO
                     .Item("InsGrpID") = strIGrp
                     .Item("JVNo") = ""
                     .Item("TTNDAcctlsas") = dsTranDet.Tables(0).Rows(oprcnt).Item("TTNDAcctlsas")
-                    ' dsOprIddeltDR holds the MISCTRANCR lookup and dsOprIddeltCR holds the
-                    ' MISCTRANDR lookup. A credit line with a blank BOID takes the first, a
-                    ' debit line the second.
+                    ' A credit line with a blank BOID takes dsOprIdCR, a debit line dsOprIdDR.
                     If dsTranDet.Tables(0).Rows(oprcnt).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprIddeltDR.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprIdCR.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")
                         End If
@@ -1237,7 +1235,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprIddeltCR.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprIdDR.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")
                         End If
@@ -1321,16 +1319,16 @@ Partial Public Class OM_MiscTrans_BRVRO
                 strTxnType = dsTranDet.Tables(0).Rows(oprcnt).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(oprcnt).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(introwCnt).Item("OprID")
-                dsHDR = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(introwCnt)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsHDR.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(oprcnt).Item("OptnTypeID")
-                    .Item("OptnName") = dsHDR.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(oprcnt).Item("GLHeadID")
-                    .Item("SetlmntID") = dsHDR.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsHDR.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusnsOprtn.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtn.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(oprcnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(oprcnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(oprcnt).Item("CrAmt"))
 
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(oprcnt).Item("TxnID")
@@ -1363,16 +1361,16 @@ Partial Public Class OM_MiscTrans_BRVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsTxnDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnIdDR.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsOprObjTbl.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnIdCR.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsTxnDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnIdDR.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprObjTbl.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnIdCR.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1430,13 +1428,13 @@ Partial Public Class OM_MiscTrans_BRVRO
             Dim strOprID As String
             Dim strOprTyp As String
             Dim strLdgr As String
-            Dim dsTxnDet As DataSet
+            Dim dsOprnIdDR As DataSet
             Dim oprcnt As Integer
             Dim introwCnt As Integer
-            Dim dsHDR As DataSet
-            Dim dsOprIddeltDR As DataSet
-            Dim dsOprIddeltCR As DataSet
-            Dim dsOprObjTbl As DataSet
+            Dim dsBusnsOprtn As DataSet
+            Dim dsOprIdCR As DataSet
+            Dim dsOprIdDR As DataSet
+            Dim dsOprnIdCR As DataSet
             Dim strGLHeadID As String
             Dim strPrdID As String
             Dim strTxnType As String
@@ -1444,11 +1442,11 @@ Partial Public Class OM_MiscTrans_BRVRO
 
 
             introwCnt = 0
-            dsOprIddeltCR = New DataSet
-            dsOprIddeltDR = New DataSet
-            dsOprObjTbl = New DataSet
-            dsTxnDet = New DataSet
-            dsHDR = New DataSet
+            dsOprIdDR = New DataSet
+            dsOprIdCR = New DataSet
+            dsOprnIdCR = New DataSet
+            dsOprnIdDR = New DataSet
+            dsBusnsOprtn = New DataSet
 
 
             For oprcnt = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1456,11 +1454,11 @@ Partial Public Class OM_MiscTrans_BRVRO
                 drNew = dsOwnHdr.Tables("HeaderLdgr").NewRow
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drNew)
 
-                dsOprIddeltDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
-                dsOprIddeltCR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
-                dsOprObjTbl = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsTxnDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
-                strLdgr = dsOprIddeltDR.Tables(1).Rows(0).Item("PrdType")
+                dsOprIdCR = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
+                dsOprIdDR = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(oprcnt).Item("PrdID"))
+                dsOprnIdCR = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsOprnIdDR = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                strLdgr = dsOprIdCR.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(introwCnt)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(oprcnt).Item("BrID")
@@ -1475,7 +1473,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                     If dsTranDet.Tables(0).Rows(oprcnt).Item("TxnType") = "Credit" Then
                         .Item("OprType") = "MISCTRANCR"
                         If Trim(dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprIddeltDR.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprIdCR.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")
                         End If
@@ -1483,7 +1481,7 @@ Partial Public Class OM_MiscTrans_BRVRO
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")) = "" Then
-                            .Item("OprID") = dsOprIddeltCR.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsOprIdDR.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(oprcnt).Item("BOID")
                         End If
@@ -1516,16 +1514,16 @@ Partial Public Class OM_MiscTrans_BRVRO
                 strTxnType = dsTranDet.Tables(0).Rows(oprcnt).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(oprcnt).Item("OptnTypeID")
                 strOprID = dsOwnHdr.Tables(0).Rows(introwCnt).Item("OprID")
-                dsHDR = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(introwCnt)
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsHDR.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(oprcnt).Item("OptnTypeID")
-                    .Item("OptnName") = dsHDR.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsHDR.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsHDR.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsHDR.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusnsOprtn.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusnsOprtn.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(oprcnt).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(oprcnt).Item("DrAmt"), dsTranDet.Tables(0).Rows(oprcnt).Item("CrAmt"))
 
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(oprcnt).Item("TxnIDHdr")
@@ -1539,17 +1537,17 @@ Partial Public Class OM_MiscTrans_BRVRO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsTxnDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnIdDR.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsOprObjTbl.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsOprnIdCR.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
 
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsTxnDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnIdDR.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsOprObjTbl.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsOprnIdCR.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -2072,7 +2070,7 @@ Partial Public Class OM_MiscTrans_BRVRO
         Dim strVarTempBrNo As String
         Dim strVarSessionId As String
         Dim strTxnId As String
-        Dim strInstrTyp As String
+        Dim strVchNo As String
         Dim strBusnDt As String
         Dim strResult() As String
 
@@ -2103,7 +2101,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
             ' strTxnId here is a local variable that hides the class field of the same name,
             ' so the field is left unchanged.
-            strResult = objDALMiscTran.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strInstrTyp, strBusnDt)
+            strResult = objDALMiscTran.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strVchNo, strBusnDt)
             If strResult(0) = "-1" Then
                 ' In view mode the lines come from the posted tables and go into the grid
                 ' without their header-level columns.
@@ -2639,7 +2637,7 @@ Partial Public Class OM_MiscTrans_BRVRO
 
             For introwCnt As Integer = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(introwCnt).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(introwCnt).Item(ItmName) = ItmVal
                 End If
             Next
 
