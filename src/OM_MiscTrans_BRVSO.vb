@@ -557,7 +557,7 @@ Public Class OM_MiscTrans_BRVSO
     End Function
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
 
-        Dim strArrlnkRec() As String, strArr(2) As String, strArrlienStatus(2) As String
+        Dim strArrRej() As String, strArr(2) As String, strArrRtn(2) As String
         Dim strFASRecs As String = ""
         Dim strSchFdName As String, StrTok() As String
         Dim dsTranMst As New DataSet, TCnt As Integer
@@ -566,10 +566,10 @@ Public Class OM_MiscTrans_BRVSO
 
         Dim strTranMst As String
         Dim strTranDet As String, strOwnXml As String
-        Dim strDelXML As String = ""
+        Dim strFASDet As String = ""
         Dim strLaadXML As String
         Dim strRowDelXMl As String
-        Dim arrStr As String
+        Dim strMsgCode As String
 
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -609,7 +609,7 @@ Public Class OM_MiscTrans_BRVSO
                     Call FnInitDSForFAS()
                     strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
                     Call FnInitFASDS()
-                    strDelXML = FnBuildFASDet(dsTranMst, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' FnAssignToDS writes nothing for an empty value. These two calls therefore
                     ' only make sure the LSTAPPRVDBY and LSTAPPRVDDT columns exist. Any approver
@@ -638,7 +638,7 @@ Public Class OM_MiscTrans_BRVSO
                 Call FnInitDSForFAS()
                 strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
                 Call FnInitFASDS()
-                strDelXML = FnBuildFASDet(dsTranMst, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
             ' Each builder adds its rows starting at index 0, and FnBuildHdrDS adds a BRDID column
@@ -675,7 +675,7 @@ Public Class OM_MiscTrans_BRVSO
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
 
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnXml, "", strFASRecs, strDelXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnXml, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     ' For GC, the draft named by HDU_PK_ID is deleted inside the same transaction.
                     ' If that delete fails, strArr(0) becomes "0" and the whole save is rolled
@@ -716,7 +716,7 @@ Public Class OM_MiscTrans_BRVSO
                     StrErrMsg = strArr(1)
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnXml, strRowDelXMl, strFASRecs, strDelXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnXml, strRowDelXMl, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strArr(0) <> "-1" Then
                         StrErrMsg = strArr(1)
                     End If
@@ -729,8 +729,8 @@ Public Class OM_MiscTrans_BRVSO
                 strTxnFlg = "Y"
                 ' Rejection removes the queue item first. If FnReject does not return "-1",
                 ' strArr(0) is still unset and the transaction is rolled back at the end.
-                strArrlnkRec = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                If strArrlnkRec(0) = "-1" Then
+                strArrRej = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                If strArrRej(0) = "-1" Then
                     strArr = objDAL.FnRejectMiscTran(strUnqID, strTranMst, strTranDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strArr(1)
                 End If
@@ -750,7 +750,7 @@ Public Class OM_MiscTrans_BRVSO
                         If strArr(0) = "-1" Then
                             StrErrMsg = strArr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnXml, "", strFASRecs, strDelXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnXml, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strArr(0) = "-1" Then
                             strMsgs = ""
@@ -765,27 +765,27 @@ Public Class OM_MiscTrans_BRVSO
                             ' rolled back.
                             strArr = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                             If strArr(0) = "-1" Then
-                                arrStr = "P003"
+                                strMsgCode = "P003"
                             Else
-                                arrStr = "E002"
+                                strMsgCode = "E002"
                             End If
                         Else
                             StrErrMsg = strArr(1)
                         End If
 
                     ElseIf strArr(0) = "2" Then
-                        arrStr = "P014"
+                        strMsgCode = "P014"
                         strArr(0) = "-1"
                     ElseIf strArr(0) = "3" Then
-                        arrStr = "P007"
+                        strMsgCode = "P007"
                     ElseIf strArr(0) = "4" Then
-                        arrStr = "V040"
+                        strMsgCode = "V040"
                     ElseIf strArr(0) = "5" Then
-                        arrStr = "P008"
+                        strMsgCode = "P008"
                     End If
                 End With
-                If Not arrStr = "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, arrStr, "PROCESS", objTTDepr.FNReadResource(arrStr, strLang, "MSG"), "")
+                If Not strMsgCode = "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"), "")
                     If Not strMsgs = "" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", strMsgs, "")
                     End If
@@ -816,14 +816,14 @@ Public Class OM_MiscTrans_BRVSO
             ' commits the transaction.
             If strArr(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
-                strArrlienStatus(0) = "-1"
-                strArrlienStatus(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strArrRtn(0) = "-1"
+                strArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
-                strArrlienStatus(0) = "0"
-                strArrlienStatus(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strArrRtn(0) = "0"
+                strArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            FnSetMiscTran = strArrlienStatus
+            FnSetMiscTran = strArrRtn
 
         Catch
             ' strTxnFlg is a class field that no method here ever clears. Once any earlier call on
@@ -915,14 +915,14 @@ Public Class OM_MiscTrans_BRVSO
 
 
             Dim drDet As DataRow
-            Dim dsTmpXML As New DataSet
+            Dim dsBusnsOprtn As New DataSet
             Dim dsTmp As New DataSet
             Dim strTranId As String
             Dim intTokenNo As Integer
             Dim intTotFinVal As Integer
             Dim strPrdId As String
             Dim strOprId As String
-            Dim strOprType As String
+            Dim strTxnType As String
             Dim strOptnType As String
             Dim strGLHead As String
             Dim strPrdType As String
@@ -964,7 +964,7 @@ Public Class OM_MiscTrans_BRVSO
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(drDet)
                 strPrdId = dsTranDet.Tables(0).Rows(c).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(c).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(c).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(c).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(c).Item("OptnTypeID")
 
                 ' Only the first grid row may carry a BOID. In that case it becomes the operation
@@ -996,7 +996,7 @@ Public Class OM_MiscTrans_BRVSO
                 ' The product type comes from the second table returned by FnFetchOprId. It
                 ' selects both the TxnID sequence and the ledger name.
                 strPrdType = dsTmp.Tables(1).Rows(0).Item("PrdType")
-                dsTmpXML = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strOprType = "Debit", "D", "C"), strOprId, strOptnTypeID)
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(c)
                     ' A blank serial takes intMax + 1 and is written back into dsTranDet. The
@@ -1031,9 +1031,9 @@ Public Class OM_MiscTrans_BRVSO
                     End If
 
                     .Item("OprID") = strOprId
-                    .Item("OptnType") = dsTmpXML.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(c).Item("OptnTypeID")
-                    .Item("OptnID") = dsTmpXML.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusnsOprtn.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(c).Item("TxnType") = "Debit", "D", "C")
                     ' Any TxnType other than "Debit" is stored as "C" and takes CrAmt.
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(c).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(c).Item("DrAmt"), dsTranDet.Tables(0).Rows(c).Item("CrAmt"))
@@ -1084,7 +1084,7 @@ Public Class OM_MiscTrans_BRVSO
 
             Dim strPrdId As String
             Dim strOprtnId As String
-            Dim strOprType As String
+            Dim strTxnType As String
             Dim intUnqId As Integer
             Dim intVal As Integer
             Dim intTotFinVal As Integer
@@ -1206,11 +1206,11 @@ Public Class OM_MiscTrans_BRVSO
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drdet)
                 strPrdId = dsTranDet.Tables(0).Rows(c).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(c).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(c).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(c).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(c).Item("OptnTypeID")
 
                 strOprtnId = dsOwnHdr.Tables(0).Rows(intVal).Item("OprID")
-                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strOprType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intVal)
                     .Item("TxnIDSubSlNo") = 1
@@ -1249,13 +1249,13 @@ Public Class OM_MiscTrans_BRVSO
                     If Not Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) = "" Then
                         If c <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
-                        ElseIf strOprType = "Credit" Then
+                        ElseIf strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDebt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnCred.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
-                        If strOprType = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDebt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnCred.Tables(0).Rows(0).Item("OprtnId")
@@ -1268,12 +1268,12 @@ Public Class OM_MiscTrans_BRVSO
                     .Item("TxnJVNo") = ""
                     ' Instrument, cheque and drawee details from the header go only on debit rows.
                     ' Credit rows get empty strings.
-                    .Item("InstrTyp") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
@@ -1293,7 +1293,7 @@ Public Class OM_MiscTrans_BRVSO
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(strOprType = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
@@ -1329,7 +1329,7 @@ Public Class OM_MiscTrans_BRVSO
 
             Dim strPrdId As String
             Dim strOprtnId As String
-            Dim strOprType As String
+            Dim strTxnType As String
             Dim intUnqId As Integer
             Dim intVal As Integer
             Dim strOptnType As String
@@ -1402,11 +1402,11 @@ Public Class OM_MiscTrans_BRVSO
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drdet)
                 strPrdId = dsTranDet.Tables(0).Rows(c).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(c).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(c).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(c).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(c).Item("OptnTypeID")
 
                 strOprtnId = dsOwnHdr.Tables(0).Rows(intVal).Item("OprID")
-                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strOprType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
+                dsBusnsOprtn = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strOprtnId, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(intVal)
                     .Item("TxnIDSubSlNo") = 1
@@ -1424,13 +1424,13 @@ Public Class OM_MiscTrans_BRVSO
                     If Not Trim(dsTranDet.Tables(0).Rows(0).Item("BOID")) = "" Then
                         If c <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
-                        ElseIf strOprType = "Credit" Then
+                        ElseIf strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDebt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnCred.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     Else
-                        If strOprType = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsOprnDebt.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnCred.Tables(0).Rows(0).Item("OprtnId")
@@ -1441,12 +1441,12 @@ Public Class OM_MiscTrans_BRVSO
                     .Item("TxnPrdID") = ""
                     .Item("TxnACNo") = ""
                     .Item("TxnJVNo") = ""
-                    .Item("InstrTyp") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
-                    .Item("TXTMICRNO") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
-                    .Item("TxnChqNo") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
-                    .Item("TxnChqDt") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
-                    .Item("TxnDraweeBnk") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
-                    .Item("TxnDraweeBrn") = IIf(strOprType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
+                    .Item("InstrTyp") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrTyp"), "")
+                    .Item("TXTMICRNO") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrNo"), "")
+                    .Item("TxnChqNo") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("ChequeNo"), "")
+                    .Item("TxnChqDt") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("InstrDt"), "")
+                    .Item("TxnDraweeBnk") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBnk"), "")
+                    .Item("TxnDraweeBrn") = IIf(strTxnType = "Debit", dsTranMst.Tables(0).Rows(0).Item("DrawnBr"), "")
                     .Item("TxnInFavourof") = ""
                     .Item("Realised") = ""
                     .Item("RealisedDt") = ""
@@ -1791,9 +1791,9 @@ Public Class OM_MiscTrans_BRVSO
         Dim strRepName As String
         Dim strRepParam() As String
         Dim strRepFilter() As String
-        Dim strRepOrder As String
+        Dim strRptName As String
         Dim strRVNo As String
-        Dim TPath As String = ""
+        Dim strURL As String = ""
         Dim strPrdType As String
         Dim strScrVal As String
         Dim strArrBr(2) As String
@@ -1828,38 +1828,38 @@ Public Class OM_MiscTrans_BRVSO
             ' have set them first.
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
-            strRepOrder = "VchrLst"
+            strRptName = "VchrLst"
 
             strXML = objTTDepr.FnDSToXML(dsOM)
 
-            Dim dsloop As New DataSet
+            Dim dsVchLst As New DataSet
             ' Column 1 of TBLCONTROL holds XML. Once parsed, it must have at least two rows,
             ' because rows 0 and 1 are both filled below.
-            dsloop = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1), "")
-            dsloop.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1), "")
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
 
-            dsloop.Tables(0).Columns.Add("VchrDt")
-            dsloop.Tables(0).Columns.Add("VchrType")
-            dsloop.Tables(0).Columns.Add("FromDate")
-            dsloop.Tables(0).Columns.Add("OptionType")
-            dsloop.Tables(0).Columns.Add("ToDate")
-            dsloop.Tables(0).Columns.Add("FromNo")
-            dsloop.Tables(0).Columns.Add("ToNo")
-            dsloop.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            dsloop.Tables(0).Rows(0)("VchrType") = "JVP"
-            dsloop.Tables(0).Rows(0)("FromDate") = ""
-            dsloop.Tables(0).Rows(0)("OptionType") = "ALL"
-            dsloop.Tables(0).Rows(0)("ToDate") = ""
-            dsloop.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            dsloop.Tables(0).Rows(0)("ToNo") = ""
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
+            dsVchLst.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(0)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(0)("ToNo") = ""
 
-            dsloop.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            dsloop.Tables(0).Rows(1)("VchrType") = "JVP"
-            dsloop.Tables(0).Rows(1)("FromDate") = ""
-            dsloop.Tables(0).Rows(1)("OptionType") = "ALL"
-            dsloop.Tables(0).Rows(1)("ToDate") = ""
-            dsloop.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            dsloop.Tables(0).Rows(1)("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(1)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(1)("ToNo") = ""
             ' AllowOverride is compared as the text "True". When it is true, branch validation is
             ' skipped and the report goes ahead.
             If Not AllowOverride = "True" Then
@@ -1873,40 +1873,40 @@ Public Class OM_MiscTrans_BRVSO
             Else
                 strAry(0) = "-1"
 
-                strAry = objReports.FnGetParamByOrder(strUnqID, strRepOrder)
+                strAry = objReports.FnGetParamByOrder(strUnqID, strRptName)
 
                 If strAry(0) = "-1" Then
                     dsRptParam = objTTDepr.FnXMLToDS(strAry(1), "")
-                    Dim strArrFieldName(dsRptParam.Tables(0).Rows.Count - 1) As String
+                    Dim strArrParamName(dsRptParam.Tables(0).Rows.Count - 1) As String
                     Dim strArrParamFld(dsRptParam.Tables(0).Rows.Count - 1) As String
                     Dim strArrTblName(dsRptParam.Tables(0).Rows.Count - 1) As String
                     For IntRptParam As Integer = 0 To dsRptParam.Tables(0).Rows.Count - 1
-                        strArrFieldName(IntRptParam) = dsRptParam.Tables(0).Rows(IntRptParam)("ParameterName")
+                        strArrParamName(IntRptParam) = dsRptParam.Tables(0).Rows(IntRptParam)("ParameterName")
                         strArrTblName(IntRptParam) = dsRptParam.Tables(0).Rows(IntRptParam)("ParamTblName")
                         strArrParamFld(IntRptParam) = dsRptParam.Tables(0).Rows(IntRptParam)("ParameterField")
                         ' ParamSection decides where each report parameter value comes from. "D"
-                        ' reads a field of dsloop, "H" reads an entity variable, "X" uses
+                        ' reads a field of dsVchLst, "H" reads an entity variable, "X" uses
                         ' strVchList and "V" uses the stored ParamValue. Example: name P with
                         ' value 57 becomes "P=57".
-                        strXML = dsRptParam.Tables(0).Rows(IntRptParam)("ParamSection")
-                        If strXML = "D" Then
+                        Dim strParamSec As String = dsRptParam.Tables(0).Rows(IntRptParam)("ParamSection")
+                        If strParamSec = "D" Then
 
-                            strArrFieldName(IntRptParam) = strArrFieldName(IntRptParam) & "=" & FnGetFldValues(dsloop, strArrTblName(IntRptParam), strArrParamFld(IntRptParam))
+                            strArrParamName(IntRptParam) = strArrParamName(IntRptParam) & "=" & FnGetFldValues(dsVchLst, strArrTblName(IntRptParam), strArrParamFld(IntRptParam))
 
-                        ElseIf strXML = "H" Then
-                            strArrFieldName(IntRptParam) = strArrFieldName(IntRptParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strArrParamFld(IntRptParam))
-                        ElseIf strXML = "X" Then
-                            strArrFieldName(IntRptParam) = strArrFieldName(IntRptParam) & "=" & strVchList
-                        ElseIf strXML = "V" Then
-                            strArrFieldName(IntRptParam) = strArrFieldName(IntRptParam) + "=" + dsRptParam.Tables(0).Rows(IntRptParam)("ParamValue")
+                        ElseIf strParamSec = "H" Then
+                            strArrParamName(IntRptParam) = strArrParamName(IntRptParam) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strArrParamFld(IntRptParam))
+                        ElseIf strParamSec = "X" Then
+                            strArrParamName(IntRptParam) = strArrParamName(IntRptParam) & "=" & strVchList
+                        ElseIf strParamSec = "V" Then
+                            strArrParamName(IntRptParam) = strArrParamName(IntRptParam) + "=" + dsRptParam.Tables(0).Rows(IntRptParam)("ParamValue")
                         End If
                     Next
                     ' The connection is closed before the report is built. The Finally block
                     ' closes it again for strUnqID.
                     objTxn.FuncCloseConnection(strUnqID)
-                    TPath = objViewReport.ViewReport(strUnqID, strRepOrder, strUsrID, strArrFieldName, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, strRptName, strUsrID, strArrParamName, Nothing, Nothing)
                     strAry(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = TPath
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
                     strRVNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRVNo, "")
                     strAry(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -1926,16 +1926,16 @@ Public Class OM_MiscTrans_BRVSO
 
     Public Function FnGetFldValues(ByVal Ds As DataSet, ByVal TableName As String, ByVal FieldName As String) As String
         Dim h As Integer
-        Dim Otie As Object
+        Dim objFldValue As Object
 
         Try
             For h = 0 To Ds.Tables.Count - 1
                 If Ds.Tables(h).TableName = TableName Then
-                    Otie = Ds.Tables(h).Rows(0).Item(FieldName)
+                    objFldValue = Ds.Tables(h).Rows(0).Item(FieldName)
                     ' A blank field is passed to the report as the literal text "Null". Only row 0
                     ' of the table is read, and a table that is not found returns Nothing.
-                    If Len(Trim(Otie)) = 0 Then Otie = "Null"
-                    Return CType(Otie, String)
+                    If Len(Trim(objFldValue)) = 0 Then objFldValue = "Null"
+                    Return CType(objFldValue, String)
                 End If
             Next
         Catch Ex As Exception
@@ -1952,7 +1952,7 @@ Public Class OM_MiscTrans_BRVSO
             Dim strBusnDt As String
             Dim strTxnId As String
             Dim dsDet As New DataSet
-            Dim strPrdId As String
+            Dim strVchNo As String
             Dim strIBTNo As String
 
             With objDAL
@@ -1965,7 +1965,7 @@ Public Class OM_MiscTrans_BRVSO
                 strIBTNo = CType(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo"), String)
                 strTxnId = CType(dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), String)
                 strBusnDt = CType(dsOM.Tables(strTNameHdr).Rows(0)("BusnDt"), String)
-                strArr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strPrdId, strBusnDt, "0")
+                strArr = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnId, strVchNo, strBusnDt, "0")
                 If strArr(0) = "-1" Then
                     ' For V, the grid is rebuilt from the master rows and the record status is
                     ' attached using the key built from this record.
@@ -2437,7 +2437,7 @@ Public Class OM_MiscTrans_BRVSO
                 ' has just added stays DBNull on every row. It writes to every row of Tables(0),
                 ' not only the first.
                 If Not ItmVal = "" Then
-                    DSet.Tables(0).Rows(CCount).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(CCount).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
