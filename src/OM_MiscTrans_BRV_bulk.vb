@@ -98,7 +98,7 @@ Public Class OM_MiscTrans_BRV_bulk
         Try
             Dim strResult(2), StrDBData(2), DetGridData() As String
             Dim strChkRecStat(2) As String, StrCompDR(2) As String
-            Dim strIBTNo, strFastTxnID As String
+            Dim strIBTNo, strBusnDt As String
             Dim dsFASData As New DataSet
 
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, Me.XMLSchema)
@@ -151,9 +151,9 @@ Public Class OM_MiscTrans_BRV_bulk
 
                         If strResult(0) = "-1" Then
                             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                            strFastTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                             Dim objDAL1 As WELNONO.FAS.DAL.DAL_MiscTrans_BRV_bulk = objDAL
-                            DetGridData = objDAL1.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strFastTxnID)
+                            DetGridData = objDAL1.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
 
                             If DetGridData(0) = "-1" Then
                                 dsFASData = objTTDepr.FnXMLToDS(DetGridData(1), "")
@@ -504,13 +504,13 @@ Public Class OM_MiscTrans_BRV_bulk
             Dim dsTrnMst As New DataSet
             Dim dsTrnDet As New DataSet
             Dim strResult(2) As String
-            Dim ArrDraft(2) As String
-            Dim ArrUnAuth(2) As String
-            Dim strSqlFASRecs As String = ""
-            Dim strSqlFasDet As String = ""
-            Dim strSqlFASTxnHdr, strSqlFASTxnDet As String
-            Dim strSqlTxnDetDel, strSqlFASTxnDel As String
-            Dim strSqlBrIBTHdr As String
+            Dim ArrRtn(2) As String
+            Dim ArrChkApprv(2) As String
+            Dim strFASRecsXML As String = ""
+            Dim strFASDetXML As String = ""
+            Dim strMiscTxnHdrXML, strMiscTxnDetXML As String
+            Dim strDelRowsXML, strDelLdgrXML As String
+            Dim strLdgrXML As String
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -530,9 +530,9 @@ Public Class OM_MiscTrans_BRV_bulk
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
 
                 'Checking for the approval
-                ArrUnAuth = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                ArrChkApprv = objUnAuth.FnChkApprv(strUnqID, strMnuID)
 
-                If ArrUnAuth(0) = "0" Then
+                If ArrChkApprv(0) = "0" Then
 
                     FnAssignToDS(dsTrnMst, "LSTAPPRVDBY", "Auto")
                     FnAssignToDS(dsTrnMst, "LSTAPPRVDDT", strLogDtTime)
@@ -541,11 +541,11 @@ Public Class OM_MiscTrans_BRV_bulk
                     FnAssignToDS(dsTrnMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
-                    strSqlFASRecs = FnBuildFASRecs(dsTrnMst, dsTrnDet)
+                    strFASRecsXML = FnBuildFASRecs(dsTrnMst, dsTrnDet)
 
                     'Build Det
                     FnInitFASDS()
-                    strSqlFasDet = FnBuildFASDet(dsTrnMst, dsTrnDet)
+                    strFASDetXML = FnBuildFASDet(dsTrnMst, dsTrnDet)
 
                 Else
                     FnAssignToDS(dsTrnMst, "LSTAPPRVDBY", "")
@@ -576,26 +576,26 @@ Public Class OM_MiscTrans_BRV_bulk
                 FnAssignToDS(dsTrnMst, "LSTAPPRVDDT", strLogDtTime)
 
                 FnInitDSForFAS()
-                strSqlFASRecs = FnBuildFASRecs(dsTrnMst, dsTrnDet)
+                strFASRecsXML = FnBuildFASRecs(dsTrnMst, dsTrnDet)
 
                 'Build Det
                 FnInitFASDS()
-                strSqlFasDet = FnBuildFASDet(dsTrnMst, dsTrnDet)
+                strFASDetXML = FnBuildFASDet(dsTrnMst, dsTrnDet)
 
             End If
 
             FnInitializesDS()
-            strSqlFASTxnHdr = FnBuildMiscTxnHdrDS(dsTrnMst, dsTrnDet)
-            strSqlFASTxnDet = FnBuildMiscTxnDetDS(dsTrnMst, dsTrnDet)
+            strMiscTxnHdrXML = FnBuildMiscTxnHdrDS(dsTrnMst, dsTrnDet)
+            strMiscTxnDetXML = FnBuildMiscTxnDetDS(dsTrnMst, dsTrnDet)
 
-            strSqlBrIBTHdr = FnBuildHdrDS(dsTrnMst, dsTrnDet)
+            strLdgrXML = FnBuildHdrDS(dsTrnMst, dsTrnDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
 
                 strTxnFlg = "Y"
 
-                strResult = objDAL.FnInsertMiscTran(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strResult = objDAL.FnInsertMiscTran(strUnqID, strMiscTxnHdrXML, strMiscTxnDetXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strResult(0) = "-1" Then
 
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
@@ -614,7 +614,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
                     'Create Lsas Msg
                     objILP.ScrXmlCaption = XMLCaption
-                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strSqlBrIBTHdr, "", strSqlFASRecs, strSqlFasDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecsXML, strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride)
 
                     If strOPRTN = "GC" And strResult(0) = "-1" Then
                         strResult = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
@@ -637,18 +637,18 @@ Public Class OM_MiscTrans_BRV_bulk
 
 
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    strSqlTxnDetDel = ""
-                    strSqlFASTxnDel = ""
+                    strDelRowsXML = ""
+                    strDelLdgrXML = ""
                 Else
-                    strSqlTxnDetDel = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strSqlFASTxnDel = FnBuildDelXMl(dsTrnMst, objTTDepr.FnXMLToDS(strSqlTxnDetDel, ""))
+                    strDelRowsXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    strDelLdgrXML = FnBuildDelXMl(dsTrnMst, objTTDepr.FnXMLToDS(strDelRowsXML, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
 
                 strTxnFlg = "Y"
 
-                strResult = objDAL.FnModifyMiscTran(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, strSqlTxnDetDel, _
+                strResult = objDAL.FnModifyMiscTran(strUnqID, strMiscTxnHdrXML, strMiscTxnDetXML, strDelRowsXML, _
                                                      strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If strResult(0) = "-1" Then
@@ -658,7 +658,7 @@ Public Class OM_MiscTrans_BRV_bulk
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTrnDet)
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strSqlBrIBTHdr, strSqlFASTxnDel, strSqlFASRecs, strSqlFasDet, "MT", strLang, StrErrMsg, AllowOverride)
+                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strDelLdgrXML, strFASRecsXML, strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride)
                     If strResult(0) <> "-1" Then
                         StrErrMsg = strResult(1)
                     End If
@@ -671,17 +671,17 @@ Public Class OM_MiscTrans_BRV_bulk
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
 
-                ArrDraft = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                If ArrDraft(0) = "-1" Then
+                ArrRtn = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                If ArrRtn(0) = "-1" Then
 
-                    strResult = objDAL.FnRejectMiscTran(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strResult = objDAL.FnRejectMiscTran(strUnqID, strMiscTxnHdrXML, strMiscTxnDetXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
 
                     StrErrMsg = strResult(1)
 
                 End If
             ElseIf strOPRTN = "A" Then
 
-                strSqlTxnDetDel = ""
+                strDelRowsXML = ""
                 strMsgs = ""
                 Dim strPreAdvPayAmt As String
                 Dim objUnAuth1 As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized = objUnAuth
@@ -693,20 +693,20 @@ Public Class OM_MiscTrans_BRV_bulk
                 strResult = objUnAuth1.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                 If strResult(0) = "1" Then
 
-                    strResult = objDAL.FnApproveMiscTran(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, strSqlTxnDetDel, _
+                    strResult = objDAL.FnApproveMiscTran(strUnqID, strMiscTxnHdrXML, strMiscTxnDetXML, strDelRowsXML, _
                                                             strMnuID, strOPRTN, strLang, Xmlstr)
 
                     If strResult(0) = "-1" Then
                         StrErrMsg = strResult(1)
                         'Create Lsas Msg
                         objILP.ScrXmlCaption = XMLCaption
-                        strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strSqlBrIBTHdr, "", strSqlFASRecs, strSqlFasDet, "MT", strLang, StrErrMsg, AllowOverride)
+                        strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecsXML, strFASDetXML, "MT", strLang, StrErrMsg, AllowOverride)
 
                     End If
 
                     If strOPRTN = "A" AndAlso strResult(0) = "-1" Then
                         strPreAdvPayAmt = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("preadvpay")
-                        strResult = objDAL.FnPreAdvancePayement(strUnqID, strSqlFASTxnHdr, strSqlFASTxnDet, strOPRTN, strPreAdvPayAmt) 'pre advance payment check
+                        strResult = objDAL.FnPreAdvancePayement(strUnqID, strMiscTxnHdrXML, strMiscTxnDetXML, strOPRTN, strPreAdvPayAmt) 'pre advance payment check
 
                     End If
 
@@ -766,14 +766,14 @@ Public Class OM_MiscTrans_BRV_bulk
 
             If strResult(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
-                ArrDraft(0) = "-1"
-                ArrDraft(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                ArrRtn(0) = "-1"
+                ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
-                ArrDraft(0) = "0"
-                ArrDraft(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                ArrRtn(0) = "0"
+                ArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            Return ArrDraft
+            Return ArrRtn
 
         Catch
             If strTxnFlg = "Y" Then
@@ -1004,21 +1004,21 @@ Public Class OM_MiscTrans_BRV_bulk
             Dim row As DataRow
             Dim idx As Integer
             Dim dsContraBoId, dsDrContraBoId, dsTranDetBO As DataSet
-            Dim strPrdID, strGLHeadid, strTxnType, strContraBoId As String
+            Dim strPrdID, strGLHeadid, strTxnType, strOprID As String
             Dim DbDs, CrDs, dsFinancial As DataSet
-            Dim intTxnInsGrpSlNo As Integer
+            Dim intRowNo As Integer
             Dim sLdgr As String
-            Dim intFinancial As Integer
+            Dim intInsGrpSlNo As Integer
             Dim strFirstHdrSet As String
 
             ''''FOR FINANCIAL DETAILS
-            intTxnInsGrpSlNo = 0
+            intRowNo = 0
             DbDs = New DataSet
             CrDs = New DataSet
             dsContraBoId = New DataSet
             dsDrContraBoId = New DataSet
             dsFinancial = New DataSet
-            intFinancial = intFinVal
+            intInsGrpSlNo = intFinVal
 
             'Sls for Credit leg details;; 
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
@@ -1033,7 +1033,7 @@ Public Class OM_MiscTrans_BRV_bulk
                 dsDrContraBoId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 sLdgr = CrDs.Tables(1).Rows(0).Item("PrdType")
 
-                With dsOwnHdr.Tables(0).Rows(intTxnInsGrpSlNo)
+                With dsOwnHdr.Tables(0).Rows(intRowNo)
 
                     .Item("BrID") = dsTranDet.Tables(0).Rows(idx).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(idx).Item("PrdID")
@@ -1119,11 +1119,11 @@ Public Class OM_MiscTrans_BRV_bulk
                 strGLHeadid = dsTranDet.Tables(0).Rows(idx).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(idx).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(idx).Item("OptnTypeID")
-                strContraBoId = dsOwnHdr.Tables(0).Rows(intTxnInsGrpSlNo).Item("OprID")
+                strOprID = dsOwnHdr.Tables(0).Rows(intRowNo).Item("OprID")
                 dsTranDetBO = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadid, _
-                                                                    IIf(strTxnType = "Debit", "D", "C"), strContraBoId, strOptnTypeID)
+                                                                    IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
-                With dsOwnDet.Tables(0).Rows(intTxnInsGrpSlNo)
+                With dsOwnDet.Tables(0).Rows(intRowNo)
 
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsTranDetBO.Tables(0).Rows(0).Item("OptnType")
@@ -1192,8 +1192,8 @@ Public Class OM_MiscTrans_BRV_bulk
                     .Item("HdrUnqID") = idx + 1
 
                     If dsTranDet.Tables(0).Rows(idx).Item("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = intFinancial + 1
-                        intFinancial = intFinancial + 1
+                        .Item("InsGrpSlNo") = intInsGrpSlNo + 1
+                        intInsGrpSlNo = intInsGrpSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(idx).Item("TxnInsGrpSlNo")
                     End If
@@ -1204,7 +1204,7 @@ Public Class OM_MiscTrans_BRV_bulk
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strFirstHdrSet += CStr(clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet"))
+                strFirstHdrSet += clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
                 strFirstHdrSet += "</NewDataSet></Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
@@ -1213,7 +1213,6 @@ Public Class OM_MiscTrans_BRV_bulk
             Next
 
             FnBuildHdrDS = strFirstHdrSet
-            FnBuildHdrDS = FnBuildHdrDS
 
         Catch ex As Exception
             Throw
@@ -1225,14 +1224,14 @@ Public Class OM_MiscTrans_BRV_bulk
             Dim row As DataRow
             Dim idx As Integer
             Dim dsContraBoId, dsDrContraBoId, dsTranDetBO As DataSet
-            Dim strPrdID, strGLHeadid, strTxnType, strContraBoId As String
+            Dim strPrdID, strGLHeadid, strTxnType, strOprID As String
             Dim DbDs, CrDs, dsFinancial As DataSet
-            Dim intTxnInsGrpSlNo As Integer
+            Dim intRowNo As Integer
             Dim sLdgr As String
             Dim strFirstHdrSet As String
 
             ''''FOR FINANCIAL DETAILS
-            intTxnInsGrpSlNo = 0
+            intRowNo = 0
             DbDs = New DataSet
             CrDs = New DataSet
             dsContraBoId = New DataSet
@@ -1252,7 +1251,7 @@ Public Class OM_MiscTrans_BRV_bulk
                 dsDrContraBoId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 sLdgr = CrDs.Tables(1).Rows(0).Item("PrdType")
 
-                With dsOwnHdr.Tables(0).Rows(intTxnInsGrpSlNo)
+                With dsOwnHdr.Tables(0).Rows(intRowNo)
 
                     .Item("BrID") = dsTranDet.Tables(0).Rows(idx).Item("BrID")
                     .Item("PrdID") = dsTranDet.Tables(0).Rows(idx).Item("PrdID")
@@ -1306,12 +1305,12 @@ Public Class OM_MiscTrans_BRV_bulk
                 strGLHeadid = dsTranDet.Tables(0).Rows(idx).Item("GLHeadID")
                 strTxnType = dsTranDet.Tables(0).Rows(idx).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(idx).Item("OptnTypeID")
-                strContraBoId = dsOwnHdr.Tables(0).Rows(intTxnInsGrpSlNo).Item("OprID")
+                strOprID = dsOwnHdr.Tables(0).Rows(intRowNo).Item("OprID")
                 dsTranDetBO = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGLHeadid, _
-                                                                    IIf(strTxnType = "Debit", "D", "C"), strContraBoId, strOptnTypeID)
+                                                                    IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
 
-                With dsOwnDet.Tables(0).Rows(intTxnInsGrpSlNo)
+                With dsOwnDet.Tables(0).Rows(intRowNo)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsTranDetBO.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(idx).Item("OptnTypeID")
@@ -1371,7 +1370,7 @@ Public Class OM_MiscTrans_BRV_bulk
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                strFirstHdrSet += CStr(clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet"))
+                strFirstHdrSet += clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
                 strFirstHdrSet += "</NewDataSet></Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
@@ -1380,7 +1379,6 @@ Public Class OM_MiscTrans_BRV_bulk
             Next
 
             FnBuildDelXMl = strFirstHdrSet
-            FnBuildDelXMl = FnBuildDelXMl
 
         Catch ex As Exception
             Throw
@@ -1533,15 +1531,15 @@ Public Class OM_MiscTrans_BRV_bulk
     End Function
 
     Private Function FnInitMiscHdrDS()
-        Dim epsSqlcolumns As System.Data.DataColumnCollection
+        Dim dcColl As System.Data.DataColumnCollection
         Try
 
             dsMiscHdr = New DataSet
             dsMiscHdr.Tables.Add("Table")
             dsMiscHdr.Tables(0).TableName = "MiscTxnHdr"
 
-            epsSqlcolumns = dsMiscHdr.Tables(0).Columns
-            With epsSqlcolumns
+            dcColl = dsMiscHdr.Tables(0).Columns
+            With dcColl
                 .Add("OprBrID", System.Type.GetType("System.String"))
                 .Add("IBTNo", System.Type.GetType("System.String"))
                 .Add("InsGrpID", System.Type.GetType("System.String"))
@@ -1570,14 +1568,14 @@ Public Class OM_MiscTrans_BRV_bulk
         End Try
     End Function
     Private Function FnInitMiscDetDS()
-        Dim epsSqlcolumns As System.Data.DataColumnCollection
+        Dim dcColl As System.Data.DataColumnCollection
         Try
             dsMiscDet = New DataSet
             dsMiscDet.Tables.Add("Table")
             dsMiscDet.Tables(0).TableName = "MiscTxnDet"
 
-            epsSqlcolumns = dsMiscDet.Tables(0).Columns
-            With epsSqlcolumns
+            dcColl = dsMiscDet.Tables(0).Columns
+            With dcColl
                 .Add("TxnInsGrpSlNo", System.Type.GetType("System.String"))
                 .Add("TxnID", System.Type.GetType("System.String"))
                 .Add("BrId", System.Type.GetType("System.String"))
@@ -1608,14 +1606,14 @@ Public Class OM_MiscTrans_BRV_bulk
         End Try
     End Function
     Private Function FnInitFASDS()
-        Dim epsSqlcolumns As System.Data.DataColumnCollection
+        Dim dcColl As System.Data.DataColumnCollection
         Try
             dsFasDet = New DataSet
             dsFasDet.Tables.Add("Table")
             dsFasDet.Tables(0).TableName = "FASDet"
-            epsSqlcolumns = dsFasDet.Tables(0).Columns
+            dcColl = dsFasDet.Tables(0).Columns
 
-            With epsSqlcolumns
+            With dcColl
                 .Add("BrID", System.Type.GetType("System.String"))
                 .Add("BusnDt", System.Type.GetType("System.String"))
                 .Add("CrtdBy", System.Type.GetType("System.String"))
@@ -1659,7 +1657,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
             Select Case strOPRTN
 
-                Case "V", "M" 'Need to change in case of future changes
+                Case "V", "M"
                     arrRslt = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                     If arrRslt(0) = "-1" Then
                         arrRslt = FnFetchDetls(XMLStr)
@@ -1710,35 +1708,35 @@ Public Class OM_MiscTrans_BRV_bulk
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
 
-            Dim Paramstr As String
-            Paramstr = "VchrLst"
+            Dim strReportName As String
+            strReportName = "VchrLst"
             TmpstrData = objTTDepr.FnDSToXML(dsOM)
-            Dim dsFalcon As New DataSet
+            Dim dsVchLst As New DataSet
 
-            dsFalcon = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1))
-            dsFalcon.Tables(0).TableName = "TBLCONTROL"
-            dsFalcon.Tables(0).Columns.Add("VchrDt")
-            dsFalcon.Tables(0).Columns.Add("VchrType")
-            dsFalcon.Tables(0).Columns.Add("FromDate")
-            dsFalcon.Tables(0).Columns.Add("OptionType")
-            dsFalcon.Tables(0).Columns.Add("ToDate")
-            dsFalcon.Tables(0).Columns.Add("FromNo")
-            dsFalcon.Tables(0).Columns.Add("ToNo")
-            dsFalcon.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsFalcon.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            dsFalcon.Tables(0).Rows(0).Item("FromDate") = ""
-            dsFalcon.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            dsFalcon.Tables(0).Rows(0).Item("ToDate") = ""
-            dsFalcon.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsFalcon.Tables(0).Rows(0).Item("ToNo") = ""
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1))
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
+            dsVchLst.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(0).Item("ToNo") = ""
 
-            dsFalcon.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsFalcon.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            dsFalcon.Tables(0).Rows(1).Item("FromDate") = ""
-            dsFalcon.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            dsFalcon.Tables(0).Rows(1).Item("ToDate") = ""
-            dsFalcon.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsFalcon.Tables(0).Rows(1).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(1).Item("ToNo") = ""
 
             If AllowOverride <> "True" Then
                 objResult = objbr.FnBrValidation(strMnuID, TmpstrData, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
@@ -1750,7 +1748,7 @@ Public Class OM_MiscTrans_BRV_bulk
             If objResult(0) <> 0 Then
                 objResult(0) = "-1"
 
-                objResult = objReports.FnGetParamByOrder(strUnqID, Paramstr)
+                objResult = objReports.FnGetParamByOrder(strUnqID, strReportName)
 
                 If objResult(0) = "-1" Then
                     dsReport = objTTDepr.FnXMLToDS(objResult(1))
@@ -1764,7 +1762,7 @@ Public Class OM_MiscTrans_BRV_bulk
                         TmpstrData = dsReport.Tables(0).Rows(idx).Item("ParamSection")
 
                         If TmpstrData = "D" Then
-                            arrParamName(idx) = arrParamName(idx) & "=" & FnGetFldValues(dsFalcon, arrParamTable(idx), arrParamField(idx))
+                            arrParamName(idx) = arrParamName(idx) & "=" & FnGetFldValues(dsVchLst, arrParamTable(idx), arrParamField(idx))
                         ElseIf TmpstrData = "H" Then
                             arrParamName(idx) = arrParamName(idx) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, arrParamField(idx))
                         ElseIf TmpstrData = "X" Then
@@ -1777,7 +1775,7 @@ Public Class OM_MiscTrans_BRV_bulk
                     Next idx
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    strUrl = objViewReport.ViewReport(strUnqID, Paramstr, strUsrID, arrParamName, Nothing, Nothing)
+                    strUrl = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, arrParamName, Nothing, Nothing)
                     objResult(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strUrl
                     rcptno = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
@@ -1820,8 +1818,8 @@ Public Class OM_MiscTrans_BRV_bulk
             Dim DetGridData, ArrRtn(2), strIBTNo, ArrResult(2) As String
             Dim dsFASData As New DataSet
             Dim objDAL1 As WELNONO.FAS.DAL.DAL_MiscTrans_BRV_bulk = objDAL
-            Dim strFastTxnID, strLastOper As String
-            Dim strFromDate, strToDate As String
+            Dim strFastTxnID, strVchNo As String
+            Dim strBusnDt, strToDate As String
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, Me.XMLSchema)
             strTxnFlg = "Y"
@@ -1833,9 +1831,9 @@ Public Class OM_MiscTrans_BRV_bulk
 
             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
             strFastTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            strFromDate = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-            ArrResult = objDAL1.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFastTxnID, strLastOper, strFromDate, )
+            ArrResult = objDAL1.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFastTxnID, strVchNo, strBusnDt, )
             If ArrResult(0) = "-1" Then
                 If strOPRTN = "V" Then
 
@@ -1845,11 +1843,11 @@ Public Class OM_MiscTrans_BRV_bulk
                     dsFASData.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsFASData)
 
-                    strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strFromDate
+                    strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     ArrResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And ArrResult(0) = "-1" Then
-                    strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strFromDate
+                    strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strBusnDt
                     ArrResult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If ArrResult(0) = "-1" Then
                         ArrResult = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrResult(1), ""), XMLstr)
@@ -1862,7 +1860,7 @@ Public Class OM_MiscTrans_BRV_bulk
 
                 End If
             ElseIf strOPRTN = "M" And ArrResult(0) = "0" Then
-                strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strFromDate
+                strScrMVal = strIBTNo & "|" & strFastTxnID & "|" & strBusnDt
                 ArrResult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If ArrResult(0) = "-1" Then
                     ArrResult = FnChkRtnDS(objTTDepr.FnXMLToDS(ArrResult(1), ""), XMLstr)
@@ -2111,7 +2109,6 @@ Public Class OM_MiscTrans_BRV_bulk
 
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
-                            'Need to remove the Keyfields
                             dsOM = New DataSet
                             dsOM = DS.Copy
 
@@ -2294,7 +2291,7 @@ Public Class OM_MiscTrans_BRV_bulk
             End If
             For ind = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(ind).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(ind).Item(ItmName) = ItmVal
                 End If
             Next
 
@@ -2311,7 +2308,7 @@ Public Class OM_MiscTrans_BRV_bulk
         Try
             dsApproval = New DataSet
 
-            Dim epsSqlcolumns As System.Data.DataColumnCollection
+            Dim dcColl As System.Data.DataColumnCollection
             Dim dr As DataRow
             Dim sPrevXML As String
             Dim ArrResult(2) As String
@@ -2320,11 +2317,11 @@ Public Class OM_MiscTrans_BRV_bulk
             With dsApproval
                 .DataSetName = "DETAIL"
                 .Tables.Add("Table")
-                epsSqlcolumns = .Tables(0).Columns
+                dcColl = .Tables(0).Columns
                 .Tables(0).TableName = "HeaderDetail"
             End With
 
-            With epsSqlcolumns
+            With dcColl
                 .Add("ScrID", Type.GetType("System.String"))
                 .Add("OprtnID", Type.GetType("System.String"))
                 .Add("SetlmntID", Type.GetType("System.String"))
