@@ -153,7 +153,7 @@ Public Class OM_MiscTrans_CPV
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
             Dim arrStrOP(2) As String
-            Dim strVchNo, strBusnDt As String
+            Dim strIBTNo, strBusnDt As String
             Dim StrArrTmp(2) As String
             Dim StrArrRecSts(2) As String
             Dim dsTmp As New DataSet
@@ -226,8 +226,8 @@ Public Class OM_MiscTrans_CPV
                         arrStrOP = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If arrStrOP(0) = "-1" Then
                             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-                            strVchNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            StrArrRecSts = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strVchNo, strBusnDt)
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
+                            StrArrRecSts = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
 
                             If StrArrRecSts(0) = "-1" Then
                                 dsTmp = objTTDepr.FnXMLToDS(StrArrRecSts(1), "")
@@ -608,17 +608,17 @@ Public Class OM_MiscTrans_CPV
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
-            Dim IsApproved, strEmptyXML As String
+            Dim IsApproved, strDelLdgrXML As String
             Dim DsTmp As New DataSet
             Dim DsTmp1 As New DataSet
             Dim tmp As String
             Dim StrArr1(2), StrArrUA(2) As String
-            Dim StrPLdSts, StrPLdDet As String
-            Dim StrPLcSts As String = ""
+            Dim strMiscTxnHdr, strMiscTxnDet As String
+            Dim strFASRecs As String = ""
             Dim StrArrTmpMT(2) As String
             Dim strDelDTlXML As String
-            Dim strJVNo As String = ""
-            Dim strAppTskRsId As String
+            Dim strFASDet As String = ""
+            Dim strMsgCode As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
             ' HDU_PK_ID is the draft key. It is used here only when a draft confirm deletes
@@ -663,12 +663,12 @@ Public Class OM_MiscTrans_CPV
                     ' FnInitDSForFAS must run directly before FnBuildFASRecs, and FnInitFASDS
                     ' directly before FnBuildFASDet. Each builder appends to its freshly
                     ' created dataset and indexes rows from 0. When the record is not approved
-                    ' here, StrPLcSts and strJVNo stay empty for the ledger insert.
+                    ' here, strFASRecs and strFASDet stay empty for the ledger insert.
                     FnInitDSForFAS()
-                    StrPLcSts = FnBuildFASRecs(DsTmp, DsTmp1)
+                    strFASRecs = FnBuildFASRecs(DsTmp, DsTmp1)
                     FnInitFASDS()
 
-                    strJVNo = FnBuildFASDet(DsTmp, DsTmp1)
+                    strFASDet = FnBuildFASDet(DsTmp, DsTmp1)
                 Else
                     ' FnAssignToDS skips empty values, so these two calls only make sure the
                     ' columns exist. Any values already in the header are left as they were.
@@ -698,10 +698,10 @@ Public Class OM_MiscTrans_CPV
                 FnAssignToDS(DsTmp, "LSTAPPRVDBY", strUsrID)
                 FnAssignToDS(DsTmp, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                StrPLcSts = FnBuildFASRecs(DsTmp, DsTmp1)
+                strFASRecs = FnBuildFASRecs(DsTmp, DsTmp1)
                 FnInitFASDS()
 
-                strJVNo = FnBuildFASDet(DsTmp, DsTmp1)
+                strFASDet = FnBuildFASDet(DsTmp, DsTmp1)
 
             End If
 
@@ -710,8 +710,8 @@ Public Class OM_MiscTrans_CPV
             ' transaction IDs back into DsTmp1 and sets intFinVal. FnBuildHdrDS then reads
             ' strIGrp, intFinVal, the filled-in DsTmp1 and the rows of dsMiscDet by index.
             FnInitializesDS()
-            StrPLdSts = FnBuildMiscTxnHdrDS(DsTmp, DsTmp1)
-            StrPLdDet = FnBuildMiscTxnDetDS(DsTmp, DsTmp1)
+            strMiscTxnHdr = FnBuildMiscTxnHdrDS(DsTmp, DsTmp1)
+            strMiscTxnDet = FnBuildMiscTxnDetDS(DsTmp, DsTmp1)
             tmp = FnBuildHdrDS(DsTmp, DsTmp1)
 
             ' Each branch opens its own transaction and sets strTxnFlg, so the Catch block
@@ -721,7 +721,7 @@ Public Class OM_MiscTrans_CPV
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommited)
                 strTxnFlg = "Y"
-                StrArrTmpMT = objDAL.FnInsertMiscTran(strUnqID, StrPLdSts, StrPLdDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                StrArrTmpMT = objDAL.FnInsertMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If StrArrTmpMT(0) = "-1" Then
 
                     ' The new record's key is known only once FnBuildMiscTxnHdrDS has drawn
@@ -742,8 +742,8 @@ Public Class OM_MiscTrans_CPV
                                                           strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    StrArrTmpMT = objILP.FnInsertInstLdgrEntry(strUnqID, tmp, "", StrPLcSts, _
-                                                               strJVNo, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    StrArrTmpMT = objILP.FnInsertInstLdgrEntry(strUnqID, tmp, "", strFASRecs, _
+                                                               strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     ' For a draft confirm, the draft is removed only after the ledger insert
                     ' succeeds. A failed removal appends P027 and leaves status "0", which
                     ' rolls back the whole save.
@@ -775,26 +775,26 @@ Public Class OM_MiscTrans_CPV
                 ' deleted, both strings stay empty and no removal ledger XML is sent.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
                     strDelDTlXML = ""
-                    strEmptyXML = ""
+                    strDelLdgrXML = ""
                 Else
                     strDelDTlXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
 
-                    strEmptyXML = FnBuildDelXMl(DsTmp, objTTDepr.FnXMLToDS(strDelDTlXML, ""))
+                    strDelLdgrXML = FnBuildDelXMl(DsTmp, objTTDepr.FnXMLToDS(strDelDTlXML, ""))
                 End If
 
                 ' The update, the deleted rows and their WH ledger XML all run in this one
                 ' transaction.
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommited)
                 strTxnFlg = "Y"
-                StrArrTmpMT = objDAL.FnModifyMiscTran(strUnqID, StrPLdSts, StrPLdDet, strDelDTlXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                StrArrTmpMT = objDAL.FnModifyMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strDelDTlXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If StrArrTmpMT(0) = "-1" Then
 
                     StrErrMsg = StrArrTmpMT(1)
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(DsTmp1)
                     objILP.ScrXmlCaption = XMLCaption
-                    StrArrTmpMT = objILP.FnInsertInstLdgrEntry(strUnqID, tmp, strEmptyXML, StrPLcSts, _
-                                                              strJVNo, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    StrArrTmpMT = objILP.FnInsertInstLdgrEntry(strUnqID, tmp, strDelLdgrXML, strFASRecs, _
+                                                              strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If StrArrTmpMT(0) <> "-1" Then
                         StrErrMsg = StrArrTmpMT(1)
                     End If
@@ -812,13 +812,13 @@ Public Class OM_MiscTrans_CPV
 
                 If StrArrUA(0) = "-1" Then
 
-                    StrArrTmpMT = objDAL.FnRejectMiscTran(strUnqID, StrPLdSts, StrPLdDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    StrArrTmpMT = objDAL.FnRejectMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = StrArrTmpMT(1)
 
                 End If
 
             ElseIf strOPRTN = "A" Then
-                strEmptyXML = ""
+                strDelLdgrXML = ""
                 strMsgs = ""
 
 
@@ -841,13 +841,13 @@ Public Class OM_MiscTrans_CPV
 
                         'then update the tables so that in the next step delete from unauth can be done.
 
-                        StrArrTmpMT = objDAL.FnApproveMiscTran(strUnqID, StrPLdSts, StrPLdDet, strEmptyXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                        StrArrTmpMT = objDAL.FnApproveMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strDelLdgrXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                         If StrArrTmpMT(0) = "-1" Then
                             StrErrMsg = StrArrTmpMT(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            StrArrTmpMT = objILP.FnInsertInstLdgrEntry(strUnqID, tmp, "", StrPLcSts, _
-                                                                       strJVNo, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            StrArrTmpMT = objILP.FnInsertInstLdgrEntry(strUnqID, tmp, "", strFASRecs, _
+                                                                       strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
 
                         'if update succeeds then delete from unauth.
@@ -868,9 +868,9 @@ Public Class OM_MiscTrans_CPV
                             StrArrTmpMT = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
 
                             If StrArrTmpMT(0) = "-1" Then
-                                strAppTskRsId = "P003"
+                                strMsgCode = "P003"
                             Else
-                                strAppTskRsId = "E002"
+                                strMsgCode = "E002"
                             End If
 
                             'if delete succeeds then show successful 
@@ -884,7 +884,7 @@ Public Class OM_MiscTrans_CPV
                         ' When the record is locked elsewhere, the status is forced to "-1",
                         ' so the request still commits and only the P014 message is added.
                         ' Codes 3, 4 and 5 leave StrArrTmpMT(0) unset and therefore roll back.
-                        strAppTskRsId = "P014"
+                        strMsgCode = "P014"
                         StrArrTmpMT(0) = "-1"
 
                         'else if unauth/live record doesn't exist (this can occur in two cases 
@@ -892,28 +892,28 @@ Public Class OM_MiscTrans_CPV
                         'data has to be reloaded
                     ElseIf StrArrUA(0) = "3" Then
 
-                        strAppTskRsId = "P007"
+                        strMsgCode = "P007"
 
                         'else if unauth is modified after being locked indicates there is a possibility of 
                         'complete rejection.
                     ElseIf StrArrUA(0) = "4" Then
 
-                        strAppTskRsId = "V040"
+                        strMsgCode = "V040"
 
                         'else if lock is of older date indicating a case of incomplete rejection then unlock
                         'and show  rejection cause as incomplete rejection.
                     ElseIf StrArrUA(0) = "5" Then
 
-                        strAppTskRsId = "P008"
+                        strMsgCode = "P008"
 
                     End If
                 End With
 
-                ' If FnApprove returns a code not handled above, strAppTskRsId stays Nothing.
+                ' If FnApprove returns a code not handled above, strMsgCode stays Nothing.
                 ' VB compares Nothing equal to "", so no message is added.
-                If strAppTskRsId <> "" Then
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strAppTskRsId, "PROCESS", _
-                        objTTDepr.FNReadResource(strAppTskRsId, strLang, "MSG"), "")
+                If strMsgCode <> "" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", _
+                        objTTDepr.FNReadResource(strMsgCode, strLang, "MSG"), "")
 
                     If strMsgs <> "" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P042", "Process", _
@@ -1659,7 +1659,7 @@ Public Class OM_MiscTrans_CPV
         DRNewRow = dtChrgDet.NewRow()
 
         dsnew1 = dsTranDet.Copy
-        strXml = dsnew1.GetXmlSchema().ToString()
+        strXml = dsnew1.GetXmlSchema()
 
         Dim ioReader
 
@@ -1904,7 +1904,7 @@ Public Class OM_MiscTrans_CPV
     End Function
 
     ''' <summary>
-    ''' Builds the one-row FAS detail, whose XML becomes strJVNo for the ledger insert. It
+    ''' Builds the one-row FAS detail, whose XML becomes strFASDet for the ledger insert. It
     ''' expects dsFasDet to be freshly created.
     ''' </summary>
     Private Function FnBuildFASDet(ByVal dsTranMst As DataSet, _
@@ -1973,7 +1973,6 @@ Public Class OM_MiscTrans_CPV
         Dim dsTmp As New DataSet
         Dim dsTmp1 As New DataSet
 
-        'Added for BR on Nov ,6
         Dim strBrCode As String
         Dim StrArrTmpBR(2), strOPArray(3), StrArrFetch(2), strArrVchr(2) As String
         Dim strArrRecSts(2), StrArrOP(2)
@@ -2002,39 +2001,39 @@ Public Class OM_MiscTrans_CPV
 
             Dim strOPParameter As String
             strOPParameter = objTTDepr.FnDSToXML(dsOM)
-            Dim dsFtb As New DataSet
+            Dim dsVchLst As New DataSet
 
 
-            dsFtb = New DataSet
+            dsVchLst = New DataSet
 
             ' The XML in the second column of TBLCONTROL must yield at least two rows. Both
             ' rows get the record's business date, type JVP, option ALL and the FASTxnID as
             ' the starting number.
-            dsFtb = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            dsFtb.Tables(0).TableName = "TBLCONTROL"
-            dsFtb.Tables(0).Columns.Add("VchrDt")
-            dsFtb.Tables(0).Columns.Add("VchrType")
-            dsFtb.Tables(0).Columns.Add("FromDate")
-            dsFtb.Tables(0).Columns.Add("OptionType")
-            dsFtb.Tables(0).Columns.Add("ToDate")
-            dsFtb.Tables(0).Columns.Add("FromNo")
-            dsFtb.Tables(0).Columns.Add("ToNo")
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
 
-            dsFtb.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            dsFtb.Tables(0).Rows(0)("VchrType") = "JVP"
-            dsFtb.Tables(0).Rows(0)("FromDate") = ""
-            dsFtb.Tables(0).Rows(0)("OptionType") = "ALL"
-            dsFtb.Tables(0).Rows(0)("ToDate") = ""
-            dsFtb.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            dsFtb.Tables(0).Rows(0)("ToNo") = ""
+            dsVchLst.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(0)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(0)("ToNo") = ""
 
-            dsFtb.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            dsFtb.Tables(0).Rows(1)("VchrType") = "JVP"
-            dsFtb.Tables(0).Rows(1)("FromDate") = ""
-            dsFtb.Tables(0).Rows(1)("OptionType") = "ALL"
-            dsFtb.Tables(0).Rows(1)("ToDate") = ""
-            dsFtb.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            dsFtb.Tables(0).Rows(1)("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(1)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(1)("ToNo") = ""
 
             ' Business-rule validation is skipped when override is allowed. A "0" result
             ' returns at once, without building the report.
@@ -2050,7 +2049,7 @@ Public Class OM_MiscTrans_CPV
             End If
 
             StrArrOP(0) = "-1"
-            ' Each report parameter becomes name=value. D reads a field from dsFtb, H reads a
+            ' Each report parameter becomes name=value. D reads a field from dsVchLst, H reads a
             ' session value, X uses strParamVal, and V uses the value stored with the
             ' parameter.
             StrArrOP = objReports.FnGetParamByOrder(strUnqID, strRepName1)
@@ -2066,7 +2065,7 @@ Public Class OM_MiscTrans_CPV
                     strOPParameter = dsTmp.Tables(0).Rows(indCtr)("ParamSection")
                     If strOPParameter = "D" Then
                         arrFetchRepParam(indCtr) = arrFetchRepParam(indCtr) & "=" & _
-                                            FnGetFldValues(dsFtb, arrFetchTable(indCtr), _
+                                            FnGetFldValues(dsVchLst, arrFetchTable(indCtr), _
                                                            arrFetchField(indCtr))
                     ElseIf strOPParameter = "H" Then
                         arrFetchRepParam(indCtr) = arrFetchRepParam(indCtr) & "=" & _
@@ -2149,9 +2148,6 @@ Public Class OM_MiscTrans_CPV
         Dim strVchNo As String
         Dim strTxnNo As String
         Try
-            Dim objDAL_FAS As DAL.DAL_MiscTrans_CPV
-            objDAL_FAS = Me.objDAL
-
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then
@@ -2163,7 +2159,7 @@ Public Class OM_MiscTrans_CPV
             strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             ' The live lookup is keyed by transaction number and business date, with "0" as
             ' its last argument.
-            arrStrOP = objDAL_FAS.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnNo, strVchNo, strBusnDt, "0")
+            arrStrOP = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strTxnNo, strVchNo, strBusnDt, "0")
 
             If arrStrOP(0) = "-1" Then
                 If strOPRTN = "V" Then
@@ -2476,9 +2472,9 @@ Public Class OM_MiscTrans_CPV
                 If DS.Tables(0).Rows.Count > 0 Then
                     ' The first cell of the stored row holds the complete screen XML saved
                     ' earlier.
-                    Dim strHost As String = DS.Tables(0).Rows(0)(0)
+                    Dim strScrXML As String = DS.Tables(0).Rows(0)(0)
                     DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(strHost, "")
+                    DS = objTTDepr.FnXMLToDS(strScrXML, "")
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet()
@@ -2685,7 +2681,7 @@ Public Class OM_MiscTrans_CPV
                 ' An empty value is never written; the call then only ensures the column
                 ' exists. This method therefore cannot be used to clear a field.
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(n)(ItmName) = CStr(ItmVal)
+                    DSet.Tables(0).Rows(n)(ItmName) = ItmVal
                 End If
             Next
         Catch Excep As Exception
