@@ -258,10 +258,10 @@ Public Class OM_MiscTrans_CPVSO
                         ' IBT lookup is skipped.
                         Rtn = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If Rtn(0) = "-1" Then
-                            Dim dtCurr As String = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                            Dim dtBussnDate As String = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                            Dim strIBTNo As String = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                            Dim strBusnDt As String = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                             Dim DSItemDetl As New DataSet
-                            Rtn1 = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, dtCurr, dtBussnDate)
+                            Rtn1 = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                             If Rtn1(0) = "-1" Then
                                 DSItemDetl = objTTDepr.FnXMLToDS(Rtn1(1), "")
                                 DSItemDetl.Tables(0).TableName = "ITEMDET"
@@ -744,16 +744,16 @@ Public Class OM_MiscTrans_CPVSO
 
             Dim dsRecMst As New DataSet
             Dim RtnUnAuth() As String = New String(2) {}
-            Dim strHDR As String
-            Dim strHDR1 As String
-            Dim strInst As String
+            Dim strMiscTxnDet As String
+            Dim strMiscTxnHdr As String
+            Dim strLdgrXML As String
             Dim Rtn() As String = New String(2) {}
             Dim strErrTobeAppend As String
             Dim strDelPbrVchDetXml As String
             Dim strDelVchDetXml As String
-            Dim dsdButXml As New DataSet()
-            Dim strFAsHDr As String = ""
-            Dim strFAsDet As String = ""
+            Dim dsTranDet As New DataSet()
+            Dim strFASDet As String = ""
+            Dim strFASRecs As String = ""
             Dim RtnFas() As String = New String(2) {}
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -771,7 +771,7 @@ Public Class OM_MiscTrans_CPVSO
             dsRecMst = dsOM.Copy
             ' The detail grid. The builders below write serials, transaction IDs and statuses back
             ' into this dataset, and it is returned to the screen afterwards.
-            dsdButXml = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"), "")
             ' After these removals the header table must be Tables(0); FnAssignToDS and every
             ' builder read dsTranMst.Tables(0).Rows(0).
             dsRecMst.Tables.Remove("INT_tMiscTxnDet")
@@ -793,9 +793,9 @@ Public Class OM_MiscTrans_CPVSO
                     ' The init calls must precede their builders, which fill rows by index from 0
                     ' in a fresh dataset.
                     FnInitDSForFAS()
-                    strFAsDet = FnBuildFASRecs(dsRecMst, dsdButXml)
+                    strFASRecs = FnBuildFASRecs(dsRecMst, dsTranDet)
                     FnInitFASDS()
-                    strFAsHDr = FnBuildFASDet(dsRecMst, dsdButXml)
+                    strFASDet = FnBuildFASDet(dsRecMst, dsTranDet)
                 Else
                     ' FnAssignToDS ignores empty values, so these two calls only make sure the
                     ' columns exist; the header builders read them and would fail on a missing
@@ -823,23 +823,23 @@ Public Class OM_MiscTrans_CPVSO
                 FnAssignToDS(dsRecMst, "LSTAPPRVDBY", strUsrID)
                 FnAssignToDS(dsRecMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                strFAsDet = FnBuildFASRecs(dsRecMst, dsdButXml)
+                strFASRecs = FnBuildFASRecs(dsRecMst, dsTranDet)
                 FnInitFASDS()
-                strFAsHDr = FnBuildFASDet(dsRecMst, dsdButXml)
+                strFASDet = FnBuildFASDet(dsRecMst, dsTranDet)
             End If
 
             ' The order matters. FnBuildMiscTxnHdrDS sets strIGrp, FnBuildMiscTxnDetDS assigns
             ' serials and transaction IDs and fills dsMiscDet, and FnBuildHdrDS reads both. For
-            ' "MC" and "R" no FAS records are built, so strFAsDet and strFAsHDr stay empty.
+            ' "MC" and "R" no FAS records are built, so strFASRecs and strFASDet stay empty.
             FnInitializesDS()
-            strHDR1 = FnBuildMiscTxnHdrDS(dsRecMst, dsdButXml)
-            strHDR = FnBuildMiscTxnDetDS(dsRecMst, dsdButXml)
-            strInst = FnBuildHdrDS(dsRecMst, dsdButXml)
+            strMiscTxnHdr = FnBuildMiscTxnHdrDS(dsRecMst, dsTranDet)
+            strMiscTxnDet = FnBuildMiscTxnDetDS(dsRecMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsRecMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.AsReadCommitted)
                 strTxnFlg = "Y"
-                Rtn = objDAL.FnInsertMiscTran(strUnqID, strHDR1, strHDR, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                Rtn = objDAL.FnInsertMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If Rtn(0) = "-1" Then
                     ' Rebuild the key with the new group id so the pending record uses the saved
@@ -847,15 +847,15 @@ Public Class OM_MiscTrans_CPVSO
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
                     ' Every grid row is now stored, so each one goes back marked "U".
-                    FnAssignToDS(dsdButXml, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsdButXml)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = Rtn(1)
                     ' P023 carries the new group id as its parameter.
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = Me.XMLCaption
                     ' The posting result decides whether the save commits.
-                    Rtn = objILP.FnInsertInstLdgrEntry(strUnqID, strInst, "", strFAsDet, strFAsHDr, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    Rtn = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And Rtn(0) = "-1" Then
                         ' The draft is deleted only after a successful post from a "GC" save. If
                         ' the delete fails, Rtn(0) is "0" and the whole save rolls back with P027.
@@ -892,14 +892,14 @@ Public Class OM_MiscTrans_CPVSO
 
                 ' The raw deleted-rows XML goes to the voucher tables; the ledger form built above
                 ' goes to the posting as its third argument.
-                Rtn = objDAL.FnModifyMiscTran(strUnqID, strHDR1, strHDR, strDelPbrVchDetXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                Rtn = objDAL.FnModifyMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strDelPbrVchDetXml, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If Rtn(0) = "-1" Then
                     StrErrMsg = Rtn(1)
 
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsdButXml)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = Me.XMLCaption
-                    Rtn = objILP.FnInsertInstLdgrEntry(strUnqID, strInst, strDelVchDetXml, strFAsDet, strFAsHDr, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    Rtn = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strDelVchDetXml, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If Rtn(0) <> "-1" Then
                         StrErrMsg = Rtn(1)
                     End If
@@ -916,7 +916,7 @@ Public Class OM_MiscTrans_CPVSO
                 ' Rtn(0) stays Nothing and the final check rolls back.
                 RtnFas = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If RtnFas(0) = "-1" Then
-                    Rtn = objDAL.FnRejectMiscTran(strUnqID, strHDR1, strHDR, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    Rtn = objDAL.FnRejectMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = Rtn(1)
                 End If
 
@@ -924,19 +924,18 @@ Public Class OM_MiscTrans_CPVSO
             ElseIf strOPRTN = "A" Then
                 strDelVchDetXml = ""
                 strMsgs = ""
-                Dim objFrm As TTUnAuthorized = objUnAuth
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.AsReadCommitted)
                 strTxnFlg = "Y"
                 ' FnApprove "1" goes on to update the voucher and post it. "2" adds P014 and
                 ' counts as success, so it commits. "3", "4" and "5" add P007, V040 and P008 and
                 ' roll back.
-                Rtn = objFrm.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
+                Rtn = objUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                 If Rtn(0) = "1" Then
-                    Rtn = objDAL.FnApproveMiscTran(strUnqID, strHDR1, strHDR, strDelVchDetXml, strMnuID, strOPRTN, strLang, Xmlstr)
+                    Rtn = objDAL.FnApproveMiscTran(strUnqID, strMiscTxnHdr, strMiscTxnDet, strDelVchDetXml, strMnuID, strOPRTN, strLang, Xmlstr)
                     If Rtn(0) = "-1" Then
                         StrErrMsg = Rtn(1)
                         objILP.ScrXmlCaption = Me.XMLCaption
-                        Rtn = objILP.FnInsertInstLdgrEntry(strUnqID, strInst, "", strFAsDet, strFAsHDr, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        Rtn = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
 
                     If Rtn(0) = "-1" Then
@@ -969,7 +968,6 @@ Public Class OM_MiscTrans_CPVSO
 
 
                 End If
-                objFrm = Nothing
                 ' A code not matched above leaves this as Nothing, which VB compares equal to "",
                 ' so no message is added.
                 If strErrTobeAppend <> "" Then
@@ -1118,7 +1116,7 @@ Public Class OM_MiscTrans_CPVSO
             Dim strOutPutDsXml As String
             Dim intMaxInsGrpSlNo As Integer = 0
 
-            Dim strOprtType As String
+            Dim strOprID As String
             Dim intCount As Integer
             Dim i As Integer = 0
             Dim strPrdID, strGlHeadID, strTxnType As String
@@ -1171,18 +1169,18 @@ Public Class OM_MiscTrans_CPVSO
                     ' type. All other rows look up the operation from their Credit or Debit type.
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) <> "" Then
 
-                        strOprtType = dsTranDet.Tables(0).Rows(i).Item("BOID")
+                        strOprID = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         dsOPRDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
 
                     Else
 
                         If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                             dsOPRDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                            strOprtType = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
+                            strOprID = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
 
                         Else
                             dsOPRDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                            strOprtType = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
+                            strOprID = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
 
                         End If
 
@@ -1192,12 +1190,12 @@ Public Class OM_MiscTrans_CPVSO
 
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         dsOPRDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
-                        strOprtType = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
+                        strOprID = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
 
 
                     Else
                         dsOPRDet = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
-                        strOprtType = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
+                        strOprID = dsOPRDet.Tables(0).Rows(0).Item("OprtnId")
 
 
                     End If
@@ -1206,7 +1204,7 @@ Public Class OM_MiscTrans_CPVSO
                 ' sequence.
                 strPrdType = dsOPRDet.Tables(1).Rows(0).Item("PrdType")
 
-                dsUptDetOPRDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprtType, strOptnTypeID)
+                dsUptDetOPRDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(i)
 
@@ -1243,7 +1241,7 @@ Public Class OM_MiscTrans_CPVSO
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOprtType
+                    .Item("OprID") = strOprID
                     .Item("OptnType") = dsUptDetOPRDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                     .Item("OptnID") = dsUptDetOPRDet.Tables(0).Rows(0).Item("OptnId")
@@ -1298,7 +1296,7 @@ Public Class OM_MiscTrans_CPVSO
 
         Try
             Dim drDN, drDNDetl As DataRow
-            Dim dsCurr, dsAcct, dsHdrDet, dsPrd, dsOprtnDet As DataSet
+            Dim dsPrdDr, dsContraCr, dsContraDr, dsPrd, dsOprtnDet As DataSet
             Dim i, j, intlen As Integer
             Dim strOprID As String
             Dim strPrdId, strGLHeadId, strTxnType As String
@@ -1306,10 +1304,10 @@ Public Class OM_MiscTrans_CPVSO
             Dim strOutPutDsXml As String
 
             intlen = 0
-            dsCurr = New DataSet
+            dsPrdDr = New DataSet
             dsPrd = New DataSet
-            dsAcct = New DataSet
-            dsHdrDet = New DataSet
+            dsContraCr = New DataSet
+            dsContraDr = New DataSet
             dsOprtnDet = New DataSet
             j = intFinVal
 
@@ -1324,9 +1322,9 @@ Public Class OM_MiscTrans_CPVSO
                 ' Credit and debit operations for the row's product, plus the two generic
                 ' operations used as contra operations below.
                 dsPrd = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dsCurr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dsAcct = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsHdrDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsPrdDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsContraCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = dsPrd.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(i - intlen)
@@ -1358,7 +1356,7 @@ Public Class OM_MiscTrans_CPVSO
                         .Item("OprType") = "MISCTRANDR"
 
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dsCurr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsPrdDr.Tables(0).Rows(0).Item("OprtnId")
 
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
@@ -1483,16 +1481,16 @@ Public Class OM_MiscTrans_CPVSO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsAcct.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsAcct.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1560,7 +1558,7 @@ Public Class OM_MiscTrans_CPVSO
         Try
             Dim drDN, drDNDetl As DataRow
             Dim DsTemp As DataSet
-            Dim dsCurr, dsAcct, dsHdrDet, dsPrd, dsOprtnDet As DataSet
+            Dim dsPrdDr, dsContraCr, dsContraDr, dsPrd, dsOprtnDet As DataSet
             Dim i, intlen As Integer
             Dim strOprID As String
             Dim strPrdId, strGLHeadId, strTxnType As String
@@ -1570,10 +1568,10 @@ Public Class OM_MiscTrans_CPVSO
             intlen = 0
             DsTemp = New DataSet
 
-            dsCurr = New DataSet
+            dsPrdDr = New DataSet
             dsPrd = New DataSet
-            dsAcct = New DataSet
-            dsHdrDet = New DataSet
+            dsContraCr = New DataSet
+            dsContraDr = New DataSet
             dsOprtnDet = New DataSet
 
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1581,9 +1579,9 @@ Public Class OM_MiscTrans_CPVSO
                 drDN = dsOwnHdr.Tables("HeaderLdgr").NewRow()
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drDN)
                 dsPrd = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dsCurr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
-                dsAcct = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsHdrDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsPrdDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
+                dsContraCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsPrd.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(i - intlen)
@@ -1611,7 +1609,7 @@ Public Class OM_MiscTrans_CPVSO
                         .Item("OprType") = "MISCTRANDR"
 
                         If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                            .Item("OprID") = dsCurr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("OprID") = dsPrdDr.Tables(0).Rows(0).Item("OprtnId")
 
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(i).Item("BOID")
@@ -1668,16 +1666,16 @@ Public Class OM_MiscTrans_CPVSO
                         Else
 
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsAcct.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsHdrDet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsAcct.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
 
@@ -1743,7 +1741,7 @@ Public Class OM_MiscTrans_CPVSO
         DSet = dsTranDet.Copy
 
         'Clear the DataSet
-        Dim sw As Object = New System.IO.StringReader(DSet.GetXmlSchema().ToString)
+        Dim sw As Object = New System.IO.StringReader(DSet.GetXmlSchema())
         ' Reading only the schema gives the same tables and columns with no rows.
         DSet2.ReadXmlSchema(sw)
         'Now DSet2 has only the source schema but no row
@@ -2070,15 +2068,15 @@ Public Class OM_MiscTrans_CPVSO
     ''' </summary>
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Dim DsMsc As New DataSet
-        Dim intRecId As String
+        Dim strReceiptNum As String
         Dim Rtn() As String = New String(3) {}
         Dim dsdButXml As New DataSet()
-        Dim ParamValue, strResult, strPrnBrId As String
-        Dim aryJV(), ParamFld(), ParamSection() As String
+        Dim ParamSection, strResult, strPrnBrId As String
+        Dim aryParam(), ParamFld(), ParamTbl() As String
         Dim i As Integer
         Dim objAuditValidation() As String = New String(2) {}
         Dim RtnRctNo() As String = New String(2) {}
-        Dim modifiedStr As String = ""
+        Dim strURL As String = ""
         Dim DStmp As New DataSet
         Dim RtnBr() As String = New String(2) {}
 
@@ -2099,7 +2097,7 @@ Public Class OM_MiscTrans_CPVSO
             strConn = objBConfg.GetCnStr
             ' strUnqID comes from the calling entry point and keys this connection.
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            Dim strDisp As String = "VchrLst"
+            Dim strRepName As String = "VchrLst"
             Dim strXML1 As String = objTTDepr.FnDSToXML(dsOM)
             Dim RecData As New DataSet
             ' Column 1 of TBLCONTROL must hold XML with at least two rows; rows 0 and 1 both get
@@ -2129,7 +2127,7 @@ Public Class OM_MiscTrans_CPVSO
             RecData.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
             RecData.Tables(0).Rows(1).Item("ToNo") = ""
 
-            If AllowOverride <> CBool("True") Then
+            If AllowOverride <> True Then
                 objAuditValidation = objbr.FnBrValidation(strMnuID, strXML1, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 objAuditValidation(0) = "-1"
@@ -2139,42 +2137,42 @@ Public Class OM_MiscTrans_CPVSO
             If CDbl(objAuditValidation(0)) = 0 Then
             Else
                 objAuditValidation(0) = "-1"
-                objAuditValidation = objReports.FnGetParamByOrder(strUnqID, strDisp)
+                objAuditValidation = objReports.FnGetParamByOrder(strUnqID, strRepName)
                 If objAuditValidation(0) = "-1" Then
                     DStmp = objTTDepr.FnXMLToDS(objAuditValidation(1), "")
 
-                    ReDim aryJV(DStmp.Tables(0).Rows.Count - 1)
+                    ReDim aryParam(DStmp.Tables(0).Rows.Count - 1)
                     ReDim ParamFld(DStmp.Tables(0).Rows.Count - 1)
-                    ReDim ParamSection(DStmp.Tables(0).Rows.Count - 1)
+                    ReDim ParamTbl(DStmp.Tables(0).Rows.Count - 1)
 
 
                     For i = 0 To DStmp.Tables(0).Rows.Count - 1
 
-                        aryJV(i) = DStmp.Tables(0).Rows(i).Item("ParameterName")
-                        ParamSection(i) = DStmp.Tables(0).Rows(i).Item("ParamTblName")
+                        aryParam(i) = DStmp.Tables(0).Rows(i).Item("ParameterName")
+                        ParamTbl(i) = DStmp.Tables(0).Rows(i).Item("ParamTblName")
                         ParamFld(i) = DStmp.Tables(0).Rows(i).Item("ParameterField")
-                        ParamValue = DStmp.Tables(0).Rows(i).Item("ParamSection")
+                        ParamSection = DStmp.Tables(0).Rows(i).Item("ParamSection")
 
                         ' ParamSection picks the source: "D" from RecData, "H" from the entity
                         ' values, "V" the stored ParamValue.
-                        If ParamValue = "D" Then
-                            aryJV(i) = aryJV(i) & "=" & FnGetFldValues(RecData, ParamSection(i), ParamFld(i))
-                        ElseIf ParamValue = "H" Then
-                            aryJV(i) = aryJV(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFld(i))
-                        ElseIf ParamValue = "X" Then
-                            aryJV(i) = aryJV(i) & "=" & strResult
-                        ElseIf ParamValue = "V" Then
-                            aryJV(i) = (aryJV(i) & "=") + DStmp.Tables(0).Rows(i).Item("ParamValue")
+                        If ParamSection = "D" Then
+                            aryParam(i) = aryParam(i) & "=" & FnGetFldValues(RecData, ParamTbl(i), ParamFld(i))
+                        ElseIf ParamSection = "H" Then
+                            aryParam(i) = aryParam(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFld(i))
+                        ElseIf ParamSection = "X" Then
+                            aryParam(i) = aryParam(i) & "=" & strResult
+                        ElseIf ParamSection = "V" Then
+                            aryParam(i) = (aryParam(i) & "=") + DStmp.Tables(0).Rows(i).Item("ParamValue")
                         End If
 
                     Next
 
                     objTxn.FuncCloseConnection(strUnqID)
-                    modifiedStr = objViewReport.ViewReport(strUnqID, strDisp, strUsrID, aryJV, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, strRepName, strUsrID, aryParam, Nothing, Nothing)
                     objAuditValidation(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = modifiedStr
-                    intRecId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & intRecId, "")
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
+                    strReceiptNum = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNum, "")
                     objAuditValidation(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
                     objAuditValidation(0) = "0"
@@ -2227,7 +2225,7 @@ Public Class OM_MiscTrans_CPVSO
             Dim ArrData As String()
             Dim dsData As DataSet
             Dim strTxnDt, strIBTref, strHdID As String
-            Dim intRecId As String
+            Dim strVchNo As String
             Dim ArrData1 As String()
 
             ArrData = New String(2) {}
@@ -2246,7 +2244,7 @@ Public Class OM_MiscTrans_CPVSO
                 strHdID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 strTxnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-                ArrData1 = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strHdID, intRecId, strTxnDt, "0")
+                ArrData1 = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strHdID, strVchNo, strTxnDt, "0")
 
 
                 If ArrData1(0) = "-1" Then
@@ -2739,7 +2737,7 @@ Public Class OM_MiscTrans_CPVSO
             End If
             For i As Integer = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
