@@ -139,14 +139,14 @@ Public Class OM_MiscTrans_CRV
         ' Screen load. N prepares a blank voucher, and V, M, H, G and U load an existing one
         ' through FnView. The result is (flag, XML), with "-1" meaning success.
         Try
-            Dim dsFas As DataSet
-            Dim strVchNo As String
+            Dim dsItemDet As DataSet
+            Dim strBusnDt As String
             Dim strIbtNo As String
             Dim strArr() As String = New String(2) {}
             Dim strArrHDU() As String = New String(2) {}
             Dim strAray(2) As String
             Dim strArrHdr(2) As String
-            dsFas = New DataSet
+            dsItemDet = New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -185,13 +185,13 @@ Public Class OM_MiscTrans_CRV
                     ' When the menu has a default GL head, the first detail line is pre-filled
                     ' from it.
                     If strArrHdr(0) = "-1" Then
-                        dsFas = objTTDepr.FnXMLToDS(strArrHdr(1), "")
-                        dsFas.Tables(0).TableName = "ITEMDET"
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsFas.Tables("ITEMDET").Rows(0)("TxnType")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsFas.Tables("ITEMDET").Rows(0)("PrdID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("GlHeadID") = dsFas.Tables("ITEMDET").Rows(0)("GlHeadID")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("OptnTypeID") = dsFas.Tables("ITEMDET").Rows(0)("OptiontypeId")
-                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("AcctID") = dsFas.Tables("ITEMDET").Rows(0)("AcctID")
+                        dsItemDet = objTTDepr.FnXMLToDS(strArrHdr(1), "")
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("TxnType") = dsItemDet.Tables("ITEMDET").Rows(0)("TxnType")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("PrdID") = dsItemDet.Tables("ITEMDET").Rows(0)("PrdID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("GlHeadID") = dsItemDet.Tables("ITEMDET").Rows(0)("GlHeadID")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("OptnTypeID") = dsItemDet.Tables("ITEMDET").Rows(0)("OptiontypeId")
+                        dsOM.Tables("INT_tMiscTxnDet").Rows(0)("AcctID") = dsItemDet.Tables("ITEMDET").Rows(0)("AcctID")
                         strAray(0) = "-1"
                         strAray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     Else
@@ -206,17 +206,17 @@ Public Class OM_MiscTrans_CRV
                         strAray = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If strAray(0) = "-1" Then
                             strIbtNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
-                            ' strVchNo carries the business date here, as in FnFetchDetls.
-                            strVchNo = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-                            strArr = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIbtNo, strVchNo)
+                            ' strBusnDt carries the business date here, as in FnFetchDetls.
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                            strArr = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIbtNo, strBusnDt)
                             If strArr(0) = "-1" Then
-                                dsFas = objTTDepr.FnXMLToDS(strArr(1), "")
-                                dsFas.Tables(0).TableName = "ITEMDET"
+                                dsItemDet = objTTDepr.FnXMLToDS(strArr(1), "")
+                                dsItemDet.Tables(0).TableName = "ITEMDET"
                                 ' FASTxnID and BusnDt are dropped from the grid lines; the header
                                 ' carries them.
-                                dsFas.Tables(0).Columns.Remove("FASTxnID")
-                                dsFas.Tables(0).Columns.Remove("BusnDt")
-                                dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsFas)
+                                dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                                dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                                dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                                 strAray(0) = "-1"
                                 strAray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                             Else
@@ -237,15 +237,15 @@ Public Class OM_MiscTrans_CRV
                 objXMLMsg.FuncGetXMLString(strAray(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
                 If Not (strOPRTN = "N") Then
-                    Dim dsTranMst As New DataSet
+                    Dim dsRecStat As New DataSet
                     ' Copies SendToEdit and the last-modified user and date into the entity values
                     ' shown on the screen.
                     strArrHDU = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
                     If strArrHDU(0) = "-1" Then
-                        dsTranMst = objTTDepr.FnXMLToDS(strArrHDU(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsTranMst.Tables(0).Rows(0)("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsTranMst.Tables(0).Rows(0)("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsTranMst.Tables(0).Rows(0)("LstModDt"))
+                        dsRecStat = objTTDepr.FnXMLToDS(strArrHDU(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0)("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0)("LstModDt"))
                     End If
                 End If
                 strAray(0) = "-1"
@@ -481,7 +481,7 @@ Public Class OM_MiscTrans_CRV
 
     Public Function FnRtnListItem(ByVal purpose As String, ByVal xmlstr As String, Optional ByVal AllowOverride As Boolean = False) As String
         Try
-            Dim strParam As New Collection
+            Dim colParam As New Collection
             Dim clnError As New Collection
             dsOM = New DataSet
             objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -499,7 +499,7 @@ Public Class OM_MiscTrans_CRV
                 Case "TSKTY"
                 Case "CY"
             End Select
-            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, clnError, strParam)
+            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, clnError, colParam)
             Return objTTDepr.FnDSToXML(dsOM)
         Catch
             Throw
@@ -536,24 +536,24 @@ Public Class OM_MiscTrans_CRV
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
-            Dim dsFas As DataSet
+            Dim dsTranMst As DataSet
             Dim dsMiscTran As DataSet
             Dim strArr(2) As String
             Dim strArrQ(2) As String
-            Dim strHDU() As String
-            Dim strHdr As String = ""
-            Dim strFASHdr As String = ""
+            Dim strArrRtn() As String
+            Dim strFASRecs As String = ""
+            Dim strFASDet As String = ""
             Dim strMiscHdr As String
             Dim strMiscDet As String
             Dim strOwnHdr As String
             Dim strDelXMl As String
             Dim strDelRows As String
 
-            dsFas = New DataSet
+            dsTranMst = New DataSet
             dsMiscTran = New DataSet
             strArrQ = New String(2) {}
             strArr = New String(2) {}
-            strHDU = New String(2) {}
+            strArrRtn = New String(2) {}
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             strTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -561,14 +561,14 @@ Public Class OM_MiscTrans_CRV
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
             strDispFld = ""
-            dsFas = dsOM.Copy
+            dsTranMst = dsOM.Copy
             dsMiscTran = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml"), "")
-            ' The builders and FnAssignToDS read and write Tables(0) of dsFas, so these removals
+            ' The builders and FnAssignToDS read and write Tables(0) of dsTranMst, so these removals
             ' must leave INT_tMiscTxnHdr as the first table.
-            dsFas.Tables.Remove("INT_tMiscTxnDet")
-            dsFas.Tables.Remove("TBLCONTROLDEF")
-            dsFas.Tables.Remove("TBLCONTROL")
-            dsFas.Tables.Remove("TBLOMTASK")
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 strArrQ = objUnAuth.FnChkApprv(strUnqID, strMnuID)
@@ -576,50 +576,50 @@ Public Class OM_MiscTrans_CRV
                 ' and the FAS posting records are built now. Otherwise it stays pending with
                 ' SENDTOEDIT Y until an A operation.
                 If strArrQ(0) = "0" Then
-                    FnAssignToDS(dsFas, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsFas, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsFas, "APPROVE", "Y")
-                    FnAssignToDS(dsFas, "REJECT", "N")
-                    FnAssignToDS(dsFas, "SENDTOEDIT", "N")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     ' DsFas and dsFasDet are rebuilt empty before each builder. FnBuildFASRecs
                     ' writes Rows(cnt) and FnBuildFASDet writes Rows(0), so a dataset reused from
                     ' an earlier call would misplace rows.
                     FnInitDSForFAS()
 
-                    strHdr = FnBuildFASRecs(dsFas, dsMiscTran)
+                    strFASRecs = FnBuildFASRecs(dsTranMst, dsMiscTran)
                     FnInitFASDS()
-                    strFASHdr = FnBuildFASDet(dsFas, dsMiscTran)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsMiscTran)
                 Else
                     ' FnAssignToDS skips blank values, so these two calls only make sure the
                     ' columns exist and keep any values already there.
-                    FnAssignToDS(dsFas, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsFas, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsFas, "APPROVE", "N")
-                    FnAssignToDS(dsFas, "REJECT", "N")
-                    FnAssignToDS(dsFas, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
 
-                FnAssignToDS(dsFas, "CRTDBY", strUsrID)
-                FnAssignToDS(dsFas, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             Else
                 If strOPRTN = "MC" Then
-                    FnAssignToDS(dsFas, "LSTMODBY", strUsrID)
-                    FnAssignToDS(dsFas, "LSTMODDT", strLogDtTime)
-                    FnAssignToDS(dsFas, "APPROVE", "N")
-                    FnAssignToDS(dsFas, "REJECT", "N")
-                    FnAssignToDS(dsFas, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                    FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 Else
                     If strOPRTN = "A" Then
-                        FnAssignToDS(dsFas, "APPROVE", "Y")
-                        FnAssignToDS(dsFas, "REJECT", "N")
-                        FnAssignToDS(dsFas, "SENDTOEDIT", "N")
-                        FnAssignToDS(dsFas, "LSTAPPRVDBY", strUsrID)
-                        FnAssignToDS(dsFas, "LSTAPPRVDDT", strLogDtTime)
+                        FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                        FnAssignToDS(dsTranMst, "REJECT", "N")
+                        FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                        FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                        FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                         FnInitDSForFAS()
-                        strHdr = FnBuildFASRecs(dsFas, dsMiscTran)
+                        strFASRecs = FnBuildFASRecs(dsTranMst, dsMiscTran)
                         FnInitFASDS()
 
-                        strFASHdr = FnBuildFASDet(dsFas, dsMiscTran)
+                        strFASDet = FnBuildFASDet(dsTranMst, dsMiscTran)
                     End If
                 End If
             End If
@@ -631,9 +631,9 @@ Public Class OM_MiscTrans_CRV
             ' Order matters here. FnBuildMiscTxnHdrDS sets strIGrp. FnBuildMiscTxnDetDS sets
             ' intFinVal and writes new TxnIDs and serials into dsMiscTran. FnBuildHdrDS then reads
             ' strIGrp, intFinVal and the dsMiscDet TxnID of each line by row index.
-            strMiscHdr = FnBuildMiscTxnHdrDS(dsFas, dsMiscTran)
-            strMiscDet = FnBuildMiscTxnDetDS(dsFas, dsMiscTran)
-            strOwnHdr = FnBuildHdrDS(dsFas, dsMiscTran)
+            strMiscHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsMiscTran)
+            strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsMiscTran)
+            strOwnHdr = FnBuildHdrDS(dsTranMst, dsMiscTran)
 
             ' Each save branch begins its own RepeatableRead transaction and sets strTxnFlg for
             ' the Catch. The single commit or rollback at the end covers the insert, the ledger
@@ -656,7 +656,7 @@ Public Class OM_MiscTrans_CRV
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, , strHdr, strFASHdr, "MT", strLang, StrErrMsg, AllowOverride)
+                    strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, , strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                     ' A voucher confirmed from a draft has its draft deleted in the same
                     ' transaction. If that fails, P027 is added and strArr(0) is "0", so the whole
                     ' save rolls back.
@@ -683,7 +683,7 @@ Public Class OM_MiscTrans_CRV
                         ' wrapped string goes to FnModifyMiscTran, and its ledger form goes to the
                         ' instant-ledger insert.
                         strDelRows = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                        strDelXMl = FnBuildDelXMl(dsFas, objTTDepr.FnXMLToDS(strDelRows))
+                        strDelXMl = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelRows))
                     End If
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                     strTxnFlg = "Y"
@@ -694,7 +694,7 @@ Public Class OM_MiscTrans_CRV
                         ' In modify, the ledger insert also receives the withdrawal XML for
                         ' deleted lines so their earlier postings are marked WH.
                         objILP.ScrXmlCaption = XMLCaption
-                        strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, strDelXMl, strHdr, strFASHdr, "MT", strLang, StrErrMsg, AllowOverride)
+                        strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, strDelXMl, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                         If Not (strArr(0) = "-1") Then
                             StrErrMsg = strArr(1)
                         End If
@@ -707,8 +707,8 @@ Public Class OM_MiscTrans_CRV
                     If strOPRTN = "R" Then
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                         strTxnFlg = "Y"
-                        strHDU = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                        If strHDU(0) = "-1" Then
+                        strArrRtn = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                        If strArrRtn(0) = "-1" Then
                             strArr = objDAL.FnRejectMiscTran(strUnqID, strMiscHdr, strMiscDet, , strMnuID, strOPRTN, strLang, Xmlstr)
                             StrErrMsg = strArr(1)
                         End If
@@ -732,7 +732,7 @@ Public Class OM_MiscTrans_CRV
                                     If strArr(0) = "-1" Then
                                         StrErrMsg = strArr(1)
                                         objILP.ScrXmlCaption = XMLCaption
-                                        strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, , strHdr, strFASHdr, "MT", strLang, StrErrMsg, AllowOverride)
+                                        strArr = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, , strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride)
                                     End If
 
                                     If strArr(0) = "-1" Then
@@ -799,14 +799,14 @@ Public Class OM_MiscTrans_CRV
             ' the screen XML with the accumulated messages in both cases.
             If strArr(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
-                strHDU(0) = "-1"
-                strHDU(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strArrRtn(0) = "-1"
+                strArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
-                strHDU(0) = "0"
-                strHDU(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                strArrRtn(0) = "0"
+                strArrRtn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            Return strHDU
+            Return strArrRtn
         Catch
             If strTxnFlg = "Y" Then objTxn.FuncRollbackTransaction(strUnqID)
             Throw
@@ -1049,7 +1049,7 @@ Public Class OM_MiscTrans_CRV
             Dim cnt As Integer = 0
             Dim intRow As Integer
             Dim dsLdgr As New DataSet
-            Dim dsGLHeadTxn As New DataSet
+            Dim dsContraRecty As New DataSet
             Dim dsOprtnIDRecty As New DataSet
             Dim dsOprtnIDPayty As New DataSet
             Dim strPrdId As String
@@ -1060,7 +1060,7 @@ Public Class OM_MiscTrans_CRV
             Dim strTxnType As String
 
             Dim TxnCnt As Int32
-            Dim dsSettle As New DataSet
+            Dim dsContraPayty As New DataSet
 
             TxnCnt = intFinVal
             ' Adding a column whose name already exists throws, so this method may run only once
@@ -1071,9 +1071,9 @@ Public Class OM_MiscTrans_CRV
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drOwnHdr)
                 dsOprtnIDRecty = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
                 dsOprtnIDPayty = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
-                dsGLHeadTxn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraRecty = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
 
-                dsSettle = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraPayty = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strPrdType = dsOprtnIDRecty.Tables(1).Rows(0)("PrdType")
                 ' cnt stays 0. Each pass adds one header row and one detail row, serializes them
@@ -1223,17 +1223,17 @@ Public Class OM_MiscTrans_CRV
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsSettle.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsContraPayty.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsGLHeadTxn.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsContraRecty.Tables(0).Rows(0)("OprtnId")
                             End If
 
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsSettle.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraPayty.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsGLHeadTxn.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraRecty.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1300,10 +1300,10 @@ Public Class OM_MiscTrans_CRV
             Dim intRow As Integer
             Dim dsLdgr As DataSet
             Dim dsOprtnID As DataSet
-            Dim dsGLHeadTxn As DataSet
+            Dim dsContraRecty As DataSet
             Dim dsOprtnIDRecty As DataSet
             Dim dsOprtnIDPayty As DataSet
-            Dim dsSettle As DataSet
+            Dim dsContraPayty As DataSet
             Dim strPrdId As String
             Dim strOprID As String
             Dim strPrdType As String
@@ -1312,10 +1312,10 @@ Public Class OM_MiscTrans_CRV
             Dim strTxnType As String
             dsLdgr = New DataSet
             dsOprtnID = New DataSet
-            dsGLHeadTxn = New DataSet
+            dsContraRecty = New DataSet
             dsOprtnIDRecty = New DataSet
             dsOprtnIDPayty = New DataSet
-            dsSettle = New DataSet
+            dsContraPayty = New DataSet
 
             ' Runs after FnBuildHdrDS and writes to row 0 of dsOwnHdr and dsOwnDet, so both must
             ' be empty on entry. The detail rows keep the BRDID column added there, left empty.
@@ -1324,8 +1324,8 @@ Public Class OM_MiscTrans_CRV
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drOwnHdr)
                 dsOprtnIDRecty = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
                 dsOprtnIDPayty = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow)("PrdID"))
-                dsGLHeadTxn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsSettle = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraRecty = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraPayty = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsOprtnIDRecty.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(cnt)
@@ -1404,17 +1404,17 @@ Public Class OM_MiscTrans_CRV
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
                             If strTxnType = "Credit" Then
-                                .Item("ContraOprtnID") = dsSettle.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsContraPayty.Tables(0).Rows(0)("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsGLHeadTxn.Tables(0).Rows(0)("OprtnId")
+                                .Item("ContraOprtnID") = dsContraRecty.Tables(0).Rows(0)("OprtnId")
                             End If
 
                         End If
                     Else
                         If strTxnType = "Credit" Then
-                            .Item("ContraOprtnID") = dsSettle.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraPayty.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsGLHeadTxn.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraRecty.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1470,7 +1470,7 @@ Public Class OM_MiscTrans_CRV
         drTempRow = dtTempTab.NewRow
         dsTempDS = dsTranDet.Copy
         'Now add the structure of ds into dsFiltered DS
-        Dim tReader As Object = New System.IO.StringReader(dsTempDS.GetXmlSchema.ToString())
+        Dim tReader As Object = New System.IO.StringReader(dsTempDS.GetXmlSchema)
         ' The schema is copied first so the filtered rows keep the column layout of the source.
         dsFilteredDS.ReadXmlSchema(tReader)
         'now, get all the DR Txns Only with filteration.
@@ -1723,13 +1723,13 @@ Public Class OM_MiscTrans_CRV
         End Try
     End Function
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim getEntryReceiptValue As String
+        Dim strRepName As String
         Dim strArray(2) As String
         Dim strArray1(3) As String
         Dim strAray(2) As String
-        Dim strLBRName As String = ""
+        Dim strURL As String = ""
         Dim dsGetQuery As New DataSet
-        Dim dsMessage As New DataSet
+        Dim dsRepParam As New DataSet
         Dim dsURL As New DataSet
         Dim ArrPrmName() As String
         Dim ArrPrmLField() As String
@@ -1754,36 +1754,36 @@ Public Class OM_MiscTrans_CRV
             strPrnBrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             strConn = objBConfg.GetCnStr()
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            getEntryReceiptValue = "VchrLst"
+            strRepName = "VchrLst"
             strHdrXml = objTTDepr.FnDSToXML(dsOM)
-            Dim strTblRcpts1 As New DataSet
+            Dim dsVchLst As New DataSet
             ' Column 1 of TBLCONTROL must parse to at least two rows, since rows 0 and 1 are both
             ' filled below.
-            strTblRcpts1 = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1))
-            strTblRcpts1.Tables(0).TableName = "TBLCONTROL"
-            strTblRcpts1.Tables(0).Columns.Add("VchrDt")
-            strTblRcpts1.Tables(0).Columns.Add("VchrType")
-            strTblRcpts1.Tables(0).Columns.Add("FromDate")
-            strTblRcpts1.Tables(0).Columns.Add("OptionType")
-            strTblRcpts1.Tables(0).Columns.Add("ToDate")
-            strTblRcpts1.Tables(0).Columns.Add("FromNo")
-            strTblRcpts1.Tables(0).Columns.Add("ToNo")
-            strTblRcpts1.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            strTblRcpts1.Tables(0).Rows(0)("VchrType") = "JVP"
-            strTblRcpts1.Tables(0).Rows(0)("FromDate") = ""
-            strTblRcpts1.Tables(0).Rows(0)("OptionType") = "ALL"
-            strTblRcpts1.Tables(0).Rows(0)("ToDate") = ""
-            strTblRcpts1.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            strTblRcpts1.Tables(0).Rows(0)("ToNo") = ""
-            strTblRcpts1.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            strTblRcpts1.Tables(0).Rows(1)("VchrType") = "JVP"
-            strTblRcpts1.Tables(0).Rows(1)("FromDate") = ""
-            strTblRcpts1.Tables(0).Rows(1)("OptionType") = "ALL"
-            strTblRcpts1.Tables(0).Rows(1)("ToDate") = ""
-            strTblRcpts1.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            strTblRcpts1.Tables(0).Rows(1)("ToNo") = ""
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1))
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
+            dsVchLst.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(0)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(0)("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(1)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(1)("ToNo") = ""
             ' AllowOverride True skips business-rule validation.
-            If Not AllowOverride = CBool("True") Then
+            If Not AllowOverride = True Then
                 strArray = objbr.FnBrValidation(strMnuID, strHdrXml, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 strArray(0) = "-1"
@@ -1792,36 +1792,36 @@ Public Class OM_MiscTrans_CRV
             If CDbl(strArray(0)) = 0 Then
             Else
                 strArray(0) = "-1"
-                strArray = objReports.FnGetParamByOrder(strUnqID, getEntryReceiptValue)
+                strArray = objReports.FnGetParamByOrder(strUnqID, strRepName)
                 If strArray(0) = "-1" Then
-                    dsMessage = objTTDepr.FnXMLToDS(strArray(1))
-                    ReDim ArrPrmName(dsMessage.Tables(0).Rows.Count - 1)
-                    ReDim ArrPrmLField(dsMessage.Tables(0).Rows.Count - 1)
-                    ReDim ArrPrmDTbl(dsMessage.Tables(0).Rows.Count - 1)
+                    dsRepParam = objTTDepr.FnXMLToDS(strArray(1))
+                    ReDim ArrPrmName(dsRepParam.Tables(0).Rows.Count - 1)
+                    ReDim ArrPrmLField(dsRepParam.Tables(0).Rows.Count - 1)
+                    ReDim ArrPrmDTbl(dsRepParam.Tables(0).Rows.Count - 1)
                     Dim i As Integer
-                    For i = 0 To dsMessage.Tables(0).Rows.Count - 1
-                        ArrPrmName(i) = dsMessage.Tables(0).Rows(i)("ParameterName")
-                        ArrPrmDTbl(i) = dsMessage.Tables(0).Rows(i)("ParamTblName")
-                        ArrPrmLField(i) = dsMessage.Tables(0).Rows(i)("ParameterField")
-                        strHdrXml = dsMessage.Tables(0).Rows(i)("ParamSection")
-                        ' Section D reads from strTblRcpts1, H from the entity values and V from
+                    For i = 0 To dsRepParam.Tables(0).Rows.Count - 1
+                        ArrPrmName(i) = dsRepParam.Tables(0).Rows(i)("ParameterName")
+                        ArrPrmDTbl(i) = dsRepParam.Tables(0).Rows(i)("ParamTblName")
+                        ArrPrmLField(i) = dsRepParam.Tables(0).Rows(i)("ParameterField")
+                        strHdrXml = dsRepParam.Tables(0).Rows(i)("ParamSection")
+                        ' Section D reads from dsVchLst, H from the entity values and V from
                         ' ParamValue. Each parameter reaches the report as Name=Value.
                         If strHdrXml = "D" Then
-                            ArrPrmName(i) = ArrPrmName(i) & "=" & FnGetFldValues(strTblRcpts1, ArrPrmDTbl(i), ArrPrmLField(i))
+                            ArrPrmName(i) = ArrPrmName(i) & "=" & FnGetFldValues(dsVchLst, ArrPrmDTbl(i), ArrPrmLField(i))
                         ElseIf strHdrXml = "H" Then
                             ArrPrmName(i) = ArrPrmName(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ArrPrmLField(i))
                         ElseIf strHdrXml = "X" Then
                             ArrPrmName(i) = ArrPrmName(i) & "=" & strBRDox
                         ElseIf strHdrXml = "V" Then
-                            ArrPrmName(i) = ArrPrmName(i) + "=" + dsMessage.Tables(0).Rows(i)("ParamValue")
+                            ArrPrmName(i) = ArrPrmName(i) + "=" + dsRepParam.Tables(0).Rows(i)("ParamValue")
                         End If
                     Next i
                     ' The connection is closed before the report runs. The Finally below and the
                     ' caller's Finally close the same key again.
                     objTxn.FuncCloseConnection(strUnqID)
-                    strLBRName = objViewReport.ViewReport(strUnqID, getEntryReceiptValue, strUsrID, ArrPrmName, Nothing, Nothing)
+                    strURL = objViewReport.ViewReport(strUnqID, strRepName, strUsrID, ArrPrmName, Nothing, Nothing)
                     strArray(0) = "-1"
-                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strLBRName
+                    dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = strURL
                     strRcptNo = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strRcptNo)
                     strArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -1863,17 +1863,15 @@ Public Class OM_MiscTrans_CRV
     '''''  Function is called to fetch Values From DB for View,Modify operation.
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Try
-            Dim strTranDs As DataSet
+            Dim dsTran As DataSet
             Dim strArr(2) As String
             Dim strQ(2) As String
             Dim strIBTNO As String
             Dim strVchId As String
-            Dim strVchNo As String
+            Dim strBusnDt As String
             Dim strFASId As String
 
-            strTranDs = New DataSet
-            Dim objDAL As DAL_MiscTrans_CRV
-            objDAL = Me.objDAL
+            dsTran = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
             strTxnFlg = "Y"
@@ -1885,27 +1883,27 @@ Public Class OM_MiscTrans_CRV
 
             strFASId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
 
-            strVchNo = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
 
 
-            ' strVchNo holds the business date.
-            strQ = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASId, strVchId, strVchNo, "0")
+            ' strBusnDt holds the business date.
+            strQ = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASId, strVchId, strBusnDt, "0")
 
 
             If strQ(0) = "-1" Then
                 ' V shows the stored lines. M loads the copy waiting in the approval queue, so a
                 ' modify starts from the last pending version.
                 If strOPRTN = "V" Then
-                    strTranDs = objTTDepr.FnXMLToDS(strQ(1))
-                    strTranDs.Tables(0).TableName = "ITEMDET"
-                    strTranDs.Tables(0).Columns.Remove("FASTxnID")
-                    strTranDs.Tables(0).Columns.Remove("BusnDt")
-                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(strTranDs)
-                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strVchNo
+                    dsTran = objTTDepr.FnXMLToDS(strQ(1))
+                    dsTran.Tables(0).TableName = "ITEMDET"
+                    dsTran.Tables(0).Columns.Remove("FASTxnID")
+                    dsTran.Tables(0).Columns.Remove("BusnDt")
+                    dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTran)
+                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strQ(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And strQ(0) = "-1" Then
-                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strVchNo
+                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strBusnDt
                     strQ = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If (strQ(0) = "-1") Then
                         strQ = FnChkRtnDS(objTTDepr.FnXMLToDS(strQ(1)), XMLstr)
@@ -1921,7 +1919,7 @@ Public Class OM_MiscTrans_CRV
                 If strOPRTN = "M" And strQ(0) = "0" Then
                     ' A voucher not found in the table can still be opened for modify from its
                     ' queue entry.
-                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strVchNo
+                    strScrMVal = strIBTNO & "|" & strFASId & "|" & strBusnDt
                     strQ = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If (strQ(0) = "-1") Then
                         strQ = FnChkRtnDS(objTTDepr.FnXMLToDS(strQ(1)), XMLstr)
@@ -2351,7 +2349,7 @@ Public Class OM_MiscTrans_CRV
                 ' A blank value only adds the column and keeps existing values, so this cannot
                 ' clear a field.
                 If Not ItmVal = "" Then
-                    DSet.Tables(0).Rows(ind)(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(ind)(ItmName) = ItmVal
                 End If
             Next
         Catch
@@ -2364,7 +2362,7 @@ Public Class OM_MiscTrans_CRV
         ' Builds a single HeaderDetail row keyed by strIGrp, so strIGrp must already be set.
         Try
             Dim drDtl As DataRow
-            Dim objDsXML As String
+            Dim strApprvlXML As String
             Dim strArr(2) As String
             dsApproval = New DataSet
 
@@ -2400,8 +2398,8 @@ Public Class OM_MiscTrans_CRV
                 .Item("CrtdDt") = strLogDt
                 .Item("CrtdBy") = strUsrID
             End With
-            objDsXML = objTTDepr.FnDSToXML(dsApproval)
-            Return objDsXML
+            strApprvlXML = objTTDepr.FnDSToXML(dsApproval)
+            Return strApprvlXML
         Catch
             Throw
         End Try
