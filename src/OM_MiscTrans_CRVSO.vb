@@ -134,13 +134,13 @@ Public Class OM_MiscTrans_CRVSO
         Dim oprAvailDat() As String
         Dim dsDraft As DataSet
         Dim IBTRecDet() As String
-        Dim strArrFetchKeyDet() As String
+        Dim strArrRecStat() As String
         Dim IBTGeneralDet() As String
         Try
             ReDim strArrMsg(2)
             ReDim oprAvailDat(2)
             ReDim IBTRecDet(2)
-            ReDim strArrFetchKeyDet(2)
+            ReDim strArrRecStat(2)
             ReDim IBTGeneralDet(2)
             dsDraft = New DataSet
             Call objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -207,13 +207,13 @@ Public Class OM_MiscTrans_CRVSO
                         strArrMsg = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If strArrMsg(0) = "-1" Then
                             Dim strArrTrnDet() As String
-                            Dim strIBTNo, strBusnsDt As String
+                            Dim strIBTNo, strBusnDt As String
 
                             strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                            strBusnsDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
                             With objDAL
-                                strArrTrnDet = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnsDt)
+                                strArrTrnDet = .FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                                 If strArrTrnDet(0) = "-1" Then
 
                                     dsGLHead = objTTDepr.FnXMLToDS(strArrTrnDet(1), "")
@@ -246,15 +246,15 @@ Public Class OM_MiscTrans_CRVSO
 
                 If Not strOPRTN = "N" Then
 
-                    Dim dsBrDet As New DataSet
-                    strArrFetchKeyDet = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If strArrFetchKeyDet(0) = "-1" Then
+                    Dim dsRecStat As New DataSet
+                    strArrRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If strArrRecStat(0) = "-1" Then
 
-                        dsBrDet = objTTDepr.FnXMLToDS(strArrFetchKeyDet(1), "")
+                        dsRecStat = objTTDepr.FnXMLToDS(strArrRecStat(1), "")
 
-                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsBrDet.Tables(0).Rows(0).Item("SendToEdit"))
-                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsBrDet.Tables(0).Rows(0).Item("LstModBy"))
-                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsBrDet.Tables(0).Rows(0).Item("LstModDt"))
+                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        Call objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
 
@@ -561,7 +561,7 @@ Public Class OM_MiscTrans_CRVSO
         Dim strArrTmp(), strArrTmp1() As String
         Dim strArrFasDet() As String
         Dim strMiscDelUnqIDXML As String
-        Dim strDelXML, strDelUnqIDXML As String
+        Dim strDelXML, strDelLdgrXML As String
         Dim strArrMsg() As String
         Dim strForceAuthMessageNo As String
         Try
@@ -579,8 +579,8 @@ Public Class OM_MiscTrans_CRVSO
             ReDim strArrAuthDet(2)
             ReDim strArrTmpTran(2)
 
-            Dim strOprXML As String = ""
-            Dim strFasDelXML As String = ""
+            Dim strFASRecs As String = ""
+            Dim strFASDet As String = ""
 
             Call objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -608,9 +608,9 @@ Public Class OM_MiscTrans_CRVSO
                     FnAssignToDS(dsFasMst, "SENDTOEDIT", "N")
 
                     FnInitDSForFAS()
-                    strOprXML = FnBuildFASRecs(dsFasMst, dsTransdet)
+                    strFASRecs = FnBuildFASRecs(dsFasMst, dsTransdet)
                     FnInitFASDS()
-                    strFasDelXML = FnBuildFASDet(dsFasMst, dsTransdet)
+                    strFASDet = FnBuildFASDet(dsFasMst, dsTransdet)
 
                 Else
                     FnAssignToDS(dsFasMst, "LSTAPPRVDBY", "")
@@ -626,7 +626,6 @@ Public Class OM_MiscTrans_CRVSO
 
             ElseIf strOPRTN = "MC" Then
                 '-----Start different workflow common part-----
-                '-----newly added on 09/06/2008 to use diff work flow
 
                 FnAssignToDS(dsFasMst, "LSTMODBY", strUsrID)
                 FnAssignToDS(dsFasMst, "LSTMODDT", strLogDtTime)
@@ -644,10 +643,10 @@ Public Class OM_MiscTrans_CRVSO
                 FnAssignToDS(dsFasMst, "LSTAPPRVDDT", strLogDtTime)
 
                 FnInitDSForFAS()
-                strOprXML = FnBuildFASRecs(dsFasMst, dsTransdet)
+                strFASRecs = FnBuildFASRecs(dsFasMst, dsTransdet)
 
                 FnInitFASDS()
-                strFasDelXML = FnBuildFASDet(dsFasMst, dsTransdet)
+                strFASDet = FnBuildFASDet(dsFasMst, dsTransdet)
             End If
             FnInitializesDS()
             strMiscHdr = FnBuildMiscTxnHdrDS(dsFasMst, dsTransdet)
@@ -661,7 +660,6 @@ Public Class OM_MiscTrans_CRVSO
                 strArrMsg = objDAL.FnInsertMiscTran(strUnqID, strMiscHdr, strMiscDet, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strArrMsg(0) = "-1" Then
 
-                    '------------------------ADDED ON 23-SEPT-2008------------------------
                     strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & strIGrp & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                     dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") = strIGrp
 
@@ -672,7 +670,7 @@ Public Class OM_MiscTrans_CRVSO
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strArrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, "", strOprXML, strFasDelXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If strOPRTN = "GC" And strArrMsg(0) = "-1" Then
                         strArrMsg = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
@@ -692,10 +690,10 @@ Public Class OM_MiscTrans_CRVSO
             ElseIf strOPRTN = "MC" Then
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
                     strDelXML = ""
-                    strDelUnqIDXML = ""
+                    strDelLdgrXML = ""
                 Else
                     strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strDelUnqIDXML = FnBuildDelXMl(dsFasMst, objTTDepr.FnXMLToDS(strDelXML, ""))
+                    strDelLdgrXML = FnBuildDelXMl(dsFasMst, objTTDepr.FnXMLToDS(strDelXML, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
@@ -707,7 +705,7 @@ Public Class OM_MiscTrans_CRVSO
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTransdet)
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strArrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, strDelUnqIDXML, strOprXML, strFasDelXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strArrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, strDelLdgrXML, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strArrMsg(0) <> "-1" Then
                         StrErrMsg = strArrMsg(1)
                     End If
@@ -737,12 +735,11 @@ Public Class OM_MiscTrans_CRVSO
                             StrErrMsg = strArrMsg(1)
 
                             objILP.ScrXmlCaption = XMLCaption
-                            strArrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, "", strOprXML, strFasDelXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strArrMsg = objILP.FnInsertInstLdgrEntry(strUnqID, strOwnHdr, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                         End If
                         If strArrMsg(0) = "-1" Then
                             strMsgs = ""
-                            '----------ADDED ON 21-04-2009---ADDING EXTENSION
                             If strArrMsg(2) <> "0" Then
                                 strMsgs = clsXMLMessage.FnAssgnMsgParam(strArrMsg(2).ToString(), objTTDepr.FNReadResource("P042", strLang, "MSG"))
                             End If
@@ -894,7 +891,7 @@ Public Class OM_MiscTrans_CRVSO
         Try
 
             Dim dtmRow As DataRow
-            Dim dsCaseList As DataSet
+            Dim dsBusOprDet As DataSet
             Dim dsOprDet As DataSet
             Dim dsDel As DataSet
             Dim OprType, OprID, PrdTyp, strTxnType, GlHead As String
@@ -906,7 +903,7 @@ Public Class OM_MiscTrans_CRVSO
             Dim strContraID As String
 
             Dim i As Integer
-            dsCaseList = New DataSet
+            dsBusOprDet = New DataSet
             dsOprDet = New DataSet
             dsDel = New DataSet
 
@@ -973,7 +970,7 @@ Public Class OM_MiscTrans_CRVSO
 
                 PrdTyp = dsOprDet.Tables(1).Rows(0).Item("PrdType")
 
-                dsCaseList = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, GlHead, IIf(strTxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
+                dsBusOprDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, GlHead, IIf(strTxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(j)
 
@@ -1005,9 +1002,9 @@ Public Class OM_MiscTrans_CRVSO
                     End If
                     .Item("OprID") = OprID
 
-                    .Item("OptnType") = dsCaseList.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusOprDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnID") = dsCaseList.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusOprDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", "D", "C")
                     .Item("TxnAmt") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnCyID") = dsTranDet.Tables(0).Rows(j).Item("TxnCyID")
@@ -1056,7 +1053,7 @@ Public Class OM_MiscTrans_CRVSO
             Dim str As String
             Dim strContraID As String
             Dim strFasDetld As String
-            Dim dsCaseList, dsOprDet, dsOpr, dsOprNo, dsFetch, dsFetchOpr As DataSet
+            Dim dsBusOprDet, dsOprDet, dsOpr, dsOprNo, dsFetch, dsFetchOpr As DataSet
 
 
             i = 0
@@ -1065,7 +1062,7 @@ Public Class OM_MiscTrans_CRVSO
             dsOprNo = New DataSet
             dsFetchOpr = New DataSet
             dsOprDet = New DataSet
-            dsCaseList = New DataSet
+            dsBusOprDet = New DataSet
 
             FinVal = intFinVal
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", Type.GetType("System.String"))
@@ -1182,22 +1179,22 @@ Public Class OM_MiscTrans_CRVSO
 
                 OprID = dsOwnHdr.Tables(0).Rows(i).Item("OprID")
 
-                dsCaseList = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, GlHead, IIf(strTxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
+                dsBusOprDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, GlHead, IIf(strTxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(i)
 
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsCaseList.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusOprDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnName") = dsCaseList.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnName") = dsBusOprDet.Tables(0).Rows(0).Item("OptnName")
                     .Item("OptnID") = dsTranDet.Tables(0).Rows(j).Item("GLHeadID")
-                    .Item("SetlmntID") = dsCaseList.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsCaseList.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("SetlmntID") = dsBusOprDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusOprDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnID") = dsMiscDet.Tables(0).Rows(j).Item("TxnID")
                     .Item("FASTxnID") = strIGrp
 
-                    '----------GrdRecStatus for ownDet changed as per  logics on 220409-------------
+                    '----------GrdRecStatus for ownDet-------------
                     If strOPRTN = "NC" Or strOPRTN = "GC" Then
                         .Item("GrdRecStatus") = "I"
                     ElseIf strOPRTN = "MC" Then
@@ -1291,11 +1288,11 @@ Public Class OM_MiscTrans_CRVSO
             Dim str As String
             Dim strContraID As String
             Dim strFasDetld As String
-            Dim dsCaseList, dsOprDet, dsOpr, dsOprNo, dsContra, dsFetch As DataSet
+            Dim dsBusOprDet, dsOprDet, dsOpr, dsOprNo, dsContra, dsFetch As DataSet
 
             i = 0
             dsFetch = New DataSet
-            dsCaseList = New DataSet
+            dsBusOprDet = New DataSet
             dsOpr = New DataSet
             dsOprNo = New DataSet
             dsContra = New DataSet
@@ -1378,17 +1375,17 @@ Public Class OM_MiscTrans_CRVSO
 
                 OprID = dsOwnHdr.Tables(0).Rows(i).Item("OprID")
 
-                dsCaseList = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, GlHead, IIf(strTxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
+                dsBusOprDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, GlHead, IIf(strTxnType = "Debit", "D", "C"), OprID, strOptnTypeID)
 
                 With dsOwnDet.Tables(0).Rows(i)
 
                     .Item("TxnIDSubSlNo") = 1
-                    .Item("OptnType") = dsCaseList.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusOprDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(j).Item("OptnTypeID")
-                    .Item("OptnName") = dsCaseList.Tables(0).Rows(0).Item("OptnName")
-                    .Item("OptnID") = dsCaseList.Tables(0).Rows(0).Item("OptnId")
-                    .Item("SetlmntID") = dsCaseList.Tables(1).Rows(0).Item("SetlmntId")
-                    .Item("SetlmntOptnName") = dsCaseList.Tables(1).Rows(0).Item("SetlmntName")
+                    .Item("OptnName") = dsBusOprDet.Tables(0).Rows(0).Item("OptnName")
+                    .Item("OptnID") = dsBusOprDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("SetlmntID") = dsBusOprDet.Tables(1).Rows(0).Item("SetlmntId")
+                    .Item("SetlmntOptnName") = dsBusOprDet.Tables(1).Rows(0).Item("SetlmntName")
                     .Item("Amount") = IIf(dsTranDet.Tables(0).Rows(j).Item("TxnType") = "Debit", dsTranDet.Tables(0).Rows(j).Item("DrAmt"), dsTranDet.Tables(0).Rows(j).Item("CrAmt"))
                     .Item("TxnID") = dsTranDet.Tables(0).Rows(j).Item("TxnIDHdr")
                     .Item("FASTxnID") = dsTranMst.Tables(0).Rows(0).Item("FASTxnID")
@@ -1752,7 +1749,7 @@ Public Class OM_MiscTrans_CRVSO
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
 
-        Dim vs As String
+        Dim strReceiptNum As String
         Dim b As String
         Dim ReportName As DataSet
         Dim ds As DataSet
@@ -1809,37 +1806,37 @@ Public Class OM_MiscTrans_CRVSO
 
             Dim Strxml1 As String
             Dim StrParam As String
-            Dim dsView As DataSet
+            Dim dsRepParam As DataSet
 
             Strxml1 = objTTDepr.FnDSToXML(dsOM)
 
-            Dim dsInt As New DataSet
+            Dim dsVchLst As New DataSet
 
-            dsInt = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            dsInt.Tables(0).TableName = "TBLCONTROL"
-            dsInt.Tables(0).Columns.Add("VchrDt")
-            dsInt.Tables(0).Columns.Add("VchrType")
-            dsInt.Tables(0).Columns.Add("FromDate")
-            dsInt.Tables(0).Columns.Add("OptionType")
-            dsInt.Tables(0).Columns.Add("ToDate")
-            dsInt.Tables(0).Columns.Add("FromNo")
-            dsInt.Tables(0).Columns.Add("ToNo")
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
 
-            dsInt.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsInt.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            dsInt.Tables(0).Rows(0).Item("FromDate") = ""
-            dsInt.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            dsInt.Tables(0).Rows(0).Item("ToDate") = ""
-            dsInt.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsInt.Tables(0).Rows(0).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(0).Item("ToNo") = ""
 
-            dsInt.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsInt.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            dsInt.Tables(0).Rows(1).Item("FromDate") = ""
-            dsInt.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            dsInt.Tables(0).Rows(1).Item("ToDate") = ""
-            dsInt.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsInt.Tables(0).Rows(1).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(1).Item("ToNo") = ""
 
             If Not AllowOverride = "True" Then
                 strArrBrValid = objbr.FnBrValidation(strMnuID, Strxml1, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
@@ -1857,22 +1854,22 @@ Public Class OM_MiscTrans_CRVSO
 
             If strArrTmp2(0) = "-1" Then
 
-                dsView = objTTDepr.FnXMLToDS(strArrTmp2(1), "")
-                Dim paramname(dsView.Tables(0).Rows.Count - 1), strbn(dsView.Tables(0).Rows.Count - 1), strtn(dsView.Tables(0).Rows.Count - 1) As String
+                dsRepParam = objTTDepr.FnXMLToDS(strArrTmp2(1), "")
+                Dim paramname(dsRepParam.Tables(0).Rows.Count - 1), strTblNm(dsRepParam.Tables(0).Rows.Count - 1), strFldNm(dsRepParam.Tables(0).Rows.Count - 1) As String
 
-                For i As Integer = 0 To dsView.Tables(0).Rows.Count - 1
-                    paramname(i) = dsView.Tables(0).Rows(i).Item("ParameterName")
-                    strbn(i) = dsView.Tables(0).Rows(i).Item("ParamTblName")
-                    strtn(i) = dsView.Tables(0).Rows(i).Item("ParameterField")
-                    Strxml1 = dsView.Tables(0).Rows(i).Item("ParamSection")
+                For i As Integer = 0 To dsRepParam.Tables(0).Rows.Count - 1
+                    paramname(i) = dsRepParam.Tables(0).Rows(i).Item("ParameterName")
+                    strTblNm(i) = dsRepParam.Tables(0).Rows(i).Item("ParamTblName")
+                    strFldNm(i) = dsRepParam.Tables(0).Rows(i).Item("ParameterField")
+                    Strxml1 = dsRepParam.Tables(0).Rows(i).Item("ParamSection")
 
                     If Strxml1 = "D" Then
 
-                        paramname(i) = paramname(i) & "=" & FnGetFldValues(dsInt, strbn(i), strtn(i))
+                        paramname(i) = paramname(i) & "=" & FnGetFldValues(dsVchLst, strTblNm(i), strFldNm(i))
 
                     ElseIf Strxml1 = "H" Then
 
-                        paramname(i) = paramname(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strtn(i))
+                        paramname(i) = paramname(i) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strFldNm(i))
 
                     ElseIf Strxml1 = "X" Then
 
@@ -1880,18 +1877,17 @@ Public Class OM_MiscTrans_CRVSO
 
                     ElseIf Strxml1 = "V" Then
 
-                        paramname(i) = paramname(i) + "=" + dsView.Tables(0).Rows(i).Item("ParamValue")
+                        paramname(i) = paramname(i) + "=" + dsRepParam.Tables(0).Rows(i).Item("ParamValue")
                     End If
                 Next
-                '***************Code to Remove User from the Logged Off Table 11/01/2010*********************
                 Call objTxn.FuncCloseConnection(strUnqID)
 
                 URL = objViewReport.ViewReport(strUnqID, ReportCode, strUsrID, paramname, Nothing, Nothing)
                 strArrTmp2(0) = "-1"
 
                 dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = URL
-                vs = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & vs, "")
+                strReceiptNum = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNum, "")
                 strArrTmp2(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Else
                 strArrTmp2(0) = "0"
@@ -1900,7 +1896,6 @@ Public Class OM_MiscTrans_CRVSO
             End If
             Return strArrTmp2
         Finally
-            '***************Code to Remove User from the Logged Off Table 11/01/2010*********************
             Call objTxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
@@ -1937,7 +1932,7 @@ Public Class OM_MiscTrans_CRVSO
             Dim strArrFaTran() As String
             Dim strArrTran() As String
             Dim strArrMsg(2) As String
-            Dim strBusnsDt As String
+            Dim strBusnDt As String
 
             ReDim strArrMsg(2)
             ReDim strArrTran(2)
@@ -1952,9 +1947,9 @@ Public Class OM_MiscTrans_CRVSO
 
                 strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                 strFasTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                strBusnsDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-                strArrTran = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnID, Nothing, strBusnsDt, "0")
+                strArrTran = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFasTxnID, Nothing, strBusnDt, "0")
                 If strArrTran(0) = "-1" Then
 
                     If strOPRTN = "V" Then
@@ -1967,12 +1962,12 @@ Public Class OM_MiscTrans_CRVSO
 
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsMiscTxn)
 
-                        strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnsDt
+                        strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strArrTran(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                     ElseIf strOPRTN = "M" And strArrTran(0) = "-1" Then
-                        strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnsDt
+                        strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnDt
                         strArrTran = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If strArrTran(0) = "-1" Then
                             strArrTran = FnChkRtnDS(objTTDepr.FnXMLToDS(strArrTran(1), ""), XMLstr)
@@ -1987,7 +1982,7 @@ Public Class OM_MiscTrans_CRVSO
 
                     End If
                 ElseIf strOPRTN = "M" And strArrTran(0) = "0" Then
-                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnsDt
+                    strScrMVal = strIBTNo & "|" & strFasTxnID & "|" & strBusnDt
                     strArrTran = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strArrTran(0) = "-1" Then
                         strArrTran = FnChkRtnDS(objTTDepr.FnXMLToDS(strArrTran(1), ""), XMLstr)
