@@ -216,15 +216,15 @@ Public Class OM_MiscTrans_CRV_bulk
             If StrArr(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(StrArr(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    Dim DSView As New DataSet
+                    Dim dsRecStat As New DataSet
                     ' A new record has no stored status yet, so only existing records load the
                     ' modified flag, user and date.
                     FetchRecList = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
                     If FetchRecList(0) = "-1" Then
-                        DSView = objTTDepr.FnXMLToDS(FetchRecList(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DSView.Tables(0).Rows(0)("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DSView.Tables(0).Rows(0)("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", DSView.Tables(0).Rows(0)("LstModDt"))
+                        dsRecStat = objTTDepr.FnXMLToDS(FetchRecList(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0)("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0)("LstModDt"))
                     End If
                 End If
                 StrArr(0) = "-1"
@@ -543,12 +543,12 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim dsTranMst = New DataSet
             Dim dsTranDet = New DataSet
             Dim StrArr(2), strArrRtn(2), StrArr1(2) As String
-            Dim strCashHd As String = ""
+            Dim strFASRecs As String = ""
             Dim strFasDet As String = ""
             Dim strMiscHd As String
             Dim strMiscDet As String
-            Dim strDelXML As String
-            Dim strArrErr, strArrRtn1 As String
+            Dim strLdgrXML As String
+            Dim strDelRowsXML, strDelLdgrXML As String
             Dim StrErr As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
@@ -576,9 +576,9 @@ Public Class OM_MiscTrans_CRV_bulk
                         FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
 
                         ' FAS postings are prepared only when the record is approved in this call.
-                        ' On the queued path strCashHd and strFasDet stay "".
+                        ' On the queued path strFASRecs and strFasDet stay "".
                         FnInitDSForFAS()
-                        strCashHd = FnBuildFASRecs(dsTranMst, dsTranDet)
+                        strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                         FnInitFASDS()
                         strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
@@ -609,7 +609,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
                     FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                     FnInitDSForFAS()
-                    strCashHd = FnBuildFASRecs(dsTranMst, dsTranDet)
+                    strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                     FnInitFASDS()
                     strFasDet = FnBuildFASDet(dsTranMst, dsTranDet)
@@ -621,7 +621,7 @@ Public Class OM_MiscTrans_CRV_bulk
             ' dsTranDet, so it would fail on an empty table if it ran first.
             strMiscHd = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
             strMiscDet = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
-            strDelXML = FnBuildHdrDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             ' The transaction begins only after all XML is built. Sequence numbers drawn by the
             ' builders are therefore taken before it starts.
@@ -643,10 +643,10 @@ Public Class OM_MiscTrans_CRV_bulk
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    ' strDelXML holds the per-row ledger XML from FnBuildHdrDS. The third argument
-                    ' carries rows to remove and is empty on insert. strCashHd and strFasDet stay
+                    ' strLdgrXML holds the per-row ledger XML from FnBuildHdrDS. The third argument
+                    ' carries rows to remove and is empty on insert. strFASRecs and strFasDet stay
                     ' "" unless the record was approved in this call.
-                    StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXML, "", strCashHd, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     ' A draft-based save deletes its draft only after the posting succeeds. If the
                     ' draft cannot be deleted, P027 is added and "0" rolls everything back.
@@ -668,20 +668,20 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' TranDet_DelRows holds row fragments without a root element. They are wrapped in
                 ' NewDataSet before parsing, and an empty value means no rows were deleted.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    strArrErr = ""
-                    strArrRtn1 = ""
+                    strDelRowsXML = ""
+                    strDelLdgrXML = ""
                 Else
-                    strArrErr = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
-                    strArrRtn1 = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strArrErr, ""))
+                    strDelRowsXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>"
+                    strDelLdgrXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelRowsXML, ""))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, System.Data.IsolationLevel.ReadCommitted) ''Begining Transaction
                 strTxnFlg = "Y"
-                StrArr = objDAL.FnModifyMiscTran(strUnqID, strMiscHd, strMiscDet, strArrErr, strMnuID, strOPRTN, strLang, Xmlstr)
+                StrArr = objDAL.FnModifyMiscTran(strUnqID, strMiscHd, strMiscDet, strDelRowsXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If StrArr(0) = "-1" Then
                     StrErrMsg = StrArr(1)
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXML, strArrRtn1, strCashHd, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strDelLdgrXML, strFASRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If StrArr(0) <> "-1" Then
                         StrErrMsg = StrArr(1)
                     End If
@@ -701,7 +701,7 @@ Public Class OM_MiscTrans_CRV_bulk
 
             ElseIf strOPRTN = "A" Then
 
-                strArrErr = ""
+                strDelRowsXML = ""
                 strMsgs = ""
                 objTxn.FuncBeginTransaction(strUnqID, System.Data.IsolationLevel.ReadCommitted) ''Begining Transaction
                 strTxnFlg = "Y"
@@ -709,11 +709,11 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' below, and any other answer leaves StrArr(0) as returned, which rolls back.
                 StrArr = objUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, strOprBrID, strUsrID, strLogDtTime)
                 If StrArr(0) = "1" Then
-                    StrArr = objDAL.FnApproveMiscTran(strUnqID, strMiscHd, strMiscDet, strArrErr, strMnuID, strOPRTN, strLang, Xmlstr)
+                    StrArr = objDAL.FnApproveMiscTran(strUnqID, strMiscHd, strMiscDet, strDelRowsXML, strMnuID, strOPRTN, strLang, Xmlstr)
                     If StrArr(0) = "-1" Then
                         StrErrMsg = StrArr(1)
                         objILP.ScrXmlCaption = XMLCaption
-                        StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strDelXML, "", strCashHd, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        StrArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFasDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     End If
                     If strOPRTN = "A" And StrArr(0) = "-1" Then
                         Dim Preadv As String
@@ -866,7 +866,7 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim dsTxnParam, dsTranParam, dsDRBRS As New DataSet
             Dim dsParam As DataSet
             Dim iCount, insGrpNo, delCnt As Integer
-            Dim strPrdId, strOpr, strOptn, strOPID As String
+            Dim strPrdId, strGLHeadID, strTxnType, strOPID As String
             insGrpNo = 0
             ' The first pass finds the highest TxnInsGrpSlNo already in use. For example, grid
             ' rows 1, 3 and blank plus a deleted row 4 give insGrpNo 4, so the blank row gets 5.
@@ -896,8 +896,8 @@ Public Class OM_MiscTrans_CRV_bulk
                 MiscTxnDetDR = dsMiscDet.Tables("MiscTxnDet").NewRow()
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(MiscTxnDetDR)
                 strPrdId = dsTranDet.Tables(0).Rows(iCount)("PrdID")
-                strOpr = dsTranDet.Tables(0).Rows(iCount)("GLHeadID")
-                strOptn = dsTranDet.Tables(0).Rows(iCount)("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(iCount)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(iCount)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iCount)("OptnTypeID")
                 ' Only the first grid row may take its operation ID from BOID. Later rows always
                 ' look it up by credit or debit, and the credit lookup is still made for the first
@@ -930,7 +930,7 @@ Public Class OM_MiscTrans_CRV_bulk
                 ' PrdType comes from the second table returned by FnFetchOprId. It names the
                 ' sequence for new transaction IDs.
                 strPRDTy = dsParam.Tables(1).Rows(0)("PrdType")
-                dsTranParam = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strOpr, IIf(strOptn = "Debit", "D", "C"), strOPID, strOptnTypeID)
+                dsTranParam = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOPID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(iCount)
                     ' A new slot number is written both into the outgoing row and back into
                     ' dsTranDet. The ledger builder and the grid XML returned to the page then
@@ -1009,15 +1009,15 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim dsTranParam, dsBRS As New DataSet
             Dim dsDtlLdgr As New DataSet
             Dim dsParam As DataSet
-            Dim iCount, iCount1, iount3 As Integer
-            Dim strCashPrdTy, strPrdId, strOpr, strOptn As String
-            Dim strOptnType, strXML As String
+            Dim iCount, iCount1, intSlNo As Integer
+            Dim strCashPrdTy, strPrdId, strGLHeadID, strTxnType As String
+            Dim strOprID, strXML As String
             iCount = 0
             dsParam = New DataSet
             dsTranParam = New DataSet
             dsBRS = New DataSet
             dsDtlLdgr = New DataSet
-            iount3 = intFinVal
+            intSlNo = intFinVal
             ' DataColumnCollection.Add throws on a duplicate name. This method therefore runs at
             ' most once after each FnInitOwnDetlDS, and FnSetMiscTran calls FnInitializesDS before
             ' it.
@@ -1115,11 +1115,11 @@ Public Class OM_MiscTrans_CRV_bulk
                 OwnDetDR = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(OwnDetDR)
                 strPrdId = dsTranDet.Tables(0).Rows(iCount1)("PrdID")
-                strOpr = dsTranDet.Tables(0).Rows(iCount1)("GLHeadID")
-                strOptn = dsTranDet.Tables(0).Rows(iCount1)("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(iCount1)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(iCount1)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iCount1)("OptnTypeID")
-                strOptnType = dsOwnHdr.Tables(0).Rows(iCount)("OprID")
-                dsTranParam = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strOpr, IIf(strOptn = "Debit", "D", "C"), strOptnType, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(iCount)("OprID")
+                dsTranParam = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(iCount)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsTranParam.Tables(0).Rows(0)("OptnType")
@@ -1156,14 +1156,14 @@ Public Class OM_MiscTrans_CRV_bulk
                         If iCount1 <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strOptn = "Credit" Then
+                            If strTxnType = "Credit" Then
                                 .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsHdrLdgrParam.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If strOptn = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsHdrLdgrParam.Tables(0).Rows(0)("OprtnId")
@@ -1185,8 +1185,8 @@ Public Class OM_MiscTrans_CRV_bulk
                     .Item("Narration") = dsTranDet.Tables(0).Rows(iCount1)("Narration")
                     .Item("HdrUnqID") = iCount1 + 1
                     If dsTranDet.Tables(0).Rows(iCount1)("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = iount3 + 1
-                        iount3 = iount3 + 1
+                        .Item("InsGrpSlNo") = intSlNo + 1
+                        intSlNo = intSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(iCount1)("TxnInsGrpSlNo")
                     End If
@@ -1194,7 +1194,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strCashPrdTy
-                    .Item("TxnType") = IIf(strOptn = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
                 strXML = strXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
@@ -1218,8 +1218,8 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim dsDtlLdgr As New DataSet
             Dim dsParam As DataSet
             Dim iCount, iCount1 As Integer
-            Dim strCashPrdTy, strPrdId, strOpr, strOptn As String
-            Dim strOptnType, strXML As String
+            Dim strCashPrdTy, strPrdId, strGLHeadID, strTxnType As String
+            Dim strOprID, strXML As String
             iCount = 0
             dsParam = New DataSet
             dsTranParam = New DataSet
@@ -1279,11 +1279,11 @@ Public Class OM_MiscTrans_CRV_bulk
                 OwnDetDR = dsOwnDet.Tables("DetailLdgr").NewRow()
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(OwnDetDR)
                 strPrdId = dsTranDet.Tables(0).Rows(iCount1)("PrdID")
-                strOpr = dsTranDet.Tables(0).Rows(iCount1)("GLHeadID")
-                strOptn = dsTranDet.Tables(0).Rows(iCount1)("TxnType")
+                strGLHeadID = dsTranDet.Tables(0).Rows(iCount1)("GLHeadID")
+                strTxnType = dsTranDet.Tables(0).Rows(iCount1)("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(iCount1)("OptnTypeID")
-                strOptnType = dsOwnHdr.Tables(0).Rows(iCount)("OprID")
-                dsTranParam = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strOpr, IIf(strOptn = "Debit", "D", "C"), strOptnType, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(iCount)("OprID")
+                dsTranParam = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(iCount)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsTranParam.Tables(0).Rows(0)("OptnType")
@@ -1301,14 +1301,14 @@ Public Class OM_MiscTrans_CRV_bulk
                         If iCount1 <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         Else
-                            If strOptn = "Credit" Then
+                            If strTxnType = "Credit" Then
                                 .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsHdrLdgrParam.Tables(0).Rows(0)("OprtnId")
                             End If
                         End If
                     Else
-                        If strOptn = "Credit" Then
+                        If strTxnType = "Credit" Then
                             .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsHdrLdgrParam.Tables(0).Rows(0)("OprtnId")
@@ -1631,11 +1631,11 @@ Public Class OM_MiscTrans_CRV_bulk
             Dim strBrnchID As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             strConn = objBConfg.GetCnStr
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            Dim strScrCode As String
-            strScrCode = "VchrLst"
-
             Dim strReportName As String
-            strReportName = objTTDepr.FnDSToXML(dsOM)
+            strReportName = "VchrLst"
+
+            Dim strScrXML As String
+            strScrXML = objTTDepr.FnDSToXML(dsOM)
             Dim dsRPT = New DataSet
             ' The second column of TBLCONTROL holds XML that must yield at least two rows. Both
             ' rows get the same voucher filter.
@@ -1665,7 +1665,7 @@ Public Class OM_MiscTrans_CRV_bulk
             ' AllowOverride True skips the rule validation and goes straight to building the
             ' report.
             If AllowOverride <> "True" Then
-                StrArr = objbr.FnBrValidation(strMnuID, strReportName, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
+                StrArr = objbr.FnBrValidation(strMnuID, strScrXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 StrArr(0) = "-1"
             End If
@@ -1673,7 +1673,7 @@ Public Class OM_MiscTrans_CRV_bulk
             If StrArr(0) = 0 Then
             Else
                 StrArr(0) = "-1"
-                StrArr = objReports.FnGetParamByOrder(strUnqID, strScrCode)
+                StrArr = objReports.FnGetParamByOrder(strUnqID, strReportName)
                 If StrArr(0) = "-1" Then
                     DSParam = objTTDepr.FnXMLToDS(StrArr(1), "")
                     ReDim strArrParam(DSParam.Tables(0).Rows.Count - 1)
@@ -1700,7 +1700,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     ' The connection is released before the report is rendered. The Finally block
                     ' closes the same key again.
                     objTxn.FuncCloseConnection(strUnqID)
-                    ReportUrl = objViewReport.ViewReport(strUnqID, strScrCode, strUsrID, strArrParam, Nothing, Nothing)
+                    ReportUrl = objViewReport.ViewReport(strUnqID, strReportName, strUsrID, strArrParam, Nothing, Nothing)
                     StrArr(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0)("URL") = ReportUrl
                     VchId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
@@ -1744,10 +1744,9 @@ Public Class OM_MiscTrans_CRV_bulk
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Try
             Dim strArr(2), StrArrchk(2) As String
-            Dim IBTNo, strFASTxnId, strBusnsDt, strSubXML As String
+            Dim IBTNo, strFASTxnId, strBusnDt, strSubXML As String
             Dim DS As DataSet
             DS = New DataSet
-            Dim objDALCBS As WELNONO.FAS.DAL.DAL_MiscTrans_CRV_bulk = objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTxnFlg = "Y"
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")) = "" Then
@@ -1755,8 +1754,8 @@ Public Class OM_MiscTrans_CRV_bulk
             End If
             IBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
             strFASTxnId = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            strBusnsDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            StrArrchk = objDALCBS.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnId, strSubXML, strBusnsDt, "0")
+            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            StrArrchk = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnId, strSubXML, strBusnDt, "0")
             If StrArrchk(0) = "-1" Then
                 If strOPRTN = "V" Then
                     DS = objTTDepr.FnXMLToDS(StrArrchk(1), "")
@@ -1764,11 +1763,11 @@ Public Class OM_MiscTrans_CRV_bulk
                     DS.Tables(0).Columns.Remove("FASTxnID")
                     DS.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(DS)
-                    strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnsDt
+                    strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     StrArrchk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And StrArrchk(0) = "-1" Then
-                    strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnsDt
+                    strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnDt
                     StrArrchk = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If StrArrchk(0) = "-1" Then
                         StrArrchk = FnChkRtnDS(objTTDepr.FnXMLToDS(StrArrchk(1), ""), XMLstr, "")
@@ -1780,7 +1779,7 @@ Public Class OM_MiscTrans_CRV_bulk
                     StrArrchk(2) = "0"
                 End If
             ElseIf strOPRTN = "M" And StrArrchk(0) = "0" Then
-                strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnsDt
+                strScrMVal = IBTNo & "|" & strFASTxnId & "|" & strBusnDt
                 StrArrchk = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If StrArrchk(0) = "-1" Then
                     StrArrchk = FnChkRtnDS(objTTDepr.FnXMLToDS(StrArrchk(1), ""), XMLstr, "")
