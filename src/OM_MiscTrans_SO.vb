@@ -200,13 +200,13 @@ UpdateXML:  '-------------------------------------------------------------------
             If ArrOfArr(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(ArrOfArr(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    Dim dsTranDt As New DataSet
+                    Dim dsRecStat As New DataSet
                     ArrStr = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
                     If ArrStr(0) = "-1" Then
-                        dsTranDt = objTTDepr.FnXMLToDS(ArrStr(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsTranDt.Tables(0).Rows(0).Item("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsTranDt.Tables(0).Rows(0).Item("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsTranDt.Tables(0).Rows(0).Item("LstModDt"))
+                        dsRecStat = objTTDepr.FnXMLToDS(ArrStr(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0).Item("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0).Item("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0).Item("LstModDt"))
                     End If
                 End If
                 ArrOfArr(0) = "-1" : ArrOfArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -457,7 +457,7 @@ UpdateXML:  '-------------------------------------------------------------------
         Dim strGLHeadID, strlnInsGrID As String
         Dim strIBTNo As String
         Try
-            Dim strOpTyp, strOprID, TranHdrValue, TranDetValue, strTxnCur, strAvlbDt, strEntDt, strEntSDt, strEntDDt, strEntURDt, strDepPr, DelXMl, DsXmlOwnHdr, strOprtTyp As String
+            Dim strOpTyp, strOprID, TranHdrValue, TranDetValue, strTxnCur, strAvlbDt, strEntDt, strEntSDt, strEntDDt, strEntURDt, strDepPr, DelXMl, strLdgrXML, strDelLdgrXML As String
             Dim ArrOfArr(2), arrstrConfirmFnReturn(2), arrstrProdVal(2), arrstrComnFnReturn(2) As String
             Dim dsFDConfHdr, dsTranDet As New DataSet
             Dim strErrorCode As String = ""
@@ -520,7 +520,7 @@ UpdateXML:  '-------------------------------------------------------------------
             FnInitializesDS()
             TranHdrValue = FnBuildMiscTxnHdrDS(dsConfHdr, dsTranDet)
             TranDetValue = FnBuildMiscTxnDetDS(dsConfHdr, dsTranDet)
-            DsXmlOwnHdr = FnBuildHdrDS(dsConfHdr, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsConfHdr, dsTranDet)
             If strOPRTN = "NC" Or strOPRTN = "GC" Then    '-- InTransaction
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
                 strTxnFlg = "Y"
@@ -538,7 +538,7 @@ UpdateXML:  '-------------------------------------------------------------------
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
                     objILP.ScrXmlCaption = XMLCaption
-                    ArrOfArr = objILP.FnInsertInstLdgrEntry(strUnqID, DsXmlOwnHdr, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    ArrOfArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If strOPRTN = "GC" And ArrOfArr(0) = "-1" Then
                         ArrOfArr = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                         If ArrOfArr(0) = "0" Then
@@ -555,10 +555,10 @@ UpdateXML:  '-------------------------------------------------------------------
             ElseIf strOPRTN = "MC" Then  '-- ModifiedRecords 
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
                     DelXMl = ""
-                    strOprtTyp = ""
+                    strDelLdgrXML = ""
                 Else
                     DelXMl = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    strOprtTyp = FnBuildDelXMl(dsConfHdr, objTTDepr.FnXMLToDS(DelXMl, ""))
+                    strDelLdgrXML = FnBuildDelXMl(dsConfHdr, objTTDepr.FnXMLToDS(DelXMl, ""))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -571,7 +571,7 @@ UpdateXML:  '-------------------------------------------------------------------
                     End If
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    ArrOfArr = objILP.FnInsertInstLdgrEntry(strUnqID, DsXmlOwnHdr, strOprtTyp, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    ArrOfArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strDelLdgrXML, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If ArrOfArr(0) <> "-1" Then
                         StrErrMsg = ArrOfArr(1)
                     End If
@@ -587,7 +587,7 @@ UpdateXML:  '-------------------------------------------------------------------
                     StrErrMsg = ArrOfArr(1)
                 End If
             ElseIf strOPRTN = "A" Then  '-- Approve the record
-                strOprtTyp = ""
+                strDelLdgrXML = ""
                 strMsgs = ""
                 With objUnAuth
                     '-- InTransaction
@@ -598,11 +598,11 @@ UpdateXML:  '-------------------------------------------------------------------
                         If strOPRTN = "A" Then
                             FnInsertOffiNoteAttch(TranHdrValue, strMnuID, AllowOverride)
                         End If
-                        ArrOfArr = objDAL.FnApproveMiscTran(strUnqID, TranHdrValue, TranDetValue, strOprtTyp, strMnuID, strOPRTN, strLang, Xmlstr)
+                        ArrOfArr = objDAL.FnApproveMiscTran(strUnqID, TranHdrValue, TranDetValue, strDelLdgrXML, strMnuID, strOPRTN, strLang, Xmlstr)
                         If ArrOfArr(0) = "-1" Then
                             StrErrMsg = ArrOfArr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            ArrOfArr = objILP.FnInsertInstLdgrEntry(strUnqID, DsXmlOwnHdr, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            ArrOfArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If ArrOfArr(0) = "-1" Then
                             strMsgs = ""
@@ -736,7 +736,7 @@ UpdateXML:  '-------------------------------------------------------------------
         Try
             Dim drDetNew As DataRow
             Dim dst, dsTranDetDel As New DataSet
-            Dim strOprId, strGlHdID, strPrdType, strLdgr, strOpty As String
+            Dim strTxnType, strGlHdID, strPrdID, strLdgr, strOprID As String
             Dim strAmt As String
             Dim intLastInstNo As Integer
             Dim intI As Integer
@@ -763,31 +763,31 @@ UpdateXML:  '-------------------------------------------------------------------
                 drDetNew = dsMiscDet.Tables("MiscTxnDet").NewRow
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(drDetNew)
                 strGlHdID = dsTranDet.Tables(0).Rows(intI).Item("GLHeadID")
-                strPrdType = dsTranDet.Tables(0).Rows(intI).Item("PrdID")
-                strOprId = dsTranDet.Tables(0).Rows(intI).Item("TxnType")
+                strPrdID = dsTranDet.Tables(0).Rows(intI).Item("PrdID")
+                strTxnType = dsTranDet.Tables(0).Rows(intI).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intI).Item("OptnTypeID")
                 If intI = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(intI).Item("BOID")) <> "" Then
-                        strOpty = dsTranDet.Tables(0).Rows(intI).Item("BOID")
-                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
+                        strOprID = dsTranDet.Tables(0).Rows(intI).Item("BOID")
+                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
                     ElseIf dsTranDet.Tables(0).Rows(intI).Item("TxnType") = "Credit" Then
-                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
-                        strOpty = dstTxn.Tables(0).Rows(0).Item("OprtnId")
+                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprID = dstTxn.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdType)
-                        strOpty = dstTxn.Tables(0).Rows(0).Item("OprtnId")
+                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprID = dstTxn.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(intI).Item("TxnType") = "Credit" Then
-                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdType)
-                        strOpty = dstTxn.Tables(0).Rows(0).Item("OprtnId")
+                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdID)
+                        strOprID = dstTxn.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdType)
-                        strOpty = dstTxn.Tables(0).Rows(0).Item("OprtnId")
+                        dstTxn = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdID)
+                        strOprID = dstTxn.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
                 strLdgr = dstTxn.Tables(1).Rows(0).Item("PrdType")
-                dst = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGlHdID, IIf(strOprId = "Debit", "D", "C"), strOpty, strOptnTypeID)
+                dst = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHdID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(intI)
                     If Trim(dsTranDet.Tables(0).Rows(intI).Item("TxnInsGrpSlNo")) = "" Then
                         .Item("TxnInsGrpSlNo") = intLastInstNo + 1
@@ -811,7 +811,7 @@ UpdateXML:  '-------------------------------------------------------------------
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strOpty
+                    .Item("OprID") = strOprID
                     .Item("OptnType") = dst.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(intI).Item("OptnTypeID")
                     .Item("OptnID") = dst.Tables(0).Rows(0).Item("OptnId")
@@ -846,8 +846,8 @@ UpdateXML:  '-------------------------------------------------------------------
         Try
             Dim intLastInstNo, intI, intCount As Integer
             Dim drHdrNew, drOwnDetlNew As DataRow
-            Dim strOprId, strOpty, strGlHdID, strPrdType, dsNewXml, strPrdID, strOpty1, strNewOp As String
-            Dim dsHdr, dsDet, dsTxnOprn, dsTxnOprnr As New DataSet
+            Dim strTxnType, strOprID, strGlHdID, strPrdType, strLdgrXML, strPrdID, strOpty1, strNewOp As String
+            Dim dsContraCr, dsContraDr, dsTxnOprn, dsTxnOprnr As New DataSet
             Dim dst As New DataSet
             intCount = 0
             intLastInstNo = intFinVal
@@ -857,8 +857,8 @@ UpdateXML:  '-------------------------------------------------------------------
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drHdrNew)
                 dsTxnOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intI).Item("PrdID"))
                 dsTxnOprnr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intI).Item("PrdID"))
-                dsHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strPrdType = dsTxnOprn.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCount)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intI).Item("BrID")
@@ -933,15 +933,15 @@ UpdateXML:  '-------------------------------------------------------------------
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                dsNewXml = dsNewXml & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 drOwnDetlNew = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drOwnDetlNew)
                 strPrdID = dsTranDet.Tables(0).Rows(intI).Item("PrdID")
                 strGlHdID = dsTranDet.Tables(0).Rows(intI).Item("GLHeadID")
-                strOprId = dsTranDet.Tables(0).Rows(intI).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intI).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intI).Item("OptnTypeID")
-                strOpty = dsOwnHdr.Tables(0).Rows(intCount).Item("OprID")
-                dst = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHdID, IIf(strOprId = "Debit", "D", "C"), strOpty, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(intCount).Item("OprID")
+                dst = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHdID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCount)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dst.Tables(0).Rows(0).Item("OptnType")
@@ -972,17 +972,17 @@ UpdateXML:  '-------------------------------------------------------------------
                         If intI <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprId = "Credit" Then
-                                .Item("ContraOprtnID") = dsDet.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsHdr.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprId = "Credit" Then
-                            .Item("ContraOprtnID") = dsDet.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsHdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1009,15 +1009,15 @@ UpdateXML:  '-------------------------------------------------------------------
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = strPrdType
-                    .Item("TxnType") = IIf(strOprId = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                dsNewXml = dsNewXml & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                dsNewXml = dsNewXml & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return dsNewXml
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1029,8 +1029,8 @@ UpdateXML:  '-------------------------------------------------------------------
         Try
             Dim intI, intCount As Integer
             Dim drHdrNew, drOwnDetlNew As DataRow
-            Dim strOprId, strOpty, strGlHdID, strPrdType, dsNewXml, dsPrd, strLdgr1, strNewOp As String
-            Dim dsHdr, dsDet, dsTxnOprn, dsTxnOprnr As New DataSet
+            Dim strTxnType, strOprID, strGlHdID, strPrdID, strLdgrXML, dsPrd, strLdgr1, strNewOp As String
+            Dim dsContraCr, dsContraDr, dsTxnOprn, dsTxnOprnr As New DataSet
             Dim dst As New DataSet
             intCount = 0
             For intI = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1038,8 +1038,8 @@ UpdateXML:  '-------------------------------------------------------------------
                 dsOwnHdr.Tables("HeaderLdgr").Rows.Add(drHdrNew)
                 dsTxnOprn = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(intI).Item("PrdID"))
                 dsTxnOprnr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intI).Item("PrdID"))
-                dsHdr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strLdgr1 = dsTxnOprn.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(intCount)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intI).Item("BrID")
@@ -1080,15 +1080,15 @@ UpdateXML:  '-------------------------------------------------------------------
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                dsNewXml = dsNewXml & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
                 drOwnDetlNew = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drOwnDetlNew)
-                strPrdType = dsTranDet.Tables(0).Rows(intI).Item("PrdID")
+                strPrdID = dsTranDet.Tables(0).Rows(intI).Item("PrdID")
                 strGlHdID = dsTranDet.Tables(0).Rows(intI).Item("GLHeadID")
-                strOprId = dsTranDet.Tables(0).Rows(intI).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intI).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intI).Item("OptnTypeID")
-                strOpty = dsOwnHdr.Tables(0).Rows(intCount).Item("OprID")
-                dst = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdType, strGlHdID, IIf(strOprId = "Debit", "D", "C"), strOpty, strOptnTypeID)
+                strOprID = dsOwnHdr.Tables(0).Rows(intCount).Item("OprID")
+                dst = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdID, strGlHdID, IIf(strTxnType = "Debit", "D", "C"), strOprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(intCount)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dst.Tables(0).Rows(0).Item("OptnType")
@@ -1106,17 +1106,17 @@ UpdateXML:  '-------------------------------------------------------------------
                         If intI <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprId = "Credit" Then
-                                .Item("ContraOprtnID") = dsDet.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
-                                .Item("ContraOprtnID") = dsHdr.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprId = "Credit" Then
-                            .Item("ContraOprtnID") = dsDet.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsHdr.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                     .Item("TxnBrID") = ""
@@ -1140,12 +1140,12 @@ UpdateXML:  '-------------------------------------------------------------------
                     .Item("Ldgr") = strLdgr1
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                dsNewXml = dsNewXml & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                dsNewXml = dsNewXml & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                strLdgrXML = strLdgrXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return dsNewXml
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1429,12 +1429,12 @@ UpdateXML:  '-------------------------------------------------------------------
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Try
             Dim strReceiptNumber As String
-            Dim strreceiptFld(), strReceiptId() As String
+            Dim strParamFld(), strParamTbl() As String
             Dim strRprtUrl As String = ""
             Dim strParamNa() As String
             Dim ArrOfArr(2), ArrP(3), arrstrViewMSG() As String
 
-            Dim dsVchDet, dsCBS, dsAC As New DataSet
+            Dim dsVchDet, dsRepParam, dsAC As New DataSet
             Dim strVchr, strVchNo, strCurDate, newXML As String
             Dim StrMsg As String
             objXMLMsg.FuncGetXMLString(strXML, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -1489,23 +1489,23 @@ UpdateXML:  '-------------------------------------------------------------------
                 ArrOfArr(0) = "-1"
                 ArrOfArr = objReports.FnGetParamByOrder(strUnqID, strReportId)
                 If ArrOfArr(0) = "-1" Then
-                    dsCBS = objTTDepr.FnXMLToDS(ArrOfArr(1), "")
-                    ReDim strParamNa(dsCBS.Tables(0).Rows.Count - 1)
-                    ReDim strreceiptFld(dsCBS.Tables(0).Rows.Count - 1)
-                    ReDim strReceiptId(dsCBS.Tables(0).Rows.Count - 1)
-                    For intI = 0 To dsCBS.Tables(0).Rows.Count - 1
-                        strParamNa(intI) = dsCBS.Tables(0).Rows(intI).Item("ParameterName")
-                        strReceiptId(intI) = dsCBS.Tables(0).Rows(intI).Item("ParamTblName")
-                        strreceiptFld(intI) = dsCBS.Tables(0).Rows(intI).Item("ParameterField")
-                        strXMLStr = dsCBS.Tables(0).Rows(intI).Item("ParamSection")
+                    dsRepParam = objTTDepr.FnXMLToDS(ArrOfArr(1), "")
+                    ReDim strParamNa(dsRepParam.Tables(0).Rows.Count - 1)
+                    ReDim strParamFld(dsRepParam.Tables(0).Rows.Count - 1)
+                    ReDim strParamTbl(dsRepParam.Tables(0).Rows.Count - 1)
+                    For intI = 0 To dsRepParam.Tables(0).Rows.Count - 1
+                        strParamNa(intI) = dsRepParam.Tables(0).Rows(intI).Item("ParameterName")
+                        strParamTbl(intI) = dsRepParam.Tables(0).Rows(intI).Item("ParamTblName")
+                        strParamFld(intI) = dsRepParam.Tables(0).Rows(intI).Item("ParameterField")
+                        strXMLStr = dsRepParam.Tables(0).Rows(intI).Item("ParamSection")
                         If strXMLStr = "D" Then
-                            strParamNa(intI) = strParamNa(intI) & "=" & FnGetFldValues(dsNewXml, strReceiptId(intI), strreceiptFld(intI))
+                            strParamNa(intI) = strParamNa(intI) & "=" & FnGetFldValues(dsNewXml, strParamTbl(intI), strParamFld(intI))
                         ElseIf strXMLStr = "H" Then
-                            strParamNa(intI) = strParamNa(intI) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strreceiptFld(intI))
+                            strParamNa(intI) = strParamNa(intI) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strParamFld(intI))
                         ElseIf strXMLStr = "X" Then
                             strParamNa(intI) = strParamNa(intI) & "=" & strRprtUrl
                         ElseIf strXMLStr = "V" Then
-                            strParamNa(intI) = strParamNa(intI) + "=" + dsCBS.Tables(0).Rows(intI).Item("ParamValue")
+                            strParamNa(intI) = strParamNa(intI) + "=" + dsRepParam.Tables(0).Rows(intI).Item("ParamValue")
                         End If
                     Next
                     objTxn.FuncCloseConnection(strUnqID)
