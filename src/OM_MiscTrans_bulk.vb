@@ -140,10 +140,10 @@ Partial Public Class OM_MiscTrans_bulk
             Dim Vchcount() As String
             Dim dsTrnHdr, dsTrnDtls As DataSet
             Dim strFASTxnID As String
-            Dim strDate As String
+            Dim strIBTNo As String
             Dim chkstatus() As String = New String(2) {}
             Dim GenParams() As String = New String(2) {}
-            Dim strTxnxml As String
+            Dim strBusnDt As String
             dsTrnDtls = New DataSet
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -197,9 +197,9 @@ Partial Public Class OM_MiscTrans_bulk
                     If Not (dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0") Then
                         arrStrBRValidateRes = objBL.FnKeyFiledValdtion(strUnqID, XMLStr)
                         If arrStrBRValidateRes(0) = "-1" Then
-                            strDate = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-                            strTxnxml = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                            chkstatus = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strDate, strTxnxml)
+                            strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                            strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+                            chkstatus = objDAL.FnIBTMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strIBTNo, strBusnDt)
                             If chkstatus(0) = "-1" Then
 
                                 ds = objTTDepr.FnXMLToDS(chkstatus(1))
@@ -569,18 +569,18 @@ Partial Public Class OM_MiscTrans_bulk
     ''' </summary>
     Private Function FnSetMiscTran(ByVal Xmlstr As String, ByVal AllowOverride As Boolean)
         Try
-            Dim dsotherdet As New DataSet
             Dim dsTranDet As New DataSet
+            Dim dsTranMst As New DataSet
             Dim arrRes(2) As String
-            Dim real() As String = New String(2) {}
-            Dim ArrHDU(2) As String
+            Dim arrRet() As String = New String(2) {}
+            Dim arrApprv(2) As String
             Dim HdrXML As String
-            Dim DetailXML As String
+            Dim DelRowsXML As String
             Dim DelLdgrXml As String
-            Dim DelString As String
+            Dim DetXML As String
             Dim ErrCode As String
             Dim LdgrXml As String
-            Dim HeaderXML As String = ""
+            Dim FASRecsXML As String = ""
             Dim strFasTxnXML As String = ""
             Dim BusnsDt As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -591,60 +591,60 @@ Partial Public Class OM_MiscTrans_bulk
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
             strDispFld = ""
             ' This copy becomes the header set. The builders read dsTranMst.Tables(0).Rows(0) as
-            ' the header, so every other table in front of it must be removed here. dsotherdet
+            ' the header, so every other table in front of it must be removed here. dsTranDet
             ' holds the grid lines instead.
-            dsTranDet = dsOM.Copy
-            dsotherdet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"))
-            dsTranDet.Tables.Remove("INT_tMiscTxnDet")
-            dsTranDet.Tables.Remove("TBLCONTROLDEF")
-            dsTranDet.Tables.Remove("TBLCONTROL")
-            dsTranDet.Tables.Remove("TBLOMTASK")
+            dsTranMst = dsOM.Copy
+            dsTranDet = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml"))
+            dsTranMst.Tables.Remove("INT_tMiscTxnDet")
+            dsTranMst.Tables.Remove("TBLCONTROLDEF")
+            dsTranMst.Tables.Remove("TBLCONTROL")
+            dsTranMst.Tables.Remove("TBLOMTASK")
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' FnChkApprv returning "0" means no checker is needed. The entry is stamped as
                 ' approved by "Auto" and the FAS voucher XML is built now, so the ledger is posted
                 ' straight away. Otherwise it waits, marked SendToEdit.
-                ArrHDU = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If ArrHDU(0) = "0" Then
-                    'to build dataset dsTranDet to build Ldgrs
-                    FnAssignToDS(dsTranDet, "LSTAPPRVDBY", "Auto")
-                    FnAssignToDS(dsTranDet, "LSTAPPRVDDT", strLogDtTime)
-                    FnAssignToDS(dsTranDet, "APPROVE", "Y")
-                    FnAssignToDS(dsTranDet, "REJECT", "N")
-                    FnAssignToDS(dsTranDet, "SENDTOEDIT", "N")
+                arrApprv = objUnAuth.FnChkApprv(strUnqID, strMnuID)
+                If arrApprv(0) = "0" Then
+                    'to build dataset dsTranMst to build Ldgrs
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "Auto")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
+                    FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     FnInitDSForFAS()
                     ' FAS voucher XML is built only for entries posted now: auto-approved new
-                    ' entries and approvals. For other operations HeaderXML and strFasTxnXML stay
+                    ' entries and approvals. For other operations FASRecsXML and strFasTxnXML stay
                     ' empty when passed to ledger posting.
-                    HeaderXML = FnBuildFASRecs(dsTranDet, dsotherdet)
+                    FASRecsXML = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
-                    strFasTxnXML = FnBuildFASDet(dsTranDet, dsotherdet)
+                    strFasTxnXML = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     'if not approved
-                    FnAssignToDS(dsTranDet, "LSTAPPRVDBY", "")
-                    FnAssignToDS(dsTranDet, "LSTAPPRVDDT", "")
-                    FnAssignToDS(dsTranDet, "APPROVE", "N")
-                    FnAssignToDS(dsTranDet, "REJECT", "N")
-                    FnAssignToDS(dsTranDet, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDBY", "")
+                    FnAssignToDS(dsTranMst, "LSTAPPRVDDT", "")
+                    FnAssignToDS(dsTranMst, "APPROVE", "N")
+                    FnAssignToDS(dsTranMst, "REJECT", "N")
+                    FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
                 End If
-                FnAssignToDS(dsTranDet, "CRTDBY", strUsrID)
-                FnAssignToDS(dsTranDet, "CRTDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "CRTDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "CRTDDT", strLogDtTime)
             ElseIf strOPRTN = "MC" Then
-                'to build dataset dsTranDet to build Ldgrs
-                FnAssignToDS(dsTranDet, "LSTMODBY", strUsrID)
-                FnAssignToDS(dsTranDet, "LSTMODDT", strLogDtTime)
-                FnAssignToDS(dsTranDet, "APPROVE", "N")
-                FnAssignToDS(dsTranDet, "REJECT", "N")
-                FnAssignToDS(dsTranDet, "SENDTOEDIT", "Y")
+                'to build dataset dsTranMst to build Ldgrs
+                FnAssignToDS(dsTranMst, "LSTMODBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTMODDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "N")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "Y")
             ElseIf strOPRTN = "A" Then
-                FnAssignToDS(dsTranDet, "APPROVE", "Y")
-                FnAssignToDS(dsTranDet, "REJECT", "N")
-                FnAssignToDS(dsTranDet, "SENDTOEDIT", "N")
-                FnAssignToDS(dsTranDet, "LSTAPPRVDBY", strUsrID)
-                FnAssignToDS(dsTranDet, "LSTAPPRVDDT", strLogDtTime)
+                FnAssignToDS(dsTranMst, "APPROVE", "Y")
+                FnAssignToDS(dsTranMst, "REJECT", "N")
+                FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
+                FnAssignToDS(dsTranMst, "LSTAPPRVDBY", strUsrID)
+                FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                HeaderXML = FnBuildFASRecs(dsTranDet, dsotherdet)
+                FASRecsXML = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
-                strFasTxnXML = FnBuildFASDet(dsTranDet, dsotherdet)
+                strFasTxnXML = FnBuildFASDet(dsTranMst, dsTranDet)
 
             End If
             ' The builders below append rows to dsMiscHdr, dsMiscDet, dsOwnHdr and dsOwnDet and
@@ -653,20 +653,20 @@ Partial Public Class OM_MiscTrans_bulk
             FnInitializesDS()
 
             ' Order matters here. The header builder sets strIGrp. The detail builder then sets
-            ' intFinVal, fills missing TxnInsGrpSlNo and TxnIDHdr in dsotherdet, and fills
+            ' intFinVal, fills missing TxnInsGrpSlNo and TxnIDHdr in dsTranDet, and fills
             ' dsMiscDet. FnBuildHdrDS reads all of these, including dsMiscDet rows by the same
             ' index.
-            HdrXML = FnBuildMiscTxnHdrDS(dsTranDet, dsotherdet)
-            DelString = FnBuildMiscTxnDetDS(dsTranDet, dsotherdet)
+            HdrXML = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            DetXML = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
 
-            LdgrXml = FnBuildHdrDS(dsTranDet, dsotherdet)
+            LdgrXml = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' The transaction opens only after the XML is built. Sequence draws and lookups in
                 ' the builders run on the connection outside it.
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                arrRes = objDAL.FnInsertMiscTran(strUnqID, HdrXML, DelString, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrRes = objDAL.FnInsertMiscTran(strUnqID, HdrXML, DetXML, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If arrRes(0) = "-1" Then
                     'Note INsert 
 
@@ -685,15 +685,15 @@ Partial Public Class OM_MiscTrans_bulk
                     ' After insert, every grid row is marked "U" and written back. A following
                     ' modify on the same screen then treats these lines as existing instead of
                     ' inserting them again.
-                    FnAssignToDS(dsotherdet, "GrdRecStatus", "U")
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsotherdet)
+                    FnAssignToDS(dsTranDet, "GrdRecStatus", "U")
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     StrErrMsg = arrRes(1)
 
                     strMsgs = clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = Me.XMLCaption
-                    arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, "", HeaderXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, "", FASRecsXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     ' For a saved draft (GC), the draft is deleted inside the same transaction. If
                     ' that delete fails, arrRes(0) is "0", so the whole save, including ledger
@@ -714,28 +714,28 @@ Partial Public Class OM_MiscTrans_bulk
             ElseIf strOPRTN = "MC" Then
                 ' An empty TranDet_DelRows means no lines were removed, so no delete XML is built.
                 If dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") = "" Then
-                    DetailXML = ""
+                    DelRowsXML = ""
                     DelLdgrXml = ""
                 Else
                     ' TranDet_DelRows holds bare row elements. They are wrapped in a NewDataSet
                     ' root so they parse as one DataSet, and an empty value means nothing was
                     ' deleted.
-                    DetailXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
-                    DelLdgrXml = FnBuildDelXMl(dsTranDet, objTTDepr.FnXMLToDS(DetailXML))
+                    DelRowsXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_DelRows") & "</NewDataSet>"
+                    DelLdgrXml = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(DelRowsXML))
                 End If
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                arrRes = objDAL.FnModifyMiscTran(strUnqID, HdrXML, DelString, DetailXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                arrRes = objDAL.FnModifyMiscTran(strUnqID, HdrXML, DetXML, DelRowsXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                 If arrRes(0) = "-1" Then
                     StrErrMsg = arrRes(1)
                     If strOPRTN = "MC" Then
                         FnInsertOffiNoteAttch(HdrXML, strMnuID, AllowOverride)
                     End If
-                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsotherdet)
+                    dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
 
                     objILP.ScrXmlCaption = Me.XMLCaption
-                    arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, DelLdgrXml, HeaderXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, DelLdgrXml, FASRecsXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                     If Not arrRes(0) = "-1" Then
                         StrErrMsg = arrRes(1)
                     End If
@@ -746,18 +746,18 @@ Partial Public Class OM_MiscTrans_bulk
             ElseIf strOPRTN = "R" Then
                 objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 strTxnFlg = "Y"
-                real = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
+                arrRet = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 ' If FnReject fails, arrRes is never assigned, so its first slot is not "-1" and
                 ' the transaction rolls back.
-                If real(0) = "-1" Then
-                    arrRes = objDAL.FnRejectMiscTran(strUnqID, HdrXML, DelString, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                If arrRet(0) = "-1" Then
+                    arrRes = objDAL.FnRejectMiscTran(strUnqID, HdrXML, DetXML, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = arrRes(1)
                 End If
 
             ElseIf strOPRTN = "A" Then
 
 
-                DetailXML = ""
+                DelRowsXML = ""
                 strMsgs = ""
                 Dim objInitPage As WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized = objUnAuth
 
@@ -768,17 +768,17 @@ Partial Public Class OM_MiscTrans_bulk
                     If strOPRTN = "A" Then
                         FnInsertOffiNoteAttch(HdrXML, strMnuID, AllowOverride)
                     End If
-                    arrRes = objDAL.FnApproveMiscTran(strUnqID, HdrXML, DelString, DetailXML, strMnuID, strOPRTN, strLang, Xmlstr)
+                    arrRes = objDAL.FnApproveMiscTran(strUnqID, HdrXML, DetXML, DelRowsXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                     If arrRes(0) = "-1" Then
                         StrErrMsg = arrRes(1)
                         objILP.ScrXmlCaption = Me.XMLCaption
-                        arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, "", HeaderXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                        arrRes = objILP.FnInsertInstLdgrEntry(strUnqID, LdgrXml, "", FASRecsXML, strFasTxnXML, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         If strOPRTN = "A" And arrRes(0) = "-1" Then
                             ' The pre-advance step reads the flag from the header as sent on the
                             ' approval request.
                             Dim strPreadvtxn As String = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("preadvpay")
-                            arrRes = objDAL.FnPreAdvancePayement(strUnqID, HdrXML, DelString, strOPRTN, strPreadvtxn)
+                            arrRes = objDAL.FnPreAdvancePayement(strUnqID, HdrXML, DetXML, strOPRTN, strPreadvtxn)
                         End If
                     End If
                     If arrRes(0) = "-1" Then
@@ -849,15 +849,15 @@ Partial Public Class OM_MiscTrans_bulk
             ' is "-1" on commit and "0" on rollback, and the message XML is returned either way.
             If arrRes(0) = "-1" Then
                 objTxn.FuncCommitTransaction(strUnqID)
-                real(0) = "-1"
-                real(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                arrRet(0) = "-1"
+                arrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
             Else
                 objTxn.FuncRollbackTransaction(strUnqID)
-                real(0) = "0"
-                real(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                arrRet(0) = "0"
+                arrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            FnSetMiscTran = real
+            FnSetMiscTran = arrRet
         Catch
             ' strTxnFlg is set to "Y" only once a transaction has begun, so a failure before that
             ' point does not try to roll back.
@@ -953,10 +953,10 @@ Partial Public Class OM_MiscTrans_bulk
         Try
             Dim newrow As DataRow
             Dim strRetXml As String
-            Dim dsKeyDet, dsOprnId, dsDef As New DataSet
+            Dim dsBusOprDet, dsOprnId, dsDef As New DataSet
             Dim i, j, intchk As Integer
-            Dim strPrd, strAcct, strGlhead As String
-            Dim strOprType, strOprId, strOptnType As String
+            Dim strPrd, strOprId, strGlhead As String
+            Dim strTxnType, strPrdType, strOptnType As String
 
             ' j ends as the highest TxnInsGrpSlNo used, counting both current and deleted rows, so
             ' new rows never reuse a number. Example: existing rows 1 and 2, deleted row 3, one
@@ -989,38 +989,38 @@ Partial Public Class OM_MiscTrans_bulk
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(newrow)
                 strPrd = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGlhead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
                 ' Only the first line may use the BOID as its operation ID. Other lines always
                 ' take the configured MISCTRANCR or MISCTRANDR operation for their product.
                 If i = 0 Then
                     'To pass the Deatils of Acct/Boid for the category selection in txn condn setup
                     If Not Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) = "" Then
-                        strAcct = dsTranDet.Tables(0).Rows(i).Item("BOID")
+                        strOprId = dsTranDet.Tables(0).Rows(i).Item("BOID")
                         dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrd)
                     Else
                         ' TxnType is compared with the exact words "Credit" and "Debit". These two
                         ' values are the only ones the grid is expected to carry.
                         If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                             dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrd)
-                            strAcct = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
+                            strOprId = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrd)
-                            strAcct = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
+                            strOprId = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                         End If
                     End If
                 Else
                     If dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit" Then
                         dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrd)
-                        strAcct = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
+                        strOprId = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                     Else
                         dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrd)
-                        strAcct = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
+                        strOprId = dsOprnId.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
 
-                strOprId = dsOprnId.Tables(1).Rows(0).Item("PrdType")
-                dsKeyDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGlhead, IIf(strOprType = "Debit", "D", "C"), strAcct, strOptnTypeID)
+                strPrdType = dsOprnId.Tables(1).Rows(0).Item("PrdType")
+                dsBusOprDet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGlhead, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(i)
 
@@ -1039,7 +1039,7 @@ Partial Public Class OM_MiscTrans_bulk
 
                         ' The sequence purpose is the product type followed by "TXN", drawn per
                         ' branch, so each product type numbers its transactions separately.
-                        dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(strOprId & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
@@ -1057,11 +1057,11 @@ Partial Public Class OM_MiscTrans_bulk
                     Else
                         .Item("OprType") = "MISCTRANDR"
                     End If
-                    .Item("OprID") = strAcct
+                    .Item("OprID") = strOprId
 
-                    .Item("OptnType") = dsKeyDet.Tables(0).Rows(0).Item("OptnType")
+                    .Item("OptnType") = dsBusOprDet.Tables(0).Rows(0).Item("OptnType")
                     .Item("OptnTypeID") = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                    .Item("OptnID") = dsKeyDet.Tables(0).Rows(0).Item("OptnId")
+                    .Item("OptnID") = dsBusOprDet.Tables(0).Rows(0).Item("OptnId")
                     .Item("TxnType") = IIf(dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Debit", "D", "C")
                     ' TxnAmt takes DrAmt for debit lines and CrAmt for the others. Example: a
                     ' debit line with DrAmt 500 and CrAmt 0 gives TxnAmt 500.
@@ -1106,16 +1106,16 @@ Partial Public Class OM_MiscTrans_bulk
             Dim newrow1 As DataRow
             Dim i, j, mnInsSno As Integer
             Dim StrDetXml As String
-            Dim strPrd, strAcct, strGlhead As String
-            Dim strOprType, strOprId, strOptnType As String
+            Dim strPrd, strOprId, strGlhead As String
+            Dim strTxnType, strOptnType As String
             Dim Ldgr As String
-            Dim dsLdgr, dsOprnId, dsOprnId2, dsOprnId3, dsOrgBrId, dsDef As New DataSet
+            Dim dsLdgr, dsOprnId, dsOprnId2, dsOprnId3, dsContraDr, dsDef As New DataSet
             Dim strRetXml As String
             j = 0
             dsLdgr = New DataSet
             dsOprnId = New DataSet
             dsOprnId2 = New DataSet
-            dsOrgBrId = New DataSet
+            dsContraDr = New DataSet
 
             mnInsSno = intFinVal
             ' The BRDID column is added to a fresh dsOwnDet on each call. A second Add of the same
@@ -1128,7 +1128,7 @@ Partial Public Class OM_MiscTrans_bulk
                 dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
                 dsOprnId2 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
                 dsOprnId3 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsOrgBrId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 Ldgr = dsOprnId.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(j)
@@ -1231,10 +1231,10 @@ Partial Public Class OM_MiscTrans_bulk
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(newrow1)
                 strPrd = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGlhead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                strAcct = dsOwnHdr.Tables(0).Rows(j).Item("OprID")
-                dsDef = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGlhead, IIf(strOprType = "Debit", "D", "C"), strAcct, strOptnTypeID)
+                strOprId = dsOwnHdr.Tables(0).Rows(j).Item("OprID")
+                dsDef = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGlhead, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(j)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsDef.Tables(0).Rows(0).Item("OptnType")
@@ -1271,15 +1271,15 @@ Partial Public Class OM_MiscTrans_bulk
                         If Not i = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprType = "Credit" Then
-                                .Item("ContraOprtnID") = dsOrgBrId.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsOprnId3.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprType = "Credit" Then
-                            .Item("ContraOprtnID") = dsOrgBrId.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnId3.Tables(0).Rows(0).Item("OprtnId")
                         End If
@@ -1312,7 +1312,7 @@ Partial Public Class OM_MiscTrans_bulk
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("Ldgr") = Ldgr
-                    .Item("TxnType") = IIf(strOprType = "Debit", "D", "C")
+                    .Item("TxnType") = IIf(strTxnType = "Debit", "D", "C")
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
@@ -1342,17 +1342,17 @@ Partial Public Class OM_MiscTrans_bulk
             Dim newrow1 As DataRow
             Dim i, j, mnInsSno As Integer
             Dim StrDetXml As String
-            Dim strPrd, strAcct, strGlhead As String
-            Dim strOprType, strOprId As String
+            Dim strPrd, strOprId, strGlhead As String
+            Dim strTxnType As String
             Dim Ldgr As String
-            Dim dsLdgr, dsOprnId, dsOprnId2, dsOprnId3, dsOrgBrId, dsDef As New DataSet
+            Dim dsLdgr, dsOprnId, dsOprnId2, dsOprnId3, dsContraDr, dsDef As New DataSet
             Dim strRetXml As String
             j = 0
 
             dsLdgr = New DataSet
             dsOprnId = New DataSet
             dsOprnId2 = New DataSet
-            dsOrgBrId = New DataSet
+            dsContraDr = New DataSet
 
             mnInsSno = 0
             For i = 0 To dsTranDet.Tables(0).Rows.Count - 1
@@ -1361,7 +1361,7 @@ Partial Public Class OM_MiscTrans_bulk
                 dsOprnId = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
                 dsOprnId2 = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(i).Item("PrdID"))
                 dsOprnId3 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsOrgBrId = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 Ldgr = dsOprnId.Tables(1).Rows(0).Item("PrdType")
                 With dsOwnHdr.Tables(0).Rows(j)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID")
@@ -1417,10 +1417,10 @@ Partial Public Class OM_MiscTrans_bulk
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(newrow1)
                 strPrd = dsTranDet.Tables(0).Rows(i).Item("PrdID")
                 strGlhead = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                strOprType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
-                strAcct = dsOwnHdr.Tables(0).Rows(j).Item("OprID")
-                dsDef = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGlhead, IIf(strOprType = "Debit", "D", "C"), strAcct, strOptnTypeID)
+                strOprId = dsOwnHdr.Tables(0).Rows(j).Item("OprID")
+                dsDef = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrd, strGlhead, IIf(strTxnType = "Debit", "D", "C"), strOprId, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(j)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = dsDef.Tables(0).Rows(0).Item("OptnType")
@@ -1442,15 +1442,15 @@ Partial Public Class OM_MiscTrans_bulk
                         If Not i = 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If strOprType = "Credit" Then
-                                .Item("ContraOprtnID") = dsOrgBrId.Tables(0).Rows(0).Item("OprtnId")
+                            If strTxnType = "Credit" Then
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsOprnId3.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If strOprType = "Credit" Then
-                            .Item("ContraOprtnID") = dsOrgBrId.Tables(0).Rows(0).Item("OprtnId")
+                        If strTxnType = "Credit" Then
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsOprnId3.Tables(0).Rows(0).Item("OprtnId")
                         End If
@@ -1785,7 +1785,7 @@ Partial Public Class OM_MiscTrans_bulk
         Dim Vchcount() As String = New String(2) {}
         Dim strVchId As String
         Dim strURL As String = ""
-        Dim strErr As String
+        Dim strReceiptNum As String
         Dim strPrnBrId As String
         Try
             Dim arrStrBRValidateRes() As String = New String(2) {}
@@ -1895,8 +1895,8 @@ Partial Public Class OM_MiscTrans_bulk
                     arrStrBRValidateRes(0) = "-1"
                     dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
 
-                    strErr = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strErr, "")
+                    strReceiptNum = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strReceiptNum, "")
 
                     arrStrBRValidateRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else
@@ -1943,7 +1943,7 @@ Partial Public Class OM_MiscTrans_bulk
         Dim arrRes(2), arrChk(2) As String
         Dim ds As DataSet
         Dim ibno As String
-        Dim HDU As String
+        Dim strFASTxnID As String
         Dim strTempStr As String
         Dim arrMisc(2) As String
 
@@ -1954,7 +1954,6 @@ Partial Public Class OM_MiscTrans_bulk
             ds = New DataSet
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
-            Dim clsObjDal As WELNONO.FAS.DAL.DAL_MiscTrans_bulk = objDAL
             strTxnFlg = "Y"
 
             If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "" Then
@@ -1963,10 +1962,10 @@ Partial Public Class OM_MiscTrans_bulk
 
 
             ibno = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
-            HDU = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
             BusnsDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-            arrMisc = clsObjDal.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, HDU, strTempStr, BusnsDt, "0")
+            arrMisc = objDAL.FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strTempStr, BusnsDt, "0")
 
             If arrMisc(0) = "-1" Then
                 If strOPRTN = "V" Then
@@ -1975,14 +1974,14 @@ Partial Public Class OM_MiscTrans_bulk
                     ds.Tables(0).Columns.Remove("FASTxnID")
                     ds.Tables(0).Columns.Remove("BusnDt")
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(ds)
-                    strScrMVal = ibno & "|" & HDU & "|" & BusnsDt
+                    strScrMVal = ibno & "|" & strFASTxnID & "|" & BusnsDt
                     objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     arrMisc(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 ElseIf strOPRTN = "M" And arrMisc(0) = "-1" Then
 
                     ' The key is rebuilt from the values just read, because the unauthorized store
                     ' is keyed by it.
-                    strScrMVal = ibno & "|" & HDU & "|" & BusnsDt
+                    strScrMVal = ibno & "|" & strFASTxnID & "|" & BusnsDt
 
                     arrMisc = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If arrMisc(0) = "-1" Then
@@ -1998,7 +1997,7 @@ Partial Public Class OM_MiscTrans_bulk
             ElseIf strOPRTN = "M" And arrMisc(0) = "0" Then
 
 
-                strScrMVal = ibno & "|" & HDU & "|" & BusnsDt
+                strScrMVal = ibno & "|" & strFASTxnID & "|" & BusnsDt
 
                 arrMisc = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If arrMisc(0) = "-1" Then
