@@ -91,11 +91,11 @@ Public Class OM_ReadyForEOD
             Select Case strOPRTN
 
                 Case "N"
-                    ReturnPrmtr(0) = CStr(-1)
+                    ReturnPrmtr(0) = "-1"
                     ReturnPrmtr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 Case "V", "M", "H", "G", "U"
-                    ReturnPrmtr(0) = CStr(-1)
+                    ReturnPrmtr(0) = "-1"
                     ReturnPrmtr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
             End Select
@@ -162,7 +162,7 @@ Public Class OM_ReadyForEOD
         Try
             Dim ResultPrmtr(2) As String
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            ResultPrmtr(0) = CStr(-1)
+            ResultPrmtr(0) = "-1"
             ResultPrmtr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return ResultPrmtr
         Catch ex As Exception
@@ -182,7 +182,7 @@ Public Class OM_ReadyForEOD
             dsOM.Tables("TBLCONTROL").Rows(0).Item("BrId") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             dsOM.Tables("TBLCONTROL").Rows(0).Item("OprBrID") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
             dsOM.Tables("TBLCONTROL").Rows(0).Item("BusnsDt") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
-            ResultPrmtr(0) = CStr(-1)
+            ResultPrmtr(0) = "-1"
             ResultPrmtr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return ResultPrmtr
         Catch ex As Exception
@@ -217,7 +217,7 @@ Public Class OM_ReadyForEOD
     Private Function FnConfirm(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Try
             Dim ResultPrmtr(2) As String
-            ResultPrmtr(0) = CStr(-1)
+            ResultPrmtr(0) = "-1"
             If ResultPrmtr(0) <> "0" Then
                 If strOPRTN = "E" Then
                     ResultPrmtr = FnExecTasks(XMLStr, AllowOverride)
@@ -236,7 +236,7 @@ Public Class OM_ReadyForEOD
             Dim dsloanAcctDet As DataSet
             Dim dsChk As DataSet
             Dim intCnt, intloanAcctDet, intChk, intClg, intTxnMst, intPO, intChqBk, intRem, intIWO, intDEP, intSAM, intIBT, intFAM, intIWOWClr, intGLBal, intQDRCnt As Integer
-            Dim Pass, stNegaBalAcc, stNegaBalCHK As String
+            Dim Pass, stNegaBalAcc, strChkMsg As String
 
             ' This parses the message again but keeps strBrId, strBusnsDt, strFreq, strUnqID
             ' and strOPRTN as FnSetToDB set them. Every DAL call below also depends on the
@@ -288,33 +288,33 @@ Public Class OM_ReadyForEOD
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P033", "PROCESS", stNegaBalAcc, "")
             End If
             If intChk > 0 Then
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intChk.ToString, objTTDepr.FNReadResource("V148", strLang, "MSG"))
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(intChk.ToString, objTTDepr.FNReadResource("V148", strLang, "MSG"))
                 For intCnt = 0 To intChk - 1
                     ' Visual Basic has no escape sequences, so "\n" is appended as a backslash
                     ' followed by n, not as a line break. Each pending row adds one
                     ' "Transcation ID is <group>|<operator>" part, so two rows add two parts.
-                    stNegaBalCHK = stNegaBalCHK + "\n" + "Transcation ID is " + dsChk.Tables(0).Rows(intCnt).Item("Inst.GroupID") + "|" + dsChk.Tables(0).Rows(intCnt).Item("OprName")
+                    strChkMsg = strChkMsg + "\n" + "Transcation ID is " + dsChk.Tables(0).Rows(intCnt).Item("Inst.GroupID") + "|" + dsChk.Tables(0).Rows(intCnt).Item("OprName")
                 Next
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V148", "VALIDATION", stNegaBalCHK, "")
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V148", "VALIDATION", strChkMsg, "")
             End If
             If intPO > 0 Then
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intPO.ToString, objTTDepr.FNReadResource("V215", strLang, "MSG"))
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V215", "VALIDATION", stNegaBalCHK, "")
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(intPO.ToString, objTTDepr.FNReadResource("V215", strLang, "MSG"))
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V215", "VALIDATION", strChkMsg, "")
             End If
             If intChqBk > 0 Then
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intChqBk.ToString, objTTDepr.FNReadResource("V234", strLang, "MSG"))
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V234", "VALIDATION", stNegaBalCHK, "")
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(intChqBk.ToString, objTTDepr.FNReadResource("V234", strLang, "MSG"))
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V234", "VALIDATION", strChkMsg, "")
             End If
             If intRem > 0 Then
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intRem.ToString, objTTDepr.FNReadResource("V216", strLang, "MSG"))
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V216", "VALIDATION", stNegaBalCHK, "")
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(intRem.ToString, objTTDepr.FNReadResource("V216", strLang, "MSG"))
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V216", "VALIDATION", strChkMsg, "")
             End If
             If intIWO > 0 Then
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V219", "VALIDATION", objTTDepr.FNReadResource("V219", strLang, "MSG"), "")
             End If
             If intClg > 0 Then
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intClg.ToString, objTTDepr.FNReadResource("V146", strLang, "MSG"))
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V146", "VALIDATION", stNegaBalCHK, "")
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(intClg.ToString, objTTDepr.FNReadResource("V146", strLang, "MSG"))
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V146", "VALIDATION", strChkMsg, "")
             End If
             If intTxnMst > 0 Then
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V147", "VALIDATION", objTTDepr.FNReadResource("V147", strLang, "MSG"), "")
@@ -326,8 +326,8 @@ Public Class OM_ReadyForEOD
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V244", "VALIDATION", objTTDepr.FNReadResource("V244", strLang, "MSG"), "")
             End If
             If intIBT > 0 Then
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intIBT.ToString, objTTDepr.FNReadResource("V300", strLang, "MSG"))
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V300", "VALIDATION", stNegaBalCHK, "")
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(intIBT.ToString, objTTDepr.FNReadResource("V300", strLang, "MSG"))
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V300", "VALIDATION", strChkMsg, "")
             End If
             If intFAM > 0 Then
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V403", "VALIDATION", objTTDepr.FNReadResource("V403", strLang, "MSG"), "")
@@ -338,18 +338,18 @@ Public Class OM_ReadyForEOD
             If intGLBal > 0 Then
                 ' V574 is filled with a blank parameter. The unbalanced heads follow it, one
                 ' "\n<GLHeadID> -- <HeadName>" per returned row.
-                stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(" ", objTTDepr.FNReadResource("V574", strLang, "MSG"))
+                strChkMsg = objXMLMsg.FnAssgnMsgParam(" ", objTTDepr.FNReadResource("V574", strLang, "MSG"))
                 For intCnt = 0 To intGLBal - 1
-                    stNegaBalCHK = stNegaBalCHK + "\n" + dsTrans.Tables(0).Rows(intCnt).Item("GLHeadID") + " -- " + dsTrans.Tables(0).Rows(intCnt).Item("HeadName")
+                    strChkMsg = strChkMsg + "\n" + dsTrans.Tables(0).Rows(intCnt).Item("GLHeadID") + " -- " + dsTrans.Tables(0).Rows(intCnt).Item("HeadName")
                 Next
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V574", "VALIDATION", stNegaBalCHK, "")
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V574", "VALIDATION", strChkMsg, "")
             End If
             ' The branch is marked ready only when every count tested here is zero. Otherwise
             ' no status is written and only the messages appended above go back.
             If intChk = 0 And intClg = 0 And intTxnMst = 0 And intPO = 0 And intRem = 0 And intIWO = 0 And intDEP = 0 And intSAM = 0 And intChqBk = 0 And intIBT = 0 And intFAM = 0 And intIWOWClr = 0 And intloanAcctDet = 0 And intGLBal = 0 Then
                 If intQDRCnt > 0 Then
-                    stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(intQDRCnt.ToString, objTTDepr.FNReadResource("P033", strLang, "MSG"))
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P033", "PROCESS", stNegaBalCHK, "")
+                    strChkMsg = objXMLMsg.FnAssgnMsgParam(intQDRCnt.ToString, objTTDepr.FNReadResource("P033", strLang, "MSG"))
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P033", "PROCESS", strChkMsg, "")
                 End If
                 ' "Y" is the ready flag. strFreq and strBusnsDt come from TBLCONTROL as read
                 ' in FnSetToDB.
@@ -357,8 +357,8 @@ Public Class OM_ReadyForEOD
                 ' The P034 message naming the branch is added only when the update reports
                 ' "-1".
                 If ResultParms(0) = "-1" Then
-                    stNegaBalCHK = objXMLMsg.FnAssgnMsgParam(strBrId, objTTDepr.FNReadResource("P034", strLang, "MSG"))
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P034", "PROCESS", stNegaBalCHK, "")
+                    strChkMsg = objXMLMsg.FnAssgnMsgParam(strBrId, objTTDepr.FNReadResource("P034", strLang, "MSG"))
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P034", "PROCESS", strChkMsg, "")
                 End If
             End If
             ' If the update ran, ResultParms is the array returned by FunUpdateBrEODStatus,
