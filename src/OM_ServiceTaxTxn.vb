@@ -238,7 +238,6 @@ Public Class OM_ServiceTaxTxn
                     ' is renamed ITEMDET inside NewDataSet, which is the same layout FnFetchDetls
                     ' produces for view.
                     If strTempArr1(0) = "-1" Then
-                        '* added new DS
                         ds = objTTDepr.FnXMLToDS(strTempArr1(1))
                         dt = New DataTable
                         dt = New DataTable
@@ -279,17 +278,17 @@ Public Class OM_ServiceTaxTxn
             If strReturn(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(strReturn(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    Dim dsEnt As New DataSet
+                    Dim dsRecStat As New DataSet
 
                     ' For any operation other than new, the stored send-to-edit flag and the last
                     ' modifier and date are copied into the entity values the screen shows.
                     strTempArr2 = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID"), strBrId, strBusnsDt)
                     If strTempArr2(0) = "-1" Then
-                        dsEnt = objTTDepr.FnXMLToDS(strTempArr2(1))
+                        dsRecStat = objTTDepr.FnXMLToDS(strTempArr2(1))
 
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsEnt.Tables(0).Rows(0)("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsEnt.Tables(0).Rows(0)("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsEnt.Tables(0).Rows(0)("LstModDt"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0)("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0)("LstModDt"))
 
                     End If
                 End If
@@ -618,11 +617,11 @@ Public Class OM_ServiceTaxTxn
         Dim strMsgID As String
         Try
 
-            Dim upddsStr, MiscDetStr, AppRejDTLStr, partMsg, cntrlMsg As String
+            Dim strMiscTxnHdr, MiscDetStr, strLdgrXML, strDelXML, strDelLdgrXML As String
             Dim Rslt(), strTempArr(), strReturn() As String
             Dim dsTranMst, dsTranDet As DataSet
-            Dim BuildHdrFAS As String = ""
-            Dim UnAuthXML As String = ""
+            Dim strFASRecs As String = ""
+            Dim strFASDet As String = ""
 
             dsTranMst = New DataSet
             dsTranDet = New DataSet
@@ -656,7 +655,7 @@ Public Class OM_ServiceTaxTxn
 
             ' For new records FnChkApprv decides maker-checker. "0" means the record is approved
             ' at once as "Auto" and the FAS voucher XML is built now. Any other result leaves it
-            ' pending with SendToEdit "Y". In that case BuildHdrFAS and UnAuthXML stay "" until
+            ' pending with SendToEdit "Y". In that case strFASRecs and strFASDet stay "" until
             ' approval (op "A") builds them.
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 Rslt = objUnAuth.FnChkApprv(strUnqID, strMnuID)
@@ -668,11 +667,11 @@ Public Class OM_ServiceTaxTxn
                     FnAssignToDS(dsTranMst, "SENDTOEDIT", "N")
                     'Start of DS Definition
                     FnInitDSForFAS()
-                    BuildHdrFAS = FnBuildFASRecs(dsTranMst, dsTranDet)
+                    strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                     'End of DS Definition
                     FnInitFASDS()
-                    UnAuthXML = FnBuildFASDet(dsTranMst, dsTranDet)
+                    strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
                     ' Because FnAssignToDS skips empty values, these two lines only add the
                     ' columns; any approver already copied from dsOM is kept.
@@ -703,10 +702,10 @@ Public Class OM_ServiceTaxTxn
 
                 'Start Of DS Definition
                 FnInitDSForFAS()
-                BuildHdrFAS = FnBuildFASRecs(dsTranMst, dsTranDet)
+                strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
 
                 FnInitFASDS()
-                UnAuthXML = FnBuildFASDet(dsTranMst, dsTranDet)
+                strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
 
                 'End Of DS Defination
             End If
@@ -719,16 +718,16 @@ Public Class OM_ServiceTaxTxn
             ' moving any of these calls changes the ledger XML.
             FnInitializesDS()
 
-            upddsStr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
+            strMiscTxnHdr = FnBuildMiscTxnHdrDS(dsTranMst, dsTranDet)
             MiscDetStr = FnBuildMiscTxnDetDS(dsTranMst, dsTranDet)
-            AppRejDTLStr = FnBuildHdrDS(dsTranMst, dsTranDet)
+            strLdgrXML = FnBuildHdrDS(dsTranMst, dsTranDet)
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' The transaction starts only after every XML string is built. From here on, every
                 ' path reaches the single commit or rollback at the end, or the rollback in Catch.
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.READ_COMMITTED)
                 strTxnFlg = "Y"
-                strTempArr = objDAL.FnInsertMiscTran(strUnqID, upddsStr, MiscDetStr, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strTempArr = objDAL.FnInsertMiscTran(strUnqID, strMiscTxnHdr, MiscDetStr, StrErrMsg, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strTempArr(0) = "-1" Then
                     ' The key built earlier used the incoming FASTxnID. For a new record that was
                     ' "0", so the key is rebuilt with the new strIGrp. This must happen before
@@ -744,7 +743,7 @@ Public Class OM_ServiceTaxTxn
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs, "")
 
                     objILP.ScrXmlCaption = XMLCaption
-                    strTempArr = objILP.FnInsertInstLdgrEntry(strUnqID, AppRejDTLStr, , BuildHdrFAS, UnAuthXML, "MT", strLang, StrErrMsg, AllowOverride, "")
+                    strTempArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, , strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "")
                     ' After a draft (GC) is posted, the draft is deleted in the same transaction.
                     ' If that fails, strTempArr(0) is "0", so the whole post is rolled back with
                     ' P027.
@@ -767,20 +766,20 @@ Public Class OM_ServiceTaxTxn
                 ' lets it be read as a dataset. FnBuildDelXMl turns those rows into "WH" ledger
                 ' entries, which go to FnInsertInstLdgrEntry as the second argument.
                 If dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") = "" Then
-                    partMsg = ""
-                    cntrlMsg = ""
+                    strDelXML = ""
+                    strDelLdgrXML = ""
                 Else
-                    partMsg = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>" : cntrlMsg = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(partMsg))
+                    strDelXML = "<NewDataSet>" & dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_DelRows") & "</NewDataSet>" : strDelLdgrXML = FnBuildDelXMl(dsTranMst, objTTDepr.FnXMLToDS(strDelXML))
                 End If
 
                 objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.READ_COMMITTED)
                 strTxnFlg = "Y"
-                strTempArr = objDAL.FnModifyMiscTran(strUnqID, upddsStr, MiscDetStr, partMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                strTempArr = objDAL.FnModifyMiscTran(strUnqID, strMiscTxnHdr, MiscDetStr, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
                 If strTempArr(0) = "-1" Then
                     StrErrMsg = strTempArr(1)
                     dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTranDet)
                     objILP.ScrXmlCaption = XMLCaption
-                    strTempArr = objILP.FnInsertInstLdgrEntry(strUnqID, AppRejDTLStr, cntrlMsg, BuildHdrFAS, UnAuthXML, "MT", strLang, StrErrMsg, AllowOverride, "")
+                    strTempArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, strDelLdgrXML, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "")
                     If strTempArr(0) <> "-1" Then
                         StrErrMsg = strTempArr(1)
                     End If
@@ -796,12 +795,12 @@ Public Class OM_ServiceTaxTxn
                 ' never equals "-1", so the transaction is rolled back.
                 strReturn = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If strReturn(0) = "-1" Then
-                    strTempArr = objDAL.FnRejectMiscTran(strUnqID, upddsStr, MiscDetStr, "", strMnuID, strOPRTN, strLang, Xmlstr)
+                    strTempArr = objDAL.FnRejectMiscTran(strUnqID, strMiscTxnHdr, MiscDetStr, "", strMnuID, strOPRTN, strLang, Xmlstr)
                     StrErrMsg = strTempArr(1)
                 End If
 
             ElseIf strOPRTN = "A" Then
-                partMsg = ""
+                strDelXML = ""
                 strMsgs = ""
                 With objUnAuth
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.READ_COMMITTED)
@@ -812,12 +811,12 @@ Public Class OM_ServiceTaxTxn
                     ' P008.
                     If strTempArr(0) = "1" Then
 
-                        strTempArr = objDAL.FnApproveMiscTran(strUnqID, upddsStr, MiscDetStr, partMsg, strMnuID, strOPRTN, strLang, Xmlstr)
+                        strTempArr = objDAL.FnApproveMiscTran(strUnqID, strMiscTxnHdr, MiscDetStr, strDelXML, strMnuID, strOPRTN, strLang, Xmlstr)
 
                         If strTempArr(0) = "-1" Then
                             StrErrMsg = strTempArr(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strTempArr = objILP.FnInsertInstLdgrEntry(strUnqID, AppRejDTLStr, , BuildHdrFAS, UnAuthXML, "MT", strLang, StrErrMsg, AllowOverride, "")
+                            strTempArr = objILP.FnInsertInstLdgrEntry(strUnqID, strLdgrXML, , strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "")
                         End If
 
                         If strTempArr(0) = "-1" Then
@@ -1144,15 +1143,15 @@ Public Class OM_ServiceTaxTxn
     ''' </summary>
     Private Function FnBuildHdrDS(ByVal dsTranMst As DataSet, ByVal dsTranDet As DataSet) As String
         Try
-            Dim intVal, intVal1, intInsGrpID As Int32
+            Dim intVal, intVal1, intInsGrpSlNo As Int32
             Dim strPrdId, strProdId, strGlHeadID, strCrDRLtr, strOprID, strProd As String
             Dim StrXml As String
-            Dim dsHdr, dsFasOpr, dsSelID, dsDtlLdgr, dsOprDet As New DataSet
+            Dim dsFasOprDr, dsFasOpr, dsContraCr, dsContraDr, dsOprDet As New DataSet
             Dim NewRow, NewRowDet As DataRow
 
 
             intVal = 0
-            intInsGrpID = intFinVal
+            intInsGrpSlNo = intFinVal
             ' BRDID is added on every call, so dsOwnDet must be freshly made by FnInitOwnDetlDS
             ' first. A second Add on the same table throws DuplicateNameException.
             dsOwnDet.Tables("DetailLdgr").Columns.Add("BRDID", System.Type.GetType("System.String"))
@@ -1162,9 +1161,9 @@ Public Class OM_ServiceTaxTxn
 
                 strPrdId = dsTranDet.Tables(0).Rows(intVal1)("PrdID")
                 dsFasOpr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                dsHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
-                dsSelID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDtlLdgr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsFasOprDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                dsContraCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
                 strProd = dsFasOpr.Tables(1).Rows(0)("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intVal)
@@ -1190,7 +1189,7 @@ Public Class OM_ServiceTaxTxn
                     Else
                         .Item("OprType") = "MISCTRANDR"
                         If Trim(dsTranDet.Tables(0).Rows(intVal1)("BOID")) = "" Then
-                            .Item("OprID") = dsHdr.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsFasOprDr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intVal1)("BOID")
                         End If
@@ -1304,15 +1303,15 @@ Public Class OM_ServiceTaxTxn
                         If intVal1 <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         ElseIf strCrDRLtr = "Credit" Then
-                            .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsSelID.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0)("OprtnId")
                         End If
                     Else
                         If strCrDRLtr = "Credit" Then
-                            .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsSelID.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0)("OprtnId")
                         End If
                     End If
 
@@ -1330,8 +1329,8 @@ Public Class OM_ServiceTaxTxn
                     ' Only a serial of exactly one space draws a new number here, counting on from
                     ' intFinVal. Any other value, including an empty string, is copied as it is.
                     If dsTranDet.Tables(0).Rows(intVal1)("TxnInsGrpSlNo") = " " Then
-                        .Item("InsGrpSlNo") = intInsGrpID + 1
-                        intInsGrpID = intInsGrpID + 1
+                        .Item("InsGrpSlNo") = intInsGrpSlNo + 1
+                        intInsGrpSlNo = intInsGrpSlNo + 1
                     Else
                         .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intVal1)("TxnInsGrpSlNo")
                     End If
@@ -1372,7 +1371,7 @@ Public Class OM_ServiceTaxTxn
             Dim intVal, intVal1 As Int32
             Dim strPrdId, strProdId, strGlHeadID, strCrDRLtr, strOprID, strProd As String
             Dim StrXml As String
-            Dim dsHdr, dsFasOpr, dsSelID, dsDtlLdgr, dsOprDet As New DataSet
+            Dim dsFasOprDr, dsFasOpr, dsContraCr, dsContraDr, dsOprDet As New DataSet
             Dim dsreptode As New DataSet
             Dim NewRow, NewRowDet As DataRow
 
@@ -1384,10 +1383,10 @@ Public Class OM_ServiceTaxTxn
 
                 strPrdId = dsTranDet.Tables(0).Rows(intVal1)("PrdID")
                 dsFasOpr = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
-                dsHdr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
+                dsFasOprDr = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
 
-                dsSelID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDtlLdgr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraCr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
                 strProd = dsFasOpr.Tables(1).Rows(0)("PrdType")
 
@@ -1414,7 +1413,7 @@ Public Class OM_ServiceTaxTxn
                         .Item("OprType") = "MISCTRANDR"
 
                         If Trim(dsTranDet.Tables(0).Rows(intVal1)("BOID")) = "" Then
-                            .Item("OprID") = dsHdr.Tables(0).Rows(0)("OprtnId")
+                            .Item("OprID") = dsFasOprDr.Tables(0).Rows(0)("OprtnId")
                         Else
                             .Item("OprID") = dsTranDet.Tables(0).Rows(intVal1)("BOID")
                         End If
@@ -1466,14 +1465,14 @@ Public Class OM_ServiceTaxTxn
                         If intVal1 <> 0 Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0)("BOID")
                         ElseIf strCrDRLtr = "Credit" Then
-                            .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0)("OprtnId")
                         Else
-                            .Item("ContraOprtnID") = dsSelID.Tables(0).Rows(0)("OprtnId")
+                            .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0)("OprtnId")
                         End If
                     ElseIf strCrDRLtr = "Credit" Then
-                        .Item("ContraOprtnID") = dsDtlLdgr.Tables(0).Rows(0)("OprtnId")
+                        .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0)("OprtnId")
                     Else
-                        .Item("ContraOprtnID") = dsSelID.Tables(0).Rows(0)("OprtnId")
+                        .Item("ContraOprtnID") = dsContraCr.Tables(0).Rows(0)("OprtnId")
                     End If
 
                     .Item("TxnBrID") = ""
@@ -1907,16 +1906,16 @@ Public Class OM_ServiceTaxTxn
     End Function
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim CommPuneDS(2) As String
+        Dim strRtnArr(2) As String
         Dim strReturn1(3), strTempArr(2) As String
         Dim StrReportUrl As String = ""
-        Dim strVchNo, StrErrMsgID, strTablename, strBrchId As String
+        Dim strVchNo, StrErrMsgID, strRepName, strBrchId As String
         Dim strTemp, strProd As String
         Dim dsFIN, dsBrch, dsRpt As DataSet
         Dim HDS, InstDet() As String
         Dim OMDS As String
         Dim Params() As String
-        Dim ParamNames() As String
+        Dim ParamFields() As String
         Dim TblNames() As String
         Dim strRptOption As String
         Dim strCnt As String
@@ -1941,64 +1940,64 @@ Public Class OM_ServiceTaxTxn
             ' strUnqID is not rebuilt here; this uses the key FnSetToDB built before calling.
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
-            strTablename = "VchrLst"
+            strRepName = "VchrLst"
             Dim omstr As String
             omstr = objTTDepr.FnDSToXML(dsOM)
-            Dim omstrFTd As New DataSet
+            Dim dsVchLst As New DataSet
             ' Column 1 of TBLCONTROL holds an XML fragment, which becomes the report parameter
             ' table. It must have at least two rows, because rows 0 and 1 are both set to voucher
             ' type JVP, option ALL and FromNo equal to FASTxnID.
-            omstrFTd = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1))
-            omstrFTd.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)(1))
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
 
-            omstrFTd.Tables(0).Columns.Add("VchrDt")
-            omstrFTd.Tables(0).Columns.Add("VchrType")
-            omstrFTd.Tables(0).Columns.Add("FromDate")
-            omstrFTd.Tables(0).Columns.Add("OptionType")
-            omstrFTd.Tables(0).Columns.Add("ToDate")
-            omstrFTd.Tables(0).Columns.Add("FromNo")
-            omstrFTd.Tables(0).Columns.Add("ToNo")
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
 
 
-            omstrFTd.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            omstrFTd.Tables(0).Rows(0)("VchrType") = "JVP"
-            omstrFTd.Tables(0).Rows(0)("FromDate") = ""
-            omstrFTd.Tables(0).Rows(0)("OptionType") = "ALL"
-            omstrFTd.Tables(0).Rows(0)("ToDate") = ""
-            omstrFTd.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            omstrFTd.Tables(0).Rows(0)("ToNo") = ""
+            dsVchLst.Tables(0).Rows(0)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(0)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(0)("ToNo") = ""
 
-            omstrFTd.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
-            omstrFTd.Tables(0).Rows(1)("VchrType") = "JVP"
-            omstrFTd.Tables(0).Rows(1)("FromDate") = ""
-            omstrFTd.Tables(0).Rows(1)("OptionType") = "ALL"
-            omstrFTd.Tables(0).Rows(1)("ToDate") = ""
-            omstrFTd.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-            omstrFTd.Tables(0).Rows(1)("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1)("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+            dsVchLst.Tables(0).Rows(1)("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1)("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1)("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1)("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1)("FromNo") = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
+            dsVchLst.Tables(0).Rows(1)("ToNo") = ""
 
 
             ' With AllowOverride true, business-rule validation is skipped and treated as passed;
             ' a validation result of 0 returns that result with no report.
             If AllowOverride <> "True" Then
-                CommPuneDS = objbr.FnBrValidation(strMnuID, omstr, strOPRTN, strUnqID, strLang, False)
+                strRtnArr = objbr.FnBrValidation(strMnuID, omstr, strOPRTN, strUnqID, strLang, False)
             Else
-                CommPuneDS(0) = "-1"
+                strRtnArr(0) = "-1"
             End If
 
-            If CommPuneDS(0) = 0 Then
+            If strRtnArr(0) = 0 Then
 
             Else
-                CommPuneDS(0) = "-1"
+                strRtnArr(0) = "-1"
                 'call to get parametr
 
 
-                CommPuneDS = objReports.FnGetParamByOrder(strUnqID, strTablename)
-                If CommPuneDS(0) = "-1" Then
+                strRtnArr = objReports.FnGetParamByOrder(strUnqID, strRepName)
+                If strRtnArr(0) = "-1" Then
 
-                    dsRpt = objTTDepr.FnXMLToDS(CommPuneDS(1))
+                    dsRpt = objTTDepr.FnXMLToDS(strRtnArr(1))
 
                     ReDim Params(0 To dsRpt.Tables(0).Rows.Count - 1)
-                    ReDim ParamNames(0 To dsRpt.Tables(0).Rows.Count - 1)
+                    ReDim ParamFields(0 To dsRpt.Tables(0).Rows.Count - 1)
                     ReDim TblNames(0 To dsRpt.Tables(0).Rows.Count - 1)
 
                     'Loop to scope parameters
@@ -2007,7 +2006,7 @@ Public Class OM_ServiceTaxTxn
 
                         TblNames(intRpt) = dsRpt.Tables(0).Rows(intRpt)("ParamTblName")
 
-                        ParamNames(intRpt) = dsRpt.Tables(0).Rows(intRpt)("ParameterField")
+                        ParamFields(intRpt) = dsRpt.Tables(0).Rows(intRpt)("ParameterField")
 
                         omstr = dsRpt.Tables(0).Rows(intRpt)("ParamSection")
 
@@ -2016,9 +2015,9 @@ Public Class OM_ServiceTaxTxn
                         ' strTmp and V uses the stored ParamValue. Example: a D parameter FromNo
                         ' with FASTxnID 123 becomes "FromNo=123".
                         If omstr = "D" Then
-                            Params(intRpt) = Params(intRpt) & "=" & FnGetFldValues(omstrFTd, TblNames(intRpt), ParamNames(intRpt))
+                            Params(intRpt) = Params(intRpt) & "=" & FnGetFldValues(dsVchLst, TblNames(intRpt), ParamFields(intRpt))
                         ElseIf omstr = "H" Then
-                            Params(intRpt) = Params(intRpt) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamNames(intRpt))
+                            Params(intRpt) = Params(intRpt) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParamFields(intRpt))
                         ElseIf omstr = "X" Then
                             Params(intRpt) = Params(intRpt) & "=" & strTmp
                         ElseIf omstr = "V" Then
@@ -2029,9 +2028,9 @@ Public Class OM_ServiceTaxTxn
                     objTxn.FuncCloseConnection(strUnqID)
                     'Call the module to view the report
 
-                    StrReportUrl = objViewReport.ViewReport(strUnqID, strTablename, strUsrID, Params)
+                    StrReportUrl = objViewReport.ViewReport(strUnqID, strRepName, strUsrID, Params)
 
-                    CommPuneDS(0) = "-1"
+                    strRtnArr(0) = "-1"
 
                     ' The report URL goes into TBLCONTROLDEF so the caller gets it back in the
                     ' screen XML.
@@ -2042,16 +2041,16 @@ Public Class OM_ServiceTaxTxn
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & strVchNo)
 
 
-                    CommPuneDS(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strRtnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 Else
-                    CommPuneDS(0) = "0"
+                    strRtnArr(0) = "0"
 
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "Validation", objTTDepr.FNReadResource("V002", strLang, "MSG"))
-                    CommPuneDS(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strRtnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 End If
             End If
-            Return CommPuneDS
+            Return strRtnArr
         Finally
             objTxn.FuncCloseConnection(strUnqID)
 
@@ -2091,8 +2090,8 @@ Public Class OM_ServiceTaxTxn
 
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Try
-            Dim strReturn(2), strTempArr1(2), StrErrMsgID, dtUsageDT, dtCrDT, strIBTNo, strFID As String
-            Dim dsStRatEqvBrLst As New DataSet
+            Dim strReturn(2), strTempArr1(2), StrErrMsgID, strBusnDt, strVchNo, strIBTNo, strFID As String
+            Dim dsDtls As New DataSet
             With objDAL
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 strTxnFlg = "Y"
@@ -2101,22 +2100,22 @@ Public Class OM_ServiceTaxTxn
                 End If
                 strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0)("IBTNo")
                 strFID = dsOM.Tables(strTNameHdr).Rows(0)("FASTxnID")
-                dtUsageDT = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
+                strBusnDt = dsOM.Tables(strTNameHdr).Rows(0)("BusnDt")
                 ' For view, the posted rows become the ITEMDET grid without FASTxnID and BusnDt.
                 ' Columns.Remove throws if either column is missing from the result.
-                strTempArr1 = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFID, dtCrDT, dtUsageDT, "0")
+                strTempArr1 = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFID, strVchNo, strBusnDt, "0")
                 If strTempArr1(0) = "-1" Then
                     If strOPRTN = "V" Then
-                        dsStRatEqvBrLst = objTTDepr.FnXMLToDS(strTempArr1(1))
-                        dsStRatEqvBrLst.Tables(0).TableName = "ITEMDET"
-                        dsStRatEqvBrLst.Tables(0).Columns.Remove("FASTxnID")
-                        dsStRatEqvBrLst.Tables(0).Columns.Remove("BusnDt")
-                        dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsStRatEqvBrLst)
-                        strScrMVal = strIBTNo & "|" & strFID & "|" & dtUsageDT
+                        dsDtls = objTTDepr.FnXMLToDS(strTempArr1(1))
+                        dsDtls.Tables(0).TableName = "ITEMDET"
+                        dsDtls.Tables(0).Columns.Remove("FASTxnID")
+                        dsDtls.Tables(0).Columns.Remove("BusnDt")
+                        dsOM.Tables("TBLCONTROL").Rows(0)("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDtls)
+                        strScrMVal = strIBTNo & "|" & strFID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strTempArr1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strTempArr1(0) = "-1" Then
-                        strScrMVal = strIBTNo & "|" & strFID & "|" & dtUsageDT
+                        strScrMVal = strIBTNo & "|" & strFID & "|" & strBusnDt
                         strTempArr1 = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If strTempArr1(0) = "-1" Then
                             strTempArr1 = FnChkRtnDS(objTTDepr.FnXMLToDS(strTempArr1(1)), XMLstr)
@@ -2128,7 +2127,7 @@ Public Class OM_ServiceTaxTxn
                         strTempArr1(2) = "0"
                     End If
                 ElseIf strOPRTN = "M" And strTempArr1(0) = "0" Then
-                    strScrMVal = strIBTNo & "|" & strFID & "|" & dtUsageDT
+                    strScrMVal = strIBTNo & "|" & strFID & "|" & strBusnDt
                     strTempArr1 = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strTempArr1(0) = "-1" Then
                         strTempArr1 = FnChkRtnDS(objTTDepr.FnXMLToDS(strTempArr1(1)), XMLstr)
@@ -2317,7 +2316,7 @@ Public Class OM_ServiceTaxTxn
         Try
             Dim strTempArr(2), strSendToEdit, strHDUStr, strKey As String
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            Dim strfinalmsg As String = objTTDepr.FnDSToXML(dsOM)
+            Dim strDraftXML As String = objTTDepr.FnDSToXML(dsOM)
 
             ' Drafts are stored under the same IBTNo|FASTxnID|BusnDt key. A blank HDU_PK_ID
             ' inserts a new draft; otherwise the draft with that key is overwritten with the whole
@@ -2330,9 +2329,9 @@ Public Class OM_ServiceTaxTxn
             strKey = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             With objDrafts
                 If strKey = "" Then
-                    strTempArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strfinalmsg, strUsrID, strLogDtTime)
+                    strTempArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strDraftXML, strUsrID, strLogDtTime)
                 Else
-                    strTempArr = .FnUpdateDraft(strUnqID, strKey, strDispFld, strfinalmsg, strUsrID, strLogDtTime)
+                    strTempArr = .FnUpdateDraft(strUnqID, strKey, strDispFld, strDraftXML, strUsrID, strLogDtTime)
                 End If
 
             End With
@@ -2497,7 +2496,6 @@ Public Class OM_ServiceTaxTxn
     End Function
 
     'To Generate ID
-    'Added on 23-02-2012
 
     Private Function FnGenID(ByVal strUniqueID As String, ByVal strPurpose As String, ByVal strBrID As String)
         Try
@@ -2521,7 +2519,6 @@ Public Class OM_ServiceTaxTxn
     End Function
 
     'To Set ID
-    'Added on 23-02-2012
 
     Private Function FnSetID(ByVal strUniqueID As String, ByVal strCurVal As String, ByVal strPurpose As String, ByVal strBrID As String)
         Try
@@ -2545,7 +2542,6 @@ Public Class OM_ServiceTaxTxn
     End Function
 
     'To Generate Auto Number
-    'Added on 23-02-2012
 
     Private Function FnSetAutoNum(ByVal strPurpose As String, ByVal strBrID As String)
         ' GetNextValue proposes a number and SetNextValue reserves it. When "Changed" is "1", a
@@ -2577,7 +2573,6 @@ Public Class OM_ServiceTaxTxn
 
 
     'To Assign In new Column or Change Existing Column
-    'Added on 28-06-11
 
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
         ' DataColumnCollection looks up names without regard to case, so "LSTAPPRVDBY" here is the
@@ -2602,7 +2597,6 @@ Public Class OM_ServiceTaxTxn
     End Function
 
     'To Form XML String for Approval Purpose
-    'Added on 28-06-11
 
     Private Function FnRtnXMLForApprvl() As String
         Try
