@@ -121,8 +121,8 @@ Public Class OM_ServiceTaxTxnCPV
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
             Dim ReturnStat(2) As String
-            Dim RtnComp(2) As String, _HdrDS() As String, _HdrInfo() As String
-            _HdrDS = New String(2) {}
+            Dim RtnComp(2) As String, _RecStat() As String, _HdrInfo() As String
+            _RecStat = New String(2) {}
             _HdrInfo = New String(2) {}
             Dim DsOprType As New DataSet 'contains Maker and checker system action for Current Operation
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -259,9 +259,9 @@ Public Class OM_ServiceTaxTxnCPV
                 ' A new entry has FASTxnID "0" and no saved status to show.
                 If strOPRTN <> "N" Then 'If not New then only fetched Record stat will be saved
                     Dim dsTmp1 As New DataSet
-                    _HdrDS = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
-                    If _HdrDS(0) = "-1" Then
-                        dsTmp1 = objTTDepr.FnXMLToDS(_HdrDS(1))
+                    _RecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID"), strBrId, strBusnsDt)
+                    If _RecStat(0) = "-1" Then
+                        dsTmp1 = objTTDepr.FnXMLToDS(_RecStat(1))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsTmp1.Tables(0).Rows(0).Item("SendToEdit"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsTmp1.Tables(0).Rows(0).Item("LstModBy"))
                         objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsTmp1.Tables(0).Rows(0).Item("LstModDt"))
@@ -572,7 +572,7 @@ Public Class OM_ServiceTaxTxnCPV
             Dim dsTmp As New System.Data.DataSet
             Dim RtnInfo(2) As String
             Dim RtnChk(2) As String
-            Dim _FinalSet As String = ""
+            Dim _FASRecsSet As String = ""
             Dim _FASDetSet As String
             Dim strUnAuthActn As String
             Dim RtnComp(2) As String
@@ -617,7 +617,7 @@ Public Class OM_ServiceTaxTxnCPV
                     ' The FAS sets are built before FnBuildMiscTxnHdrDS generates strIGrp. So
                     ' FnBuildFASDet takes FASTxnID from dcTmp as it came in the request, which is
                     ' "0" for a new entry.
-                    _FinalSet = FnBuildFASRecs(dcTmp, dsTmp)
+                    _FASRecsSet = FnBuildFASRecs(dcTmp, dsTmp)
                     ' FnInitFASDS must come first, because FnBuildFASDet writes into Rows(0) of a
                     ' fresh table.
                     FnInitFASDS()
@@ -648,7 +648,7 @@ Public Class OM_ServiceTaxTxnCPV
                 FnAssignToDS(dcTmp, "LSTAPPRVDBY", strUsrID)
                 FnAssignToDS(dcTmp, "LSTAPPRVDDT", strLogDtTime)
                 FnInitDSForFAS()
-                _FinalSet = FnBuildFASRecs(dcTmp, dsTmp)
+                _FASRecsSet = FnBuildFASRecs(dcTmp, dsTmp)
                 FnInitFASDS()
                 _FASDetSet = FnBuildFASDet(dcTmp, dsTmp)
             End If
@@ -686,7 +686,7 @@ Public Class OM_ServiceTaxTxnCPV
                     strMsgs = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strIGrp, objTTDepr.FNReadResource("P023", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P023", "PROCESS", strMsgs)
                     objILP.ScrXmlCaption = XMLCaption
-                    RtnComp = objILP.FnInsertInstLdgrEntry(strUnqID, _OwnHdrInfo, "", _FinalSet, _FASDetSet, "MT", strLang, StrErrMsg, AllowOverride)
+                    RtnComp = objILP.FnInsertInstLdgrEntry(strUnqID, _OwnHdrInfo, "", _FASRecsSet, _FASDetSet, "MT", strLang, StrErrMsg, AllowOverride)
                     ' For GC the draft is removed only after the ledger entry succeeded. If
                     ' FnDeleteDraft returns "0", RtnComp(0) is no longer "-1", so the whole save
                     ' is rolled back and P027 is reported.
@@ -725,7 +725,7 @@ Public Class OM_ServiceTaxTxnCPV
                     StrErrMsg = RtnComp(1)
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnDSToXML(dsTmp)
                     objILP.ScrXmlCaption = XMLCaption
-                    RtnComp = objILP.FnInsertInstLdgrEntry(strUnqID, _OwnHdrInfo, _XMLDetDel, _FinalSet, _FASDetSet, "MT", strLang, StrErrMsg, AllowOverride)
+                    RtnComp = objILP.FnInsertInstLdgrEntry(strUnqID, _OwnHdrInfo, _XMLDetDel, _FASRecsSet, _FASDetSet, "MT", strLang, StrErrMsg, AllowOverride)
                     If RtnComp(0) <> "-1" Then StrErrMsg = RtnComp(1)
                 Else
                     StrErrMsg = RtnComp(1)
@@ -759,7 +759,7 @@ Public Class OM_ServiceTaxTxnCPV
                             StrErrMsg = RtnComp(1)
 
                             objILP.ScrXmlCaption = XMLCaption
-                            RtnComp = objILP.FnInsertInstLdgrEntry(strUnqID, _OwnHdrInfo, "", _FinalSet, _FASDetSet, "MT", strLang, StrErrMsg, AllowOverride)
+                            RtnComp = objILP.FnInsertInstLdgrEntry(strUnqID, _OwnHdrInfo, "", _FASRecsSet, _FASDetSet, "MT", strLang, StrErrMsg, AllowOverride)
                         End If
 
                         If RtnComp(0) = "-1" Then
@@ -864,7 +864,7 @@ Public Class OM_ServiceTaxTxnCPV
 
             With dsMiscHdr.Tables(0).Rows(0)
                 .Item("OprBrID") = strBrId
-                .Item("IBTNo") = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") 'ADDED FOR STRMVAL
+                .Item("IBTNo") = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                 .Item("InsGrpID") = strIGrp
                 .Item("BusnDt") = dsTranMst.Tables(0).Rows(0).Item("BusnDt")
                 .Item("TXTCHQNo") = dsOM.Tables("INT_tMiscTxnHdr").Rows(0).Item("TXTCHQNo")
@@ -945,8 +945,8 @@ Public Class OM_ServiceTaxTxnCPV
             Dim _InsDS As New DataSet
             Dim dsChkTxnBOID As DataSet
             Dim i As Integer, j As Integer, _ChkIfDelOnNewSys As DataSet
-            Dim strGlHead As String, strPrdId As String, strOperatnID As String, _PrdType As String
-            Dim _DrCrType As String
+            Dim strPrdId As String, strGLHeadID As String, strOperatnID As String, _TxnType As String
+            Dim _PrdType As String
             Dim ChkIsTDS As String
             Dim _TxnInsGrpNo As String
             Dim _MiscTxnID, _ChrTxnId As String
@@ -981,11 +981,11 @@ Public Class OM_ServiceTaxTxnCPV
 
                 dRowOwnHdr = dsMiscDet.Tables("MiscTxnDet").NewRow
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(dRowOwnHdr)
-                ' strGlHead holds the row's PrdID and strPrdId holds its GLHeadID. They are passed
+                ' strPrdId holds the row's PrdID and strGLHeadID holds its GLHeadID. They are passed
                 ' in this order to FnFetchOprId and FnFetchBusnsOprtnDet.
-                strGlHead = dsTranDet.Tables(0).Rows(i).Item("PrdID")
-                strPrdId = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                _PrdType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
+                _TxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 
                 ' When the first row carries a BOID, that BOID is used as the operation. The
@@ -994,31 +994,31 @@ Public Class OM_ServiceTaxTxnCPV
                 If i = 0 Then
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("BOID")) <> "" Then
                         strOperatnID = dsTranDet.Tables(0).Rows(i).Item("BOID")
-                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strGlHead)
+                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                     ElseIf (dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit") Then
-                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strGlHead)
+                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                         strOperatnID = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strGlHead)
+                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
                         strOperatnID = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 Else
                     'Changes Made Operation ID and glHead and proePrd passed fid DR/CR
                     If (dsTranDet.Tables(0).Rows(i).Item("TxnType") = "Credit") Then
-                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strGlHead)
+                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANCR", strPrdId)
                         strOperatnID = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                     Else
-                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strGlHead)
+                        dsChkTxnBOID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", strPrdId)
                         strOperatnID = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                     End If
                 End If
 
                 ' The sequence purpose for a new TxnID is this PrdType followed by "TXN". The
                 ' row's Debit or Credit side does not affect it.
-                _DrCrType = dsChkTxnBOID.Tables(1).Rows(0).Item("PrdType")
+                _PrdType = dsChkTxnBOID.Tables(1).Rows(0).Item("PrdType")
                 ' Any TxnType other than "Debit", including blank, is treated as credit here and
                 ' in the amount below.
-                _InsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strGlHead, strPrdId, IIf(_PrdType = "Debit", "D", "C"), strOperatnID, strOptnTypeID)
+                _InsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(_TxnType = "Debit", "D", "C"), strOperatnID, strOptnTypeID)
                 With dsMiscDet.Tables(0).Rows(i)
                     ' dsMiscDet starts empty and gets one row per pass, so Rows(i) is the row just
                     ' added. A blank slot number is written back into the grid row as well, so the
@@ -1034,7 +1034,7 @@ Public Class OM_ServiceTaxTxnCPV
                     ' grid row. It therefore stays the same across edits, and FnBuildHdrDS reads
                     ' it from dsMiscDet at the same index.
                     If Trim(dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(_DrCrType + "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr") = FnSetAutoNum(_PrdType + "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(i).Item("TxnIDHdr")
@@ -1098,8 +1098,8 @@ Public Class OM_ServiceTaxTxnCPV
             Dim _ResultStr As String
             Dim _InsDS As New DataSet
             Dim i As Integer, j As Integer, k As Integer
-            Dim strGlHead, strOperatnID, _PrdType, _PrdTypeHdr As String
-            Dim _OptnId, strDrCrType, strPrdId As String
+            Dim strPrdId, strOperatnID, _TxnType, _OprID As String
+            Dim _OptnId, strPrdType, strGLHeadID As String
             Dim _DelOprtnId As String
             Dim _ReversedOprID, _RevsdBRDID, strBRDId As String
             Dim dsChkTxnBOID As New DataSet
@@ -1111,7 +1111,7 @@ Public Class OM_ServiceTaxTxnCPV
             Dim _IntFinVal As Integer
 
             k = 0
-            Dim _ChrTxnID As String
+            Dim _LdgrXML As String
             Dim strGlHeadBal As String
             Dim strOperatnIDBal As String
 
@@ -1133,7 +1133,7 @@ Public Class OM_ServiceTaxTxnCPV
                 dtmp2 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsChkTxnBOID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strDrCrType = dtmp1.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dtmp1.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(k)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID")
@@ -1213,7 +1213,7 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = strDrCrType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1225,19 +1225,19 @@ Public Class OM_ServiceTaxTxnCPV
                 dsOwnHdr.DataSetName = "NewDataSet"
                 ' Output is a run of Ledger elements with no single root. Two grid rows give
                 ' "<Ledger><NewDataSet>hdr det</NewDataSet></Ledger><Ledger>...</Ledger>".
-                ' _ChrTxnID starts as Nothing, which concatenates as "".
-                _ChrTxnID = _ChrTxnID & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                ' _LdgrXML starts as Nothing, which concatenates as "".
+                _LdgrXML = _LdgrXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
                 dRowOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dRowOwnDet)
-                strGlHead = dsTranDet.Tables(0).Rows(i).Item("PrdID")
-                strPrdId = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                _PrdType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
+                _TxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 
-                _PrdTypeHdr = dsOwnHdr.Tables(0).Rows(k).Item("OprID")
-                _InsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strGlHead, strPrdId, IIf(_PrdType = "Debit", "D", "C"), _PrdTypeHdr, strOptnTypeID)
+                _OprID = dsOwnHdr.Tables(0).Rows(k).Item("OprID")
+                _InsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(_TxnType = "Debit", "D", "C"), _OprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(k)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = _InsDS.Tables(0).Rows(0).Item("OptnType")
@@ -1265,9 +1265,9 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("TokenNo") = 0
 
                     '''' Added for BRDID -------------------------------------------------------------------------
-                    If (strDrCrType = "BRS") Then
+                    If (strPrdType = "BRS") Then
                         If ((dsTranDet.Tables(0).Rows(i).Item("GrdRecStatus") = "MI") Or (dsTranDet.Tables(0).Rows(i).Item("GrdRecStatus") = "NI")) Then
-                            .Item("BRDID") = FnSetAutoNum(strDrCrType, strBrId)
+                            .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
                     ''''-----------------------------------------------------------------------------------------
@@ -1276,14 +1276,14 @@ Public Class OM_ServiceTaxTxnCPV
                         If (i <> 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If (_PrdType = "Credit") Then
+                            If (_TxnType = "Credit") Then
                                 .Item("ContraOprtnID") = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dtmp2.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If (_PrdType = "Credit") Then
+                        If (_TxnType = "Credit") Then
                             .Item("ContraOprtnID") = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dtmp2.Tables(0).Rows(0).Item("OprtnId")
@@ -1313,20 +1313,20 @@ Public Class OM_ServiceTaxTxnCPV
 
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strDrCrType
-                    .Item("TxnType") = IIf(_PrdType = "Debit", "D", "C")
+                    .Item("Ldgr") = strPrdType
+                    .Item("TxnType") = IIf(_TxnType = "Debit", "D", "C")
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                _ChrTxnID = _ChrTxnID & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                _ChrTxnID = _ChrTxnID & "</NewDataSet></Ledger>"
+                _LdgrXML = _LdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                _LdgrXML = _LdgrXML & "</NewDataSet></Ledger>"
                 ' Each pass adds one header row and one detail row and removes both here. Rows(k)
                 ' with k = 0 is therefore always the current row, and each Ledger block serialises
                 ' exactly one header and one detail.
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next i
-            Return _ChrTxnID
+            Return _LdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1342,9 +1342,9 @@ Public Class OM_ServiceTaxTxnCPV
             Dim _ResultStr As String
             Dim _InsDS As New DataSet
             Dim i As Integer, j As Integer, k As Integer
-            Dim strGlHead, strOperatnID, _PrdType, _PrdTypeHdr As String
-            Dim _OptnId, strDrCrType, strPrdId As String
-            Dim _DelOprtnId As String
+            Dim strPrdId, strOperatnID, _TxnType, _OprID As String
+            Dim _OptnId, strPrdType, strGLHeadID As String
+            Dim _LdgrXML As String
             Dim dsChkTxnBOID As DataSet
             Dim dsChkHdrBal As DataSet
             Dim _OptnTypeID As String
@@ -1369,7 +1369,7 @@ Public Class OM_ServiceTaxTxnCPV
                 dtmp2 = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsChkTxnBOID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strDrCrType = dtmp1.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dtmp1.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(k)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(i).Item("BrID")
@@ -1409,7 +1409,7 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strDrCrType
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1419,19 +1419,19 @@ Public Class OM_ServiceTaxTxnCPV
                 End With
 
                 dsOwnHdr.DataSetName = "NewDataSet"
-                _DelOprtnId = _DelOprtnId & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                _LdgrXML = _LdgrXML & "<Ledger><NewDataSet>" & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
                 dRowOwnDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(dRowOwnDet)
-                strGlHead = dsTranDet.Tables(0).Rows(i).Item("PrdID")
-                strPrdId = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
-                _PrdType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
+                strPrdId = dsTranDet.Tables(0).Rows(i).Item("PrdID")
+                strGLHeadID = dsTranDet.Tables(0).Rows(i).Item("GLHeadID")
+                _TxnType = dsTranDet.Tables(0).Rows(i).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(i).Item("OptnTypeID")
 
                 'Checking for Opertn ID that is already populated  
-                _PrdTypeHdr = dsOwnHdr.Tables(0).Rows(k).Item("OprID")
-                _InsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strGlHead, strPrdId, IIf(_PrdType = "Debit", "D", "C"), _PrdTypeHdr, strOptnTypeID)
+                _OprID = dsOwnHdr.Tables(0).Rows(k).Item("OprID")
+                _InsDS = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHeadID, IIf(_TxnType = "Debit", "D", "C"), _OprID, strOptnTypeID)
                 With dsOwnDet.Tables(0).Rows(k)
                     .Item("TxnIDSubSlNo") = 1
                     .Item("OptnType") = _InsDS.Tables(0).Rows(0).Item("OptnType")
@@ -1451,14 +1451,14 @@ Public Class OM_ServiceTaxTxnCPV
                         If (i <> 0) Then
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
-                            If (_PrdType = "Credit") Then
+                            If (_TxnType = "Credit") Then
                                 .Item("ContraOprtnID") = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dtmp2.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
-                        If (_PrdType = "Credit") Then
+                        If (_TxnType = "Credit") Then
                             .Item("ContraOprtnID") = dsChkTxnBOID.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dtmp2.Tables(0).Rows(0).Item("OprtnId")
@@ -1489,16 +1489,16 @@ Public Class OM_ServiceTaxTxnCPV
                     .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(i).Item("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strDrCrType
+                    .Item("Ldgr") = strPrdType
                 End With
 
                 dsOwnDet.DataSetName = "NewDataSet"
-                _DelOprtnId = _DelOprtnId & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
-                _DelOprtnId = _DelOprtnId & "</NewDataSet></Ledger>"
+                _LdgrXML = _LdgrXML & WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet")
+                _LdgrXML = _LdgrXML & "</NewDataSet></Ledger>"
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next i
-            Return _DelOprtnId
+            Return _LdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1857,7 +1857,7 @@ Public Class OM_ServiceTaxTxnCPV
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
         Try
             Dim RtnComGen(2), RtnComp(3) As String
-            Dim dscsh, dsforui, dsReport As DataSet
+            Dim dsRepParam, dsforui, dsReport As DataSet
             Dim _UIControlName, ReportName As String
             Dim ParameterArray() As String, ReportURL As String = ""
             Dim ParameterNameArray, ParameterFieldArray, ParamSecArray As String()
@@ -1867,7 +1867,7 @@ Public Class OM_ServiceTaxTxnCPV
             Dim RtnSt(2) As String
             Dim _ParamOrder(2), _ChrRtn() As String
             Dim strVchrNo As String
-            dscsh = New DataSet
+            dsRepParam = New DataSet
             dsforui = New DataSet
             Dim dsset As New DataSet
 
@@ -1886,37 +1886,37 @@ Public Class OM_ServiceTaxTxnCPV
             ReportName = "VchrLst"
 
             strXML = objTTDepr.FnDSToXML(dsOM)
-            Dim dsTB As New DataSet
+            Dim dsVchLst As New DataSet
             ' The second column of TBLCONTROL, by position, must hold XML for a table with at
             ' least two rows, because rows 0 and 1 are filled below.
-            dsTB = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1))
-            dsTB.Tables(0).TableName = "TBLCONTROL"
-            dsTB.Tables(0).Columns.Add("VchrDt")
-            dsTB.Tables(0).Columns.Add("VchrType")
-            dsTB.Tables(0).Columns.Add("FromDate")
-            dsTB.Tables(0).Columns.Add("OptionType")
-            dsTB.Tables(0).Columns.Add("ToDate")
-            dsTB.Tables(0).Columns.Add("FromNo")
-            dsTB.Tables(0).Columns.Add("ToNo")
-            dsTB.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsTB.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            dsTB.Tables(0).Rows(0).Item("FromDate") = ""
-            dsTB.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            dsTB.Tables(0).Rows(0).Item("ToDate") = ""
-            dsTB.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1))
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
+            dsVchLst.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
 
-            dsTB.Tables(0).Rows(0).Item("ToNo") = ""
-            dsTB.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsTB.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            dsTB.Tables(0).Rows(1).Item("FromDate") = ""
-            dsTB.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            dsTB.Tables(0).Rows(1).Item("ToDate") = ""
-            dsTB.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(0).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
 
-            dsTB.Tables(0).Rows(1).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1).Item("ToNo") = ""
 
-            ' CType("True", Boolean) is True, so validation runs only when AllowOverride is False.
-            If AllowOverride <> CType("True", Boolean) Then
+            ' Validation runs only when AllowOverride is False.
+            If AllowOverride <> True Then
                 RtnComGen = objbr.FnBrValidation(strMnuID, strXML, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
             Else
                 RtnComGen(0) = "-1"
@@ -1929,26 +1929,26 @@ Public Class OM_ServiceTaxTxnCPV
                 RtnComGen(0) = "-1"
                 RtnComGen = objReports.FnGetParamByOrder(strUnqID, ReportName)
                 If RtnComGen(0) = "-1" Then
-                    dscsh = objTTDepr.FnXMLToDS(RtnComGen(1))
-                    ReDim ParameterNameArray(dscsh.Tables(0).Rows.Count - 1)
-                    ReDim ParameterFieldArray(dscsh.Tables(0).Rows.Count - 1)
-                    ReDim ParamTblNameArray(dscsh.Tables(0).Rows.Count - 1)
+                    dsRepParam = objTTDepr.FnXMLToDS(RtnComGen(1))
+                    ReDim ParameterNameArray(dsRepParam.Tables(0).Rows.Count - 1)
+                    ReDim ParameterFieldArray(dsRepParam.Tables(0).Rows.Count - 1)
+                    ReDim ParamTblNameArray(dsRepParam.Tables(0).Rows.Count - 1)
                     Dim m As Integer
-                    For m = 0 To dscsh.Tables(0).Rows.Count - 1
-                        ParameterNameArray(m) = dscsh.Tables(0).Rows(m).Item("ParameterName")
-                        ParamTblNameArray(m) = dscsh.Tables(0).Rows(m).Item("ParamTblName")
-                        ParameterFieldArray(m) = dscsh.Tables(0).Rows(m).Item("ParameterField")
-                        ParamSection = dscsh.Tables(0).Rows(m).Item("ParamSection")
+                    For m = 0 To dsRepParam.Tables(0).Rows.Count - 1
+                        ParameterNameArray(m) = dsRepParam.Tables(0).Rows(m).Item("ParameterName")
+                        ParamTblNameArray(m) = dsRepParam.Tables(0).Rows(m).Item("ParamTblName")
+                        ParameterFieldArray(m) = dsRepParam.Tables(0).Rows(m).Item("ParameterField")
+                        ParamSection = dsRepParam.Tables(0).Rows(m).Item("ParamSection")
                         ' Sections D, H, X and V each append "=value". A parameter with any other
                         ' section is passed without a value.
                         If ParamSection = "D" Then
-                            ParameterNameArray(m) = ParameterNameArray(m) & "=" & Me.FnGetFldValues(dsTB, ParamTblNameArray(m), ParameterFieldArray(m))
+                            ParameterNameArray(m) = ParameterNameArray(m) & "=" & Me.FnGetFldValues(dsVchLst, ParamTblNameArray(m), ParameterFieldArray(m))
                         ElseIf ParamSection = "H" Then
                             ParameterNameArray(m) = ParameterNameArray(m) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, ParameterFieldArray(m))
                         ElseIf ParamSection = "X" Then
                             ParameterNameArray(m) = ParameterNameArray(m) & "=" & _UIControlName
                         ElseIf ParamSection = "V" Then
-                            ParameterNameArray(m) = ParameterNameArray(m) & "=" & dscsh.Tables(0).Rows(m).Item("ParamValue")
+                            ParameterNameArray(m) = ParameterNameArray(m) & "=" & dsRepParam.Tables(0).Rows(m).Item("ParamValue")
                         End If
                     Next
                     ' The connection is closed before the report is generated, and the Finally
@@ -2040,7 +2040,7 @@ Public Class OM_ServiceTaxTxnCPV
             Dim _Result(2), _ResultDoc As String
             Dim RtnComp(2) As String
             Dim HDSPRow As DataRow
-            Dim dsTmpHdr, dsRtn As DataSet
+            Dim dsItemDet, dsRtn As DataSet
             Dim _DelRecImgDS, _StlRecImgDS, _DbHrd As DataSet
             Dim strTranID, _BusDt, strIBT As String
             Dim TDSAmt As String, printOnTDS As String
@@ -2049,8 +2049,8 @@ Public Class OM_ServiceTaxTxnCPV
             Dim strMsg As String
             Dim _MiscHdrInfo, _MiscDetInfo As String
             Dim _FetFrmUnAuth As Boolean
-            Dim _TaskNo, _DemDmdId As String
-            dsTmpHdr = New DataSet
+            Dim _TaskNo, strFASTxnID As String
+            dsItemDet = New DataSet
 
             With objDAL
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -2058,28 +2058,28 @@ Public Class OM_ServiceTaxTxnCPV
                 If (Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "") Then
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
                 End If
-                strIBT = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") 'Modified for PRD
-                _DemDmdId = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+                strIBT = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 _BusDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-                RtnComp = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, _DemDmdId, strTranID, _BusDt, "0")
+                RtnComp = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strTranID, _BusDt, "0")
                 If RtnComp(0) = "-1" Then
                     If strOPRTN = "V" Then
-                        dsTmpHdr = objTTDepr.FnXMLToDS(RtnComp(1))
-                        dsTmpHdr.Tables(0).TableName = "ITEMDET"
+                        dsItemDet = objTTDepr.FnXMLToDS(RtnComp(1))
+                        dsItemDet.Tables(0).TableName = "ITEMDET"
                         ' FASTxnID and BusnDt are dropped from the rows before they become the
                         ' grid XML. The header table keeps its own values.
-                        dsTmpHdr.Tables(0).Columns.Remove("FASTxnID")
-                        dsTmpHdr.Tables(0).Columns.Remove("BusnDt")
-                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsTmpHdr)
+                        dsItemDet.Tables(0).Columns.Remove("FASTxnID")
+                        dsItemDet.Tables(0).Columns.Remove("BusnDt")
+                        dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsItemDet)
                         'Temp substitute for ReturnRecStatEnt function call
-                        strScrMVal = strIBT & "|" & _DemDmdId & "|" & _BusDt
+                        strScrMVal = strIBT & "|" & strFASTxnID & "|" & _BusDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         RtnComp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And RtnComp(0) = "-1" Then
                         'Check if record is not ALLOWED to send to Edit by system
                         'if ALLOWED then CHeck for ANY Pending UnAuth transaction for this Act No 
 
-                        strScrMVal = strIBT & "|" & _DemDmdId & "|" & _BusDt
+                        strScrMVal = strIBT & "|" & strFASTxnID & "|" & _BusDt
                         RtnComp = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                         If RtnComp(0) = "-1" Then
                             RtnComp = FnChkRtnDS(objTTDepr.FnXMLToDS(RtnComp(1)), XMLstr)
@@ -2092,7 +2092,7 @@ Public Class OM_ServiceTaxTxnCPV
                     End If
                 ElseIf strOPRTN = "M" And RtnComp(0) = "0" Then
 
-                    strScrMVal = strIBT & "|" & _DemDmdId & "|" & _BusDt
+                    strScrMVal = strIBT & "|" & strFASTxnID & "|" & _BusDt
                     RtnComp = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If RtnComp(0) = "-1" Then
                         RtnComp = FnChkRtnDS(objTTDepr.FnXMLToDS(RtnComp(1)), XMLstr)
@@ -2615,7 +2615,7 @@ Public Class OM_ServiceTaxTxnCPV
                 ' Empty values are skipped and the existing cell contents are kept. Every row of
                 ' Tables(0) gets the same value.
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString   'DBCHANGES
+                    DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString
                 End If
             Next i
         Catch ex As Exception
