@@ -385,7 +385,7 @@ Public Class OM_ServiceTaxTxn_SO
             strScrMVal = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") & "|" & dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID") & "|"
             strScrMVal = strScrMVal & dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
 
-            'On 10-03-2008 checks is Rec is Marked for Delete.
+            'Checks is Rec is Marked for Delete.
             'Call Unauthorised Record check function
             strDispFld = ""
             Select Case strOPRTN
@@ -610,7 +610,7 @@ Public Class OM_ServiceTaxTxn_SO
         Dim strVchApprv As String = ""
         Dim strChk As String
         Dim strMsg As String = ""
-        Dim strFinLdgrProc As String = ""
+        Dim strFASRecs As String = ""
         Dim strNewTranCode, strNewTranflg, strVoucherChkSeq As Boolean
         Try
             dsTranDet = New DataSet
@@ -655,7 +655,7 @@ Public Class OM_ServiceTaxTxn_SO
                     ' These FAS strings are built before FnBuildMiscTxnHdrDS runs. They therefore
                     ' carry the FASTxnID the screen sent, not the IGRP number generated further
                     ' down.
-                    strFinLdgrProc = FnBuildFASRecs(dsTranMst, dsTranDet)
+                    strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
                     FnInitFASDS()
                     strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
                 Else
@@ -686,7 +686,7 @@ Public Class OM_ServiceTaxTxn_SO
                 FnAssignToDS(dsTranMst, "LSTAPPRVDDT", strLogDtTime)
                 'update FAS table
                 FnInitDSForFAS()
-                strFinLdgrProc = FnBuildFASRecs(dsTranMst, dsTranDet)
+                strFASRecs = FnBuildFASRecs(dsTranMst, dsTranDet)
                 FnInitFASDS()
 
                 strFASDet = FnBuildFASDet(dsTranMst, dsTranDet)
@@ -726,7 +726,7 @@ Public Class OM_ServiceTaxTxn_SO
                     'NBFC - Institutional Ledger 
                     objILP.ScrXmlCaption = XMLCaption
 
-                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strInsLdgr, "", strFinLdgrProc, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strInsLdgr, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     ' A retrieved draft is deleted only after the record and ledger posting
                     ' succeed. If the delete fails, P027 is appended and result "0" rolls the save
@@ -773,7 +773,7 @@ Public Class OM_ServiceTaxTxn_SO
                     objILP.ScrXmlCaption = XMLCaption
 
                     'Need to pass Delelete TXNDET deleted by the user
-                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strInsLdgr, strDelGL, strFinLdgrProc, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                    strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strInsLdgr, strDelGL, strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
 
                     If strResult(0) <> "-1" Then
 
@@ -818,7 +818,7 @@ Public Class OM_ServiceTaxTxn_SO
                         If strResult(0) = "-1" Then
                             StrErrMsg = strResult(1)
                             objILP.ScrXmlCaption = XMLCaption
-                            strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strInsLdgr, "", strFinLdgrProc, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
+                            strResult = objILP.FnInsertInstLdgrEntry(strUnqID, strInsLdgr, "", strFASRecs, strFASDet, "MT", strLang, StrErrMsg, AllowOverride, "", Nothing)
                         End If
                         If strResult(0) = "-1" Then
                             strMsgs = ""
@@ -1008,7 +1008,7 @@ Public Class OM_ServiceTaxTxn_SO
         Dim dr As DataRow, dsOprtnID As DataSet, dsSlSet As DataSet, dsDltSet As DataSet
         Dim intRows, intRw, intSlNo As Integer
         Dim strSlNo, strPrdId, strGLHead, strTxnBrID As String
-        Dim strTxnPrdID, strTxnOprtnID, strOprTypID, strOprTyp, strOtnTypID As String
+        Dim strTxnPrdID, strTxnOprtnID, strPrdType, strTxnType, strOtnTypID As String
         Dim strMiscTxnDetDS As String
         Try
 
@@ -1043,7 +1043,7 @@ Public Class OM_ServiceTaxTxn_SO
                 dsMiscDet.Tables("MiscTxnDet").Rows.Add(dr)
                 strPrdId = dsTranDet.Tables(0).Rows(intRows).Item("PrdID")
                 strGLHead = dsTranDet.Tables(0).Rows(intRows).Item("GLHeadID")
-                strOprTyp = dsTranDet.Tables(0).Rows(intRows).Item("TxnType")
+                strTxnType = dsTranDet.Tables(0).Rows(intRows).Item("TxnType")
                 strOptnTypeID = dsTranDet.Tables(0).Rows(intRows).Item("OptnTypeID")
 
                 ' Only the first grid row may carry a BOID, and it becomes that row's operation
@@ -1076,8 +1076,8 @@ Public Class OM_ServiceTaxTxn_SO
 
                 ' The product type from the operation lookup is used as the ledger type and as the
                 ' sequence prefix for new TxnIDs.
-                strOprTypID = dsOprtnID.Tables(1).Rows(0).Item("PrdType")
-                dsSlSet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strOprTyp = "Debit", "D", "C"), strTxnOprtnID, strOptnTypeID)
+                strPrdType = dsOprtnID.Tables(1).Rows(0).Item("PrdType")
+                dsSlSet = objDAL.FnFetchBusnsOprtnDet(strUnqID, strPrdId, strGLHead, IIf(strTxnType = "Debit", "D", "C"), strTxnOprtnID, strOptnTypeID)
 
                 With dsMiscDet.Tables(0).Rows(intRows)
                     ' A blank serial takes the next number and is also written back into
@@ -1093,7 +1093,7 @@ Public Class OM_ServiceTaxTxn_SO
                     'For Jv posting grdTxnID will be the key of part_tTxn to
                     'get TxnOprID
                     If Trim(dsTranDet.Tables(0).Rows(intRows).Item("TxnIDHdr")) = "" Then
-                        dsTranDet.Tables(0).Rows(intRows).Item("TxnIDHdr") = FnSetAutoNum(strOprTypID & "TXN", strBrId)
+                        dsTranDet.Tables(0).Rows(intRows).Item("TxnIDHdr") = FnSetAutoNum(strPrdType & "TXN", strBrId)
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(intRows).Item("TxnIDHdr")
                     Else
                         .Item("TxnID") = dsTranDet.Tables(0).Rows(intRows).Item("TxnIDHdr")
@@ -1153,15 +1153,15 @@ Public Class OM_ServiceTaxTxn_SO
         Dim drHdr, drDet As DataRow
         Dim intRow, intHdrUnqID As Integer
         Dim strhdr, strPrdId, strGLHead, strTxnBrID As String
-        Dim strGL_OprID, strCashOprID, strTxnOprtnID, strMiscTxnDS, strTxnOprtnTyp, strOprtnTypId As String
-        Dim dsTxnOprtn, dsOprtnID, dsSlSet, dsCashOprtnID, dsDltSet, dsTxnBusnsOprtn As DataSet
+        Dim strGL_OprID, strCashOprID, strTxnOprtnID, strLdgrXML, strTxnOprtnTyp, strPrdType As String
+        Dim dsTxnOprtn, dsOprtnID, dsSlSet, dsCashOprtnID, dsContraDr, dsTxnBusnsOprtn As DataSet
         Try
             intHdrUnqID = 0
             dsCashOprtnID = New DataSet
             dsTxnOprtn = New DataSet
             dsOprtnID = New DataSet
             dsSlSet = New DataSet
-            dsDltSet = New DataSet
+            dsContraDr = New DataSet
 
             dsTxnBusnsOprtn = New DataSet
             Dim intSeq As Integer = intFinVal
@@ -1178,9 +1178,9 @@ Public Class OM_ServiceTaxTxn_SO
                 dsCashOprtnID = objDAL.FnFetchOprId(strUnqID, "MISCTRANDR", dsTranDet.Tables(0).Rows(intRow).Item("PrdID"))
 
                 dsTxnOprtn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
-                dsDltSet = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
+                dsContraDr = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strOprtnTypId = dsOprtnID.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsOprtnID.Tables(1).Rows(0).Item("PrdType")
 
                 ' intHdrUnqID stays 0, because earlier rows were removed at the end of each pass.
                 With dsOwnHdr.Tables(0).Rows(intHdrUnqID)
@@ -1256,7 +1256,7 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
                     .Item("FrmIDH") = "N"
-                    .Item("Ldgr") = strOprtnTypId
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
                     .Item("SunRevBrId") = ""
@@ -1269,8 +1269,8 @@ Public Class OM_ServiceTaxTxn_SO
                 ' Each grid row becomes one Ledger element holding a NewDataSet with that row's
                 ' header and detail. With 2 grid rows the string is <Ledger><NewDataSet>hdr1
                 ' det1</NewDataSet></Ledger><Ledger><NewDataSet>hdr2 det2</NewDataSet></Ledger>.
-                ' strMiscTxnDS starts as Nothing, which & treats as an empty string.
-                strMiscTxnDS = strMiscTxnDS & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                ' strLdgrXML starts as Nothing, which & treats as an empty string.
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
                 drDet = dsOwnDet.Tables("DetailLdgr").NewRow
                 dsOwnDet.Tables("DetailLdgr").Rows.Add(drDet)
@@ -1309,10 +1309,10 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("TokenNo") = 0
                     ' Only BRS ledger lines that are new ("MI" or "NI") draw a BRDID number.
                     ' Updated lines keep the BRDID column empty.
-                    If strOprtnTypId = "BRS" Then
+                    If strPrdType = "BRS" Then
                         If dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "MI" Or dsTranDet.Tables(0).Rows(intRow).Item("GrdRecStatus") = "NI" Then
                             'this is to get the no of records in the ldgr DET which got newly added either in PartTxn or in JV.
-                            .Item("BRDID") = FnSetAutoNum(strOprtnTypId, strBrId)
+                            .Item("BRDID") = FnSetAutoNum(strPrdType, strBrId)
                         End If
                     End If
 
@@ -1325,14 +1325,14 @@ Public Class OM_ServiceTaxTxn_SO
                             .Item("ContraOprtnID") = dsTranDet.Tables(0).Rows(0).Item("BOID")
                         Else
                             If strTxnOprtnTyp = "Credit" Then
-                                .Item("ContraOprtnID") = dsDltSet.Tables(0).Rows(0).Item("OprtnId")
+                                .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                             Else
                                 .Item("ContraOprtnID") = dsTxnOprtn.Tables(0).Rows(0).Item("OprtnId")
                             End If
                         End If
                     Else
                         If strTxnOprtnTyp = "Credit" Then
-                            .Item("ContraOprtnID") = dsDltSet.Tables(0).Rows(0).Item("OprtnId")
+                            .Item("ContraOprtnID") = dsContraDr.Tables(0).Rows(0).Item("OprtnId")
                         Else
                             .Item("ContraOprtnID") = dsTxnOprtn.Tables(0).Rows(0).Item("OprtnId")
                         End If
@@ -1360,11 +1360,11 @@ Public Class OM_ServiceTaxTxn_SO
                     End If
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strOprtnTypId
+                    .Item("Ldgr") = strPrdType
                     .Item("TxnType") = IIf(strTxnOprtnTyp = "Debit", "D", "C")
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strMiscTxnDS = strMiscTxnDS & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
 
                 ' Both row sets are emptied after each fragment is written. That keeps exactly one
                 ' header row and one detail row in the tables, so index intHdrUnqID (always 0)
@@ -1373,7 +1373,7 @@ Public Class OM_ServiceTaxTxn_SO
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
             Next
-            Return strMiscTxnDS
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1390,7 +1390,7 @@ Public Class OM_ServiceTaxTxn_SO
 
         Dim intRow, intHdrUnqID As Integer
         Dim strhdr, strPrdId, strGLHead, strTxnBrID As String
-        Dim strGL_OprID, strCashOprID, strTxnOprtnID, strMiscTxnDS, strTxnOprtnTyp, strOprtnTypId As String
+        Dim strGL_OprID, strCashOprID, strTxnOprtnID, strLdgrXML, strTxnOprtnTyp, strPrdType As String
 
         Dim dsTxnOprtn, dsOprtnID, dsSlSet, dsCashOprtnID, dsDltSet, dsTxnBusnsOprtn As DataSet
         Try
@@ -1414,7 +1414,7 @@ Public Class OM_ServiceTaxTxn_SO
                 dsTxnOprtn = objDAL.FnFetchOprnId(strUnqID, "MISCTRANCR")
                 dsOprtnID = objDAL.FnFetchOprnId(strUnqID, "MISCTRANDR")
 
-                strOprtnTypId = dsCashOprtnID.Tables(1).Rows(0).Item("PrdType")
+                strPrdType = dsCashOprtnID.Tables(1).Rows(0).Item("PrdType")
 
                 With dsOwnHdr.Tables(0).Rows(intHdrUnqID)
                     .Item("BrID") = dsTranDet.Tables(0).Rows(intRow).Item("BrID")
@@ -1450,7 +1450,7 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("HdrUnqID") = ""
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strOprtnTypId
+                    .Item("Ldgr") = strPrdType
 
                     .Item("TxnSrc") = "M"
                     .Item("RVersion") = ""
@@ -1460,7 +1460,7 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("SunReversed") = "N"
                 End With
                 dsOwnHdr.DataSetName = "NewDataSet"
-                strMiscTxnDS = strMiscTxnDS & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
+                strLdgrXML = strLdgrXML & "<Ledger><NewDataSet>" & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnHdr), "NewDataSet")
 
 
                 drDet = dsOwnDet.Tables("DetailLdgr").NewRow
@@ -1530,17 +1530,17 @@ Public Class OM_ServiceTaxTxn_SO
                     .Item("InsGrpSlNo") = dsTranDet.Tables(0).Rows(intRow).Item("TxnInsGrpSlNo")
                     .Item("MnLdgrInsGrpID") = ""
                     .Item("MnLdgrInsGrpSlNo") = ""
-                    .Item("Ldgr") = strOprtnTypId
+                    .Item("Ldgr") = strPrdType
 
                 End With
                 dsOwnDet.DataSetName = "NewDataSet"
-                strMiscTxnDS = strMiscTxnDS & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
+                strLdgrXML = strLdgrXML & clsXMLMessage.GetTagValue(objTTDepr.FnXMLInAttrFrmt(dsOwnDet), "NewDataSet") & "</NewDataSet></Ledger>"
 
                 dsOwnDet.Tables(0).Rows.Remove(dsOwnDet.Tables(0).Rows(0))
                 dsOwnHdr.Tables(0).Rows.Remove(dsOwnHdr.Tables(0).Rows(0))
 
             Next
-            Return strMiscTxnDS
+            Return strLdgrXML
         Catch ex As Exception
             Throw
         End Try
@@ -1904,7 +1904,7 @@ Public Class OM_ServiceTaxTxn_SO
         Dim strDtl(0 To 3) As String
         Dim strTmp(2) As String
         Dim dsPrnttbl, dsReport, dsParam As DataSet
-        Dim strQuery, strQuery1, strQueryNm, strOutXML, RvID, Reportname, StrEntStmnts, strBrnDt As String
+        Dim strQuery, strQuery1, strRepName, strURL, RvID, Reportname, StrEntStmnts, strBrnDt As String
         Dim strreportid, strOprBRID As String
         Dim strname() As String
         Dim strbrReportCode As String
@@ -1934,35 +1934,35 @@ Public Class OM_ServiceTaxTxn_SO
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
 
-            strQueryNm = "VchrLst"
+            strRepName = "VchrLst"
             strXML = objTTDepr.FnDSToXML(dsOM)
-            Dim dsCheck As DataSet = New DataSet
+            Dim dsVchLst As DataSet = New DataSet
             ' The second control column must hold XML with at least two rows, because both rows
             ' are filled with the same parameters.
-            dsCheck = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
-            dsCheck.Tables(0).TableName = "TBLCONTROL"
-            dsCheck.Tables(0).Columns.Add("VchrDt")
-            dsCheck.Tables(0).Columns.Add("VchrType")
-            dsCheck.Tables(0).Columns.Add("FromDate")
-            dsCheck.Tables(0).Columns.Add("OptionType")
-            dsCheck.Tables(0).Columns.Add("ToDate")
-            dsCheck.Tables(0).Columns.Add("FromNo")
-            dsCheck.Tables(0).Columns.Add("ToNo")
-            dsCheck.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsCheck.Tables(0).Rows(0).Item("VchrType") = "JVP"
-            dsCheck.Tables(0).Rows(0).Item("FromDate") = ""
-            dsCheck.Tables(0).Rows(0).Item("OptionType") = "ALL"
-            dsCheck.Tables(0).Rows(0).Item("ToDate") = ""
-            dsCheck.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsCheck.Tables(0).Rows(0).Item("ToNo") = ""
+            dsVchLst = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item(1), "")
+            dsVchLst.Tables(0).TableName = "TBLCONTROL"
+            dsVchLst.Tables(0).Columns.Add("VchrDt")
+            dsVchLst.Tables(0).Columns.Add("VchrType")
+            dsVchLst.Tables(0).Columns.Add("FromDate")
+            dsVchLst.Tables(0).Columns.Add("OptionType")
+            dsVchLst.Tables(0).Columns.Add("ToDate")
+            dsVchLst.Tables(0).Columns.Add("FromNo")
+            dsVchLst.Tables(0).Columns.Add("ToNo")
+            dsVchLst.Tables(0).Rows(0).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(0).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(0).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(0).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(0).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(0).Item("ToNo") = ""
 
-            dsCheck.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
-            dsCheck.Tables(0).Rows(1).Item("VchrType") = "JVP"
-            dsCheck.Tables(0).Rows(1).Item("FromDate") = ""
-            dsCheck.Tables(0).Rows(1).Item("OptionType") = "ALL"
-            dsCheck.Tables(0).Rows(1).Item("ToDate") = ""
-            dsCheck.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
-            dsCheck.Tables(0).Rows(1).Item("ToNo") = ""
+            dsVchLst.Tables(0).Rows(1).Item("VchrDt") = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
+            dsVchLst.Tables(0).Rows(1).Item("VchrType") = "JVP"
+            dsVchLst.Tables(0).Rows(1).Item("FromDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("OptionType") = "ALL"
+            dsVchLst.Tables(0).Rows(1).Item("ToDate") = ""
+            dsVchLst.Tables(0).Rows(1).Item("FromNo") = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
+            dsVchLst.Tables(0).Rows(1).Item("ToNo") = ""
 
             ' AllowOverride is compared with the text "True" through VB conversion. An override
             ' skips the business-rule validation.
@@ -1978,7 +1978,7 @@ Public Class OM_ServiceTaxTxn_SO
         Else
 
             strResult(0) = "-1"
-                strResult = objReports.FnGetParamByOrder(strUnqID, strQueryNm)
+                strResult = objReports.FnGetParamByOrder(strUnqID, strRepName)
 
             If strResult(0) = "-1" Then
                 dsParam = objTTDepr.FnXMLToDS(strResult(1), "")
@@ -1992,15 +1992,15 @@ Public Class OM_ServiceTaxTxn_SO
                     strTableName(ivalue) = dsParam.Tables(0).Rows(ivalue).Item("ParamTblName")
                     strFieldNames(ivalue) = dsParam.Tables(0).Rows(ivalue).Item("ParameterField")
                     strValue = dsParam.Tables(0).Rows(ivalue).Item("ParamSection")
-                    ' Parameter sources: D takes a field from dsCheck, H takes an entity value, X
-                    ' takes strOutXML, and V takes the stored literal.
+                    ' Parameter sources: D takes a field from dsVchLst, H takes an entity value, X
+                    ' takes strURL, and V takes the stored literal.
                     If strValue = "D" Then
-                        strName(ivalue) = strName(ivalue) & "=" & FnGetFldValues(dsCheck, strTableName(ivalue), strFieldNames(ivalue))
+                        strName(ivalue) = strName(ivalue) & "=" & FnGetFldValues(dsVchLst, strTableName(ivalue), strFieldNames(ivalue))
                     ElseIf strValue = "H" Then
                         strName(ivalue) = strName(ivalue) & "=" & objBSyGen.FnRtnEntColValue(ColnEntVar, strFieldNames(ivalue))
                     ElseIf strValue = "X" Then
                         'for direct passing values
-                        strName(ivalue) = strName(ivalue) & "=" & strOutXML
+                        strName(ivalue) = strName(ivalue) & "=" & strURL
                     ElseIf strValue = "V" Then
                         strName(ivalue) = (strName(ivalue) & "=") + dsParam.Tables(0).Rows(ivalue).Item("ParamValue")
 
@@ -2011,11 +2011,11 @@ Public Class OM_ServiceTaxTxn_SO
                 ' The connection is closed before the report call, and the Finally closes the same
                 ' key again.
                 objTxn.FuncCloseConnection(strUnqID)
-                strOutXML = objViewReport.ViewReport(strUnqID, strQueryNm, strUsrID, strName)
+                strURL = objViewReport.ViewReport(strUnqID, strRepName, strUsrID, strName)
                 strResult(0) = "-1"
 
 
-                dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strOutXML
+                dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("URL") = strURL
                 RvID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", "Receipt Number " & RvID, "")
                 strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -2062,7 +2062,7 @@ Public Class OM_ServiceTaxTxn_SO
     ''' </summary>
     Private Function FnFetchDetls(ByVal XMLstr As String) As String()
         Dim dsDtl, dsDtlFild As DataSet
-        Dim strChnlnt, strBusnDt As String
+        Dim strIBTNo, strBusnDt As String
         Dim strVchNo, strFASTxnID As String, strDtl() As String = New String(2) {}
         Dim strResult() As String = New String(2) {}
         Try
@@ -2075,7 +2075,7 @@ Public Class OM_ServiceTaxTxn_SO
                 If Trim(dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")) = "" Then
                     dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo") = "0"
                 End If
-                strChnlnt = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
+                strIBTNo = dsOM.Tables("TBLCONTROL").Rows(0).Item("IBTNo")
                 strFASTxnID = dsOM.Tables(strTNameHdr).Rows(0).Item("FASTxnID")
                 strBusnDt = dsOM.Tables(strTNameHdr).Rows(0).Item("BusnDt")
                 strResult = .FnMiscTran_Sel(strUnqID, strOPRTN, strMnuID, strFASTxnID, strVchNo, strBusnDt, "0")
@@ -2092,12 +2092,12 @@ Public Class OM_ServiceTaxTxn_SO
                         dsDtlFild.Tables(0).Columns.Remove("BusnDt")
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("TranDet_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsDtlFild)
 
-                        strScrMVal = strChnlnt & "|" & strFASTxnID & "|" & strBusnDt
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
 
                         strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     ElseIf strOPRTN = "M" And strResult(0) = "-1" Then
-                        strScrMVal = strChnlnt & "|" & strFASTxnID & "|" & strBusnDt
+                        strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                         ' The queue is keyed by "IBTNo|FASTxnID|BusnDt", rebuilt here from the
                         ' loaded values.
                         strResult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
@@ -2111,7 +2111,7 @@ Public Class OM_ServiceTaxTxn_SO
                         strResult(2) = "0"
                     End If
                 ElseIf strOPRTN = "M" And strResult(0) = "0" Then
-                    strScrMVal = strChnlnt & "|" & strFASTxnID & "|" & strBusnDt
+                    strScrMVal = strIBTNo & "|" & strFASTxnID & "|" & strBusnDt
                     strResult = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                     If strResult(0) = "-1" Then
                         strResult = FnChkRtnDS(objTTDepr.FnXMLToDS(strResult(1), ""), XMLstr)
