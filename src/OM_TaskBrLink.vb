@@ -125,7 +125,7 @@ Public Class OM_TaskBrLink
     ''' </summary>
     ''' <remarks></remarks>
     Public Function FnFetchFrmDB(ByVal XMLStr As String) As String()
-        Dim strTskBrID As String, dblExec As String
+        Dim strTskBrID As String, strExecTime As String
         Dim StrArrFrmDB(2) As String
         Dim StrArrRes(2) As String
         Try
@@ -156,11 +156,11 @@ Public Class OM_TaskBrLink
             ' The key is read from row 0 of the incoming main table before routing, so the page
             ' must always send one row with BrID and ExecTime.
             strTskBrID = dsOM.Tables(strTName).Rows(0)("BrID")
-            dblExec = dsOM.Tables(strTName).Rows(0)("ExecTime")
+            strExecTime = dsOM.Tables(strTName).Rows(0)("ExecTime")
 
             ' Record key for the draft and unauthorised stores: BrID and ExecTime joined by |, so
             ' B1 and T1 give B1|T1.
-            strScrMVal = strTskBrID & "|" & dblExec
+            strScrMVal = strTskBrID & "|" & strExecTime
             strDispFld = ""
             ' N only checks the key, while V, M, H, G and U load a record. Any other code leaves
             ' the result empty.
@@ -791,7 +791,7 @@ Public Class OM_TaskBrLink
 
         Dim dsSelect As DataSet
         Dim dtSelect As DataTable, dtSelectHead As DataTable, dtSelectGrid As DataTable
-        Dim strTskBrID As String, dblExec As String
+        Dim strTskBrID As String, strExecTime As String
         Dim StrArrValValue(2) As String
         Dim StrArrRes(2) As String
         Dim strGridValue As String
@@ -810,12 +810,12 @@ Public Class OM_TaskBrLink
 
             dtSelectGrid = dsOM.Tables("TBLCONTROLDEF").Copy
             strTskBrID = dsOM.Tables(strTName).Rows(0)("BrID")
-            dblExec = dsOM.Tables(strTName).Rows(0)("ExecTime")
-            strScrMVal = strTskBrID & "|" & dblExec
+            strExecTime = dsOM.Tables(strTName).Rows(0)("ExecTime")
+            strScrMVal = strTskBrID & "|" & strExecTime
 
             ' Master lookup by BrID and ExecTime: -1 means found, 6 gives P009, and anything else
             ' is reported as not found.
-            StrArrValValue = objDAL.FnTaskBrLink_Sel(strUnqID, strOPRTN, strMnuID, strTskBrID, dblExec, "")
+            StrArrValValue = objDAL.FnTaskBrLink_Sel(strUnqID, strOPRTN, strMnuID, strTskBrID, strExecTime, "")
 
             If StrArrValValue(0) = "-1" Then
                 dsSelect = objTTDepr.FnXMLToDS(StrArrValValue(1), "")
@@ -840,7 +840,7 @@ Public Class OM_TaskBrLink
 
             ElseIf strOPRTN = "M" And StrArrValValue(0) = "0" Then
 
-                strScrMVal = strTskBrID & "|" & dblExec
+                strScrMVal = strTskBrID & "|" & strExecTime
                 StrArrValValue = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
                 If StrArrValValue(0) = "-1" Then
                     StrArrValValue = FnChkRtnDS(objTTDepr.FnXMLToDS(StrArrValValue(1), ""), XMLstr, "")
@@ -963,14 +963,14 @@ Public Class OM_TaskBrLink
     Private Function FnSetDraft(ByVal Xmlstr As String) As String()
         Dim StrArrRes(2) As String
         Dim strDrftID As String
-        Dim pstrDataDS As String
+        Dim strXMLStr As String
 
         Try
             'DraftID to be assigned      
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' The whole screen dataset, control tables included, is stored as the draft body, and
             ' FnChkRtnDS restores it from there.
-            pstrDataDS = objTTDepr.FnDSToXML(dsOM)
+            strXMLStr = objTTDepr.FnDSToXML(dsOM)
 
             strScrMVal = dsOM.Tables(strTName).Rows(0).Item("BrID") + "|"
             strScrMVal = strScrMVal + dsOM.Tables(strTName).Rows(0).Item("ExecTime")
@@ -985,9 +985,9 @@ Public Class OM_TaskBrLink
                 ' An empty HDU_PK_ID inserts a new draft. Otherwise the draft with that id is
                 ' overwritten.
                 If strDrftID = "" Then
-                    StrArrRes = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, pstrDataDS, strUsrID, strLogDt)
+                    StrArrRes = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, strOprBrID, strDispFld, strXMLStr, strUsrID, strLogDt)
                 Else
-                    StrArrRes = .FnUpdateDraft(strUnqID, strDrftID, strDispFld, pstrDataDS, strUsrID, strLogDt)
+                    StrArrRes = .FnUpdateDraft(strUnqID, strDrftID, strDispFld, strXMLStr, strUsrID, strLogDt)
                 End If
             End With
             If StrArrRes(0) = "-1" Then
@@ -1012,10 +1012,10 @@ Public Class OM_TaskBrLink
     ''' from several rows can be joined and wrapped once. It also stores the stripped text in the
     ''' strFreq field.
     ''' </summary>
-    Private Function FnBuildFreqDetXML(ByVal strFreqMst As String) As String
+    Private Function FnBuildFreqDetXML(ByVal strFreqDet As String) As String
         Try
-            strFreqMst = strFreqMst.Replace("<NewDataSet>", "")
-            strFreq = strFreqMst.Replace("</NewDataSet>", "")
+            strFreqDet = strFreqDet.Replace("<NewDataSet>", "")
+            strFreq = strFreqDet.Replace("</NewDataSet>", "")
             Return strFreq
         Catch ex As Exception
             Throw
