@@ -93,7 +93,7 @@ Public Class OM_TaskEntity
     Public Function FnFetchFrmDB(ByVal XMLStr As String) As String()
         Try
             Dim retArr() As String = New String(2) {}
-            Dim UAXMLstr() As String = New String(2) {}
+            Dim arrRecStat() As String = New String(2) {}
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -120,7 +120,7 @@ Public Class OM_TaskEntity
 
             strScrMVal = dsOM.Tables(strTName).Rows(0)("TaskID")
             strDispFld = dsOM.Tables(strTName).Rows(0)("TaskName")
-            Dim UadsDetl As DataSet
+            Dim dsRecStat As DataSet
             Select Case strOPRTN
                 Case "N" ' New 
                     ' Only the screen copy receives this ID. FnSetTaskEntity confirms it
@@ -134,16 +134,16 @@ Public Class OM_TaskEntity
             If retArr(0) = "-1" Then
                 objXMLMsg.FuncGetXMLString(retArr(1), ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 If strOPRTN <> "N" Then
-                    UadsDetl = New DataSet
+                    dsRecStat = New DataSet
                     ' Uses the TaskID from the re-parsed reply, meaning the fetched record, to
                     ' add modified status, modifier and modification time to the screen
                     ' values.
-                    UAXMLstr = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTName).Rows(0)("TaskID"))
-                    If UAXMLstr(0) = "-1" Then
-                        UadsDetl = objTTDepr.FnXMLToDS(UAXMLstr(1), "")
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", UadsDetl.Tables(0).Rows(0)("SendToEdit"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", UadsDetl.Tables(0).Rows(0)("LstModBy"))
-                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", UadsDetl.Tables(0).Rows(0)("LstModDt"))
+                    arrRecStat = objDAL.FnFetchRecStat(strUnqID, dsOM.Tables(strTName).Rows(0)("TaskID"))
+                    If arrRecStat(0) = "-1" Then
+                        dsRecStat = objTTDepr.FnXMLToDS(arrRecStat(1), "")
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRecStat.Tables(0).Rows(0)("SendToEdit"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dsRecStat.Tables(0).Rows(0)("LstModBy"))
+                        objBSyGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dsRecStat.Tables(0).Rows(0)("LstModDt"))
                     End If
                 End If
                 retArr(0) = "-1"
@@ -372,8 +372,6 @@ Public Class OM_TaskEntity
             Dim retArr() As String = New String(2) {}
             Dim TaskEntArr() As String = New String(2) {}
             Dim TaskEntDs As New DataSet
-            'Declared for using CustomClass(if need will make separate function)
-            Dim BseAccess As WELNONO.FAS.DAL.DAL_TaskEntity = objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
             strTxnFlg = "Y"
@@ -395,7 +393,7 @@ Public Class OM_TaskEntity
             strTaskID = dsOM.Tables(strTName).Rows(0)("TaskID")
 
             'Select
-            TaskEntArr = BseAccess.FnTaskEntity_Sel(strUnqID, strOPRTN, strMnuID, strTaskID, "")
+            TaskEntArr = objDAL.FnTaskEntity_Sel(strUnqID, strOPRTN, strMnuID, strTaskID, "")
 
             'Assigns Values to tbls
             If TaskEntArr(0) = "-1" Then
