@@ -72,7 +72,7 @@ Public Class DAL_TaskEntity
                 DAComCon.FuncExecuteNonQuery(strUnqID, "DELETE FROM ""FAS_tTaskPrmEntity"" WHERE ""TaskID"" = @p0", strTaskID)
             End If
             For Each drPrm As DataRow In objTTDepr.FnXMLToDS(ctrlStr).Tables(0).Rows
-                DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO ""FAS_tTaskPrmEntity"" (""TaskID"", ""PrmSlNo"", ""PrmName"", ""PrmType"") VALUES (@p0, @p1::integer, @p2, @p3)", strTaskID, Convert.ToString(drPrm("PrmSlNo")), Convert.ToString(drPrm("PrmName")), Convert.ToString(drPrm("PrmType")))
+                DAComCon.FuncExecuteNonQuery(strUnqID, "INSERT INTO ""FAS_tTaskPrmEntity"" (""TaskID"", ""PrmSlNo"", ""PrmName"", ""PrmType"") VALUES (@p0, @p1::integer, @p2, @p3)", strTaskID, drPrm("PrmSlNo"), drPrm("PrmName"), drPrm("PrmType"))
             Next
             Return New String() {"-1", TTXMLMessage.clsXMLMessage.GetTagValue(XMLStr, "Messages"), ""}
         Catch

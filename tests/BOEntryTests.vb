@@ -1,5 +1,3 @@
-Imports System.Xml
-
 ' The BO entry screen's jobs: fetch and init on SAM_tBOEntity, save, delete and print on the
 ' voucher (menu BOENTRY needs one approval, BOENTRY0 none).
 <Collection("db")>

@@ -1,5 +1,3 @@
-Imports System.Xml
-
 ' Rules of the office note and the print check that the voucher jobs' tests leave out, through
 ' OM_MiscTrans (MISCTRN needs one approval, MISCTRN0 none).
 <Collection("db")>

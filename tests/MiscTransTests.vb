@@ -1,5 +1,3 @@
-Imports System.Xml
-
 ' The jobs of a voucher screen through its OM class, on its request file and menus (Menu needs
 ' one approval, Menu & "0" none, Menu & "2" two). MiscTransTests and MiscTransTDSTests run them.
 Public MustInherit Class MiscTransJobs

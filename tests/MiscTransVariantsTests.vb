@@ -1,7 +1,6 @@
-Imports System.Xml
-
 ' The voucher variants' jobs through their OM classes, each on its request file
-' (MiscTrans_<variant>.xml) and menu (one approval), plus the slips mended in BRV and CPVSO.
+' (MiscTrans_<variant>.xml) and menu (one approval), plus CPV's history view, BRV's pending load
+' and the bulk forms' pre-advance check.
 <Collection("db")>
 Public Class MiscTransVariantsTests
     Private Shared Function FnReq(ByVal strV As String, ByVal ParamArray arrSets() As String) As String
@@ -127,7 +126,6 @@ Public Class MiscTransVariantsTests
         Assert.Equal(0, FnCount("INT_tInstLdgrHdr", "FASTxnID", FnId(strQueued)))
     End Sub
 
-    ' In BRV this also runs the mended FnFetchHDU, whose tag tests now read the field.
     <Theory>
     <MemberData(NameOf(Variants))>
     Public Sub DraftIsSavedAndLoaded(ByVal strV As String)

@@ -1,5 +1,3 @@
-Imports System.Xml
-
 <Collection("db")>
 Public Class TaskBrLinkTests
     Private Const UnknownTask As String = "TBLCONTROL.GrdTask=<NewDataSet><ITEMDET TaskID=""NOSUCH"" FreqDet="""" /></NewDataSet>"
@@ -23,9 +21,7 @@ Public Class TaskBrLinkTests
 
     ' The grid rows in TBLCONTROL of a screen XML.
     Private Function FnGrid(ByVal strXml As String) As DataTable
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(strXml)
-        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(xmlDoc.SelectSingleNode("//TBLCONTROL/GrdTask").InnerText).Tables(0)
+        Return New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(FnCell(strXml, "TBLCONTROL/GrdTask")).Tables(0)
     End Function
 
     <Fact>
@@ -167,9 +163,7 @@ Public Class TaskBrLinkTests
     <Fact>
     Public Sub FrequencyButtonSetsTheSchedulerScript()
         Dim arrRes() As String = FnRun("OM_TaskBrLink", "FnCallFrmUIEvent", FnRequest("TaskBrLink"), "BTNFrequency", "OnClick")
-        Dim xmlDoc As New XmlDocument
-        xmlDoc.LoadXml(arrRes(1))
-        Dim strScript As String = xmlDoc.SelectSingleNode("//evOMSplValue").InnerText
+        Dim strScript As String = FnCell(arrRes(1), "evOMSplValue")
         Assert.Equal("-1", arrRes(0))
         Assert.StartsWith("&lt;script language='javascript'&gt; ", strScript)
         Assert.Contains("window.showModalDialog('TskSchldr.aspx',objarg", strScript)

@@ -1,5 +1,3 @@
-Imports System.Xml
-
 <Collection("db")>
 Public Class TaskEntityTests
     Private Const OM As String = "OM_TaskEntity"

@@ -43,11 +43,11 @@ Namespace WELNONOFRW.FRW.TTDeveloper
             Try
                 Dim xmlDoc As New XmlDocument
                 xmlDoc.AppendChild(xmlDoc.CreateElement(XmlConvert.EncodeLocalName(ds.DataSetName)))
-                For Each dtRows As DataTable In ds.Tables
-                    For Each drRow As DataRow In dtRows.Rows
+                For Each dtTbl As DataTable In ds.Tables
+                    For Each drRow As DataRow In dtTbl.Rows
                         If drRow.RowState = DataRowState.Deleted Then Continue For
-                        Dim xmlRow As XmlElement = xmlDoc.CreateElement(XmlConvert.EncodeLocalName(dtRows.TableName))
-                        For Each dcCol As DataColumn In dtRows.Columns
+                        Dim xmlRow As XmlElement = xmlDoc.CreateElement(XmlConvert.EncodeLocalName(dtTbl.TableName))
+                        For Each dcCol As DataColumn In dtTbl.Columns
                             xmlRow.SetAttribute(XmlConvert.EncodeLocalName(dcCol.ColumnName), Convert.ToString(drRow(dcCol)))
                         Next
                         xmlDoc.DocumentElement.AppendChild(xmlRow)
@@ -83,13 +83,13 @@ Namespace WELNONOFRW.FRW.TTDeveloper
 
         ' The DataSet with "" in its text cells that are NULL.
         Public Shared Function FnNullToEmpty(ByVal ds As DataSet) As DataSet
-            For Each dtRows As DataTable In ds.Tables
-                For Each drRow As DataRow In dtRows.Rows
-                    For Each dcCol As DataColumn In dtRows.Columns
+            For Each dtTbl As DataTable In ds.Tables
+                For Each drRow As DataRow In dtTbl.Rows
+                    For Each dcCol As DataColumn In dtTbl.Columns
                         If dcCol.DataType Is GetType(String) AndAlso IsDBNull(drRow(dcCol)) Then drRow(dcCol) = ""
                     Next
                 Next
-                dtRows.AcceptChanges()
+                dtTbl.AcceptChanges()
             Next
             Return ds
         End Function

@@ -1,7 +1,6 @@
 ' Replacement for the maker's screen-XML framework class (TTXMLMessage), which can't be had.
 ' Screen XML: <ScreenXML><EntVar>entity variables</EntVar><NewDataSet>screen rows</NewDataSet>
 ' <Messages><Msg Code=".." Type="..">text</Msg></Messages></ScreenXML>.
-Imports System.IO
 Imports System.Security
 Imports System.Xml
 
@@ -68,7 +67,7 @@ Namespace WELNONOFRW.FRW.TTXMLMessage
         ' Puts the "|"-separated parameters into the placeholders {0}, {1}, ... of a message text.
         Public Shared Function FnAssgnMsgParam(ByVal strParams As String, ByVal strTemplate As String) As String
             Try
-                Dim arrParams() As String = Convert.ToString(strParams).Split("|"c)
+                Dim arrParams() As String = strParams.Split("|"c)
                 For intI As Integer = 0 To arrParams.Length - 1
                     strTemplate = strTemplate.Replace("{" & intI & "}", arrParams(intI))
                 Next
